@@ -1,0 +1,11 @@
+Public Class SageAccountsExclusiveModeException
+    Inherits RecoverableException
+
+    Public Sub New(ByVal message As String)
+        MyBase.New(message)
+    End Sub
+
+    Public Sub New()
+        MyBase.New(String.Empty)
+    End Sub
+End Class

@@ -1,0 +1,44 @@
+Imports System.Runtime.InteropServices
+
+Partial Public Module ServerCommunication
+    ''' <summary>
+    ''' This does not derive from ServerCommunicationException, so creating it leaves the client
+    ''' running. connectToSpecificIPOnPort converts it.
+    ''' </summary>
+    <Serializable, ClassInterface(ClassInterfaceType.AutoDual), ComVisible(True), Reflection.Obfuscation(Feature:="renaming", Exclude:=True, ApplyToMembers:=True, StripAfterObfuscation:=False)>
+    Public Class ServerVersionMismatchException : Inherits System.Exception
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+        End Sub
+    End Class
+
+    <Serializable(), ClassInterface(ClassInterfaceType.AutoDual), ComVisible(True), Reflection.Obfuscation(Feature:="renaming", Exclude:=True, ApplyToMembers:=True, StripAfterObfuscation:=False)>
+    Public Class ServerCommunicationException : Inherits System.Exception
+        ''' <summary>
+        ''' Merely constructing one, including either subclass, stops the shared TCP client, even if
+        ''' it is never thrown.
+        ''' </summary>
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+
+            If theTcpClient IsNot Nothing Then
+                theTcpClient.StopRunning()
+            End If
+        End Sub
+    End Class
+
+    <Serializable(), ClassInterface(ClassInterfaceType.AutoDual), ComVisible(True), Reflection.Obfuscation(Feature:="renaming", Exclude:=True, ApplyToMembers:=True, StripAfterObfuscation:=False)>
+    Public Class CallerTooNewException : Inherits ServerCommunicationException
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+        End Sub
+    End Class
+
+    <Serializable(), ClassInterface(ClassInterfaceType.AutoDual), ComVisible(True), Reflection.Obfuscation(Feature:="renaming", Exclude:=True, ApplyToMembers:=True, StripAfterObfuscation:=False)>
+    Public Class CallerTooOldException : Inherits ServerCommunicationException
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+        End Sub
+    End Class
+
+End Module

@@ -1,0 +1,15 @@
+''' <summary>
+''' Recoverable exception; the parameterless form carries an empty message.
+''' </summary>
+Public Class SiteBusyException
+    Inherits RecoverableException
+
+    Public Sub New(ByVal message As String)
+        MyBase.New(message)
+    End Sub
+
+    Public Sub New()
+        MyBase.New(String.Empty)
+    End Sub
+
+End Class

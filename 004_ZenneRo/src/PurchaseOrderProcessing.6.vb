@@ -1,0 +1,689 @@
+Imports AdvantageCommonCode
+Imports ZenneRo.CustomerFunctions
+Imports ZenneRo.PurchaseOrderControlWebIntegration
+Imports ZenneRo.LineItemFunctions
+Imports ZenneRo.PurchaseOrderFunctions
+Imports ZenneRo.ProductFunctions
+Imports ZenneRo.CreditControllerFunctions
+Imports Newtonsoft.Json
+
+Partial Module PurchaseOrderProcessing
+
+	Friend Function DeliverPurchaseOrder(ByVal c As PurchaseOrder, ByVal d As PoDelivery,
+																				 ByVal m As PurchaseOrderUserRights, ByVal n As Integer) As ServerMessaging.Outcome
+		Dim result As New ServerMessaging.Outcome
+		Try
+			' The order is reloaded by id so the delivery is recorded against the stored state,
+			' not the caller's copy.
+			c = GetPurchaseOrderById(c.id, n)
+
+			Try
+				c.recordDelivery(d, False, GetSystemSettings())
+			Catch e As RecoverableException
+				result._message = StringTable.GetString(-54491056) & e.Message
+				result._succeeded = False
+				Return result
+			End Try
+
+			Dim auth As PurchaseOrderAuthorisation = New PurchaseOrderAuthorisation(m.emailAddress, m.getName,
+																																							m.getInitials, c.awaitingAuthorisationInGroup, Now, StringTable.GetString(-54490968))
+			c.addStatusAuditLine(auth)
+
+			' A failed save only changes the message; the scheduled task and notifications below
+			' still run and the outcome is marked succeeded.
+			If UpdatePurchaseOrder(c, m.emailAddress, n) Then
+				result._message = StringTable.GetString(-54490992)
+			Else
+				result._message = StringTable.GetString(-54490894)
+			End If
+
+			Dim scfLogRow As New ScheduledTask(StringTable.GetString(-54318676), JsonConvert.SerializeObject(c, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
+			scfLogRow.Dispatch(True, n)
+
+      Dim settings As PocSystemSettings = GetSystemSettings()
+
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54490936) & CStr(settings.enableDeliveryManagement) & StringTable.GetString(-54298159), 52843, 0, 0)
+      ' Notifications are sent only with delivery management enabled, and which one depends on
+      ' whether the order is now complete.
+      If settings.enableDeliveryManagement Then
+
+        If c.orderComplete Then
+          EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491265) & CStr(settings.sendEmailNotificationsForFinalDeliveries) & StringTable.GetString(-54298159), 52844, 0, 0)
+          If settings.sendEmailNotificationsForFinalDeliveries Then
+            If Not SendPurchaseOrderEmail(c, PurchaseOrderEmailType.PO_MARKED_COMPLETE_EMAIL, n, Nothing, Nothing) Then
+              ' An email failure is appended to the message but does not turn the outcome into a
+              ' failure.
+              result._message &= StringTable.GetString(-54491241)
+            End If
+          End If
+        Else
+          EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491163) & CStr(settings.sendEmailNotificationsForPartialDeliveries) & StringTable.GetString(-54298159), 52845, 0, 0)
+          If settings.sendEmailNotificationsForPartialDeliveries Then
+            If Not SendPurchaseOrderEmail(c, PurchaseOrderEmailType.PARTIAL_DELIVERY_RECEIVED_EMAIL, n, Nothing, Nothing) Then
+              result._message &= StringTable.GetString(-54491241)
+            End If
+          End If
+        End If
+
+      End If
+
+			result._succeeded = True
+		Catch ex As Exception
+			result._message = StringTable.GetString(-54491535) & ex.Message
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, result._message & StringTable.GetString(-54354758) & ex.StackTrace, 52792, 0, 0)
+			result._succeeded = False
+		End Try
+
+		Return result
+	End Function
+
+	Friend Function CancelDeliveries(ByVal c As PurchaseOrder, d As PurchaseOrderUserRights, ByVal m As Integer) As ServerMessaging.Outcome
+
+		Dim result As New ServerMessaging.Outcome
+
+		Try
+			c = GetPurchaseOrderById(c.id, m)
+
+			Dim cancellation As PurchaseOrderDeliveryCancellation = New PurchaseOrderDeliveryCancellation(c, d,
+																																																		GetSystemSettings())
+			cancellation.cancelDeliveries()
+
+			Dim auth As PurchaseOrderAuthorisation = New PurchaseOrderAuthorisation(d.emailAddress, d.getName,
+																																							d.getInitials, c.awaitingAuthorisationInGroup, Now, StringTable.GetString(-54491571))
+			c.addStatusAuditLine(auth)
+
+			If UpdatePurchaseOrder(c, d.emailAddress, m) Then
+				result._message = StringTable.GetString(-54491466)
+			Else
+				result._message = StringTable.GetString(-54491396)
+			End If
+			' The cancellation object, not the purchase order, is serialised into the scheduled
+			' task.
+			Dim scfLogRow As New ScheduledTask(StringTable.GetString(-54318699), JsonConvert.SerializeObject(cancellation, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
+			scfLogRow.Dispatch(True, m)
+			result._succeeded = True
+		Catch ex As Exception
+			result._message = StringTable.GetString(-54491535) & ex.Message
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, result._message & StringTable.GetString(-54354758) & ex.StackTrace, 52793, 0, 0)
+			result._succeeded = False
+		End Try
+
+		Return result
+
+	End Function
+
+	''' <summary>
+	''' There are some updates to be performed when the PO status is marked as fully delivered
+	''' </summary>
+	Friend Sub ReceiveDelivery(ByVal c As PurchaseOrder, ByVal d As Integer)
+
+
+		c = GetPurchaseOrderById(c.id, 0)
+
+		' An order with no deliveries is logged and left untouched rather than raising an error.
+		If c.deliveries Is Nothing Then
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54491450), 52841, 0, 0)
+			Return
+		End If
+
+		Dim fileContents As PurchaseOrder = Globals.EntityRepository.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		If fileContents Is Nothing Then
+			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
+		Else
+			' A non-zero status on the stored record means stock on order is not released again
+			' for this order.
+			If fileContents.STATUS <> 0 Then
+				c.stockOnOrderUpdateRequired = False
+			End If
+		End If
+
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52794, 0, 0)
+
+		' First - update the purchase order fully delivered and received status - 
+		Dim rv As Integer = 0
+		Try
+			rv = c.updateStatusForPurchaseOrder(True)
+		Catch ex As Exception
+			Throw New RecoverableException(StringTable.GetString(-54492111) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54305581) & ex.ToString)
+		End Try
+
+		' Update the fully delivered and received statuses for the purchase order line items
+		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(c, rv)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52795, 0, 0)
+
+		If c.stockOnOrderUpdateRequired Then
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492042), 52796, 0, 0)
+			ReleaseStockOnOrder(c, d)
+		End If
+
+		Dim poToUpdate As PurchaseOrder = GetPurchaseOrderById(c.id, d)
+		Dim deliveryToUpdate As PoDelivery = c.deliveries.Last
+
+		' Let's retrieve the delivery information from the file, to see if the GRN was created already
+		Dim fileDelivery As PoDelivery = Nothing
+
+		If poToUpdate.deliveries IsNot Nothing Then
+			fileDelivery = poToUpdate.deliveries.Last
+		End If
+
+		Dim grnCreationResult As OrderKeys
+
+		' The order is read back so that a GRN already recorded for the last stored delivery is
+		' reused. Only a missing delivery or a GRN number of 0 creates a new one, which keeps a
+		' repeated run from producing a second GRN.
+		If fileDelivery Is Nothing OrElse fileDelivery.grnNumber = 0 Then
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491930), 52797, 0, 0)
+			Try
+				grnCreationResult = c.createGrnForDelivery(deliveryToUpdate)
+				deliveryToUpdate.grnNumber = grnCreationResult.getGrnNumber()
+				deliveryToUpdate.grnRecordNumbers = grnCreationResult.getAllGrnIds()
+			Catch e As Exception
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54492372) & e.ToString, 52798, 0, 0)
+			End Try
+			UpdatePurchaseOrder(poToUpdate, Nothing, d)
+		End If
+
+		' The stop event is set before each write of delivery data, here and again before the
+		' order update.
+		CacheUpdateWorker.JobContext._stopEvent.Set()
+		ApplyDeliveryLines(deliveryToUpdate, c, lineNumbers)
+
+		CacheUpdateWorker.JobContext._stopEvent.Set()
+		c.update()
+
+	End Sub
+
+	''' <summary>
+	''' Does the things a purchase order needs when it's completed
+	''' </summary>
+	Friend Sub ApplyDeliveryUpdate(ByVal c As PurchaseOrder, ByVal d As Integer)
+
+		' Unlike ReceiveDelivery, this does not reload the order, check for missing deliveries,
+		' release stock on order or create a GRN; c.deliveries must already hold at least one
+		' delivery.
+		Dim fileContents As PurchaseOrder = Globals.EntityRepository.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		If fileContents Is Nothing Then
+			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
+		End If
+
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54492298), 52827, 0, 0)
+
+		' First - update the purchase order fully delivered and received status - 
+		Dim rv As Integer = 0
+		Try
+			rv = c.updateStatusForPurchaseOrder(True)
+		Catch ex As Exception
+			Throw New RecoverableException(StringTable.GetString(-54492111) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54305581) & ex.ToString)
+		End Try
+
+		' Update the fully delivered and received statuses for the purchase order line items
+		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(c, rv)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52828, 0, 0)
+
+		Dim poToUpdate As PurchaseOrder = GetPurchaseOrderById(c.id, d)
+
+		Dim deliveryToUpdate As PoDelivery = c.deliveries.Last
+
+		ApplyDeliveryLines(deliveryToUpdate, c, lineNumbers)
+
+		CacheUpdateWorker.JobContext._stopEvent.Set()
+		CacheUpdateWorker.JobContext._stopEvent.Set()
+		c.update()
+
+
+	End Sub
+
+	''' <summary>
+	''' Deletes every GRN record attached to the given deliveries. A failed delete is logged as a
+	''' warning and the remaining records are still attempted.
+	''' </summary>
+	Private Sub ApplyExternalInvoices(ByVal purchaseOrderDeliveries As List(Of PoDelivery))
+
+		For Each d As PoDelivery In purchaseOrderDeliveries
+
+			If d.grnRecordNumbers IsNot Nothing AndAlso d.grnRecordNumbers.Count > 0 Then
+
+				' There's a GRN already created. The purchase order grn lines aren't used, since the delivery has failed
+				' the second pass through. Delete related grn
+				For Each g As Integer In d.grnRecordNumbers
+					Try
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492334) & g, 52833, 0, 0)
+						GoodsNoteFunctions.GoodsReceivedNote.deleteRecordByRecordNumber(g)
+					Catch e As Exception
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel._WARNING, StringTable.GetString(-54492245) & g & StringTable.GetString(-54305581) & e.ToString, 52832, 0, 0)
+					End Try
+				Next
+
+			End If
+
+		Next
+
+	End Sub
+
+	''' <summary>
+	''' Builds the chain of line item record numbers for the order, starting at d and following each
+	''' NEXT_ITEM link. Position i in the result is the record number for line index i, which
+	''' ApplyDeliveryLines relies on. For example, start 120 with 120→121 and 121→0 gives [120,
+	''' 121].
+	''' </summary>
+	Private Function CollectDeliveryRecordNumbers(ByVal c As PurchaseOrder, ByVal d As Integer) As List(Of Integer)
+
+		Dim order As New List(Of Integer)
+		order.Add(d)
+
+		' There's always one line item record per purchase order, but it can be cross referenced if the PO is 
+		' received as multiple deliveries, or if it originated from a quote.
+
+		Dim lineNumberFound As Boolean = False
+
+		Dim whereClauses As New List(Of WhereClause)
+		whereClauses.Add(New WhereClause(StringTable.GetString(-54311138), c.ORDER_NUMBER, WhereClauseComparisonOperator.EQUALS))
+
+		Dim soLineItems As List(Of LineItem) = Globals.EntityRepository.FetchFiltered(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
+
+		For Each purchaseOrderlineItem As LineItem In soLineItems
+
+			If purchaseOrderlineItem.RecordNumber = order.First Then
+				lineNumberFound = True
+			End If
+
+			' A link is only followed when the linked record comes later in the fetched order than
+			' the record pointing to it. The loop stops at the first chained record whose
+			' NEXT_ITEM is 0.
+			If lineNumberFound And order.Contains(CInt(purchaseOrderlineItem.RecordNumber)) Then
+				If purchaseOrderlineItem.NEXT_ITEM = 0 Then
+					Exit For
+				End If
+				order.Add(purchaseOrderlineItem.NEXT_ITEM)
+			End If
+
+		Next
+
+		' The start record was not among the order's line items, so no line can be matched; fail
+		' rather than return a one-entry list.
+		If Not lineNumberFound Then
+			Throw New RecoverableException(StringTable.GetString(-54492167) & order.First & StringTable.GetString(-54492191) & c.id & StringTable.GetString(-54430205) & c.ORDER_NUMBER & StringTable.GetString(-54492214))
+		End If
+
+		Return order
+
+	End Function
+
+	''' <summary>
+	''' Adjusts the product quantity field by each non-special line's ordered quantity, then saves
+	''' the order with the update flag cleared so the adjustment is not applied twice.
+	''' </summary>
+	Private Sub ReleaseStockOnOrder(ByVal c As PurchaseOrder, ByVal d As Integer)
+
+		For idx As Integer = 0 To c.lineItems.Count - 1
+
+			' For each line item - retrieve the product
+			Dim lineItemProduct As String = c.lineItems(idx).STOCK_CODE
+
+			If Not ProductCode.isSpecialProduct(lineItemProduct) Then
+
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492562) & idx & StringTable.GetString(-54492604) & lineItemProduct & StringTable.GetString(-54492499) & c.ORDER_NUMBER, 52799, 0, 0)
+
+				Dim product As ProductCode = Globals.EntityRepository.Fetch(Of ProductCode)(StringTable.GetString(-54300749), lineItemProduct)
+				If product Is Nothing Then
+					Throw New RecoverableException(StringTable.GetString(-54492516) & lineItemProduct & StringTable.GetString(-54492421))
+				Else
+					' Add the quantity on order to the product's stock on order field
+					Try
+						' Only products with item type 0 have their quantity adjusted; other types
+						' are skipped.
+						If CDbl(product.ITEM_TYPE) = 0 Then
+							product.updateQuantityField(StringTable.GetString(-54524334), c.lineItems(idx).QTY_ORDER)
+						End If
+					Catch ex As Exception
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54492472) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54492917) & (idx + 1) & StringTable.GetString(-54492922) & c.lineItems(idx).STOCK_CODE & StringTable.GetString(-54492820) & ex.Message, 52800, 0, 0)
+					End Try
+				End If
+			End If
+
+		Next
+
+		' The flag is cleared and saved only after every line has been processed. A missing
+		' product throws before this point and leaves the flag set, while a failed quantity update
+		' on one line is logged and the loop continues.
+		c.stockOnOrderUpdateRequired = False
+
+		UpdatePurchaseOrder(c, Nothing, d)
+
+	End Sub
+
+	''' <summary>
+	''' This may be a special case of the ability to edit a purchase order, such that where 
+	''' the purchase order has been physically delivered, ASH is updated to take into account all the changes to 
+	''' purchase order lines, such as unit price changes or quantity changes.  At present it is only handling unit price 
+	''' changes
+	''' </summary>
+	Private Sub ApplyDeliveryLines(ByVal c As PoDelivery, ByVal d As PurchaseOrder, ByVal m As List(Of Integer))
+
+		For idx As Integer = 0 To c.lines.Count - 1
+
+			Dim lineNumber As Integer
+
+			Dim productLineChanged As Boolean = False
+			lineNumber = c.lines(idx).line
+
+			' This code section may relate to editing a purchase order on the back of a received delivery
+			If c.lines(idx).unitPriceChanged Then
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492855) & c.lines(idx).newUnitPrice & StringTable.GetString(-54492745) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54298159), 52826, 0, 0)
+				d.lineItems(lineNumber).changeInUnitPrice(c.lines(idx).newUnitPrice)
+				productLineChanged = True
+			End If
+
+			Dim delta As Decimal = c.lines(idx).qty
+			Dim quantityToTakeOffOrder As Decimal = c.lines(idx).qtyToTakeOffOrder
+
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492679) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54492726) & delta & StringTable.GetString(-54298159), 52801, 0, 0)
+
+			' lineNumber indexes both the order's line items and the record number chain, so it
+			' must be in range for both.
+			If lineNumber > d.lineItems.Count - 1 Then
+				Throw New FatalException(StringTable.GetString(-54475675) & lineNumber & StringTable.GetString(-54475701) & d.id & StringTable.GetString(-54493129) & d.ORDER_NUMBER & StringTable.GetString(-54298159))
+			End If
+			If lineNumber > m.Count - 1 Then
+				Throw New FatalException(StringTable.GetString(-54475675) & lineNumber & StringTable.GetString(-54493155) & d.id & StringTable.GetString(-54493129) & d.ORDER_NUMBER & StringTable.GetString(-54493112) & m.Count & StringTable.GetString(-54492997))
+			End If
+
+			' Totals are recalculated after the new unit price is applied and before the line
+			' quantities are written.
+			If productLineChanged Then
+				d.calculateInvoiceTotals()
+			End If
+
+			Try
+				' The record number is taken from the chain position, so the chain must be in line
+				' order for each line to get its own record.
+				d.lineItems(lineNumber).RecordNumber = CUInt(m(lineNumber))
+				' A record number of 0 skips the line quantity update, but the product stock below
+				' is still adjusted.
+				If d.lineItems(lineNumber).RecordNumber <> 0 Then
+					Try
+						d.lineItems(lineNumber).updateQuantities(LedgerDocumentFunctions.SageDocumentType.PURCHASE_ORDER, productLineChanged, True)
+					Catch e As Exception
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54493040) & d.id & StringTable.GetString(-54473103) & d.ORDER_NUMBER & StringTable.GetString(-54492917) & lineNumber & StringTable.GetString(-54305581) & e.Message, 52802, 0, 0)
+					End Try
+				Else
+					EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54492949) & lineNumber, 52803, 0, 0)
+				End If
+			Catch e As Exception
+				Throw New RecoverableException(StringTable.GetString(-54485200) & lineNumber & StringTable.GetString(-54485130) & d.id & StringTable.GetString(-54473103) & d.ORDER_NUMBER & StringTable.GetString(-54384576) & e.ToString)
+			End Try
+
+			' For this case, the product line item is separate from the overall PO quantity below..
+			Dim product As String = d.lineItems(lineNumber).STOCK_CODE
+
+			If Not ProductCode.isSpecialProduct(product) Then
+
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54485145) & lineNumber & StringTable.GetString(-54492604) & product & StringTable.GetString(-54318096), 52804, 0, 0)
+				Dim pc As ProductCode = Globals.EntityRepository.Fetch(Of ProductCode)(StringTable.GetString(-54300749), product)
+
+				If pc Is Nothing Then
+					Throw New RecoverableException(StringTable.GetString(-54492516) & product & StringTable.GetString(-54485058))
+				End If
+
+				If CDbl(pc.ITEM_TYPE) = 0 Then
+					EventLogWriter.WriteLog(EventLogWriter.LogLevel._WARNING, StringTable.GetString(-54485120) & pc.STOCK_CODE & StringTable.GetString(-54468828) & (-quantityToTakeOffOrder), 52834, 0, 0)
+
+					' The stock-on-order reduction uses qtyToTakeOffOrder, independent of the
+					' received quantity delta.
+					If quantityToTakeOffOrder <> 0 Then
+						pc.updateQuantityField(StringTable.GetString(-54524334), -quantityToTakeOffOrder)
+					End If
+
+					Dim unitPrice As Decimal
+
+					' Converts the unit price using the order's foreign rate; for example,
+					' UNIT_PRICE 12.00 at FOREIGN_RATE 1.2 gives 10.00. A rate of 0 or less leaves
+					' the price as it is.
+					If d.FOREIGN_RATE > 0 Then
+						unitPrice = d.lineItems(lineNumber).UNIT_PRICE / d.FOREIGN_RATE
+					Else
+						unitPrice = d.lineItems(lineNumber).UNIT_PRICE
+					End If
+
+					' A positive delta is written as a goods receipt; CInt(d.ORDER_NUMBER) throws
+					' if the order number is not numeric.
+					If delta > 0 Then
+						StockUpdateFunctions.WriteStockUpdate(pc, delta, d.ORDER_NUMBER, StringTable.GetString(-54485031), c.deliveryReceivedDate, Constants.StockMovementType.GOODS_RECEIPT, unitPrice, c.grnNumber, CInt(d.ORDER_NUMBER))
+					ElseIf delta <> 0 Then
+						StockUpdateFunctions.WriteStockUpdate(pc, -delta, d.ORDER_NUMBER, StringTable.GetString(-54485034), c.deliveryReceivedDate, Constants.StockMovementType.PURCHASE_ORDER_AMENDMENT, unitPrice, c.grnNumber, 0)
+					End If
+				End If
+			End If
+
+		Next
+
+	End Sub
+
+	''' <summary>
+	''' Returns Nothing when no template row matches; only the first row is read.
+	''' </summary>
+	Private Function LoadEmailTemplate(ByVal c As PurchaseOrderTemplateTypes, ByVal d As Integer) As PocEmailTemplate
+
+		Dim result As PocEmailTemplate = Nothing
+
+		Dim sql As String = StringTable.GetString(-54485455)
+		Dim args As New List(Of Object)
+		args.Add(c)
+
+		Dim poEmailTemplateDatatable As DataTable = Globals.Cache.RunSql(sql, args, d)
+
+		If poEmailTemplateDatatable.Rows.Count > 0 Then
+			Dim row As DataRow = poEmailTemplateDatatable.Rows(0)
+			result = New PocEmailTemplate
+			result.id = CInt(row(StringTable.GetString(-54309517)))
+			result.templateType = CType(CInt(row(StringTable.GetString(-54339038))), PurchaseOrderTemplateTypes)
+			result.name = CStr(row(StringTable.GetString(-54309543)))
+			result.subject = CStr(row(StringTable.GetString(-54373547)))
+			' The header is built fresh on each load rather than taken from the stored row.
+			result.header = Email.BuildMessageBody(True, False, Nothing)
+			result.html = CStr(row(StringTable.GetString(-54373442)))
+			result.footer = CStr(row(StringTable.GetString(-54373461)))
+		End If
+
+		Return result
+
+	End Function
+
+	Friend Function SaveEmailTemplate(ByVal c As PocEmailTemplate, ByVal d As Boolean, ByVal m As Integer) As Boolean
+
+		Dim result As Boolean = True
+
+		Dim version As Short = 1
+		Dim idColumnname As String = StringTable.GetString(-54309517)
+		Dim id As Integer = c.id
+
+		' When d is set, the default template is written, matched by template type with version 0;
+		' otherwise the row is matched by id with version 1.
+		If d Then
+			version = 0
+			idColumnname = StringTable.GetString(-54339038)
+			id = CInt(c.templateType)
+		End If
+
+		Dim sql As String = StringTable.GetString(-54485425) & idColumnname & StringTable.GetString(-54383294)
+
+		Dim args As New List(Of Object)
+		' The argument order must match the placeholders in the SQL, with the key value last.
+		args.Add(c.templateType)
+		args.Add(c.name)
+		args.Add(c.subject)
+		args.Add(c.header)
+		args.Add(c.html)
+		args.Add(c.footer)
+		args.Add(version)
+		args.Add(id)
+
+		' Exactly one affected row counts as saved; otherwise only a warning is logged. The
+		' function returns True either way.
+		If Globals.Cache.RunSql(sql, args, 0, False).rowsAffected() = 1 Then
+			If Not d Then
+				' Only non-default template changes are pushed to the background service.
+				PurchaseOrderControlWebIntegration.BackgroundServiceBinding.SendUpdate(StringTable.GetString(-54464736), StringTable.GetString(-54321340), Nothing, Licencing.OperationId.PURCHASE_ORDER_PROCESSING)
+			End If
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._INFO, StringTable.GetString(-54485303) & c.id, 52805, 27, m)
+			Return result
+
+		End If
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel._WARNING, StringTable.GetString(-54485735) & c.id, 52806, 27, m)
+		Return result
+
+	End Function
+
+	Friend Function GetTemplateBody(ByVal c As PurchaseOrderTemplateTypes) As String
+
+		Dim sb As New System.Text.StringBuilder(StringTable.GetString(-54374888))
+
+		' A type not listed here gets only the opening and closing fragments.
+		Select Case c
+
+			Case PurchaseOrderTemplateTypes.PDF
+				sb.Append(StringTable.GetString(-54485664))
+				sb.Append(StringTable.GetString(-54339479))
+				sb.Append(StringTable.GetString(-54339498))
+				sb.Append(StringTable.GetString(-54339401))
+				sb.Append(StringTable.GetString(-54339436))
+				sb.Append(StringTable.GetString(-54339339))
+				sb.Append(StringTable.GetString(-54485838))
+				sb.Append(StringTable.GetString(-54339822))
+				sb.Append(StringTable.GetString(-54339839))
+				sb.Append(StringTable.GetString(-54339729))
+				sb.Append(StringTable.GetString(-54339756))
+				sb.Append(StringTable.GetString(-54339651))
+				sb.Append(StringTable.GetString(-54339678))
+				sb.Append(StringTable.GetString(-54339701))
+				sb.Append(StringTable.GetString(-54485774))
+				sb.Append(StringTable.GetString(-54339980))
+				sb.Append(StringTable.GetString(-54340024))
+				sb.Append(StringTable.GetString(-54339915))
+				sb.Append(StringTable.GetString(-54339938))
+				sb.Append(StringTable.GetString(-54339845))
+				sb.Append(StringTable.GetString(-54339868))
+				sb.Append(StringTable.GetString(-54339903))
+				sb.Append(StringTable.GetString(-54340310))
+				sb.Append(StringTable.GetString(-54486214))
+				sb.Append(StringTable.GetString(-54340252))
+				sb.Append(StringTable.GetString(-54375326))
+				sb.Append(StringTable.GetString(-54486151))
+				sb.Append(StringTable.GetString(-54376845))
+
+			Case PurchaseOrderTemplateTypes.COVERING_EMAIL
+				sb.Append(StringTable.GetString(-54340310))
+				sb.Append(StringTable.GetString(-54340206))
+				sb.Append(StringTable.GetString(-54340310))
+				sb.Append(StringTable.GetString(-54486104))
+				sb.Append(StringTable.GetString(-54340310))
+				sb.Append(StringTable.GetString(-54376845))
+
+			Case PurchaseOrderTemplateTypes.INTERNAL_EMAIL
+				sb.Append(StringTable.GetString(-54340310))
+				sb.Append(StringTable.GetString(-54340507))
+				sb.Append(StringTable.GetString(-54340310))
+				sb.Append(StringTable.GetString(-54486048))
+		End Select
+
+		sb.Append(StringTable.GetString(-54375326))
+		Return sb.ToString
+
+	End Function
+
+	Private Function RenderPurchaseOrderPdf(ByVal c As PurchaseOrder, ByVal d As PurchaseOrderUserRights,
+											 ByVal m As PurchaseOrderDocumentType, ByVal n As Integer) As Byte()
+
+		Dim resources As ValueHolder = BuildPdfContent(c, d, m, n)
+		Dim systemSettings As PocSystemSettings = GetSystemSettings()
+
+		Dim footer As String = Nothing
+		' A footer is built only when there is secondary content; otherwise Nothing is passed to
+		' the converter.
+		If resources.GetSecondaryValue() IsNot Nothing Then
+			Dim footerHtml As New System.Text.StringBuilder
+			footerHtml.Append(Email.BuildMessageBody(True, True, StringTable.GetString(-54340791)))
+			footerHtml.Append(StringTable.GetString(-54340685))
+			footerHtml.Append(resources.GetSecondaryValue())
+			footerHtml.Append(StringTable.GetString(-54339822))
+			footerHtml.Append(Email.BuildSignature())
+			footerHtml.Append(ServerPdfHandler.BuildHtmlTemplate(Nothing))
+
+			footer = footerHtml.ToString()
+		End If
+
+		Dim pdfOptions As New PdfSettings
+		pdfOptions.SetLandscape(systemSettings.pdfLandscape)
+
+		Return ServerPdfHandler.ConvertHtmlToPdf(resources.GetPrimaryValue(), footer, StringTable.GetString(-54424080), pdfOptions, n)
+
+
+	End Function
+
+	''' <summary>
+	''' Sends the rendered order to the user in d, from the raiser's address. Failures are logged
+	''' and reported only through the success flag, with no message set.
+	''' </summary>
+	Private Function EmailPurchaseOrder(ByVal c As PurchaseOrder,
+											 ByVal d As PurchaseOrderUserRights,
+											 ByVal m As PurchaseOrderDocumentType,
+											 ByVal n As Integer) As ServerMessaging.Outcome
+
+		Dim result As New ServerMessaging.Outcome
+		result._succeeded = True
+
+		Dim systemSettings As PocSystemSettings = GetSystemSettings()
+
+		Try
+			' 1. Fetch the pdf
+			Dim resources As ValueHolder = BuildPdfContent(c, d, m, n)
+
+			Dim messageBodyAsHtml As New System.Text.StringBuilder
+			messageBodyAsHtml.Append(resources.GetPrimaryValue())
+			messageBodyAsHtml.Append(resources.GetSecondaryValue())
+
+			Dim dearName As String = StringTable.GetString(-54486414) & c.raisedByName
+			Dim fromAddress As String = c.raisedByEmailAddress
+			Dim fromName As String = c.raisedByName
+
+			Dim recipientAddresses As New HashSet(Of String)
+			Dim bccRecipients As New List(Of String)
+
+			Dim subject As String = StringTable.GetString(-54486449) & c.ORDER_NUMBER
+
+			Dim labelRaisedByWithEmailAddress As String = d.name & StringTable.GetString(-54299025) & d.emailAddress & StringTable.GetString(-54299034)
+			' The recipient is a display label combining the user's name and address.
+			recipientAddresses.Add(labelRaisedByWithEmailAddress)
+
+
+			SendEmailToRecipients(dearName, fromAddress, recipientAddresses.ToList, fromName, bccRecipients, c, subject, messageBodyAsHtml.ToString, n, Nothing, systemSettings, True)
+			result._message = StringTable.GetString(-54341009) & labelRaisedByWithEmailAddress
+
+
+		Catch e As Exception
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54486348) & e.ToString, 52807, 0, n)
+			result._succeeded = False
+		End Try
+
+		Return result
+
+	End Function
+
+	''' <summary>
+	''' Loads the raiser's rights and sends to the supplier; only the success flag of the outcome is
+	''' returned.
+	''' </summary>
+	Friend Function SendPurchaseOrderEmail(ByVal c As PurchaseOrder, ByVal d As PurchaseOrderDocumentType, ByVal m As String,
+											ByVal n As Boolean, ByVal s As Integer) As Boolean
+
+		Dim r As New PurchaseOrderUserRights With {.emailAddress = c.raisedByEmailAddress}
+		r = LoadUserRights(r, m, s)
+
+		Dim rv As ServerMessaging.Outcome = SendPurchaseOrderEmail(c, r, EmailTarget.SUPPLIER, d, n, s)
+
+		Return rv._succeeded
+
+	End Function
+
+
+End Module

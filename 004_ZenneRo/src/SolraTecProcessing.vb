@@ -1,0 +1,222 @@
+Imports System.IO
+Imports AdvantageCommonCode
+Imports ZenneRo.LedgerDocumentFunctions
+Imports ZenneRo.PurchaseOrderFunctions
+Imports ZenneRo.LineItemFunctions
+Imports ZenneRo.ProductFunctions
+Imports ZenneRo.SupplierFunctions
+
+Public NotInheritable Class PurchaseOrderImporter2
+  Private SolraTecData As DataTable
+
+  ''' <summary>
+  ''' Instances are created only through RunImport, so each run gets its own SolraTecData.
+  ''' </summary>
+  Private Sub New()
+  End Sub
+
+  Private Function getDistinctSupplierCodes() As List(Of String)
+    ' Supplier codes are read from the BUYER_ID column and compared as exact strings.
+    Return SolraTecData.AsEnumerable. ' get all lines
+                        Select(Function(c) c.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.BUYER_ID).ToString). ' get supplier code lines
+                        Distinct. ' get distinct list of supplier codes
+                        ToList
+  End Function
+
+  Private Function getDistinctProductCodes() As List(Of String)
+    Return SolraTecData.AsEnumerable. ' get all lines
+                        Select(Function(c) c.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER).ToString). ' get product code lines
+                        Distinct. ' get distinct list of product codes
+                        ToList
+  End Function
+
+  Private Function getSolraTecOrders() As IEnumerable(Of IGrouping(Of String, DataRow))
+    ' One purchase order is made for each distinct ANALYSIS_1 value. Rows with an empty or null
+    ' value share the "" key and end up on a single order.
+    Return SolraTecData.AsEnumerable. ' get all lines
+                        GroupBy(Function(c) c.Item(TableColumnNames.LedgerDocument.ANALYSIS_1).ToString) ' get orders for each order number
+  End Function
+
+  Friend Shared Sub RunImport()
+    Dim importer As New PurchaseOrderImporter2
+    importer.processSolraTecData()
+  End Sub
+
+  Private Sub processSolraTecData()
+    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Processing SolraTec data begun", 37560, 0, 0)
+
+    ' check user rights for current user
+    ' check user rights for current user
+    Dim emailAddress As String = Settings.getValue(SettingCodes.USER_EMAIL_ADDRESS)
+    Dim addLedgerDocumentUserRights As New PurchaseOrderUserRights With {.emailAddress = emailAddress}
+    addLedgerDocumentUserRights = PurchaseOrderProcessing.LoadUserRights(addLedgerDocumentUserRights, Nothing, 0)
+    ' Exits before any file is opened, so the files stay in the watch folder for the next run.
+    If Not addLedgerDocumentUserRights.userRightsSet Then
+      EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "User '" & emailAddress & "' is not subscribed to the Special Builds module - PO not generated", 37561, 0, 0)
+      Exit Sub
+    End If
+
+    Try
+      ' Files are taken oldest first by creation date, so earlier orders are submitted before
+      ' later ones. Only CSV files are read.
+      For Each solraTecFilePath In FileHelper.getFiles(DralaNixIntegrationService.GetFolderRootPath(DralaNixIntegrationService.WatchFolder.SolraTec), FileHelper.SortType.DateCreated, New List(Of String) From {FileHelper.FileExtensions.CSV}, New List(Of String) From {"EvtLogWriter"}) ' loop round all files in input folder
+        SolraTecData = FileHelper.importToDataTable(solraTecFilePath)
+
+        ' Every code is checked before any order is built, so a file with a missing supplier or
+        ' product creates no orders. AndAlso skips the product check when suppliers fail, so
+        ' missing products are only logged once the suppliers pass.
+        If allSupplierCodesInSolraTecFileAreSetupInSAH() AndAlso allProductCodesInSolraTecFileAreSetupInSAH() Then
+          For Each solraTecOrder In getSolraTecOrders()
+            ' The supplier, order reference and due date on the header come from the first row of
+            ' the group only. Differing values on later rows of the same group are ignored.
+            Dim newPurchaseOrder As PurchaseOrder = createNewPurchaseOrder(solraTecOrder.First)
+
+            newPurchaseOrder.poVersion = 1
+            newPurchaseOrder.raisedByName = addLedgerDocumentUserRights.name
+            newPurchaseOrder.raisedByEmailAddress = addLedgerDocumentUserRights.emailAddress
+            newPurchaseOrder.awaitingAuthorisationInGroup = addLedgerDocumentUserRights.authorisationGroup
+            newPurchaseOrder.poStatus = PurchaseOrder.PurchaseOrderStatuses.AwaitingAuthorisation
+            newPurchaseOrder.ORDER_NUMBER = CStr(0)
+            newPurchaseOrder.ORDER_NUMBER_AS_INTEGER = 0
+            newPurchaseOrder.TAKEN_BY = String.Empty
+
+            For Each solraTecOrderLine In solraTecOrder
+              Dim newPOLineItem As New LineItem(newPurchaseOrder)
+
+              Dim SolraTecProduct As ProductCode = Globals.Database.getObjectById(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER))
+              ' This repeats the earlier check and only fires if the product disappears after the
+              ' file was validated.
+              If SolraTecProduct Is Nothing Then Throw New FatalException("Product code " & solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER) & " not present in SAH database.")
+
+              newPOLineItem.STOCK_CODE = SolraTecProduct.STOCK_CODE
+              newPOLineItem.setLineProduct(SolraTecProduct)
+
+              newPOLineItem.QTY_ORDER = CInt(solraTecOrderLine.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.QUANTITY))
+              ' The round trip through CInt normalises the project number, so "0042" becomes "42".
+              ' Text that is not numeric throws and ends the run.
+              newPOLineItem.JOB_REFERENCE = CStr(CInt(solraTecOrderLine.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.PROJECT_NUMBER)))
+              newPOLineItem.DUE_DATE = CDate(solraTecOrderLine(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.NEED_BY_DATE))
+              newPOLineItem.changeInProduct(newPOLineItem.lineProduct, True)
+
+              newPurchaseOrder.lineItems.Add(newPOLineItem)
+            Next
+
+            ' Totals are calculated only after every line has been added, so they cover the whole
+            ' group.
+            newPurchaseOrder.calculateInvoiceTotals()
+
+            PurchaseOrderProcessing.ProcessPurchaseOrder(newPurchaseOrder, addLedgerDocumentUserRights, 0)
+          Next
+
+          DralaNixIntegrationService.MoveToArchive(DralaNixIntegrationService.WatchFolder.SolraTec, solraTecFilePath)
+        Else
+          DralaNixIntegrationService.MoveToErrorFolder(DralaNixIntegrationService.WatchFolder.SolraTec, solraTecFilePath)
+        End If
+      Next
+
+    Catch ex As Exception
+      ' The Try wraps the whole file loop, so one exception stops every remaining file. The
+      ' current file is neither archived nor moved to the error folder, and orders already
+      ' submitted from its earlier groups stay submitted.
+      EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "ProcessSolraTecData exception: " & ex.ToString, 37562, 0, 0)
+    End Try
+
+    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Processing SolraTec data complete", 37563, 0, 0)
+  End Sub
+
+  Private Function createNewPurchaseOrder(solraTecOrder As DataRow) As PurchaseOrder
+    Dim newPurchaseOrder As New PurchaseOrder
+
+    Dim supplierCode As String = solraTecOrder.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.BUYER_ID).ToString
+    Dim supplier As SupplierCode = Globals.Database.getObjectById(Of SupplierCode)(TableNames.SUPPLIER_CODES, TableColumnNames.SupplierCode.ACCOUNT_REF, supplierCode)
+    If supplier Is Nothing Then Throw New FatalException("Supplier code " & supplierCode & " not present in SAH database. Processing of SolraTec file aborted.")
+
+    newPurchaseOrder.ACCOUNT_REF = supplier.ACCOUNT_REF
+    newPurchaseOrder.NAME = supplier.NAME
+    newPurchaseOrder.ADDRESS_1 = supplier.ADDRESS_1
+    newPurchaseOrder.ADDRESS_2 = supplier.ADDRESS_2
+    newPurchaseOrder.ADDRESS_3 = supplier.ADDRESS_3
+    newPurchaseOrder.ADDRESS_4 = supplier.ADDRESS_4
+    newPurchaseOrder.ADDRESS_5 = supplier.ADDRESS_5
+    newPurchaseOrder.ANALYSIS_1 = solraTecOrder.Item(TableColumnNames.LedgerDocument.ANALYSIS_1).ToString
+    newPurchaseOrder.DUE_DATE = CDate(solraTecOrder.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.NEED_BY_DATE))
+
+    Return newPurchaseOrder
+  End Function
+
+  ''' <summary>
+  ''' The loop does not stop at the first failure, so every missing supplier in the file gets
+  ''' logged.
+  ''' </summary>
+  Private Function allSupplierCodesInSolraTecFileAreSetupInSAH() As Boolean
+    Dim success As Boolean = True
+    ' do any suppliers need to be setup?
+    For Each SolraTecSupplierCode In getDistinctSupplierCodes()
+      If Globals.Database.getObjectById(Of SupplierCode)(TableNames.SUPPLIER_CODES, TableColumnNames.SupplierCode.ACCOUNT_REF, SolraTecSupplierCode) Is Nothing Then
+        success = False
+
+        Dim errorMessage As String = String.Format("Supplier code {0} need to be set up. Processing of SolraTec file aborted.", SolraTecSupplierCode)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, errorMessage, 37564, 0, 0)
+      End If
+    Next
+
+    Return success
+  End Function
+
+  Private Function allProductCodesInSolraTecFileAreSetupInSAH() As Boolean
+    Dim success As Boolean = True
+
+    ' do any Products need to be setup?
+    For Each SolraTecProductCode In getDistinctProductCodes()
+      If Globals.Database.getObjectById(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, SolraTecProductCode) Is Nothing Then
+        Dim errorMessage As String = String.Format("Product code {0} need to be set up. The whole SolraTec file will have to be processed again. Processing aborted.", SolraTecProductCode)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, errorMessage, 37565, 0, 0)
+        success = False
+      End If
+    Next
+
+    Return success
+  End Function
+End Class
+
+Module ImportHelpers
+  Partial Public NotInheritable Class ImportRecord
+    Public AccountReference As String
+    Public Name As String
+    Public Address1 As String
+    Public Address2 As String
+    Public Address3 As String
+    Public Address4 As String
+    Public Address5 As String
+    Public Analysis1 As String
+    Public Analysis2 As String
+    Public Analysis3 As String
+    Public Analysis4 As String
+    Public Analysis5 As String
+    Public StockCode As String
+    Public JobReference As String
+    Public TakenBy As String
+    Private currentRow As Integer
+    Public RowCount As Integer
+
+    Public Sub New()
+      AccountReference = Nothing
+      Name = Nothing
+      Address1 = Nothing
+      Address2 = Nothing
+      Address3 = Nothing
+      Address4 = Nothing
+      Address5 = Nothing
+      Analysis1 = Nothing
+      Analysis2 = Nothing
+      Analysis3 = Nothing
+      Analysis4 = Nothing
+      Analysis5 = Nothing
+      StockCode = Nothing
+      JobReference = Nothing
+      TakenBy = Nothing
+      SetCurrentRow(0)
+      RowCount = 0
+    End Sub
+  End Class
+End Module

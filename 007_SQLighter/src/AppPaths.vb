@@ -1,0 +1,7 @@
+Module AppPaths
+    ''' <summary>
+    ''' purpose: base path for everything.
+    ''' </summary>
+    Public CommonAppDataPath As String = $"{Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)}{System.Reflection.Assembly.GetExecutingAssembly.GetName.Name}"
+
+End Module

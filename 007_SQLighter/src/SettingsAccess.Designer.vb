@@ -1,0 +1,11 @@
+<Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+ Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+Friend Module SettingsAccess
+
+    <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+    Friend ReadOnly Property Settings() As My.MySettings
+        Get
+            Return My.MySettings.Default
+        End Get
+    End Property
+End Module
