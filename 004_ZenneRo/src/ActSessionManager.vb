@@ -22,10 +22,10 @@ Public NotInheritable Class ActSessionManager
     Friend Shared Sub LogOnFromSettings()
 
         Dim logonFromAppSettings As Boolean
-        logonFromAppSettings = AdvantageCommonCode.Settings.getBooleanValue("LoginFromApplicationSettings" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-        Dim actUserName = AdvantageCommonCode.Settings.getValue("ActUserName" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-        Dim actPassword = AdvantageCommonCode.Settings.getValue("ActPassword" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-        Dim actDatabasePath = AdvantageCommonCode.Settings.getValue("ActDatabasePath" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        logonFromAppSettings = AdvantageCommonCode.Settings.getBooleanValue("LoginFromApplicationSettings" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+        Dim actUserName = AdvantageCommonCode.Settings.getValue("ActUserName" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+        Dim actPassword = AdvantageCommonCode.Settings.getValue("ActPassword" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+        Dim actDatabasePath = AdvantageCommonCode.Settings.getValue("ActDatabasePath" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 
         If logonFromAppSettings Then
 

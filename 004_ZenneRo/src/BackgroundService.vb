@@ -155,7 +155,7 @@ Public NotInheritable Class HubService
         EventLog1.Log = ServiceConnection.EventLogName
 
         ' Set the levels of trace
-        JsonSettings.SetEventLogger(Me.EventLog1)
+        JsonSettings.setEventLog(Me.EventLog1)
         JsonSettings.ListeningLevel = False
     End Sub
 
@@ -431,7 +431,7 @@ Module ServerMessaging
 
         ' The raw message is logged before parsing, so malformed requests are recorded too.
         If Settings.getBooleanValue("fzp") Then
-            Globals.Gateway.LogMessage(messageType, msgJson, nPort)
+            Globals.Gateway.InsertLogEntry(messageType, msgJson, nPort)
         End If
 
         Try
@@ -450,7 +450,7 @@ Module ServerMessaging
                 Select Case requestMessage.command
                     Case = ".9"
                         Dim responseMessageLic As New ResponseMessage
-                        responseMessageLic.version = CInt(Globals.Gateway.LicenceVersion)
+                        responseMessageLic.version = CInt(Globals.Gateway.SchemaVersion)
                         responseMessageLic.operationSucceeded = True
                         ' Only callers at protocol version 3 or above get the version check; for
                         ' older callers the server version fields are left unset.
@@ -460,7 +460,7 @@ Module ServerMessaging
                             responseMessageLic.serverVersionMajor = versionCheckResult.MajorVersion
                             responseMessageLic.serverVersionMinor = versionCheckResult.MinorVersion
                         End If
-                        responseMessageLic.companyNumber = Globals.CurrentCompany.GetCompanyId()
+                        responseMessageLic.companyNumber = Globals.CurrentCompany.GetId()
 
                         ' A LicenceException does not end the request; the reply still goes out
                         ' with operationSucceeded False and the exception text.

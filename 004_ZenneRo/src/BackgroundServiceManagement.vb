@@ -209,7 +209,7 @@ Module BackgroundServiceManagement
         ' This service is switched on whatever modules are licensed.
         bgServicesToStart(StringTable.GetString(-54315464)) = True
 
-        For Each modules As AdvantageCommonCode.Licencing.LicencedModule In JsonSettings.LicenceDetails.licencedModules
+        For Each modules As AdvantageCommonCode.Licencing.LicencedModule In JsonSettings.CurrentLicence.licencedModules
 
             Select Case modules.id
                 Case 51 ' bulk Invoicing
@@ -431,7 +431,7 @@ Module BackgroundServiceManagement
     Private Function getAvailableBackgroundServices() As List(Of BackgroundService)
 
         Dim backgroundServices As New List(Of BackgroundService)
-        Dim backgroundServiceTable As DataTable = Globals.Gateway.RunQuery(StringTable.GetString(-54316387), Nothing, 0)
+        Dim backgroundServiceTable As DataTable = Globals.Gateway.ExecuteQuery(StringTable.GetString(-54316387), Nothing, 0)
 
         Dim service As BackgroundServiceManagement.BackgroundService
 
@@ -459,7 +459,7 @@ Module BackgroundServiceManagement
         Dim service As BackgroundService = Nothing
         Dim query As String = StringTable.GetString(-54316763)
         Dim parameters As New List(Of Object)() From {serviceName}
-        Dim results As DataTable = Globals.Gateway.RunQuery(query, parameters, 0)
+        Dim results As DataTable = Globals.Gateway.ExecuteQuery(query, parameters, 0)
 
         ' Zero rows, or duplicate rows for one name, throw RecoverableException. Loops that call
         ' this per service stop at the first name that has no row.
@@ -518,7 +518,7 @@ Module BackgroundServiceManagement
 
         ' Exactly one row must be affected. Any other count is only logged, so SetServiceState
         ' still returns the changed object when nothing was saved.
-        If Globals.Gateway.RunQuery(query, parameters, 0, False).GetRowCount() <> 1 Then
+        If Globals.Gateway.ExecuteBatch(query, parameters, 0, False).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54316809) & CStr(service.id) & StringTable.GetString(-54325444) & service.serviceName & StringTable.GetString(-54325462), 16001, 9, ipcMessageId)
         End If
 

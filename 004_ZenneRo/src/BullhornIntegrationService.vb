@@ -52,7 +52,7 @@ Public NotInheritable Class BullhornIntegrationService
         Dim response As BullhornClientResponse
         Dim putUrl As String
         Dim goodSessionAlreadyExists As Boolean
-        Dim escapedCustIdInfo As String = WebUtility.UrlEncode("|" & Settings.getValue("AppDataDirectory" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())) & "|")
+        Dim escapedCustIdInfo As String = WebUtility.UrlEncode("|" & Settings.getValue("AppDataDirectory" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & "|")
         ' In test mode every customer is looked up by the same fixed account reference and written
         ' to the same fixed client id, so all customers' values land on one record.
         Dim testMode As Boolean = (Settings.getValue("PrimaryVersion") = "Dallas")
@@ -198,8 +198,8 @@ Public NotInheritable Class BullhornIntegrationService
         ' Stored tokens are read only on the first logon; after that the shared fields are used,
         ' and every method that changes them also writes them back to the per-company settings.
         If accessToken Is Nothing Then
-            accessToken = Settings.getValue("BullhornAccessToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-            refreshToken = Settings.getValue("BullhornRefreshToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+            accessToken = Settings.getValue("BullhornAccessToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            refreshToken = Settings.getValue("BullhornRefreshToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         End If
 
         Try
@@ -240,13 +240,13 @@ Public NotInheritable Class BullhornIntegrationService
     Private Shared Sub GetNewTokens()
 
         Dim postAddress As String
-        Dim auth0Id As String = Settings.getValue("Auth0Code" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        Dim auth0Id As String = Settings.getValue("Auth0Code" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         Dim response As HttpWebResponse
         Dim tempUri As String
-        Dim password As String = Settings.getValue(StringTable.GetString(-54266668) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-        applicationKey = Settings.getValue("BullhornApplicationKey" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        Dim password As String = Settings.getValue(StringTable.GetString(-54266668) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+        applicationKey = Settings.getValue("BullhornApplicationKey" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "JSON Getting New Tokens - Auth0 Id: " & auth0Id, 46816, 0, 0)
-        Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         postAddress = Replace("https://request.bullhornstaffing.com/activate/mfa?pin=VALUEPIN&response_type=code&client_id=APPKEY&username=USERNAME&password=PW", "APPSECRET", appSecret)
         postAddress = Replace(postAddress, "APPKEY", applicationKey)
         postAddress = Replace(postAddress, "USERNAME", auth0Id)
@@ -290,10 +290,10 @@ Public NotInheritable Class BullhornIntegrationService
 
     Private Shared Sub GetTokensWithAuthorizationCode(ByVal temporaryAuthCode As String)
 
-        applicationKey = Settings.getValue("BullhornApplicationKey" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-        redirectURI = Settings.getValue("BullhornRedirectUri" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        applicationKey = Settings.getValue("BullhornApplicationKey" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+        redirectURI = Settings.getValue("BullhornRedirectUri" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "GetTokensWithAuthCode Starting", 46819, 0, 0)
-        Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         Dim postAddress As String
 
         postAddress = Replace("https://auth.bullhornstaffing.com/oauth/token?client_id=APPKEY&client_secret=APPSECRET&grant_type=authorization_code&code=AUTHCODE&redirect_uri=REDIRECTURI", "APPSECRET", appSecret)
@@ -316,8 +316,8 @@ Public NotInheritable Class BullhornIntegrationService
         refreshToken = jsonToken.refresh_token
         ' Both tokens are saved at once, so the next run starts from the newest pair instead of
         ' the one read at start-up.
-        Settings.setValue("BullhornAccessToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()), accessToken)
-        Settings.setValue("BullhornRefreshToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()), refreshToken)
+        Settings.setValue("BullhornAccessToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), accessToken)
+        Settings.setValue("BullhornRefreshToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), refreshToken)
 
         Settings.saveSettings()
 
@@ -326,7 +326,7 @@ Public NotInheritable Class BullhornIntegrationService
     Private Shared Sub GetLogonWithAccessToken()
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Try access token", 46805, 0, 0)
-        Dim blaccessURL As String = Settings.getValue("BullhornLoginInfo" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        Dim blaccessURL As String = Settings.getValue("BullhornLoginInfo" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         Dim postAddress As String = Replace("https://rest45.bullhornstaffing.com/rest-services/login?version=2.0&access_token=", "rest45.bullhornstaffing.com/rest-services/login?version=2.0&access_token=", blaccessURL, 1, -1, CompareMethod.Binary) _
             + WebUtility.UrlEncode(accessToken)
         Dim temp As String = wcBl.DownloadString(postAddress)
@@ -344,10 +344,10 @@ Public NotInheritable Class BullhornIntegrationService
     Private Shared Sub GetLogonWithRefreshToken()
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Try Refresh token", 46807, 0, 0)
-        applicationKey = Settings.getValue("BullhornApplicationKey" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-        redirectURI = Settings.getValue("BullhornRedirectUri" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        applicationKey = Settings.getValue("BullhornApplicationKey" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+        redirectURI = Settings.getValue("BullhornRedirectUri" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 
-        Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+        Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         Dim postAddress As String = Replace("https://auth.bullhornstaffing.com/oauth/token?grant_type=refresh_token&refresh_token=", "APPSECRET", appSecret, 1, -1, CompareMethod.Binary) _
         + WebUtility.UrlEncode(refreshToken) + "&client_id=" + applicationKey + "&client_secret=" + redirectURI
         Dim temp As String = wcBl.UploadString(postAddress, String.Empty)
@@ -356,8 +356,8 @@ Public NotInheritable Class BullhornIntegrationService
         Dim jsonToken As OAuthTokenResponse = JsonConvert.DeserializeObject(Of OAuthTokenResponse)(temp)
         accessToken = jsonToken.access_token
         refreshToken = jsonToken.refresh_token
-        Settings.setValue("BullhornAccessToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()), accessToken)
-        Settings.setValue("BullhornRefreshToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()), refreshToken)
+        Settings.setValue("BullhornAccessToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), accessToken)
+        Settings.setValue("BullhornRefreshToken" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), refreshToken)
 
         Settings.saveSettings()
 

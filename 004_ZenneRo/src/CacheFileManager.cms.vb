@@ -110,7 +110,7 @@ Friend NotInheritable Class CacheFileManager
     Friend Shared Sub RunToolAndReplace(ByVal Source As String, ByVal Option1 As Integer, ByVal SourceFile As String, ByVal OutputFile As String, ByVal Option2 As Boolean)
         Dim ToolProcess As Process = Nothing
         Dim StartInfo As New ProcessStartInfo()
-        StartInfo.FileName = System.IO.Path.Combine(JsonSettings.cac, StringTable.GetString(-54515188))
+        StartInfo.FileName = System.IO.Path.Combine(JsonSettings.executingFolder, StringTable.GetString(-54515188))
         StartInfo.WorkingDirectory = System.IO.Path.GetDirectoryName(StartInfo.FileName)
         StartInfo.UseShellExecute = False
         StartInfo.CreateNoWindow = True

@@ -858,11 +858,11 @@ Partial Friend NotInheritable Class CacheUpdateWorker
     ''' </summary>
     Private Sub updateSageUseTimeStamps()
 
-        If (JsonSettings.LicenceChecker IsNot Nothing) AndAlso (JsonSettings.LicenceChecker.licencedModules IsNot Nothing) Then
+        If (JsonSettings.CurrentLicence IsNot Nothing) AndAlso (JsonSettings.CurrentLicence.licencedModules IsNot Nothing) Then
 
             ScheduledTask.LogMessage(Setting_Name_ProductsBinLocationSwapDuplication)
 
-            For Each lm As LicencedModule In JsonSettings.LicenceChecker.licencedModules
+            For Each lm As LicencedModule In JsonSettings.CurrentLicence.licencedModules
                 Select Case lm.id
                     Case 128
 

@@ -82,8 +82,8 @@ Public Class CompanyService
 
             ' These stay Nothing while data is prepared and loaded, and until the licence has been
             ' set up again.
-            JsonSettings.InstanceLicence = Nothing
-            JsonSettings.InstanceUser = Nothing
+            JsonSettings.CurrentLicence = Nothing
+            JsonSettings.CurrentUser = Nothing
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54280057), 51003, 0, 0)
             DataSetup.PrepareData()
@@ -106,16 +106,16 @@ Public Class CompanyService
                 End If
             End If
 
-            JsonSettings.InstanceLicence = Licence.getLicence()
-            JsonSettings.InstanceUser = Licence.getUser()
+            JsonSettings.CurrentLicence = Licence.getLicence()
+            JsonSettings.CurrentUser = Licence.getUser()
             'Now check if this licence is active.
-            If JsonSettings.InstanceLicence Is Nothing OrElse JsonSettings.InstanceUser Is Nothing OrElse JsonSettings.InstanceLicence.expiryDate < New Date(Now.Year, Now.Month, Now.Day) Then
+            If JsonSettings.CurrentLicence Is Nothing OrElse JsonSettings.CurrentUser Is Nothing OrElse JsonSettings.CurrentLicence.expiryDate < New Date(Now.Year, Now.Month, Now.Day) Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54272453), 51010, 0, 0)
                 ' Every early exit leaves bNewInstance False, so none of the services below are
                 ' started or later stopped.
                 Exit Sub
             Else
-                If JsonSettings.InstanceLicence.id = 1 Then
+                If JsonSettings.CurrentLicence.id = 1 Then
                     Try
                         If Environment.MachineName <> "DEMO-SERVER" Then
                             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54272414), 51016, 0, 0)
@@ -127,7 +127,7 @@ Public Class CompanyService
 
                 ' Ids start at 0, so with companies = 3 only ids 0, 1 and 2 run. A company over
                 ' the limit is still recorded through AddCompanyEntry before stopping.
-                If JsonSettings.InstanceLicence.companies <= Globals.CurrentCompany.GetId() Then
+                If JsonSettings.CurrentLicence.companies <= Globals.CurrentCompany.GetId() Then
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54272372), 51015, 0, 0)
 
 
@@ -148,7 +148,7 @@ Public Class CompanyService
             ' and HandleMessage do nothing while it is False.
             bNewInstance = True
             'Only run the code if we know this instance is licenced to run.
-            JsonSettings.advantageFramework = New AdvantageCommonCodeLibrary("UserCode")
+            JsonSettings.commonCodeLibrary = New AdvantageCommonCodeLibrary("UserCode")
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54272732), 51002, 0, 0)
             StartupCoordinator.Initialize()
@@ -190,7 +190,7 @@ Public Class CompanyService
         eventLog1.Source = StringTable.GetString(-54272902) & Globals.CurrentCompany.GetId()
         eventLog1.Log = StringTable.GetString(-54272921) & Globals.CurrentCompany.GetId()
 
-        JsonSettings.eventLog1 = eventLog1
+        JsonSettings.setEventLog(eventLog1)
         JsonSettings.canGenerateLogs = False
 
 

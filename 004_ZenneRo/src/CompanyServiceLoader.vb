@@ -78,12 +78,12 @@ Module CompanyServiceLoader
 
     Private Sub MoveDataSources()
 
-        If File.Exists(JsonSettings.commonFilePath + "DebugLog.db") And Not File.Exists(JsonSettings.commonFilePath + "EventLogData.db") Then
-            File.Move(JsonSettings.commonFilePath + "DebugLog.db", JsonSettings.commonFilePath + "EventLogData.db")
+        If File.Exists(JsonSettings.programDataPath + "DebugLog.db") And Not File.Exists(JsonSettings.programDataPath + "EventLogData.db") Then
+            File.Move(JsonSettings.programDataPath + "DebugLog.db", JsonSettings.programDataPath + "EventLogData.db")
         End If
 
-        If File.Exists(JsonSettings.commonFilePath + "HistoryData.db") And Not File.Exists(JsonSettings.commonFilePath + "licence.db") Then
-            File.Move(JsonSettings.commonFilePath + "HistoryData.db", JsonSettings.commonFilePath + "licence.db")
+        If File.Exists(JsonSettings.programDataPath + "HistoryData.db") And Not File.Exists(JsonSettings.programDataPath + "licence.db") Then
+            File.Move(JsonSettings.programDataPath + "HistoryData.db", JsonSettings.programDataPath + "licence.db")
         End If
     End Sub
 
@@ -131,10 +131,9 @@ Module CompanyServiceLoader
 
     Private Function LoadCompanies() As List(Of Company)
         Dim companies As New List(Of Company)
-        ' Company 0 reads the bare keys such as "IsActive", while i = 5 reads "IsActivecompany5".
+        ' Company 0 reads the bare keys such as "IsActive"; the others add the registered key suffix.
         For i = 0 To 59
-            Dim companynum As String = "company" + i.ToString()
-            If i = 0 Then companynum = String.Empty
+            Dim companynum As String = CompanySettings.BuildKeySuffix(i)
 
             If Settings.getBooleanValue("IsActive" & companynum) Then
                 Dim cp = New Company()

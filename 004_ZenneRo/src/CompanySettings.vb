@@ -201,15 +201,14 @@ Friend NotInheritable Class CompanySettings
     End Sub
 
     ''' <summary>
-    ''' Company 0 uses the bare key names. Company n adds "Company" and n, so 3 gives "Company3".
-    ''' Zero or negative numbers give an empty suffix. LoadAll and SaveAll build the same suffix
-    ''' inline, so keep all three in step.
+    ''' Company 0 uses the bare key names. Company n adds the separator that SettingsBootstrap
+    ''' registers the per-company keys with, and n. Zero or negative numbers give an empty suffix.
     ''' </summary>
     Friend Shared Function BuildKeySuffix(ByVal pCompanyNo As Integer) As String
         If pCompanyNo <= 0 Then
             BuildKeySuffix = String.Empty
         Else
-            BuildKeySuffix = "Company" & pCompanyNo.ToString
+            BuildKeySuffix = StringTable.GetString(-54312585) & pCompanyNo.ToString
         End If
     End Function
 
@@ -227,7 +226,7 @@ Friend NotInheritable Class CompanySettings
         ' Only companies inside the licence count are read. Settings stored for higher company
         ' numbers are left untouched.
         For lCompanyNo As Integer = 0 To AdvantageCommonCode.Licencing.Licence.getLicence.companies - 1
-            lCompanySuffix = "Company" & lCompanyNo.ToString
+            lCompanySuffix = BuildKeySuffix(lCompanyNo)
             ' Company 0 reads the unsuffixed keys, the same rule as BuildKeySuffix.
             If lCompanyNo = 0 Then
                 lCompanySuffix = String.Empty
@@ -265,7 +264,7 @@ Friend NotInheritable Class CompanySettings
     Friend Shared Sub SaveAll(pCompanySettings As List(Of CompanySettings))
         Dim lCompanySuffix As String
         For lCompanyNo As Integer = 0 To pCompanySettings.Count - 1
-            lCompanySuffix = "Company" & lCompanyNo.ToString
+            lCompanySuffix = BuildKeySuffix(lCompanyNo)
             If lCompanyNo = 0 Then
                 lCompanySuffix = String.Empty
             End If

@@ -469,7 +469,7 @@ Friend NotInheritable Class CompanySyncWorker
         Dim companyobject = New SupportCompanyWebRequest() With {
         .messageType = messageType,
         .licenceId = Licence.getLicence.id,
-        .companyId = Globals.SessionContext.GetCompanyId(),
+        .companyId = Globals.CurrentCompany.GetId(),
         .theCompany = theCompany
     }
 

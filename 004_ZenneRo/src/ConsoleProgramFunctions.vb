@@ -22,7 +22,7 @@ Friend Module EmailDispatcher
         Dim params As New Generic.List(Of Object) From {
             orgSubject, orgBody, toAddressesJson, toName, orgHTMLBody, ccAddressesJson, replyToEmail, replyToName, errEmailSubject, fileNamesJson
             }
-        Globals.Gateway.ExecuteProcedure(orgVisibleFields, params, orgConnID, False)
+        Globals.Gateway.ExecuteBatch(orgVisibleFields, params, orgConnID, False)
     End Sub
     ''' <summary>
     ''' If a worker is already running, this only logs. The running worker reloads the queue after
@@ -101,7 +101,7 @@ Friend Module EmailDispatcher
         Dim batchItemList As New List(Of ZenneRo.Email.EmailDispatch)
         Dim orgDefaultFromEmail As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54436560))
         Dim params As Generic.List(Of Object) = Nothing
-        Dim queueDataTbl As DataTable = Globals.Gateway.ExecuteProcedure(StringTable.GetString(-54408325), params, orgConnID)
+        Dim queueDataTbl As DataTable = Globals.Gateway.ExecuteQuery(StringTable.GetString(-54408325), params, orgConnID)
         Dim itemNo As Integer = 1
         For Each dr As System.Data.DataRow In queueDataTbl.Rows
             Dim itemType As String = dr.Item(StringTable.GetString(-54383077))
@@ -189,7 +189,7 @@ Friend Module EmailDispatcher
         Dim params As Generic.List(Of Object) = New List(Of Object) From {
                      itemId
                 }
-        Globals.Gateway.ExecuteProcedure(StringTable.GetString(-54408910), params, orgConnID, False)
+        Globals.Gateway.ExecuteBatch(StringTable.GetString(-54408910), params, orgConnID, False)
     End Sub
     ''' <summary>
     ''' Called when sendEmail returns False or throws.
@@ -199,7 +199,7 @@ Friend Module EmailDispatcher
         Dim params As Generic.List(Of Object) = New List(Of Object) From {
                      itemId
                 }
-        Globals.Gateway.ExecuteProcedure(StringTable.GetString(-54408888), params, orgConnID, False)
+        Globals.Gateway.ExecuteBatch(StringTable.GetString(-54408888), params, orgConnID, False)
     End Sub
 End Module
 

@@ -8,6 +8,27 @@ Friend Module Constants
     End Class
 
     ''' <summary>
+    ''' A record's object type code, as DocumentFileSync reads it and the security file stores it.
+    ''' </summary>
+    Friend Enum StringConstants As Integer
+        [Default] = 0
+    End Enum
+
+    ''' <summary>
+    ''' The group an object type code falls in.
+    ''' </summary>
+    Friend Enum NumericConstants As Integer
+        Record
+        Transaction
+        Header
+        Lookup
+        Setup
+        Posting
+        Other
+        Update
+    End Enum
+
+    ''' <summary>
     ''' Both fields stay Nothing until their setter is called.
     ''' </summary>
     Friend NotInheritable Class ConstantHolder

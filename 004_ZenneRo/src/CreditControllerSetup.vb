@@ -325,10 +325,10 @@ Friend NotInheritable Class CreditControllerSetup
             ' The settings keys are per company, but the company comes from Globals.CurrentCompany
             ' rather than from a parameter. A caller working for another company still gets the
             ' current company's offsets.
-            firstReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291936) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-            secondReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291841) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-            thirdReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291894) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-            finalReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291815) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+            firstReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291936) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            secondReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291841) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            thirdReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291894) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            finalReminderDays = AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54291815) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         Catch ex As Exception
             firstReminderDays = -2
             secondReminderDays = 2

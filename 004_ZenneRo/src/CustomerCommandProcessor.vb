@@ -414,7 +414,7 @@ Module CustomerCommandProcessor
         ' The parameter list must follow the placeholder order of the query text.
         Dim parameters As List(Of Object) = New List(Of Object) From {templateType}
 
-        templateTable = Globals.CreditControllerData.RunQuery(query, parameters, threadId)
+        templateTable = Globals.UserSession.ExecuteQuery(query, parameters, threadId)
         If templateTable.Rows.Count > 0 Then
             templateRow = templateTable.Rows(0)
             template = New CustomerFunctions.SalesAssistantEmailTemplate
@@ -440,7 +440,7 @@ Module CustomerCommandProcessor
 
         ' One affected row is logged as success, whether it was an insert or an update. Any other
         ' count is logged as a warning.
-        If Globals.CreditControllerData.RunQuery(query, parameters, 0, False).GetRowCount() = 1 Then ' 1 row updated or inserted - either way it worked
+        If Globals.UserSession.ExecuteBatch(query, parameters, 0, False).GetCount() = 1 Then ' 1 row updated or inserted - either way it worked
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, If(StringTable.GetString(-54338912) + CStr(template.id), String.Empty), 317, 27, threadId)
         Else 'something went wrong!
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54338833) + CStr(template.id) + StringTable.GetString(-54301379), 318, 27, threadId)
@@ -601,12 +601,12 @@ Module CustomerCommandProcessor
                 customerRecipientString = customer.E_MAIL
             End If
 
-            Dim fromAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340724) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim replyToAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340617) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim emailSubject As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340650) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim emailTitle As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341070) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341110) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim consultantEmail As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341110) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
+            Dim fromAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340724) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim replyToAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340617) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim emailSubject As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340650) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim emailTitle As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341070) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341110) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim consultantEmail As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341110) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             ' A HashSet collapses identical formatted recipient strings into one. The order in
             ' which the recipients are passed on is not guaranteed by HashSet.
             toRecipients = New HashSet(Of String)
@@ -754,12 +754,12 @@ Module CustomerCommandProcessor
                 customerRecipientString = customer.E_MAIL
             End If
 
-            Dim fromAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340888) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim replyToAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340912) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim emailSubject As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341328) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim emailTitle As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341347) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341262) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
-            Dim consultantEmail As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341262) + CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
+            Dim fromAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340888) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim replyToAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340912) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim emailSubject As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341328) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim emailTitle As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341347) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341262) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim consultantEmail As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341262) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             toRecipients = New HashSet(Of String)
             Dim bccRecipients As List(Of String) = New List(Of String)
 
@@ -1104,8 +1104,8 @@ Module CustomerCommandProcessor
 
         Dim groupCustomer As CustomerFunctions.Customer = Globals.AuditLog.GetGroupCustomer(accountRef, 0)
         ' Company id 0 uses the setting keys without a suffix. Any other company appends its id.
-        settingSuffix = StringTable.GetString(-54312585) + CStr(Globals.SessionContext.GetCompanyId())
-        If Globals.SessionContext.GetCompanyId() = 0 Then
+        settingSuffix = StringTable.GetString(-54312585) + CStr(Globals.CurrentCompany.GetId())
+        If Globals.CurrentCompany.GetId() = 0 Then
             settingSuffix = String.Empty
         End If
 
@@ -1217,8 +1217,8 @@ Module CustomerCommandProcessor
         bccRecipients = New List(Of String)
         Dim extraRecipients As List(Of String) = New List(Of String)
 
-        settingSuffix = StringTable.GetString(-54312585) + CStr(Globals.SessionContext.GetCompanyId())
-        If Globals.SessionContext.GetCompanyId() = 0 Then
+        settingSuffix = StringTable.GetString(-54312585) + CStr(Globals.CurrentCompany.GetId())
+        If Globals.CurrentCompany.GetId() = 0 Then
             settingSuffix = String.Empty
         End If
 

@@ -110,12 +110,12 @@ Friend NotInheritable Class DataCacheRefresher
 
         ' Settings keys carry the current company's suffix, so each company reads its own enable
         ' flags and folders.
-        config.setAccountsEnabled(Settings.getBooleanValue(StringTable.GetString(-54504667) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())))
+        config.setAccountsEnabled(Settings.getBooleanValue(StringTable.GetString(-54504667) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())))
         ' The folder is used as a plain prefix; every later path is built as folder & file name
         ' with no separator added.
-        config.setAccountsFolder(Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())) & StringTable.GetString(-54300513))
-        config.setPayrollEnabled(Settings.getBooleanValue(StringTable.GetString(-54049333) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())))
-        config.setPayrollFolder(Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())) & StringTable.GetString(-54300513))
+        config.setAccountsFolder(Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & StringTable.GetString(-54300513))
+        config.setPayrollEnabled(Settings.getBooleanValue(StringTable.GetString(-54049333) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())))
+        config.setPayrollFolder(Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & StringTable.GetString(-54300513))
 
         ' Uses Globals.Database directly and runs before ContextCleanup.OpenConnection.
         removeOldTables()
@@ -144,7 +144,7 @@ Friend NotInheritable Class DataCacheRefresher
 
         checkForChangedFiles(dataCacheFilesConfig, config)
 
-        If JsonSettings.Licence IsNot Nothing Then
+        If JsonSettings.CurrentLicence IsNot Nothing Then
             startLicensedModuleProcessing(dataCacheFilesConfig)
         End If
 
@@ -185,7 +185,7 @@ Friend NotInheritable Class DataCacheRefresher
         ' Each module id sets one or more module-name and table pairs. Unknown ids are ignored,
         ' and a repeated id sets the same flags again. Only id 34 also enables the full customer
         ' and header runs below.
-        For Each licencedModule In JsonSettings.Licence.licencedModules
+        For Each licencedModule In JsonSettings.CurrentLicence.licencedModules
             Select Case licencedModule.id
                 Case 34
                     flags.SetFlag(StringTable.GetString(-54405369), StringTable.GetString(-54300867), True)

@@ -27,9 +27,9 @@ Friend NotInheritable Class SageDataCacheUpdater
 
                 ' The three settings are stored per company: each key is a fixed name plus the
                 ' current company's suffix.
-                Dim upVal As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-                Dim udVal As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-                Dim cfVal As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+                Dim upVal As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+                Dim udVal As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+                Dim cfVal As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 
                 PayrollDataGateway.StartComSession(upVal, udVal, cfVal)
                 ' Returning inside Try still runs Finally, so the session is always ended.

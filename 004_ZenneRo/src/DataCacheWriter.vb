@@ -217,11 +217,11 @@ Friend NotInheritable Class DataCacheWriter
                                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "DataCache " & sageTableToDelete & " : Add to Data Cache : " & recordsToAdd.Count & ", " & updatedRecords.Count & ", " & updatedRecordsOldHashes.Count & ", ", 16620, 0, 0)
                             End If
 
-                            SQLighter.DataCacheCrud.insertRecordsToDataCache(Globals.CurrentCompany.GetCompanyId(), sageTableToDelete, updatedRecords)
+                            SQLighter.DataCacheCrud.insertRecordsToDataCache(Globals.CurrentCompany.GetId(), sageTableToDelete, updatedRecords)
 
                             If Me.isUnifiedAccessOptionLicensed Then
-                                Me.pi.replaceBaseRecordsInPi(recordsToAdd, Globals.CurrentCompany.GetCompanyId())
-                                Me.ReplaceRecordsByTable(sageTableToDelete, recordsToAdd, Globals.CurrentCompany.GetCompanyId())
+                                Me.pi.replaceBaseRecordsInPi(recordsToAdd, Globals.CurrentCompany.GetId())
+                                Me.ReplaceRecordsByTable(sageTableToDelete, recordsToAdd, Globals.CurrentCompany.GetId())
                                 Me.reportPiError()
                             End If
 
@@ -255,11 +255,11 @@ Friend NotInheritable Class DataCacheWriter
                                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "DataCache " & sageTableToDelete & " : Replace in Data Cache : " & recordsToUpdate.Count & ", " & updatedRecordsWithHash.Count & ", " & updatedRecordsNewHashes.Count, 16621, 0, 0)
                             End If
 
-                            SQLighter.DataCacheCrud.updateRecordsInDataCache(Globals.CurrentCompany.GetCompanyId(), sageTableToDelete, updatedRecordsWithHash)
+                            SQLighter.DataCacheCrud.updateRecordsInDataCache(Globals.CurrentCompany.GetId(), sageTableToDelete, updatedRecordsWithHash)
 
                             If Me.isUnifiedAccessOptionLicensed Then
-                                Me.pi.updateBaseRecordsInPi(recordsToUpdate, Globals.CurrentCompany.GetCompanyId())
-                                Me.ReplaceTableRecords(sageTableToDelete, recordsToUpdate, Globals.CurrentCompany.GetCompanyId())
+                                Me.pi.updateBaseRecordsInPi(recordsToUpdate, Globals.CurrentCompany.GetId())
+                                Me.ReplaceTableRecords(sageTableToDelete, recordsToUpdate, Globals.CurrentCompany.GetId())
                                 Me.reportPiError()
                             End If
 
@@ -690,7 +690,7 @@ Friend NotInheritable Class DataCacheWriter
         If Me.coaNominalCodes.Count <> 0 Then
             Me.GetRecordBatch().getRecordsToDelete().AddRange(Me.coaNominalCodes.Keys)
 
-            SQLighter.DataCacheCrud.deleteRecordsInDataCache(Globals.CurrentCompany.GetCompanyId(), Me._sageTable, Me.coaNominalCodes)
+            SQLighter.DataCacheCrud.deleteRecordsInDataCache(Globals.CurrentCompany.GetId(), Me._sageTable, Me.coaNominalCodes)
 
             Try
                 Globals.Database.RemoveUpdateValues(Me._sageTable, Me.coaNominalCodes)
@@ -701,7 +701,7 @@ Friend NotInheritable Class DataCacheWriter
             If Me.isUnifiedAccessOptionLicensed Then
                 ' firstRecord is passed along with the codes to be deleted. It is set from the
                 ' first record of the data given to SyncFileData.
-                Me.pi.deleteRecordsFromPIInCacheFormat(Me.firstRecord, Me.coaNominalCodes, Globals.CurrentCompany.GetCompanyId())
+                Me.pi.deleteRecordsFromPIInCacheFormat(Me.firstRecord, Me.coaNominalCodes, Globals.CurrentCompany.GetId())
             End If
 
             If Me.isUnifiedAccessServicesLicensed AndAlso StartupCoordinator.HasTable(Me._sageTable) Then

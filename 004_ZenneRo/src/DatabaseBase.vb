@@ -611,8 +611,8 @@ Friend MustInherit Class DatabaseBase
 
     End Function
 
-    Friend Function ExecuteBatch(ByVal sqlCommand As String,
-                                 ByVal parameterList As List(Of List(Of Object)),
+    Friend Function ExecuteBatch(Of T As List(Of Object))(ByVal sqlCommand As String,
+                                 ByVal parameterList As List(Of T),
                                  ByVal callingLine As Integer,
                                  ByVal getLastRowId As Boolean) As PageState
 

@@ -62,7 +62,7 @@ Public NotInheritable Class DayBookImporter
         Dim ws As AdvantageCommonCode.ExcelWorksheet = Nothing
 
         Try
-            xlDoc = JsonSettings.caj.getExcelFileContents(sourcePath, True)
+            xlDoc = JsonSettings.commonCodeLibrary.getExcelFileContents(sourcePath, True)
             ws = xlDoc.getFirstWorksheet
         Catch rxe As AdvantageCommonCode.RecoverableException
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Rejected Excel file due to validation error (recoverable exception).", 17520, 0, 0)
@@ -187,7 +187,7 @@ Public NotInheritable Class DayBookImporter
                     For Each recordId As String In recordIds
                         Dim sql As String = StringTable.GetString(-54431214)
                         Dim params As New List(Of Object) From {recordId}
-                        Dim table As DataTable = Globals.Gateway.anb(sql, params, 0)
+                        Dim table As DataTable = Globals.Gateway.ExecuteQuery(sql, params, 0)
 
                         ' One line per detail row: the record id, then the cleaned columns joined
                         ' with the same separator.
@@ -309,7 +309,7 @@ Public NotInheritable Class DayBookImporter
             For Each documentId As Integer In documentIds
                 sql = StringTable.GetString(-54431530)
                 params = New List(Of Object) From {documentId, 0}
-                table = Globals.Gateway.anb(sql, params, 0)
+                table = Globals.Gateway.ExecuteQuery(sql, params, 0)
 
                 If table.Rows.Count > 0 Then
                     documentType = table.Rows(0)(StringTable.GetString(-54440188)).ToString()
@@ -335,11 +335,11 @@ Public NotInheritable Class DayBookImporter
                     If document.POSTED_CODE > 0 Or orderNumber <> String.Empty Then
                         sql = StringTable.GetString(-54440078)
                         params = New List(Of Object) From {document.POSTED_CODE, orderNumber, documentId}
-                        Globals.Gateway.anb(sql, params, 0, False)
+                        Globals.Gateway.ExecuteBatch(sql, params, 0, False)
 
                         sql = StringTable.GetString(-54440018)
                         params = New List(Of Object) From {documentId, documentId, documentId}
-                        table = Globals.Gateway.anb(sql, params, 0)
+                        table = Globals.Gateway.ExecuteQuery(sql, params, 0)
 
                         exportName = _exportDirectory & StringTable.GetString(-54301985) & Date.Now.ToString(StringTable.GetString(-54430905))
                         idList = String.Empty

@@ -19,7 +19,7 @@ Public NotInheritable Class DaybookImportWatcher
 
         ' The watcher only runs when the session company id is 0. Any other id logs a warning and
         ' returns without watching.
-        If Globals.SessionContext.GetCompanyId() <> 0 Then
+        If Globals.CurrentCompany.GetId() <> 0 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54515618), 37606US, 0S, 0)
             Exit Sub
         End If
@@ -102,10 +102,10 @@ Public NotInheritable Class DaybookImportWatcher
     Friend Shared Function GetBaseFolder() As String
         Dim folder As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54515903))
         If folder Is Nothing Then
-            folder = JsonSettings.BasePath & StringTable.GetString(-54515790)
+            folder = JsonSettings.programDataPath & StringTable.GetString(-54515790)
             ' Pads the company id to three digits, for example 7 becomes "007", while 1234 stays
             ' "1234".
-            folder &= StringTable.GetString(-54515814) & Globals.SessionContext.GetCompanyId().ToString.PadLeft(3, "0"c)
+            folder &= StringTable.GetString(-54515814) & Globals.CurrentCompany.GetId().ToString.PadLeft(3, "0"c)
         End If
         ' Only the last character is checked, so at most one trailing match is removed before the
         ' subfolder strings are appended.

@@ -31,7 +31,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
 
         ' Both checks return before any folder is created or watched, so an unlicensed or
         ' non-matching company never touches the supplier folders.
-        If Settings.getNumericValue(StringTable.GetString(-54311214)) <> Globals.SessionContext.GetCompanyId() Then
+        If Settings.getNumericValue(StringTable.GetString(-54311214)) <> Globals.CurrentCompany.GetId() Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "DralaNixIo - Not Starting Integration Service. Not Northwind", 37510, 0, 0)
             Exit Sub
         End If
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
     Friend Shared Function GetFolderPath(folder As WatchFolder) As String
         Dim folderPath As String = Settings.getValue(StringTable.GetString(-54311764))
         If folderPath Is Nothing Then
-            folderPath = JsonSettings.BaseDirectory & StringTable.GetString(-54312308)
+            folderPath = JsonSettings.programDataPath & StringTable.GetString(-54312308)
         End If
         If Right(folderPath, 1) = StringTable.GetString(-54300513) Then
             folderPath = Left(folderPath, folderPath.Length - 1)

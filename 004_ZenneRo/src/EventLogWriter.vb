@@ -1,6 +1,56 @@
 Partial Friend Module EventLogWriter
 
     ''' <summary>
+    ''' One scale for every caller; WriteLog writes a level at or above
+    ''' JsonSettings.ApplicationLogThreshold. The other names are the callers' spellings of these six.
+    ''' </summary>
+    Friend Enum LogLevel
+        Verbose = 0
+        Trace = 0
+        Debug = 0
+        _DEBUG = 0
+        DEV_DEBUG = 0
+        DEV = 0
+        FWE_DEBUG = 0
+        VBS_ = 0
+        READ = 0
+        Detail = 0
+        LOG_DETAILED = 0
+        Information = 1
+        Info = 1
+        INF_ = 1
+        _INFO = 1
+        FWE_INFO = 1
+        Informational = 1
+        [Default] = 1
+        Level2 = 1
+        Warning = 2
+        _WARNING = 2
+        WRN_ = 2
+        LOG_WARNING = 2
+        FWE_WARNING = 2
+        Abnormal = 2
+        Level3 = 2
+        [Error] = 3
+        ERR = 3
+        ERR_ = 3
+        _ERROR = 3
+        FWE_ERROR = 3
+        Errors = 3
+        ERRORINFO = 3
+        ERR_RECOVERABLE = 3
+        Exception = 3
+        Critical = 4
+        Fatal = 4
+        Severe = 4
+        ALERT = 4
+        ErrorWithAlertAndStop = 4
+        Always = 4
+        None = 5
+        Silent = 5
+    End Enum
+
+    ''' <summary>
     ''' DEV_DEBUG gets an empty prefix. Any level not listed falls through to a separate default
     ''' string rather than to one of the named prefixes.
     ''' </summary>

@@ -161,8 +161,8 @@ Friend Module GeneralRequestHandler
         For Each serverParameter In parameters
             settingName = Nothing
             If serverParameter.isPerCompanySetting Then
-                companySuffix = "-" & Globals.SessionContext.GetCompanyId().ToString()
-                If Globals.SessionContext.GetCompanyId() = 0 Then
+                companySuffix = CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
+                If Globals.CurrentCompany.GetId() = 0 Then
                     companySuffix = String.Empty
                 End If
                 settingName = serverParameter.paramName & companySuffix

@@ -12,7 +12,7 @@ Friend Module Globals
     Friend Importer As AdvantageRepository = Nothing
     Friend PrimaryStore As DatabaseBase = Nothing
     Friend SecondaryStore As DatabaseBase = Nothing
-    Friend Logger As br = Nothing
+    Friend Logger As ServiceLogger = Nothing
     Friend Warnings As List(Of String) = Nothing
     Friend Busy As Boolean = False
 

@@ -1,6 +1,6 @@
 Friend Module LicenceLookup
     Friend Function IsModuleLicensed(ByVal c As AdvantageCommonCode.Licencing.Operation) As Boolean
-        For Each m In JsonSettings.ModuleLicences.licencedModules
+        For Each m In JsonSettings.CurrentLicence.licencedModules
             If m.id = c.id Then
                 Return True
             End If
@@ -10,7 +10,7 @@ Friend Module LicenceLookup
     End Function
 
     Friend Function IsProductActionLicensed(ByVal c As AdvantageCommonCode.Licencing.ProductAction.ProductActions) As Boolean
-        For Each m In JsonSettings.ProductActionLicences.licencedProductActions
+        For Each m In JsonSettings.CurrentLicence.licencedProductActions
             ' Ids compare directly with the enum value.
             If m.id = c Then
                 Return True

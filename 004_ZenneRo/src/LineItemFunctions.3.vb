@@ -10,11 +10,11 @@ Partial Module LineItemFunctions
             Try
                 ' Company id -1 uses the unsuffixed setting key; the FatalException path falls
                 ' back to that same key.
-                If Globals.SessionContext.GetCompanyId() = -1 Then
+                If Globals.CurrentCompany.GetId() = -1 Then
                     serviceTextFilePath = Settings.getValue(StringTable.GetString(-54327060))
                 Else
                     serviceTextFilePath = Settings.getValue(StringTable.GetString(-54343222) &
-                                                            CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
+                                                            CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
                 End If
             Catch ex As FatalException
                 serviceTextFilePath = Settings.getValue(StringTable.GetString(-54327060))

@@ -59,7 +59,7 @@ Friend Module Notifications
         ' The query runs even when the rows are then ignored. For one type the rows are always
         ' ignored, and for another they are ignored unless includeAll is set, leaving only the
         ' default user.
-        Dim table As DataTable = SessionContext.Gateway.RunQuery(sql, parameters, 0)
+        Dim table As DataTable = Globals.Gateway.ExecuteQuery(sql, parameters, 0)
         defaultFound = False
         If (includeAll Or notificationType <> StringResolver.GetString(-54426682)) And notificationType <> StringResolver.GetString(-54427089) Then
             For Each row As Object In table.Rows
@@ -85,7 +85,7 @@ Friend Module Notifications
         ' The parameter order must match the placeholders in the SQL.
         Dim parameters As New List(Of Object) From {json, notificationType}
         ' Anything other than exactly one inserted row is logged as an error and is not retried.
-        If SessionContext.Gateway.RunQuery(sql, parameters, 0, False).GetAffectedRowCount() <> 1 Then
+        If Globals.Gateway.ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
             Logger.WriteLog(Logger.LogLevel.Error, StringResolver.GetString(-54426948) & recipient.emailAddress & StringResolver.GetString(-54426981) & notificationType, 33004, 33, threadId)
         End If
     End Sub
@@ -95,7 +95,7 @@ Friend Module Notifications
         Dim json As String = JsonConvert.SerializeObject(recipient, JsonSettings.DefaultOptions)
         Dim parameters As New List(Of Object) From {json, notificationType}
         ' The affected row count is ignored here, so a missing row goes unnoticed.
-        SessionContext.Gateway.RunQuery(sql, parameters, 0, False)
+        Globals.Gateway.ExecuteBatch(sql, parameters, 0, False)
     End Sub
 
     Friend Sub NoOp(threadId As Integer)
@@ -127,7 +127,7 @@ Friend Module Notifications
         Dim priorityErrorCodes As New List(Of Integer)
         ' raisingTicket stops a ticket from being raised while another is in progress. Every
         ' Return below must clear it first, or all later tickets are blocked.
-        If Not SessionContext.Busy AndAlso Not raisingTicket AndAlso Not ignoredErrorCodes.Contains(errorCode) Then
+        If Not Globals.Busy AndAlso Not raisingTicket AndAlso Not ignoredErrorCodes.Contains(errorCode) Then
             raisingTicket = True
             Dim moduleId As OperationId
             Dim lastSent As DateTime = GetLastSentTime(ticketType, threadId)
@@ -168,7 +168,7 @@ Friend Module Notifications
             End If
             ticket = New WebappMessageProcessing.SupportTicketTO()
             ticket.licenceId = JsonSettings.CurrentLicence.id
-            ticket.companyId = SessionContext.CurrentCompany.GetCompanyId()
+            ticket.companyId = Globals.CurrentCompany.GetId()
             ticket.userId = JsonSettings.CurrentUser.id
             ticket.assignedToUserId = assignedUserId
             ticket.moduleId = moduleId
@@ -238,7 +238,7 @@ Friend Module Notifications
         details.Append(StringResolver.GetString(-54420403))
         details.Append(StringResolver.GetString(-54420410))
         details.Append(StringResolver.GetString(-54420328) & CStr(JsonSettings.CurrentLicence.id) & StringResolver.GetString(-54300467))
-        details.Append(StringResolver.GetString(-54420337) & CStr(SessionContext.CurrentCompany.GetCompanyId()) & StringResolver.GetString(-54300467))
+        details.Append(StringResolver.GetString(-54420337) & CStr(Globals.CurrentCompany.GetId()) & StringResolver.GetString(-54300467))
         ' The version and machine-name lookups are wrapped so that a failure is written into the
         ' details instead of stopping the ticket.
         Try

@@ -136,7 +136,7 @@ Public NotInheritable Class PurchaseOrderEmail2
         'Decision Digest Block
         Dim decisionDigestString As String = Nothing
         If Licence.getLicence.isOperationLicensed(Operation.getOperationById(OperationId.POC_Decision_Digest)) Then
-            decisionDigestString = StringTable.GetString(-54516500) & Globals.SessionContext.GetCompanyId() & StringTable.GetString(-54516953) & _purchaseOrder.id & StringTable.GetString(-54516969)
+            decisionDigestString = StringTable.GetString(-54516500) & Globals.CurrentCompany.GetId() & StringTable.GetString(-54516953) & _purchaseOrder.id & StringTable.GetString(-54516969)
         End If
         ' Without the licence, decisionDigestString stays Nothing. VB concatenates Nothing as an
         ' empty string, so the surrounding wrapper text is still appended.
@@ -779,7 +779,7 @@ Public NotInheritable Class PurchaseOrderEmail2
 
         'Decision Digest Block
         If Licence.getLicence.isOperationLicensed(Operation.getOperationById(OperationId.POC_Decision_Digest)) Then
-            Dim decisionDigestString As String = StringTable.GetString(-54512163) & Globals.SessionContext.GetCompanyId() & StringTable.GetString(-54516953) & _purchaseOrder.id & StringTable.GetString(-54512534) & _purchaseOrder.id & StringTable.GetString(-54512555)
+            Dim decisionDigestString As String = StringTable.GetString(-54512163) & Globals.CurrentCompany.GetId() & StringTable.GetString(-54516953) & _purchaseOrder.id & StringTable.GetString(-54512534) & _purchaseOrder.id & StringTable.GetString(-54512555)
             stringbuilder.Append(decisionDigestString)
         End If
 

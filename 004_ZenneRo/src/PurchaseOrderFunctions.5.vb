@@ -304,7 +304,7 @@ Partial Module PurchaseOrderFunctions
                 End If
 
                 '' Log to the Notes File
-                Globals.Gateway.WriteAuditEntry(LogLevel.Information, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, logMessage, Me.sessionId)
+                Globals.Gateway.LogMessage(LogLevel.Information, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, logMessage, Me.sessionId)
 
             End If
 

@@ -550,7 +550,7 @@ Partial Module PurchaseOrderFunctions
 
             Dim params As Dictionary(Of String, Object)
             Dim departmentCode As DepartmentFunctions.DepartmentCode
-            Dim report As AdvantageCommonCode.BasicReport = New AdvantageCommonCode.BasicReport(JsonSettings.caj)
+            Dim report As AdvantageCommonCode.BasicReport = New AdvantageCommonCode.BasicReport(JsonSettings.commonCodeLibrary)
 
             Select Case budgetType
                 Case Constants.SdoBudgetingType.sdoNominalStandard, Constants.SdoBudgetingType.sdoNominalAdvanced

@@ -256,7 +256,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim sb As New StringBuilder()
 
-        Dim labelHtmlText As String = StringResolver.GetString(-54489327) & CStr(SessionContext.CurrentCompany.GetCompanyId()) & StringResolver.GetString(-54489251)
+        Dim labelHtmlText As String = StringResolver.GetString(-54489327) & CStr(Globals.CurrentCompany.GetId()) & StringResolver.GetString(-54489251)
 
         sb.Append(Email.BuildTemplateBody("You were issued a Purchase Order awaiting your authorisation", labelHtmlText, StringResolver.GetString(-54398200)))
 
@@ -306,7 +306,7 @@ Partial Module PurchaseOrderProcessing
                                                                                                     .emailAddress = emailRecipient,
                                                                                                     .awaitingAuthorisationInGroupId = po.awaitingAuthorisationInGroup,
                                                                                                     .licenceId = Licence.getLicence().id,
-                                                                                                    .companyId = SessionContext.CurrentCompany.GetCompanyId()}
+                                                                                                    .companyId = Globals.CurrentCompany.GetId()}
 
         Return JsonConvert.SerializeObject(message, JsonSettings.DefaultOptions)
 
@@ -352,7 +352,7 @@ Partial Module PurchaseOrderProcessing
                                                                                                     .poVersion = po.poVersion,
                                                                                                     .awaitingAuthorisationInGroupId = po.awaitingAuthorisationInGroup,
                                                                                                    .licenceId = Licence.getLicence().id,
-                                                                                                   .companyId = SessionContext.CurrentCompany.GetCompanyId(),
+                                                                                                   .companyId = Globals.CurrentCompany.GetId(),
                                                                                                    .invalidateLinksForAllPoVersions = invalidateLinksForAllPoVersions}
 
         Return JsonConvert.SerializeObject(message, JsonSettings.DefaultOptions)
@@ -436,7 +436,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim queryParameters As New List(Of Object) From {poId}
 
-        Dim dt As DataTable = SessionContext.Cache.Exec(getLatestPurchaseOrderApprovals, queryParameters, sessionId)
+        Dim dt As DataTable = Globals.Cache.Exec(getLatestPurchaseOrderApprovals, queryParameters, sessionId)
 
         Logger.WriteLog(Logger.LogLevel.Debug, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
 
@@ -473,10 +473,10 @@ Partial Module PurchaseOrderProcessing
 
         Dim query As String = "DROP TEMPORARY TABLE IF EXISTS background_approval_versioned_list;"
         Dim queryParameters As New List(Of Object) From {StringResolver.GetString(-54299127)}
-        SessionContext.Cache.Exec(query, queryParameters, sessionId, False)
+        Globals.Cache.Exec(query, queryParameters, sessionId, False)
 
         query = "CREATE TEMPORARY TABLE background_approval_versioned_list LIKE appropriate_version.appropriate_versioned_background_approval_table;"
-        SessionContext.Cache.Exec(query, queryParameters, sessionId, False)
+        Globals.Cache.Exec(query, queryParameters, sessionId, False)
 
     End Sub
 

@@ -168,7 +168,7 @@ Partial Module PurchaseOrderProcessing
                     m.message = ._message
                 End With
             Case "POC_GET_PROJECT_DATA_COLLECTION_STATUS"
-                Select Case Settings.getValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()))
+                Select Case Settings.getValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
                     Case "REQUIRED"
                         StartBackgroundRestart()
                         n = False
@@ -185,7 +185,7 @@ Partial Module PurchaseOrderProcessing
                         End Try
                 End Select
             Case "POC_RESET_PROJECT_DATA_COLLECTION"
-                Settings.setValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()), "REQUIRED")
+                Settings.setValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), "REQUIRED")
                 Globals.Cache.Flush()
                 StartBackgroundRestart()
                 n = True
@@ -210,7 +210,7 @@ Partial Module PurchaseOrderProcessing
     End Function
 
     Private Sub StartBackgroundRestart()
-        Settings.setValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.SessionContext.GetCompanyId()), "COLLECTING")
+        Settings.setValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), "COLLECTING")
         Settings.saveSettings()
         Dim tempThread As New Thread(AddressOf RebuildProjectCostCache)
         tempThread.Name = "Project Costs Analysis Job"

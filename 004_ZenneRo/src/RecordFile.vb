@@ -633,10 +633,10 @@ Partial Public Class RecordFile
     Friend Shared Function GetDataDirectory() As String
         Dim DatafilePath As String = Nothing
         Try
-            If Globals.CurrentCompany.GetCompanyId() = -1 Then
+            If Globals.CurrentCompany.GetId() = -1 Then
                 DatafilePath = Settings.getValue(StringTable.GetString(-54327060))
             Else
-                DatafilePath = Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+                DatafilePath = Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             End If
         Catch ex As FatalException
             DatafilePath = Settings.getValue(StringTable.GetString(-54327060))

@@ -174,7 +174,7 @@ Friend NotInheritable Class RetryingRunner
                         ' Succeeded is set before the release is attempted. A failed release below
                         ' is only logged and never causes a retry, because the work has already
                         ' completed.
-                        Globals.Gateway.WriteEntry(EventLogWriter.LogLevel.Information, mModuleKind, mSuccessMessage, mCompanyId)
+                        Globals.Gateway.LogMessage(EventLogWriter.LogLevel.Information, mModuleKind, mSuccessMessage, mCompanyId)
                         Try
                             SageAccountsSession.ReleaseSession(False, True, False)
                             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54440625), 30008, 30, mCompanyId)
@@ -217,7 +217,7 @@ Friend NotInheritable Class RetryingRunner
         If Attempts = SageAccountsSession.ShortTimeoutSeconds Then
             Succeeded = False
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54441456) & mFailureMessage, 30010, 30, mCompanyId)
-            Globals.Gateway.WriteEntry(EventLogWriter.LogLevel.Error, mModuleKind, mFailureMessage & StringTable.GetString(-54441356), mCompanyId)
+            Globals.Gateway.LogMessage(EventLogWriter.LogLevel.Error, mModuleKind, mFailureMessage & StringTable.GetString(-54441356), mCompanyId)
             ZenneRo.Notifications.RaiseSupportTicket(StringTable.GetString(-54441312), mCompanyId, 0, StringTable.GetString(-54441344))
         End If
 
@@ -249,9 +249,9 @@ Friend NotInheritable Class RetryingRunner
             MutexObtained = True
             ' These settings keys are built from Globals.CurrentCompany, not from the companyId
             ' parameter.
-            Dim DataPath As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-            Dim UserName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-            Dim Password As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+            Dim DataPath As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim UserName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim Password As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Try
                 PayrollDataGateway.StartComSession(DataPath, UserName, Password)
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441648), 30036, 30, companyId)
@@ -341,9 +341,9 @@ Friend NotInheritable Class RetryingRunner
                 ' while acquiring the lock or reading settings leaves RunLockedLoop.
                 Using LockMutex As Mutex = SingleInstanceLock.AcquireMutex(0)
                     MutexObtained = True
-                    Dim DataPath As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-                    Dim UserName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
-                    Dim Password As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+                    Dim DataPath As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+                    Dim UserName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+                    Dim Password As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
                     Try
                         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441825) & mName & StringTable.GetString(-54441085), 30029, 30, mCompanyId)
                         PayrollDataGateway.StartComSession(DataPath, UserName, Password)
@@ -351,7 +351,7 @@ Friend NotInheritable Class RetryingRunner
                         mWorkItem.Invoke()
                         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441648), 30039, 30, mCompanyId)
                         Succeeded = True
-                        Globals.Gateway.WriteEntry(EventLogWriter.LogLevel.Information, mModuleKind, mSuccessMessage, mCompanyId)
+                        Globals.Gateway.LogMessage(EventLogWriter.LogLevel.Information, mModuleKind, mSuccessMessage, mCompanyId)
                         ' Exit Do runs the Finally first, so the COM session ends and the lock is
                         ' released before the loop exits.
                         Exit Do
@@ -385,7 +385,7 @@ Friend NotInheritable Class RetryingRunner
         If Attempts = PayrollDataGateway.MaxAttempts Then
             Succeeded = False
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54441456) & mFailureMessage, 30033, 30, mCompanyId)
-            Globals.Gateway.WriteEntry(EventLogWriter.LogLevel.Error, mModuleKind, mFailureMessage & StringTable.GetString(-54441356), mCompanyId)
+            Globals.Gateway.LogMessage(EventLogWriter.LogLevel.Error, mModuleKind, mFailureMessage & StringTable.GetString(-54441356), mCompanyId)
             ZenneRo.Notifications.RaiseSupportTicket(StringTable.GetString(-54442070), mCompanyId, 0, StringTable.GetString(-54442101))
         End If
 

@@ -177,7 +177,7 @@ Public NotInheritable Class SageAccountsSession
 			Return _instance.productYear
 		Else
 			Try
-				Return CInt(ReadSettingsFileMarker(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))))
+				Return CInt(ReadSettingsFileMarker(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))))
 			Catch ex As AdvantageCommonCode.FatalException
 				Return CInt(ReadSettingsFileMarker(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54327060))))
 			End Try
@@ -204,10 +204,10 @@ Public NotInheritable Class SageAccountsSession
 	Friend Shared Function ReadCurrentSettingsKey() As String
 		Dim returnValue As String = Nothing
 		Try
-			If Globals.CurrentCompany.GetCompanyId() = -1 Then
+			If Globals.CurrentCompany.GetId() = -1 Then
 				returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54327060))
 			Else
-				returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+				returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 			End If
 		Catch ex As AdvantageCommonCode.FatalException
 			returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54327060))
@@ -218,7 +218,7 @@ Public NotInheritable Class SageAccountsSession
 	Friend Shared Function ReadProductSettingsKey() As String
 		Dim returnValue As String = Nothing
 		Try
-			returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040746) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+			returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040746) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 		Catch ex As AdvantageCommonCode.FatalException
 			returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040661))
 		End Try
@@ -228,7 +228,7 @@ Public NotInheritable Class SageAccountsSession
 	Friend Shared Function ReadLegacySettingsKey() As String
 		Dim returnValue As String = Nothing
 		Try
-			returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040682) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+			returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040682) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 		Catch ex As AdvantageCommonCode.FatalException
 			returnValue = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040597))
 		End Try
@@ -251,7 +251,7 @@ Public NotInheritable Class SageAccountsSession
 		If settingsFromAccountingDBInstance Then
 			' The company-specific flag is checked first. If it is false, settings are reloaded
 			' and the global flag is checked. The connection is refused only when both are false.
-			If AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54504667) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())) = False Then
+			If AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54504667) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) = False Then
 				AdvantageCommonCode.Settings.updateSettings()
 				If AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54504667)) = False Then
 					EventLogWriter.WriteLog(EventLogWriter.LogLevel.WARNING, StringTable.GetString(-54040618), 4, referenceNumber, referenceSubNumber)
@@ -259,7 +259,7 @@ Public NotInheritable Class SageAccountsSession
 				End If
 			End If
 
-			dbPath = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+			dbPath = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 		ElseIf _accountingSoftware = ZenneRo.Constants.ConnectionMode.MINDEE Or _accountingSoftware = ZenneRo.Constants.ConnectionMode.INTUIT_QBO Then
 			dbPath = Globals.CurrentCompany.GetDataFolderPath()
 		Else
@@ -296,18 +296,18 @@ Public NotInheritable Class SageAccountsSession
 
 					If settingsFromAccountingDBInstance Then
 						If wasExclusive Then
-							usernameSetting = StringTable.GetString(-54041108) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
-							passwordSetting = StringTable.GetString(-54041152) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
+							usernameSetting = StringTable.GetString(-54041108) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
+							passwordSetting = StringTable.GetString(-54041152) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
 						Else
-							usernameSetting = StringTable.GetString(-54040746) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
-							passwordSetting = StringTable.GetString(-54040682) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
+							usernameSetting = StringTable.GetString(-54040746) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
+							passwordSetting = StringTable.GetString(-54040682) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
 						End If
 					ElseIf _accountingSoftware = ZenneRo.Constants.ConnectionMode.MINDEE Then
-						usernameSetting = StringTable.GetString(-54040746) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
-						passwordSetting = StringTable.GetString(-54040682) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
+						usernameSetting = StringTable.GetString(-54040746) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
+						passwordSetting = StringTable.GetString(-54040682) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
 					ElseIf _accountingSoftware = ZenneRo.Constants.ConnectionMode.INTUIT_QBO Then
-						usernameSetting = StringTable.GetString(-54041108) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
-						passwordSetting = StringTable.GetString(-54041152) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
+						usernameSetting = StringTable.GetString(-54041108) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
+						passwordSetting = StringTable.GetString(-54041152) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
 					Else
 						usernameSetting = StringTable.GetString(-54040661)
 						passwordSetting = StringTable.GetString(-54040597)

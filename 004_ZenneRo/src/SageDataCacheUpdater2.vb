@@ -60,7 +60,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
             If copyFromSageLiveDatabaseDone Then
                 SageAccountsSession.ConnectSession(ZenneRo.Constants.ConnectionMode.LiveDatabase, True, 10, 0, True, False)
             Else
-                SageAccountsSession.ValidateQueueRecords(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())), 10)
+                SageAccountsSession.ValidateQueueRecords(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())), 10)
             End If
         Catch ex As RecoverableException
             If ex.Message = StringTable.GetString(-54357208) Then

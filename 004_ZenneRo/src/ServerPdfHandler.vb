@@ -22,10 +22,10 @@ Friend NotInheritable Class ServerPdfHandler
 
         ' Any positive company id sends the work to mainCompanyService. SetCompanyService must
         ' have run first, or this call fails on Nothing.
-        If (Globals.SessionContext.GetCompanyId() > 0) Then
+        If (Globals.CurrentCompany.GetId() > 0) Then
 
             EventLogWriter.WriteLog(LogLevel.None,
-                                    StringTable.GetString(-54051744) & CStr(Globals.SessionContext.GetCompanyId()) & StringTable.GetString(-54298159),
+                                    StringTable.GetString(-54051744) & CStr(Globals.CurrentCompany.GetId()) & StringTable.GetString(-54298159),
                                     61505,
                                     0,
                                     tOut)

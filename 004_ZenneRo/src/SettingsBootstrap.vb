@@ -14,8 +14,8 @@ Friend Module SettingsBootstrap
             ' Creates the store before any parameter exists. The last two arguments must match
             ' those given to ensureSettingsHaveBeenPortedFromFile below. The first string differs
             ' between the two calls: -54052767 here, -54052770 there. Both calls also use
-            ' JsonSettings.cab, which addCommonSettings uses as a default.
-            Settings.createEmptySettingsDatabaseInstance(JsonSettings.cab, StringTable.GetString(-54052767),
+            ' JsonSettings.programDataPath, which addCommonSettings uses as a default.
+            Settings.createEmptySettingsDatabaseInstance(JsonSettings.programDataPath, StringTable.GetString(-54052767),
                                                          StringTable.GetString(-54058528), StringTable.GetString(-54272705))
 
             RegisterAllParameters()
@@ -23,7 +23,7 @@ Friend Module SettingsBootstrap
             ' Runs after RegisterAllParameters and before loadSettings. This order means the full
             ' parameter set is in place when older files are ported, and the ported values exist
             ' before loading. This is the only step that receives instanceNumber.
-            Settings.ensureSettingsHaveBeenPortedFromFile(JsonSettings.cab, StringTable.GetString(-54052770),
+            Settings.ensureSettingsHaveBeenPortedFromFile(JsonSettings.programDataPath, StringTable.GetString(-54052770),
                                                           StringTable.GetString(-54058528), StringTable.GetString(-54272705),
                                                           instanceNumber)
 
@@ -34,12 +34,12 @@ Friend Module SettingsBootstrap
             ' put into the store is what gets converted. CType from a number to an Enum does not
             ' check the range, so a stored number with no matching EventLogWriter.LogLevel member
             ' becomes an unnamed level rather than an error here.
-            JsonSettings.cam = CType(Settings.getNumericValue(StringTable.GetString(-54052798)), EventLogWriter.LogLevel)
+            JsonSettings.ApplicationLogThreshold = CType(Settings.getNumericValue(StringTable.GetString(-54052798)), EventLogWriter.LogLevel)
         Catch ex As Exception
             ' Writes the message and then the stack trace as one Error entry with event id 40100.
             ' The two trailing arguments are zero. Logging happens before the rethrow, so the
             ' entry exists even if the caller does not catch.
-            EventLogWriter.Log(EventLogWriter.LogLevel.Error, StringTable.GetString(-54052689) &
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54052689) &
                      ex.Message & StringTable.GetString(-54354758) &
                      ex.StackTrace, 40100, 0, 0)
             ' A bare Throw rethrows the same exception and keeps its original stack trace, so the
@@ -85,14 +85,14 @@ Friend Module SettingsBootstrap
     ''' log-level key read by InitializeSettings is among them.
     ''' </summary>
     Private Sub addCommonSettings()
-        Settings.addParameter(StringTable.GetString(-54407179), StringTable.GetString(-54052621), JsonSettings.cab, StringTable.GetString(-54052635),
+        Settings.addParameter(StringTable.GetString(-54407179), StringTable.GetString(-54052621), JsonSettings.programDataPath, StringTable.GetString(-54052635),
                               Settings.ParameterType.FolderPath, True, False, Settings.SettingsSection.CommonGeneral, False, String.Empty, Nothing, Nothing)
-        Settings.addParameter(StringTable.GetString(-54360876), StringTable.GetString(-54053076), JsonSettings.cab, StringTable.GetString(-54053109),
+        Settings.addParameter(StringTable.GetString(-54360876), StringTable.GetString(-54053076), JsonSettings.programDataPath, StringTable.GetString(-54053109),
                               Settings.ParameterType.FolderPath, True, False, Settings.SettingsSection.Ios_Push_Signature, False, String.Empty, Nothing, Nothing)
-        ' The default is JsonSettings.cab followed by a fixed string. It therefore follows
+        ' The default is JsonSettings.programDataPath followed by a fixed string. It therefore follows
         ' whatever cab holds at registration time, the same value InitializeSettings passes to the
         ' create and port calls.
-        Settings.addParameter(StringTable.GetString(-54405914), StringTable.GetString(-54053025), JsonSettings.cab & StringTable.GetString(-54052929), StringTable.GetString(-54052950),
+        Settings.addParameter(StringTable.GetString(-54405914), StringTable.GetString(-54053025), JsonSettings.programDataPath & StringTable.GetString(-54052929), StringTable.GetString(-54052950),
                               Settings.ParameterType.FolderPath, True, False, Settings.SettingsSection.FolderLocations, False, String.Empty, Nothing, Nothing)
         Settings.addParameter(StringTable.GetString(-54052902), StringTable.GetString(-54053316), StringTable.GetString(-54053371), StringTable.GetString(-54053251),
                               Settings.ParameterType.Integer, True, False, Settings.SettingsSection.FolderLocations, False, String.Empty, Nothing, Nothing)
@@ -570,16 +570,16 @@ Friend Module SettingsBootstrap
 
     ''' <summary>
     ''' Adds four Ios_Push_Apns parameters, each tied to operation 99. Two of the defaults start
-    ''' with JsonSettings.cab.
+    ''' with JsonSettings.programDataPath.
     ''' </summary>
     Private Sub addServerOpsSettings()
         Settings.addParameter(StringTable.GetString(-54311214), StringTable.GetString(-54005585), StringTable.GetString(-54385856), StringTable.GetString(-54005620),
                               Settings.ParameterType.Integer, True, False, Settings.SettingsSection.Ios_Push_Apns, False, String.Empty, Nothing, Nothing)
         Settings.registerOperation(StringTable.GetString(-54311214), 99)
-        Settings.addParameter(StringTable.GetString(-54311764), StringTable.GetString(-54014200), JsonSettings.cab & StringTable.GetString(-54014128), StringTable.GetString(-54014138),
+        Settings.addParameter(StringTable.GetString(-54311764), StringTable.GetString(-54014200), JsonSettings.programDataPath & StringTable.GetString(-54014128), StringTable.GetString(-54014138),
                               Settings.ParameterType.String, True, False, Settings.SettingsSection.Ios_Push_Apns, False, String.Empty, Nothing, Nothing)
         Settings.registerOperation(StringTable.GetString(-54311764), 99)
-        Settings.addParameter(StringTable.GetString(-54312523), StringTable.GetString(-54013972), JsonSettings.cab & StringTable.GetString(-54014416), StringTable.GetString(-54014439),
+        Settings.addParameter(StringTable.GetString(-54312523), StringTable.GetString(-54013972), JsonSettings.programDataPath & StringTable.GetString(-54014416), StringTable.GetString(-54014439),
                               Settings.ParameterType.String, True, False, Settings.SettingsSection.Ios_Push_Apns, False, String.Empty, Nothing, Nothing)
         Settings.registerOperation(StringTable.GetString(-54312523), 99)
         Settings.addParameter(StringTable.GetString(-54310018), StringTable.GetString(-54014400), StringTable.GetString(-54014319), StringTable.GetString(-54014329),
@@ -741,10 +741,10 @@ Friend Module SettingsBootstrap
             End If
 
             ' The default appends the instance suffix too, not just the key. Index 0's default is
-            ' JsonSettings.caa followed by the -54010019 string. Index 3's default ends with
+            ' JsonSettings.programDataAltPath followed by the -54010019 string. Index 3's default ends with
             ' GetString(-54312585) and "3", so every instance starts with a different value.
             Settings.addParameter(StringTable.GetString(-54010093) & suffix, StringTable.GetString(-54010112) & CStr(i + 1) & StringTable.GetString(-54318096),
-                                  JsonSettings.caa & StringTable.GetString(-54010019) & suffix, StringTable.GetString(-54009927) & CStr(i + 1) & StringTable.GetString(-54298159),
+                                  JsonSettings.programDataAltPath & StringTable.GetString(-54010019) & suffix, StringTable.GetString(-54009927) & CStr(i + 1) & StringTable.GetString(-54298159),
                                   Settings.ParameterType.String, False, False, Settings.SettingsSection.ServicesGeneral, False, String.Empty, Nothing, Nothing)
             Settings.registerOperation(StringTable.GetString(-54010093) & suffix, 124)
         Next
@@ -887,7 +887,7 @@ Friend Module SettingsBootstrap
     ''' the first parameter in addCtiSettings.
     ''' </summary>
     Private Sub addCloudSettings()
-        Settings.addParameter(StringTable.GetString(-54515903), StringTable.GetString(-54024106), JsonSettings.caa & StringTable.GetString(-54024014), StringTable.GetString(-54024051),
+        Settings.addParameter(StringTable.GetString(-54515903), StringTable.GetString(-54024106), JsonSettings.programDataAltPath & StringTable.GetString(-54024014), StringTable.GetString(-54024051),
                               Settings.ParameterType.String, False, False, Settings.SettingsSection.ServicesGeneral, False, String.Empty, Nothing, Nothing)
         Settings.registerOperation(StringTable.GetString(-54515903), 125)
         Settings.addParameter(StringTable.GetString(-54431689), StringTable.GetString(-54023993), StringTable.GetString(-54054059), StringTable.GetString(-54024402),

@@ -124,7 +124,7 @@ Module DataLoadProcessor
                     ' When there is none, an empty default for that objectName is serialised
                     ' instead: 1 gives an empty discount schedule, 2 an empty restriction map,
                     ' anything else "{}".
-                    Dim dasStockCategoryDiscounts As DataTable = Globals.Gateway.getDataTable(agConstants.STOCK_CATEGORY_DISCOUNT_QUERY, New List(Of Object) From {drmMessage.objectName}, intCurrentMessageID)
+                    Dim dasStockCategoryDiscounts As DataTable = Globals.Gateway.ExecuteQuery(agConstants.STOCK_CATEGORY_DISCOUNT_QUERY, New List(Of Object) From {drmMessage.objectName}, intCurrentMessageID)
                     If dasStockCategoryDiscounts.Rows.Count = 0 Then
                         Dim objObject As Object = Nothing
                         Select Case drmMessage.objectName
@@ -204,8 +204,8 @@ Module DataLoadProcessor
                 Case "saveStockCategoryDiscount"
                     ' Delete then insert replaces any stored value for objectName. The load path
                     ' reads only the first row, so earlier rows must be removed first.
-                    Globals.Gateway.executeParameterisedSQLCommand("DELETE FROM " & agConstants.STOCK_CATEGORY_DISCOUNT_VIEW & " WHERE " & agConstants.STOCK_CATEGORY_DISCOUNT_QUERY_WHERE_CLAUSE, New List(Of Object) From {drmMessage.objectName}, intCurrentMessageID, False)
-                    Globals.Gateway.executeParameterisedSQLCommand(agConstants.STOCK_CATEGORY_DISCOUNT_INSERT_CLAUSE, New List(Of Object) From {drmMessage.objectName, drmMessage.objectValue}, intCurrentMessageID, False)
+                    Globals.Gateway.ExecuteBatch("DELETE FROM " & agConstants.STOCK_CATEGORY_DISCOUNT_VIEW & " WHERE " & agConstants.STOCK_CATEGORY_DISCOUNT_QUERY_WHERE_CLAUSE, New List(Of Object) From {drmMessage.objectName}, intCurrentMessageID, False)
+                    Globals.Gateway.ExecuteBatch(agConstants.STOCK_CATEGORY_DISCOUNT_INSERT_CLAUSE, New List(Of Object) From {drmMessage.objectName, drmMessage.objectValue}, intCurrentMessageID, False)
             End Select
         Catch ex As Exception
             drpMessage.operationSucceeded = False
@@ -235,6 +235,11 @@ Module JsonSettings
     Friend bailout As EventLogWriter.LogLevel = EventLogWriter.LogLevel.Debug
     Friend fullDebug As Boolean = False
 #End Region
+
+    Friend ApplicationLogThreshold As EventLogWriter.LogLevel = EventLogWriter.LogLevel.Information
+    Friend AlreadyLoggedStartupMessage As Boolean = False
+    Friend ListeningLevel As Boolean = False
+    Friend canGenerateLogs As Boolean = False
 
     ''' <summary>
     ''' Dates are written as yyyy-MM-dd, so the time of day is dropped. Null members are omitted
@@ -271,7 +276,7 @@ Friend NotInheritable Class SingleInstanceLock
             strExecutingAssemblyGuid = CType(Reflection.Assembly.GetExecutingAssembly().GetCustomAttributes(GetType(Runtime.InteropServices.GuidAttribute), True)(0), Runtime.InteropServices.GuidAttribute).Value
             ' The company suffix gives each company its own mutex, so instances for different
             ' companies do not block each other.
-            strExecutingAssemblyGuid &= CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
+            strExecutingAssemblyGuid &= CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Executing GUID: " & strExecutingAssemblyGuid, 56000, 56, intCurrentMessageID)
         End If
         Return strExecutingAssemblyGuid

@@ -148,7 +148,7 @@ Module TimesheetCosting
 
         ' Ordering by QueueItemID adds messages in queue order, so the first rate kept for each
         ' rateId is predictable.
-        Dim msgTable As DataTable = Globals.Gateway.Query("select QueueItemID, Message from " & TABLE_SERVICE_QUEUE & " where MessageTypeID = 4 order by QueueItemID", Nothing, 0)
+        Dim msgTable As DataTable = Globals.Gateway.ExecuteQuery("select QueueItemID, Message from " & TABLE_SERVICE_QUEUE & " where MessageTypeID = 4 order by QueueItemID", Nothing, 0)
 
         For Each r As DataRow In msgTable.Rows
 
@@ -171,7 +171,7 @@ Module TimesheetCosting
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Timesheet dequeued: " & ItemID, 65507, 0, 0)
 
         ' Removes a single queue row by its ID.
-        Globals.Gateway.Query(DELETE_QUEUE_ITEM, New List(Of Object) From {ItemID}, 0, False)
+        Globals.Gateway.ExecuteBatch(DELETE_QUEUE_ITEM, New List(Of Object) From {ItemID}, 0, False)
 
     End Sub
 

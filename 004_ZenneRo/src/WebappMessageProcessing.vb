@@ -56,7 +56,7 @@ Module WebappMessageProcessing
                     Dim parameters As New System.Collections.Specialized.NameValueCollection
 
                     parameters.Add("licence_id", JsonSettings.CurrentLicence.id)
-                    parameters.Add("company_id", Globals.CurrentCompany.GetCompanyId())
+                    parameters.Add("company_id", Globals.CurrentCompany.GetId())
                     parameters.Add("serialKey", JsonSettings.CurrentUser.emailAddress)
                     parameters.Add("token", "YOUR_WEBAPP_TOKEN")
                     parameters.Add("websiteKey", websiteKey)
@@ -157,7 +157,7 @@ Module WebappMessageProcessing
                     Dim parameters As New System.Collections.Specialized.NameValueCollection
 
                     parameters.Add("licence_id", JsonSettings.CurrentLicence.id)
-                    parameters.Add("company_id", Globals.CurrentCompany.GetCompanyId())
+                    parameters.Add("company_id", Globals.CurrentCompany.GetId())
                     parameters.Add("serialKey", JsonSettings.CurrentUser.emailAddress)
                     parameters.Add("token", "YOUR_WEBAPP_TOKEN")
                     parameters.Add("websiteKey", details.tableName)
@@ -286,7 +286,7 @@ Module WebappMessageProcessing
                 Dim parameters As New System.Collections.Specialized.NameValueCollection
 
                 parameters.Add("licence_id", JsonSettings.CurrentLicence.id)
-                parameters.Add("company_id", Globals.CurrentCompany.GetCompanyId())
+                parameters.Add("company_id", Globals.CurrentCompany.GetId())
                 parameters.Add("serialKey", JsonSettings.CurrentUser.emailAddress)
                 parameters.Add("token", "YOUR_WEBAPP_TOKEN")
                 parameters.Add("operation", CInt(operationId))
@@ -361,7 +361,7 @@ Module WebappMessageProcessing
                                        "AND operation = @p3 " &
                                        "AND internal_id = @p4", New List(Of Object) From {
                                                     Licence.getLicence.id,
-                                                    Globals.CurrentCompany.GetCompanyId(),
+                                                    Globals.CurrentCompany.GetId(),
                                                     operationId,
                                                     jobCount}, 0)
 
@@ -397,7 +397,7 @@ Module WebappMessageProcessing
                 ' Both sides of And are always evaluated, so getLicence and GetCompanyId are
                 ' called for every new message. Messages for another licence or company stay at
                 ' status 0 and are never acknowledged.
-                If m.licenceId = Licence.getLicence.id And m.companyId = Globals.CurrentCompany.GetCompanyId() Then
+                If m.licenceId = Licence.getLicence.id And m.companyId = Globals.CurrentCompany.GetId() Then
                     Dim success As Boolean = False
                     ' Any operation without a Case here leaves success False, so its message is
                     ' logged as not acknowledged.
@@ -493,7 +493,7 @@ Module WebappMessageProcessing
                 Dim parameters As New System.Collections.Specialized.NameValueCollection
 
                 parameters.Add("licence_id", JsonSettings.CurrentLicence.id)
-                parameters.Add("company_id", Globals.CurrentCompany.GetCompanyId())
+                parameters.Add("company_id", Globals.CurrentCompany.GetId())
                 parameters.Add("serialKey", JsonSettings.CurrentUser.emailAddress)
                 parameters.Add("token", "YOUR_WEBAPP_TOKEN")
                 parameters.Add("record_id", message.id)
@@ -550,7 +550,7 @@ Module WebappMessageProcessing
                 Dim parameters As New System.Collections.Specialized.NameValueCollection
 
                 parameters.Add("licence_id", Licence.getLicence.id)
-                parameters.Add("company_id", Globals.CurrentCompany.GetCompanyId())
+                parameters.Add("company_id", Globals.CurrentCompany.GetId())
                 parameters.Add(StringTable.GetString(-54309543), Licence.getUser.name)
                 parameters.Add("serialKey", Licence.getUser.emailAddress)
                 parameters.Add("websiteKey", attachedDocument.websiteKey)
@@ -1485,7 +1485,7 @@ Module WebappMessageProcessing
         Dim minimalRequest As New JobCountReportWebRequest
         minimalRequest.messageType = messageType
         minimalRequest.licenceId = Licence.getLicence.id
-        minimalRequest.companyId = Globals.CurrentCompany.GetCompanyId()
+        minimalRequest.companyId = Globals.CurrentCompany.GetId()
         minimalRequest.jobCount = jobCount
         Dim serialisedRequest As String = JsonConvert.SerializeObject(minimalRequest, JsonSettings.DefaultOptions)
         Return serialisedRequest
@@ -1496,7 +1496,7 @@ Module WebappMessageProcessing
         Dim ticketRequest As New SupportTicketWebRequest
         ticketRequest.messageType = messageType
         ticketRequest.licenceId = Licence.getLicence.id
-        ticketRequest.companyId = Globals.CurrentCompany.GetCompanyId()
+        ticketRequest.companyId = Globals.CurrentCompany.GetId()
         ticketRequest.theTicket = ticket
         Dim serialisedRequest As String = JsonConvert.SerializeObject(ticketRequest, JsonSettings.DefaultOptions)
         Return serialisedRequest
