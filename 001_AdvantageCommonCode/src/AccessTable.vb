@@ -51,6 +51,15 @@ Public Class AccessTable
         End Get
     End Property
 
+    ''' <summary>
+    ''' Positions of the columns of the OLE DB COLUMNS schema rowset that the searches and
+    ''' comparisons read.
+    ''' </summary>
+    Public Enum schemaFields
+        ColumnName = 3
+        ColDataType = 11
+    End Enum
+
     Public Function getColumnsSchema() As DataTable
         ' The restrictions are catalog, schema, table name and column name. Only the table
         ' name is fixed, so every column of this table is returned.

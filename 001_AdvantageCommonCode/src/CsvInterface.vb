@@ -156,7 +156,7 @@ Public Class CsvInterface
     ''' </summary>
     ''' <returns>Requested cellValue as object, if it exists. Or NOTHING if it does not exist</returns>
     ''' <remarks></remarks>
-    Friend Function getCellValue(sheetNum As Integer, rowNum As Integer, colNum As Integer) As Object
+    Friend Overrides Function getCellValue(sheetNum As Integer, rowNum As Integer, colNum As Integer) As Object
         ' rowNum and colNum are 1-based. sheetNum is ignored because a CSV has only one sheet.
         Return Me.csvDataTable.Rows(rowNum - 1)(colNum - 1)
     End Function

@@ -161,6 +161,28 @@ Public Enum SpreadsheetImportFields
     BANK_CODE = 119
     PAYMENT_TAX_CODE = 120
     AMOUNT_PREPAID = 121
+    ' The names the service's importers use
+    Type = TRANSACTION_TYPE
+    AccountReference = ACCOUNT_REF
+    NominalCode = NOMINAL_ACCOUNT_REF
+    DateSheet = TRANSACTION_DATE
+    DueDateSheet = DUE_DATE
+    netAmount = NET_AMOUNT
+    taxCode = TAX_CODE
+    taxAmount = TAX_AMOUNT
+    exchangeRate = EXCHANGE_RATE
+    ExtraRef = EXTRA_REFERENCE
+    projectRef = PROJECT_REFN
+    projectReference = PROJECT_REF
+    CostCodeRef = COST_CODE_REFN
+    FundNumber = CHARITY_FUND_ID
+    nomFundNumber = CHARITY_FUND_ID
+    ReversalDate = TRANSACTION_REVERSAL_DATE
+    InvoiceSearchNominalCode = INVOICE_NOMINAL_TO_MATCH
+    AllocationRefs = ALLOCATION_COLUMN
+    productCostCode = COST_CODE
+    settlementDueDate = DUE_DATE
+    salesOrderJobRef = 122
     PAYMENT_TYPE = 122
     PAYMENT_REF = 123
 End Enum

@@ -245,6 +245,11 @@ Public MustInherit Class ExcelDocument
         End Try
     End Sub
 
+    ' Character codes CsvInterface reads and writes with
+    Friend Const commaChar As Integer = 44
+    Friend Const quoteChar As Integer = 34
+    Friend Const carriageReturn As Integer = 13
+
     Friend MustOverride Sub Load()
     Friend MustOverride Sub LoadWithOptions(ByVal loadAllContents As Boolean)
 
@@ -252,6 +257,30 @@ Public MustInherit Class ExcelDocument
     Friend MustOverride Sub ReleaseResources()
     Public MustOverride Function getFilenameToSave() As String
     Friend MustOverride Sub SaveContents()
+
+    ''' <summary>
+    ''' A cell's value, style name and indent level, read from the loaded file when a
+    ''' SpreadsheetCell asks for them. Row and column are counted from 1.
+    ''' </summary>
+    Friend Overridable Function getCellValue(ByVal sheetIndex As Integer, ByVal rowIndex As Integer, ByVal colIndex As Integer) As Object
+        Return readCellContents(sheetIndex, rowIndex, colIndex)
+    End Function
+
+    Friend Function getCellStyle(ByVal sheetIndex As Integer, ByVal rowIndex As Integer, ByVal colIndex As Integer) As String
+        Return readCellStyle(sheetIndex, rowIndex, colIndex)
+    End Function
+
+    Friend Overridable Function readCellContents(ByVal sheetIndex As Integer, ByVal rowIndex As Integer, ByVal colIndex As Integer) As Object
+        Return Nothing
+    End Function
+
+    Friend Overridable Function readCellStyle(ByVal sheetIndex As Integer, ByVal rowIndex As Integer, ByVal colIndex As Integer) As String
+        Return Nothing
+    End Function
+
+    Friend Overridable Function GetCellIndentLevel(ByVal sheetIndex As Integer, ByVal rowIndex As Integer, ByVal colIndex As Integer) As Integer
+        Return 0
+    End Function
 
     Protected Sub checkPassword()
         ' A missing library counts as invalid.

@@ -573,8 +573,8 @@ Public Class ExcelInterface
     theFormat.Style.Font.Bold = False
     theFormat.Style.Numberformat.Format = "$#,##0.00"
     theFormat.Style.Fill.PatternType = ExcelFillStyle.Solid
-    theFormat.Style.Fill.BackgroundColor.SetColor(Drawing.Color.Red)
-    theFormat.Style.Font.Color.SetColor(Drawing.Color.White)
+    theFormat.Style.Fill.BackgroundColor.SetColor(System.Drawing.Color.Red)
+    theFormat.Style.Font.Color.SetColor(System.Drawing.Color.White)
 
 
     theNamedStyle = theWorkbook.Styles.CreateNamedStyle("Number")
@@ -616,7 +616,7 @@ Public Class ExcelInterface
     theNamedStyle.Style.Font.Size = 14
     theNamedStyle.Style.WrapText = False
     theNamedStyle.Style.Fill.PatternType = ExcelFillStyle.Solid
-    theNamedStyle.Style.Fill.BackgroundColor.SetColor(Drawing.Color.WhiteSmoke)
+    theNamedStyle.Style.Fill.BackgroundColor.SetColor(System.Drawing.Color.WhiteSmoke)
 
     Dim theTotalNamedStyle As ExcelNamedStyleXml
 
@@ -637,12 +637,12 @@ Public Class ExcelInterface
     theNamedStyle.Style.Border.Left.Style = ExcelBorderStyle.Thin
     theNamedStyle.Style.Border.Right.Style = ExcelBorderStyle.Thin
 
-    setupStyles(theWorkbook, "Footnote", 11, 25, True, Nothing, False, ExcelFillStyle.Solid, Drawing.KnownColor.WhiteSmoke, ExcelBorderStyle.None)
-    setupStyles(theWorkbook, "CellPercentage", 11, 25, Nothing, Nothing, Nothing, ExcelFillStyle.None, Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
-    setupStyles(theWorkbook, "Bold", 11, 25, True, Nothing, Nothing, ExcelFillStyle.None, Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
-    setupStyles(theWorkbook, "Number", 11, 25, Nothing, "#,##0.00", Nothing, ExcelFillStyle.None, Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
-    setupStyles(theWorkbook, "Dollar Bold", 11, 25, True, "#,##0.00", Nothing, ExcelFillStyle.None, Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
-    setupStyles(theWorkbook, "Entry", 11, 25, Nothing, Nothing, Nothing, ExcelFillStyle.None, Drawing.KnownColor.Transparent, ExcelBorderStyle.Thin)
+    setupStyles(theWorkbook, "Footnote", 11, 25, True, Nothing, False, ExcelFillStyle.Solid, System.Drawing.KnownColor.WhiteSmoke, ExcelBorderStyle.None)
+    setupStyles(theWorkbook, "CellPercentage", 11, 25, Nothing, Nothing, Nothing, ExcelFillStyle.None, System.Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
+    setupStyles(theWorkbook, "Bold", 11, 25, True, Nothing, Nothing, ExcelFillStyle.None, System.Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
+    setupStyles(theWorkbook, "Number", 11, 25, Nothing, "#,##0.00", Nothing, ExcelFillStyle.None, System.Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
+    setupStyles(theWorkbook, "Dollar Bold", 11, 25, True, "#,##0.00", Nothing, ExcelFillStyle.None, System.Drawing.KnownColor.Transparent, ExcelBorderStyle.None)
+    setupStyles(theWorkbook, "Entry", 11, 25, Nothing, Nothing, Nothing, ExcelFillStyle.None, System.Drawing.KnownColor.Transparent, ExcelBorderStyle.Thin)
   End Sub
 
   ''' <summary>
@@ -652,7 +652,7 @@ Public Class ExcelInterface
   ''' a None border leaves that attribute untouched. The callers pass a background colour only
   ''' together with a Solid pattern.
   ''' </summary>
-  Private Sub setupStyles(ByVal theWorkbook As OfficeOpenXml.ExcelWorkbook, ByVal baseName As String, ByVal startSize As Single, ByVal endSize As Single, ByVal bold As Nullable(Of Boolean), ByVal format As String, ByVal wrapText As Nullable(Of Boolean), ByVal patternType As ExcelFillStyle, ByVal backgrounColor As Drawing.KnownColor, ByVal borderStyle As ExcelBorderStyle)
+  Private Sub setupStyles(ByVal theWorkbook As OfficeOpenXml.ExcelWorkbook, ByVal baseName As String, ByVal startSize As Single, ByVal endSize As Single, ByVal bold As Nullable(Of Boolean), ByVal format As String, ByVal wrapText As Nullable(Of Boolean), ByVal patternType As ExcelFillStyle, ByVal backgrounColor As System.Drawing.KnownColor, ByVal borderStyle As ExcelBorderStyle)
     For i As Single = startSize To endSize
       Dim theNamedStyle As ExcelNamedStyleXml
 
@@ -675,8 +675,8 @@ Public Class ExcelInterface
         theNamedStyle.Style.Fill.PatternType = patternType
       End If
 
-      If backgrounColor <> Drawing.KnownColor.Transparent Then
-        theNamedStyle.Style.Fill.BackgroundColor.SetColor(Drawing.Color.FromKnownColor(backgrounColor))
+      If backgrounColor <> System.Drawing.KnownColor.Transparent Then
+        theNamedStyle.Style.Fill.BackgroundColor.SetColor(System.Drawing.Color.FromKnownColor(backgrounColor))
       End If
 
       If borderStyle <> ExcelBorderStyle.None Then
@@ -950,7 +950,7 @@ Public Class ExcelInterface
     Dim interior2 As Microsoft.Office.Interop.Excel.Interior
 
     interior2 = theStache.Interior
-    interior2.Color = System.Drawing.ColorTranslator.ToOle(Drawing.Color.WhiteSmoke)
+    interior2.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.WhiteSmoke)
 
     releaseComObject(theFont4)
     theFont4 = Nothing

@@ -30,6 +30,8 @@ Public Module FileHelper
                 files = files.OrderByDescending(Function(e)
                                                     Return New FileInfo(e).CreationTime
                                                 End Function).ToList()
+            Case SortType.MODIFIED_TIME
+                files = files.OrderBy(Function(e) New FileInfo(e).LastWriteTime).ToList()
             Case SortType.TextAscending
                 ' Default string comparison of the full paths, so within one folder this orders by
                 ' file name.
@@ -62,7 +64,7 @@ Public Module FileHelper
         Dim records As New List(Of T)
         For Each filePath In filesToImport
             Using textReader As StreamReader = File.OpenText(filePath)
-                Dim csv As New CsvReader(textReader)
+                Dim csv As New CsvReader(textReader, Globalization.CultureInfo.InvariantCulture)
                 ' GetRecords is lazy; ToList reads every row before the reader is disposed.
                 ' Records from all files are appended in list order.
                 records.AddRange(csv.GetRecords(Of T).ToList)
@@ -74,7 +76,7 @@ Public Module FileHelper
     Public Function importToDataTable(ByVal fileToImport As String) As DataTable
         Dim dt As New DataTable
         Using textReader As StreamReader = File.OpenText(fileToImport)
-            Dim csv As New CsvReader(textReader)
+            Dim csv As New CsvReader(textReader, Globalization.CultureInfo.InvariantCulture)
             csv.Read()
             ' The first row is taken as the header; HeaderRecord is only filled after Read and
             ' ReadHeader.
@@ -108,6 +110,12 @@ Public Module FileHelper
         TextDescending
         ParsedDateAscending
         ParsedDateDescending
+        MODIFIED_TIME
+        DateCreated = DateAscending
     End Enum
+
+    Public NotInheritable Class FileExtensions
+        Public Const CSV As String = ".csv"
+    End Class
 
 End Module

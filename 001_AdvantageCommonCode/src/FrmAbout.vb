@@ -66,13 +66,13 @@ Public Class FrmAbout
             ' A RecoverableException leaves the latest-version label unchanged. Other exceptions
             ' are not caught here.
             vcomp = VersionChecking.FetchLatestVersion(Me.applicationName, Me.baseURLOnServer, True, Me)
-            If vcomp.isUpdateAvailable() Then
+            If vcomp.updateAvailable Then
                 Me.LatestVersionLabel.Text = "Update Available"
                 Me.LatestVersionLabel.ForeColor = Color.Orange
 
                 ' The label is set before this call, so "Update Available" already shows while the
                 ' install prompt is open.
-                VersionChecking.ConfirmAndInstallUpdate(vcomp.getAvailableVersions(), True, Licencing.Licence.getProductName(applicationName), Nothing, Nothing, True)
+                VersionChecking.ConfirmAndInstallUpdate(vcomp.theVersion, True, Licencing.Licence.getProductName(applicationName), Nothing, Nothing, True)
             Else
                 Me.LatestVersionLabel.Text = "You have the latest version"
                 Me.LatestVersionLabel.ForeColor = Color.Green
@@ -160,7 +160,7 @@ Public Class FrmAbout
         End If
 
         If dialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            Dim licenceEmailAddress As String = dialog.emailAddress.Text
+            Dim licenceEmailAddress As String = dialog.EmailBox.Text
             Dim password As String = dialog.PasswordBox.Text
             ' Entering a different e-mail drops support-assisted mode, so the typed key is used.
             If licenceEmailAddress <> Licencing.Licence.getUser().emailAddress Then supportAssisted = False

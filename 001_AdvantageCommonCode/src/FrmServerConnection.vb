@@ -49,7 +49,7 @@ Public Class FrmServerConnection
             Cursor.Current = Cursors.WaitCursor
             ' A failed scan is turned into a ServerCommunicationException so it shares the catch
             ' path below and the dialog stays open.
-            If ServerCommunication.ScanForServer().isSuccess = False Then
+            If ServerCommunication.ScanForServer()._connected = False Then
                 Throw New ServerCommunication.ServerCommunicationException("Error: Not able to set to offline licence.")
             End If
             Cursor.Current = Cursors.Arrow
@@ -97,13 +97,13 @@ Public Class FrmServerConnection
     Private Sub FrmServerConnection_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         Dim blnFormLoadCheck As Boolean = False
 
-        Dim versionResult As VersionChecking.UpdateCheckResult = VersionChecking.FetchLatestVersion(ProgramVersion, "AdvantageXML", blnFormLoadCheck, Nothing)
+        Dim versionResult As VersionChecking.UpdateCheckResult = VersionChecking.FetchLatestVersion("AdvantageXML", ProgramVersion, blnFormLoadCheck, Nothing)
 
         Dim strFooterMessage As String = "Please download the latest version at your earliest convenience." & vbCrLf & vbCrLf & "NOTE: We try to limit the number of releases as far as possible, but if we have identified and implemented any bug fixes or enhancements, they will not be made available until this new release is rolled out."
 
         Dim strDefaultMessage As String = "We are always working on delivering updates and improvements to Advantage. There is a new version of Advantage available. The new version is: "
 
-        VersionChecking.ConfirmAndInstallUpdate(versionResult.GetLatestVersion(), True, Licencing.Licence.getProductName(ProgramVersion), strDefaultMessage, strFooterMessage, False)
+        VersionChecking.ConfirmAndInstallUpdate(versionResult.theVersion, True, Licencing.Licence.getProductName(ProgramVersion), strDefaultMessage, strFooterMessage, False)
 
     End Sub
 

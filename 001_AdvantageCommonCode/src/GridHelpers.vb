@@ -230,5 +230,19 @@ Friend Module GridHelpers
             Dim rowY As DataGridViewRow = CType(y, DataGridViewRow)
             Return String.Compare(fo(CStr(rowX.Cells(_sortColumn.Index).Value)), fo(CStr(rowY.Cells(_sortColumn.Index).Value))) * fo()
         End Function
+
+        ' Sets the direction: 1 ascending, -1 descending
+        Private Sub fo(ByVal sortOrder As Integer)
+            _sortOrder = sortOrder
+        End Sub
+
+        ' The text a cell is compared by; an empty cell compares as empty text
+        Private Function fo(ByVal cellText As String) As String
+            Return If(cellText, String.Empty)
+        End Function
+
+        Private Function fo() As Integer
+            Return _sortOrder
+        End Function
     End Class
 End Module

@@ -16,6 +16,9 @@ Public Module Licencing
         SAGE50ACCOUNTS
         ACT
         SAGE50PAYROLL
+        ' No particular program
+        None = -1
+        General = None
     End Enum
 
     Public Class Product
@@ -128,6 +131,25 @@ Public Module Licencing
         SCAN_TO_SAGE_FULL_PRODUCT = 28
         FORECASTING_FULL_PRODUCT = 29
         HUB = 76
+        ' The names the service and hub programs use for the operations above
+        PURCHASE_ORDER_PROCESSING = PURCHASE_ORDER_CONTROL
+        PurchaseOrderProcessing = PURCHASE_ORDER_CONTROL
+        spreadsheetImport = IMPORT_TRANSACTIONS
+        category_based_discounting = CATEGORY_DISCOUNT
+        DRALANIX_OUTBOUND_PROCESSING_EXECUTION = DRALANIX_INTEGRATION
+        ESSENTIAL_DAYBOOK_FILES_IMPORTING = PH_HULL_DAYBOOK_IMPORT_PROCESS
+        IxnorexInterface = IXNOREX_HERALD_SAGE_INTEGRATION
+        ' Operations of the service and hub programs that have no number above
+        POC_Decision_Digest = 139
+        PURCHASE_ORDERS_EXPRESS_PREMIUM = 140
+        PRICES_AGED_XX = 141
+        AUDIT_TRAIL = 142
+        UNIFIED_ACCESS = 143
+        UNIFIED_ACCESS_SERVICES = 144
+        SupportTicket = 145
+        ExportContacts = 146
+        RemoteAdmin = 147
+        Settings = 148
     End Enum
 
     Public Class Operation
@@ -898,8 +920,8 @@ Public Module Licencing
 
             Do While frmReg.ShowDialog = DialogResult.OK
                 theUser.billingFirstnames = frmReg.FirstNameBox.Text
-                theUser.billingSurname = frmReg.LastNameBox.Text
-                theUser.emailAddress = frmReg.EmailAddressBox.Text
+                theUser.billingSurname = frmReg.SurnameBox.Text
+                theUser.emailAddress = frmReg.EmailBox.Text
                 theUser.password = frmReg.PasswordBox.Text
                 Dim registerUserType As Boolean = frmReg.NewAccountRadio.Checked
                 If registerUserType Then
@@ -1053,6 +1075,28 @@ Public Module Licencing
     End Class
 
     Public productList As List(Of Product) = Nothing
-    Public operationList As List(Of Operation) = Nothing
+    ''' <summary>
+    ''' Every operation the program knows, one per OperationId and named after it, on the tab its
+    ''' group in OperationId belongs to. Which of them are licensed comes from the licence's modules.
+    ''' </summary>
+    Public operationList As List(Of Operation) = buildOperationList()
+
+    Private Function buildOperationList() As List(Of Operation)
+        Dim operations As New List(Of Operation)
+        For Each id As OperationId In [Enum].GetValues(GetType(OperationId))
+            If operations.Exists(Function(op) op.id = id) Then Continue For
+            Dim tab As ProgramTab = ProgramTab.SAGE50ACCOUNTS
+            Select Case id
+                Case OperationId.PAYROLL_EXPORTER, OperationId.PAYSLIP_GENERATOR
+                    tab = ProgramTab.SAGE50PAYROLL
+                Case OperationId.TEST_ACT_CONNECTION, OperationId.ADD_COMPANY_NOTE_AUTOMATION, OperationId.IMPORT_SAGE_SPREADSHEET, OperationId.DO_DATA_MIGRATION,
+                     OperationId.CLEAR_OUT_SAGE_CRM_CONTACT_DATA, OperationId.BULK_CHANGE_CRM_FIELD, OperationId.TEST_SAGE_CRM_CONNECTION, OperationId.CRM_TO_GEOPAL,
+                     OperationId.CRM_LABEL_PRINTING, OperationId.MANAGE_CRM_ACCOUNTS_PRODUCTS_INTEGRATION, OperationId.ACT_SUPPORT_PORTAL_INTEGRATION, OperationId.TELVEVEX_ACT_TO_WEB_INTEGRATION
+                    tab = ProgramTab.ACT
+            End Select
+            operations.Add(New Operation(id, id.ToString(), Nothing, Nothing, tab))
+        Next
+        Return operations
+    End Function
     Public productActionList As List(Of ProductAction) = Nothing
 End Module

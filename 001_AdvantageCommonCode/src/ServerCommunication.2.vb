@@ -41,4 +41,12 @@ Partial Public Module ServerCommunication
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The channel of a message whose reply comes back as JSON text, as ServerMessage's default
+    ''' channel does; channel 1 is kept for the handshake's ResponseMessage.
+    ''' </summary>
+    Public Enum ServerMessageVersion
+        ServerMessageVersion1 = 6
+    End Enum
+
 End Module

@@ -456,8 +456,8 @@ Partial Public Module ServerCommunication
             Dim aboutForm As FrmAbout = Nothing
             Dim updateResult As VersionChecking.UpdateCheckResult
             updateResult = VersionChecking.FetchLatestVersion(companyReg, _callerApplicationVersion, False, aboutForm)
-            If updateResult.HasUpdate() Then
-                VersionChecking.ConfirmAndInstallUpdate(updateResult.GetLatestVersion(), True, Licencing.Licence.getProductName(companyReg), ResourceStrings.GetString(853002587), Nothing, True)
+            If updateResult.updateAvailable Then
+                VersionChecking.ConfirmAndInstallUpdate(updateResult.theVersion, True, Licencing.Licence.getProductName(companyReg), ResourceStrings.GetString(853002587), Nothing, True)
             End If
         Catch ex As RecoverableException
         End Try

@@ -431,6 +431,26 @@ Public Class Settings
 
     Public Const SAGE_ACCOUNTS_API_TIMEOUT_OVERRIDE = "sageAccountsApiTimeoutOverride"
 
+    ' Values of BOOL parameters as stored, compared in lower case; and the prefix of a
+    ' "greater or equal" dependency value, such as ">=5"
+    Public Const TRUE_KEY = "true"
+    Public Const FALSE_KEY = "false"
+    Public Const DEPENDS_ON_GREATER_OR_EQUAL_TO_NUMBER_OPERAND = ">="
+
+    Public Class ParameterNames
+        ' The key the hub's licence setup writes the licence server's offline mode under
+        Public Const OFFLINE_ACTIVATION = "Offline_Server_Mode"
+    End Class
+
+    Public Class GlobalParameters
+        ' The global the service reads the stored licence message from
+        Public Const CURRENT_LICENCE_MESSAGE = "LicencingServer"
+    End Class
+
+    Public Class programSettingNames
+        Public Const DOWNLOAD_OBJECTS_USING_DAO = "downloadObjectsUsingDao"
+    End Class
+
     ''' <summary>
     ''' These classes hold option texts that are compared as strings, so the wording is part of the
     ''' contract.
@@ -511,14 +531,14 @@ Public Class Settings
         Return currentSettings.serverParams(theOperationId)
     End Function
 
-    Private Property globalParameters As Dictionary(Of String, String) = Nothing
+    Private Property globalParameterValues As Dictionary(Of String, String) = Nothing
     Private globalParameterKeysToSynFromSettingsToLicences As New List(Of String) From {ResourceStrings.GetString(852996766), ResourceStrings.GetString(852984442), ResourceStrings.GetString(853003925)}
     ''' <summary>
     ''' Returns an empty string for a key that has not been set.
     ''' </summary>
     Public Shared Function getGlobalParameter(key As String) As String
-        If currentSettings.globalParameters.ContainsKey(key) Then
-            Return currentSettings.globalParameters(key)
+        If currentSettings.globalParameterValues.ContainsKey(key) Then
+            Return currentSettings.globalParameterValues(key)
         Else
             Return String.Empty
         End If
@@ -528,13 +548,13 @@ Public Class Settings
     ''' replaced.
     ''' </summary>
     Public Shared Sub setGlobalParameter(key As String, val As String)
-        If currentSettings.globalParameters.ContainsKey(key) Then
-            currentSettings.globalParameters.Remove(key)
+        If currentSettings.globalParameterValues.ContainsKey(key) Then
+            currentSettings.globalParameterValues.Remove(key)
         End If
-        currentSettings.globalParameters(key) = val
+        currentSettings.globalParameterValues(key) = val
     End Sub
     Public Shared Sub resetGlobalParameters()
-        currentSettings.globalParameters = New Dictionary(Of String, String)
+        currentSettings.globalParameterValues = New Dictionary(Of String, String)
     End Sub
 
     ''' <summary>
@@ -703,6 +723,8 @@ Public Class Settings
                 Return "FileLocationsDatabases"
             Case SettingsSection.SYSTEM_ATTACHMENTS
                 Return "FileLocationsAttachments"
+            Case SettingsSection.Licencing To SettingsSection.FilesFolder
+                Return theSettingsSection.ToString
             Case Else
                 Throw New NotImplementedException(theSettingsSection.ToString & " is not yet a valid settings category")
         End Select
@@ -726,6 +748,38 @@ Public Class Settings
         SAGE50ACCOUNTSOPERATIONS = 12
         SYSTEM_DATABASES = 13
         SYSTEM_ATTACHMENTS = 14
+        ' NONE stands for every section when a form is asked for.
+        NONE = 0
+        ' The sections of the licence form and of the service and hub programs, labelled by name.
+        Licencing = 15
+        ServicesGeneral
+        Operations
+        Package
+        ApiConnections
+        General
+        CommonGeneral
+        Ios_Service_General
+        HubImport
+        ServiceBusyCriteria
+        AgencyHubImport
+        LegacyDatabases
+        Email_Settings
+        Workstations
+        Schedules
+        iOS_Certificates
+        Udf
+        SMTP
+        ProductVersion
+        Ios_Push_Apns
+        Debugging
+        FolderLocations
+        ExportCriteria
+        Logging
+        Database
+        TempFilesFolder
+        Path
+        Ios_Push_Signature
+        FilesFolder
     End Enum
 
     Private Enum StorageMode
@@ -745,6 +799,15 @@ Public Class Settings
         [DATE]
         HTML
         TICK
+        ' The names the service and hub programs register their parameters under
+        [String] = STR
+        [Integer] = NUMBER
+        [Boolean] = BOOL
+        FolderPath = FOLDER
+        DateAndTime = [DATE]
+        Json = STR
+        EncryptedString = STR
+        Button = STR
     End Enum
 
     <Serializable()> <System.Reflection.Obfuscation(ApplyToMembers:=True, Exclude:=True, Feature:="renaming", StripAfterObfuscation:=False)>
@@ -810,7 +873,7 @@ Public Class Settings
         currentSettings = New Settings(_defaultProgramDataFolder, _settingsFileName, password)
         currentSettings.parameters = New Dictionary(Of String, Parameter)
         currentSettings.settingsNameSpace = _settingsNameSpace
-        currentSettings.globalParameters = New Dictionary(Of String, String)
+        currentSettings.globalParameterValues = New Dictionary(Of String, String)
     End Sub
 
     Public Shared Sub createEmptySettingsDatabaseInstance(_defaultProgramDataFolder As String, _settingsFileName As String, _settingsNameSpace As String, password As String)
@@ -886,7 +949,7 @@ Public Class Settings
                     Dim fileSettings As New Settings(_defaultProgramDataFolder, _settingsFileName, password)
                     fileSettings.parameters = currentSettings.parameters
                     fileSettings.settingsNameSpace = _settingsNameSpace
-                    fileSettings.globalParameters = currentSettings.globalParameters
+                    fileSettings.globalParameterValues = currentSettings.globalParameterValues
                     ' False stops populateFromXmlFile from calling saveSettings, which would write
                     ' in the current storage mode before the port has finished.
                     fileSettings.populateFromXmlFile(Nothing, False)
@@ -940,7 +1003,7 @@ Public Class Settings
     ''' parameters therefore reach storage with their default values, and encrypted values that were
     ''' read as plain text are stored encrypted again.
     ''' </summary>
-    Public Shared Sub loadSettings(logFilePath As String)
+    Public Shared Sub loadSettings(Optional logFilePath As String = Nothing)
         Select Case currentSettings.currentStorageMode
             Case StorageMode.XMLFILE
                 currentSettings.populateFromXmlFile(logFilePath, True)
@@ -953,7 +1016,7 @@ Public Class Settings
     ''' Rereads the stored values into memory without saving afterwards. It relies on settingsPath,
     ''' so loadSettings must have run first.
     ''' </summary>
-    Public Shared Sub updateSettings(logFilePath As String)
+    Public Shared Sub updateSettings(Optional logFilePath As String = Nothing)
         Select Case currentSettings.currentStorageMode
             Case StorageMode.XMLFILE
                 ' Global parameters are reloaded as well, because the last argument is True.
@@ -1017,6 +1080,10 @@ Public Class Settings
     ''' </summary>
     Public Shared Function addParameter(key As String, displayName As String, value As String, description As String, parameterType As ParameterType, isGlobalToSection As Boolean, isHiddenSetting As Boolean, section As SettingsSection, isEncrypted As Boolean, browseFilter As String) As Parameter
         Return addParameter(key, displayName, value, description, parameterType, isGlobalToSection, isHiddenSetting, section, isEncrypted, browseFilter, Nothing, Nothing)
+    End Function
+
+    Public Shared Function addParameter(key As String, displayName As String, value As String, description As String, parameterType As ParameterType, isGlobalToSection As Boolean, isHiddenSetting As Boolean, section As SettingsSection, isEncrypted As Boolean, browseFilter As String, onchangeEvent As [Delegate]) As Parameter
+        Return addParameter(key, displayName, value, description, parameterType, isGlobalToSection, isHiddenSetting, section, isEncrypted, browseFilter, onchangeEvent, Nothing)
     End Function
 
     Public Shared Function addParameter(key As String, displayName As String, value As String, description As String, parameterType As ParameterType, isGlobalToSection As Boolean, isHiddenSetting As Boolean, section As SettingsSection, isEncrypted As Boolean, browseFilter As String, ByRef onchangeEvent As [Delegate], permittedValues As List(Of String)) As Parameter
@@ -1139,10 +1206,10 @@ Public Class Settings
                     ' other global in the file is dropped on load and is missing from the next
                     ' save.
                     If globalParameterKeysToSynFromSettingsToLicences.Contains(globalKey) Then
-                        If globalParameters.ContainsKey(globalKey) Then
-                            globalParameters(globalKey) = globalNode.InnerText
+                        If globalParameterValues.ContainsKey(globalKey) Then
+                            globalParameterValues(globalKey) = globalNode.InnerText
                         Else
-                            globalParameters.Add(globalKey, globalNode.InnerText)
+                            globalParameterValues.Add(globalKey, globalNode.InnerText)
                         End If
                     End If
                 Next
@@ -1193,10 +1260,10 @@ Public Class Settings
                 Dim globalKey As String = CStr(globalRow(ResourceStrings.GetString(853006051)))
                 Dim globalValue As String = CStr(globalRow(ResourceStrings.GetString(853006059)))
                 If globalParameterKeysToSynFromSettingsToLicences.Contains(globalKey) Then
-                    If globalParameters.ContainsKey(globalKey) Then
-                        globalParameters(globalKey) = globalValue
+                    If globalParameterValues.ContainsKey(globalKey) Then
+                        globalParameterValues(globalKey) = globalValue
                     Else
-                        globalParameters.Add(globalKey, globalValue)
+                        globalParameterValues.Add(globalKey, globalValue)
                     End If
                 End If
             Next
@@ -1233,8 +1300,8 @@ Public Class Settings
 
         Dim xmlSection As XmlElement = Settings.AppendXmlElement(settingsDoc, rootNode, currentSettings.settingsNameSpace, "globals", "http://www.vendor.example/settingsSchema", String.Empty)
         Dim parentNode As XmlNode = xmlSection
-        If currentSettings.globalParameters IsNot Nothing Then
-            For Each globKvp As KeyValuePair(Of String, String) In currentSettings.globalParameters
+        If currentSettings.globalParameterValues IsNot Nothing Then
+            For Each globKvp As KeyValuePair(Of String, String) In currentSettings.globalParameterValues
                 ' A bad global entry is skipped, and the rest are still written.
                 Try
                     Settings.AppendXmlElement(settingsDoc, parentNode, currentSettings.settingsNameSpace, globKvp.Key, "http://www.vendor.example/settingsSchema", globKvp.Value)
@@ -1287,8 +1354,8 @@ Public Class Settings
         Next
 
         ' When there are no globals, the globals table is left untouched rather than cleared.
-        If globalParameters IsNot Nothing AndAlso globalParameters.Count > 0 Then
-            For Each globKvp As KeyValuePair(Of String, String) In globalParameters
+        If globalParameterValues IsNot Nothing AndAlso globalParameterValues.Count > 0 Then
+            For Each globKvp As KeyValuePair(Of String, String) In globalParameterValues
                 aValue = globKvp.Value
                 sqlList1.Add(New List(Of Object) From {globKvp.Key, aValue, aValue})
             Next

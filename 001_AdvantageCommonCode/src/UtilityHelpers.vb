@@ -297,6 +297,26 @@ Partial Friend Module UtilityHelpers
 
     Protected IsEnabled As Object = True
 
+    ''' <summary>
+    ''' Starts the timer afresh: the callback runs once, Interval seconds from now, while the task
+    ''' is enabled. ticks is the count of runs so far.
+    ''' </summary>
+    Protected Sub reset(ByVal ticks As Long)
+      ElapsedTicks = ticks
+      If TimerHandle IsNot Nothing Then TimerHandle.Dispose()
+      TimerHandle = New System.Threading.Timer(AddressOf OnTimer, Nothing, Interval * 1000, System.Threading.Timeout.Infinite)
+    End Sub
+
+    Private Sub OnTimer(ByVal state As Object)
+      ElapsedTicks += 1
+      If IsEnabled AndAlso Callback IsNot Nothing Then Callback.Invoke()
+    End Sub
+
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
+      If disposing AndAlso TimerHandle IsNot Nothing Then TimerHandle.Dispose()
+      TimerHandle = Nothing
+    End Sub
+
   End Class
 
   Friend Class IntervalTask

@@ -63,8 +63,8 @@ Public Module VersionChecking
         Dim rd As New UpdateCheckResult
 
         If displayErrors Then
-            ui.lblStatus.ForeColor = Drawing.Color.Black
-            ui.lblStatus.Text = GENERIC_SEARCHING_WAIT_MESSAGE
+            ui.LatestVersionLabel.ForeColor = Drawing.Color.Black
+            ui.LatestVersionLabel.Text = GENERIC_SEARCHING_WAIT_MESSAGE
 
             'inform the user searching has commenced
             Cursor.Current = Cursors.WaitCursor
@@ -90,7 +90,7 @@ Public Module VersionChecking
                 Else
                     System.Windows.Forms.MessageBox.Show(UNABLE_TO_CHECK_UPDATE, VERSION_CHECK_ERROR_MESSAGE_TITLE, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End If
-                ui.lblStatus.Text = String.Empty
+                ui.LatestVersionLabel.Text = String.Empty
             End If
 
             'the call has failed so throw a recoverable error so the calling code, then this can skip the activation step if it's part of that.
@@ -105,7 +105,7 @@ Public Module VersionChecking
 
         If displayErrors Then
             Cursor.Current = Cursors.Arrow
-            ui.lblStatus.Text = String.Empty
+            ui.LatestVersionLabel.Text = String.Empty
         End If
 
         Return rd

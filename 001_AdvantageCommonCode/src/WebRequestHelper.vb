@@ -29,6 +29,10 @@ Partial Friend Module WebRequestHelper
       Request = Nothing
       ResponseStream = Nothing
     End Sub
+
+    Public Sub FinishResponse()
+      Result = ResponseBuilder.ToString()
+    End Sub
   End Class
 
   Friend Function SendEncodedQuery(ByVal query As String) As String

@@ -5,7 +5,6 @@ Imports System.Web
 
 #End Region 'Imports
 
-Namespace Global.VelveTec
 ''' <summary>
 ''' Holds information about a spreadsheet cell.
 ''' </summary>
@@ -410,4 +409,3 @@ Namespace Global.VelveTec
 #End Region 'Functions
 
 End Class
-End Namespace

@@ -1,7 +1,6 @@
 Imports AdvantageCommonCode
 Imports System.Web
 
-Namespace Global.VelveTec
 <Serializable()> Public Class SpreadsheetRow
 
 #Region " Constructors "
@@ -72,4 +71,3 @@ Namespace Global.VelveTec
 #End Region 'Shared Methods
 
 End Class
-End Namespace
