@@ -184,6 +184,10 @@ Module AutoBackupHelper
         Friend Sub New(ByVal bs As BackgroundServiceManagement.BackgroundService, ByVal holder As IndexHolder)
             _holder = holder
         End Sub
+
+        Friend Sub Run()
+            BackgroundServiceHolders.HoldThread(_holder)
+        End Sub
     End Class
 
 End Module

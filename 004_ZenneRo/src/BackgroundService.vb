@@ -663,13 +663,13 @@ Module ServerMessaging
                             Dim resp1 = BulkInvoicingCommands.ExecuteRequest(JsonConvert.DeserializeObject(Of BulkInvoicingFunctions.BulkInvoicingRequestMessage)(msgJson, JsonSettings.DefaultOptions), nPort, iRequest)
                             resp.ToSend = JsonConvert.SerializeObject(resp1, JsonSettings.DefaultOptions)
                         Case 5
-                            Dim resp1 = DataLoadProcessor.ProcessRequest(JsonConvert.DeserializeObject(Of DataLoadFunctions.DataLoadRequestMessage)(msgJson, JsonSettings.DefaultOptions), nPort, iRequest)
+                            Dim resp1 = DataLoadProcessor.dataLoadRequest(JsonConvert.DeserializeObject(Of DataLoadFunctions.DataLoadRequestMessage)(msgJson, JsonSettings.DefaultOptions), nPort, iRequest)
                             resp.ToSend = JsonConvert.SerializeObject(resp1, JsonSettings.DefaultOptions)
                         Case 6
                             Dim resp1 = GeneralRequestHandler.HandleRequest(JsonConvert.DeserializeObject(Of GeneralRequestMessage)(msgJson, JsonSettings.DefaultOptions), nPort, iRequest)
                             resp.ToSend = JsonConvert.SerializeObject(resp1, JsonSettings.DefaultOptions)
                         Case 7
-                            Dim resp1 = DataLoadProcessor.ProcessRequest(JsonConvert.DeserializeObject(Of DataLoadFunctions.DataSaveRequestMessage)(msgJson, JsonSettings.DefaultOptions), nPort, iRequest)
+                            Dim resp1 = DataLoadProcessor.dataLoadDataSave(JsonConvert.DeserializeObject(Of DataLoadFunctions.DataSaveRequestMessage)(msgJson, JsonSettings.DefaultOptions), nPort, iRequest)
                             resp.ToSend = JsonConvert.SerializeObject(resp1, JsonSettings.DefaultOptions)
                     End Select
                 Catch ex As InvalidRecordException

@@ -231,5 +231,29 @@ Partial Friend Module ReminderSettingsHolder
             setToEmail(toEmail)
             setFileNames(fileNames)
         End Sub
+
+        Private Sub setSAName(value As String)
+            saName = value
+        End Sub
+
+        Private Sub setSAEmail(value As String)
+            saEmail = value
+        End Sub
+
+        Private Sub setCommunicationCode(value As String)
+            communicationCode = value
+        End Sub
+
+        Private Sub setIncludeAttachment(value As Boolean)
+            includeAttachment = value
+        End Sub
+
+        Private Sub setToEmail(value As String)
+            toEmail = value
+        End Sub
+
+        Private Sub setFileNames(value As List(Of String))
+            fileNames = value
+        End Sub
     End Class
 End Module

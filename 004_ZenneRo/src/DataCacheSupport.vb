@@ -19,7 +19,7 @@ Friend NotInheritable Class SageDataCacheUpdater
         Dim proceed As Boolean = False
         ' proceed is set only inside the Using block, so Finally releases the mutex only after it
         ' was obtained. ReleaseMutex throws if the calling thread does not own the mutex.
-        Using mut As Mutex = SingleInstanceLock.eia(0)
+        Using mut As Mutex = SingleInstanceLock.openMutex(0)
             proceed = True
 
             Try

@@ -109,7 +109,7 @@ Friend NotInheritable Class DatabaseUpgrade
         ' Group 1 starts with no authorisers.
         Dim authGroup As New PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup(1, StringTable.GetString(-54291439), -1, New List(Of PurchaseOrderFunctions.PurchaseOrderAuthoriser)())
         ' A failure to create the group is only logged; schema building carries on.
-        If Not PurchaseOrderProcessing.CreateAuthorisationGroup(authGroup, Me).ajo Then
+        If Not PurchaseOrderProcessing.CreateAuthorisationGroup(authGroup, Me)._succeeded Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54467612), 53411, 0, 0)
         End If
     End Sub
@@ -140,14 +140,14 @@ Friend NotInheritable Class DatabaseUpgrade
         ' internal email templates, so all three lists must keep this order.
         Dim pdfParameters As New List(Of Object) From {StringTable.GetString(-54291439), PurchaseOrderFunctions.PurchaseOrderTemplateTypes.PDF, StringTable.GetString(-54424080), Email.BuildMessageBody(True, False, Nothing), PurchaseOrderProcessing.GetTemplateBody(PurchaseOrderFunctions.PurchaseOrderTemplateTypes.PDF), Email.BuildSignature()}
         ' Any result other than 1 is logged as an error, and the upgrade continues.
-        If Me.ExecuteBatch(pdfSql, pdfParameters, 0, True).dnk() <> 1 Then
+        If Me.ExecuteBatch(pdfSql, pdfParameters, 0, True).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54460822), 53419, 0, 0)
         End If
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54460739), 53422, 0, 0)
         Dim emailSql As String = StringTable.GetString(-54460453)
         Dim emailParameters As New List(Of Object) From {StringTable.GetString(-54460799), PurchaseOrderFunctions.PurchaseOrderTemplateTypes.COVERING_EMAIL, StringTable.GetString(-54424080), Email.BuildMessageBody(True, False, Nothing), PurchaseOrderProcessing.GetTemplateBody(PurchaseOrderFunctions.PurchaseOrderTemplateTypes.COVERING_EMAIL), Email.BuildSignature()}
-        If Me.ExecuteBatch(emailSql, emailParameters, 0, True).dnk() <> 1 Then
+        If Me.ExecuteBatch(emailSql, emailParameters, 0, True).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54460684), 53423, 0, 0)
         End If
     End Sub
@@ -156,7 +156,7 @@ Friend NotInheritable Class DatabaseUpgrade
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54461124), 53424, 0, 0)
         Dim internalSql As String = StringTable.GetString(-54460453)
         Dim internalParameters As New List(Of Object) From {StringTable.GetString(-54461184), PurchaseOrderFunctions.PurchaseOrderTemplateTypes.INTERNAL_EMAIL, StringTable.GetString(-54424080), Email.BuildMessageBody(True, False, Nothing), PurchaseOrderProcessing.GetTemplateBody(PurchaseOrderFunctions.PurchaseOrderTemplateTypes.INTERNAL_EMAIL), Email.BuildSignature()}
-        If Me.ExecuteBatch(internalSql, internalParameters, 0, True).dnk() <> 1 Then
+        If Me.ExecuteBatch(internalSql, internalParameters, 0, True).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54461065), 53425, 0, 0)
         End If
     End Sub
@@ -286,6 +286,13 @@ Friend NotInheritable Class DatabaseUpgrade
     ''' or whose values fail to convert, is logged with its raw text and skipped, and the other rows
     ''' still go through. All updates are sent in one ExecuteBatch call after the loop.
     ''' </summary>
+    Private Enum ExportMode
+        OrderNumber
+        LinkedRecord
+        Summary
+        PoGuid
+    End Enum
+
     Private Sub CopyJsonFieldsToColumns(ByVal mode As ExportMode)
         Dim order As PurchaseOrderFunctions.PurchaseOrder
         Dim updates As New List(Of List(Of Object))

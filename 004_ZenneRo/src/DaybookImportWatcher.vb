@@ -39,7 +39,7 @@ Public NotInheritable Class DaybookImportWatcher
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54515920) & ex.Message & ex.StackTrace, 37603US, 0S, 0)
         Finally
             ' Runs after an abort as well, so the watchers are always disabled and disposed.
-            ContextCleanup.Run()
+            ContextCleanup.CloseConnection()
             RemoveWatchers()
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54515849), 37604US, 0S, 0)
         End Try

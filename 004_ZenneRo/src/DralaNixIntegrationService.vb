@@ -56,7 +56,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
         Catch ex As Exception
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "DralaNixIo - Monitoring general exception: " & ex.Message & ex.StackTrace, 37502, 0, 0)
         Finally
-            ContextCleanup.Cleanup()
+            ContextCleanup.CloseConnection()
             stopMonitoring()
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Always, "DralaNixIo - stopping the outbound service.", 37503, 0, 0)
         End Try

@@ -91,6 +91,10 @@ Friend Module StringList
             _caller = cls
         End Sub
 
+        Friend Sub Run()
+            BackgroundServiceHolders.HoldThread(_caller)
+        End Sub
+
     End Class
 
 End Module
@@ -322,6 +326,15 @@ Public NotInheritable Class BufferedFileWriter
     End Sub
 
     Partial Public NotInheritable Class Native
+
+        ''' <summary>
+        ''' The system page size, the unit the unbuffered writes are aligned to.
+        ''' </summary>
+        Friend Shared Function ama() As Integer
+            Dim info As New SystemInfoNative.SystemInfo
+            SystemInfoNative.GetSystemInfo(info)
+            Return CInt(info._pageSize)
+        End Function
 
         Friend NotInheritable Class SystemInfoNative
 

@@ -83,7 +83,7 @@ Friend NotInheritable Class FolderWatchService
 
         Finally
 
-            ContextCleanup.bfu()
+            ContextCleanup.CloseConnection()
             ' Watchers are disposed however Run exits, including a thread abort.
             removeWatchers()
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Importing process exited, in-process files will be imported on restart", 37604, 0, 0)

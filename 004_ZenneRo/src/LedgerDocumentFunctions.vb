@@ -323,7 +323,7 @@ Module LedgerDocumentFunctions
                     parentDocument = PurchaseOrderFunctions.PurchaseOrder.getPurchaseOrderByOrderNumber(aLineItem.INVOICE_NUMBER)
 
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47024, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47024, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
 
             End Select
@@ -368,7 +368,7 @@ Module LedgerDocumentFunctions
                 Case SageDocumentType.PURCHASE_ORDER
                     Return Constants.AccountType.sdoSupplier
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47027, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47027, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
             End Select
 
@@ -628,7 +628,7 @@ Module LedgerDocumentFunctions
             Select Case documentType
 
                 Case SageDocumentType.INVOICE
-                    Logger.WriteLog(Logger.LogLevel.Information, "Calling Sage AddNew on Invoice API", 22004, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Calling Sage AddNew on Invoice API", 22004, 0, 0)
 
                     oInvoicePost = SageHost.GetHandle(False, False).AddNew("SalesInvoiceListSDO")
                     ' Set the invoice type accordingly.
@@ -659,7 +659,7 @@ Module LedgerDocumentFunctions
 
                 Case SageDocumentType.SALES_ORDER
 
-                    Logger.WriteLog(Logger.LogLevel.Information, "Calling Sage AddNew on SO API", 22005, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Calling Sage AddNew on SO API", 22005, 0, 0)
                     'NB here 0 = order, 1 = quote
                     oInvoicePost = SageHost.GetHandle(False, False).AddNew("SalesOrderListSDO")
 
@@ -668,12 +668,12 @@ Module LedgerDocumentFunctions
                     oInvoicePost.SetFields("ORDER_DATE").GetValue = ORDER_DATE
 
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47025, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47025, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
             End Select
 
             ' Note that we add the account links between the customer and invoice on the invoice header.
-            Logger.WriteLog(Logger.LogLevel.Information, "Set up customer details ", 22006, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Set up customer details ", 22006, 0, 0)
 
             oInvoicePost.SetFields("ACCOUNT_REF").GetValue = StringHelpers.TruncateText(ACCOUNT_REF, 8) '@@ If ACCOUNT_REF has been incorrectly entered as longer than 8 characters, problems will be prevented by truncating to 8 characters. @@
             ' Text caps in this block: 8 for account and bank codes, 30 for telephone, contact and
@@ -751,7 +751,7 @@ Module LedgerDocumentFunctions
                         oInvoicePost.SetFields("due_date").GetValue = DUE_DATE
 
                     Case Else
-                        Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47020, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47020, 0, 0)
                         Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
                 End Select
             End If
@@ -929,7 +929,7 @@ Module LedgerDocumentFunctions
                         oInvoiceDetail.getFields.getFieldByName("due_date").GetValue = theLineItem.DUE_DATE
 
                     Case Else
-                        Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47021, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47021, 0, 0)
                         Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
                 End Select
             End If
@@ -1043,13 +1043,13 @@ Module LedgerDocumentFunctions
                     If Not sageRecord.Update() Then
                         ' We are better off presenting the warning so that the entry can be be corrected
                         ' in Sage and then the next stage taken.
-                        Logger.WriteLog(Logger.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " failed to update Sage. This is a warning condition as Calculate Tax function not available and attempt to set value has failed. It may be that you need to make a small change to the vat value in Sage.", 0, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " failed to update Sage. This is a warning condition as Calculate Tax function not available and attempt to set value has failed. It may be that you need to make a small change to the vat value in Sage.", 0, 0, 0)
                     End If
                 Else
-                    Logger.WriteLog(Logger.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " after doing Calculate Tax did not succeed", 0, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " after doing Calculate Tax did not succeed", 0, 0, 0)
                 End If
             Else
-                Logger.WriteLog(Logger.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " did not succeed", 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " did not succeed", 0, 0, 0)
             End If
 
             sageRecord = Nothing
@@ -1062,7 +1062,7 @@ Module LedgerDocumentFunctions
         ''' and correct the value on the affected line.
         ''' </summary>
         Private Sub checkRoundingErrors()
-            Logger.WriteLog(Logger.LogLevel.Debug, "About to check any rounding errors", 22007, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "About to check any rounding errors", 22007, 0, 0)
 
             ' Firstly now scan totals to see if any diffrences crept in. Note
             ' it currently overides exact amounts due to foreign exchange.
@@ -1078,7 +1078,7 @@ Module LedgerDocumentFunctions
                             invoiceNumber = ORDER_NUMBER
                         Case SageDocumentType.PURCHASE_ORDER
                         Case Else
-                            Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47026, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47026, 0, 0)
                             Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
                     End Select
 
@@ -1098,7 +1098,7 @@ Module LedgerDocumentFunctions
         ''' </summary>
         Private Sub fixRoundingError(invoiceNumber As Integer, lineNumber As Integer, correctFullNetAmount As Double)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "Found rounding error on this line at ITEM_NUMBER ", 22008, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Found rounding error on this line at ITEM_NUMBER ", 22008, 0, 0)
 
             ' Let's now fix it. Fix the BASE_FULL_NET value on the matching line.
             Dim availableLines As Object
@@ -1232,7 +1232,7 @@ Module LedgerDocumentFunctions
                         newLineItem.DUE_DATE = parentDocumentDueDate
                     End If
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47022, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47022, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
             End Select
 
@@ -1276,7 +1276,7 @@ Module LedgerDocumentFunctions
                 End If
             End If
 
-            Logger.WriteLog(Logger.LogLevel.Information, "9. Status value of " & STATUS, 47010, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "9. Status value of " & STATUS, 47010, 0, 0)
 
         End Sub
 

@@ -10,7 +10,7 @@ Friend Module LicenceLookup
     End Function
 
     Friend Function IsProductActionLicensed(ByVal c As AdvantageCommonCode.Licencing.ProductAction.ProductActions) As Boolean
-        For Each m In JsonSettings.CurrentLicence.licencedProductActions
+        For Each m In JsonSettings.CurrentUser.licencedProductActions
             ' Ids compare directly with the enum value.
             If m.id = c Then
                 Return True

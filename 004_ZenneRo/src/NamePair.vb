@@ -16,5 +16,21 @@ Friend Module PairHolder
 
         End Sub
 
+        Friend Function getFirst() As String
+            Return _first
+        End Function
+
+        Private Sub SetFirst(ByVal value As String)
+            _first = value
+        End Sub
+
+        Friend Function getSecond() As String
+            Return _second
+        End Function
+
+        Private Sub SetSecond(ByVal value As String)
+            _second = value
+        End Sub
+
     End Class
 End Module

@@ -478,7 +478,7 @@ Module NominalFunctions
 
                     nominalCodesLookup = _
                         New Dictionary(Of String, NominalCode)
-                    Logger.WriteLog(Logger.LogLevel.Error, _
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, _
                         "setNominalCodes - caught exception trying to create lookup from list. Exception message : " _
                         & ex.Message, 36537US, 0S, 0 _
                         )
@@ -496,7 +496,7 @@ Module NominalFunctions
 
                     nominalCodesByRecordNumber = _
                         New Dictionary(Of Integer, NominalCode)
-                    Logger.WriteLog(Logger.LogLevel.Error, _
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, _
                         "setNominalCodes - caught exception trying to create lookup from list. Exception message : " _
                         & ex.Message, 36538US, 0S, 0 _
                         )
@@ -762,7 +762,7 @@ Module NominalFunctions
 
             setNominalCodes(loadNominalCodesDirect(connectionMode, sageVersion))
 
-            Logger.WriteLog(Logger.LogLevel.Information, "NominalFunctions.loadNominalsByDirectFileAccess - nominal codes were loaded via direct file access", _
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "NominalFunctions.loadNominalsByDirectFileAccess - nominal codes were loaded via direct file access", _
                                 36536US, 36S, 0)
 
         End Sub
@@ -778,19 +778,19 @@ Module NominalFunctions
 
             Dim resultList As New List(Of NominalCode)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", 36532US, 36S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", 36532US, 36S, 0)
 
             Dim indexFileContents As List(Of Byte()) = _
                    RecordFile.OpenRecords("loadNominalCodesThroughDirectAccess", _
                                         Sage50FileLayout.Sage50AccountsDtaFile.NOMINDEX, -1, -1)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - nom index loaded", 36533US, 36S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - nom index loaded", 36533US, 36S, 0)
 
             Dim dataFileContents As List(Of Byte()) = _
                    RecordFile.OpenRecords("NOMINAL.DTA", _
                    Sage50FileLayout.Sage50AccountsDtaFile.NOMINAL, -1, -1)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - nom data loaded", 36534US, 36S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - nom data loaded", 36534US, 36S, 0)
 
             Dim indexAccountRef As String
 
@@ -932,7 +932,7 @@ Module NominalFunctions
 
             Dim result As NominalCode = Nothing
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", _
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", _
                    36532US, 36S, 0)
 
             Dim indexFileContents As List(Of Byte()) = _

@@ -27,7 +27,7 @@ Friend Module Notifications
     ''' nothing.
     ''' </summary>
     Friend Sub NotifyUser(recipient As NotificationUser, notificationType As String, subscribe As Boolean, threadId As Integer)
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54426792) & recipient.name & StringResolver.GetString(-54426801) & notificationType & StringResolver.GetString(-54426711), 33008, 33, threadId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54426792) & recipient.name & StringResolver.GetString(-54426801) & notificationType & StringResolver.GetString(-54426711), 33008, 33, threadId)
         ' includeAll is True so every stored subscriber is compared, including the default address
         ' that LoadNotificationUsers adds.
         Dim existingUsers As List(Of NotificationUser) = LoadNotificationUsers(notificationType, True)
@@ -86,7 +86,7 @@ Friend Module Notifications
         Dim parameters As New List(Of Object) From {json, notificationType}
         ' Anything other than exactly one inserted row is logged as an error and is not retried.
         If Globals.Gateway.ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
-            Logger.WriteLog(Logger.LogLevel.Error, StringResolver.GetString(-54426948) & recipient.emailAddress & StringResolver.GetString(-54426981) & notificationType, 33004, 33, threadId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringResolver.GetString(-54426948) & recipient.emailAddress & StringResolver.GetString(-54426981) & notificationType, 33004, 33, threadId)
         End If
     End Sub
 
@@ -131,11 +131,11 @@ Friend Module Notifications
             raisingTicket = True
             Dim moduleId As OperationId
             Dim lastSent As DateTime = GetLastSentTime(ticketType, threadId)
-            Logger.WriteLog(Logger.LogLevel.Verbose, StringResolver.GetString(-54427294) & ticketType & StringResolver.GetString(-54427216) & lastSent.ToString(StringResolver.GetString(-54302570)), 33005, 33, threadId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringResolver.GetString(-54427294) & ticketType & StringResolver.GetString(-54427216) & lastSent.ToString(StringResolver.GetString(-54302570)), 33005, 33, threadId)
             ' A type never sent reads as DateTime.MinValue, which always passes. Example: a ticket
             ' sent at 09:00 blocks the same type until 09:00 the next day.
             If lastSent.AddMinutes(minutesBetweenTickets) > Now Then
-                Logger.WriteLog(Logger.LogLevel.Verbose, StringResolver.GetString(-54427217), 33006, 33, threadId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringResolver.GetString(-54427217), 33006, 33, threadId)
                 raisingTicket = False
                 Return
             End If
@@ -143,7 +143,7 @@ Friend Module Notifications
             ' still uses up that type's daily allowance.
             SetLastSentTime(ticketType, Now, threadId)
             If JsonSettings.CurrentLicence Is Nothing Then
-                Logger.WriteLog(Logger.LogLevel.Warning, StringResolver.GetString(-54427150), 33010, 33, threadId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringResolver.GetString(-54427150), 33010, 33, threadId)
                 raisingTicket = False
                 Return
             End If

@@ -102,7 +102,7 @@ Public Class PriceList
                     priceListLookup = priceLists.ToDictionary(Function(item As PriceList) Chr(item.type) & item.reference)
                 Catch ex As Exception
                     priceListLookup = New Dictionary(Of String, PriceList)()
-                    Logger.WriteLog(Logger.LogLevel.Error, StringResolver.GetString(-54523003) & ex.Message, 44005, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringResolver.GetString(-54523003) & ex.Message, 44005, 0, 0)
                 End Try
                 priceListsLoaded = True
             End SyncLock
@@ -146,7 +146,7 @@ Public Class PriceList
                     lists.Add(item)
                 End If
             Catch ex As Exception
-                Logger.WriteLog(Logger.LogLevel.Error, StringResolver.GetString(-54523279) & ex.Message, 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringResolver.GetString(-54523279) & ex.Message, 0, 0, 0)
             End Try
         Loop Until Not CallByName(recordSet, StringResolver.GetString(-54326799), CallType.Get)
 
@@ -161,11 +161,11 @@ Public Class PriceList
         Dim recordPosition As Integer
         Dim result As New List(Of PriceList)()
 
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523305), 44000, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523305), 44000, 44, 0)
         Dim indexRecords As List(Of Byte()) = RecordFile.OpenRecords(StringResolver.GetString(-54523221), Sage50FileLayout.Sage50AccountsDtaFile.PRLSTIDX, -1, -1)
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523236), 44001, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523236), 44001, 44, 0)
         Dim dataRecords As List(Of Byte()) = RecordFile.OpenRecords(StringResolver.GetString(-54349655), Sage50FileLayout.Sage50AccountsDtaFile.PRLST, -1, -1)
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523182), 44002, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523182), 44002, 44, 0)
 
         For index = 0 To indexRecords.Count - 1
             Dim indexRecord As Byte() = indexRecords(index)
@@ -212,7 +212,7 @@ Public Class PriceList
         Next
 
         setPriceLists(result)
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523525), 44004, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523525), 44004, 44, 0)
     End Sub
 
     ''' <summary>

@@ -21,6 +21,10 @@ Friend Module PurchaseOrderControlWebIntegration
         Friend Sub New(service As BackgroundServiceManagement.BackgroundService, holder As IndexHolder)
             _holder = holder
         End Sub
+
+        Friend Sub Run()
+            BackgroundServiceHolders.HoldThread(_holder)
+        End Sub
     End Class
 
     ''' <summary>

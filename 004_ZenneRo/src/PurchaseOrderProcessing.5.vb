@@ -20,14 +20,14 @@ Partial Module PurchaseOrderProcessing
 
         ' GetName gives Nothing for a value that is not defined in the enum, so the log shows only
         ' the prefix. Such a value then matches no case below.
-        Logger.WriteLog(Logger.LogLevel.Info, "Purchase Order Email of Type: " & System.Enum.GetName(GetType(PurchaseOrderFunctions.PurchaseOrderEmailType), emailType), 52767US, 0S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Purchase Order Email of Type: " & System.Enum.GetName(GetType(PurchaseOrderFunctions.PurchaseOrderEmailType), emailType), 52767US, 0S, 0)
 
         '   JIRA PUR-1045 stop emails for customers that don't want or cannot save POC deliveries
         Dim pocSettings As PurchaseOrderFunctions.PocSystemSettings = GetSystemSettings()
         ' Returns True without building or queueing anything, so callers see a disabled send the
         ' same as a successful one.
         If pocSettings.disableEmailNotifications Then
-            Logger.WriteLog(Logger.LogLevel.Debug, "sendPoEmail: emails disabled by customer setting", 52768US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "sendPoEmail: emails disabled by customer setting", 52768US, 2S, sessionId)
             Return True
         End If
 
@@ -101,7 +101,7 @@ Partial Module PurchaseOrderProcessing
 
         If (emailDescriptor Is Nothing) Then
 
-            Logger.WriteLog(Logger.LogLevel.[Error], "sendPoEmail: emailDescriptor is null", 52769US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "sendPoEmail: emailDescriptor is null", 52769US, 0S, 0)
 
             emailSendStatus = False
 
@@ -122,9 +122,9 @@ Partial Module PurchaseOrderProcessing
             ' Either case returns False with nothing queued. The recipient check runs before the
             ' sender check.
             If emailDescriptor.GetRecipients().Count = 0 Then
-                Logger.WriteLog(Logger.LogLevel.Warning, "sendPoEmail: no attachments to send...", 52770US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPoEmail: no attachments to send...", 52770US, 0S, 0)
             ElseIf String.IsNullOrEmpty(emailFromAddress) Then
-                Logger.WriteLog(Logger.LogLevel.Warning, "sendPoEmail: emailFromAddress is blank", 52771US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPoEmail: emailFromAddress is blank", 52771US, 0S, 0)
             Else
 
                 emailSendStatus = SendEmailToRecipients(raisedBy,
@@ -178,7 +178,7 @@ Partial Module PurchaseOrderProcessing
         If Not pocSettings.bccAllEmailsTo.isNullEmptyOrWhiteSpace() Then
 
             If (includeFirstLineApprovalSpan And pocSettings.doNotBccInternalEmails) Then
-                Logger.WriteLog(Logger.LogLevel.Warning, "Not BCCing Default account due to setting doNotBccInternalEmails", 52848US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Not BCCing Default account due to setting doNotBccInternalEmails", 52848US, 0S, 0)
             Else
                 defaultBcc.Add(pocSettings.bccAllEmailsTo)
             End If
@@ -224,11 +224,11 @@ Partial Module PurchaseOrderProcessing
                                        attachments,
                                        False)
 
-                Logger.WriteLog(Logger.LogLevel.Debug, "sendPoEmail: emails sent OK to " & emailRecipientsString & StringResolver.GetString(-54384263) & emailSubject, 52772US, 2S, sessionId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "sendPoEmail: emails sent OK to " & emailRecipientsString & StringResolver.GetString(-54384263) & emailSubject, 52772US, 2S, sessionId)
 
             Catch ex As Exception
 
-                Logger.WriteLog(Logger.LogLevel.[Error], "sendPoEmail: Exception occurred sending email to " & emailRecipient & ": " & ex.ToString(), 52773US, 2S, sessionId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "sendPoEmail: Exception occurred sending email to " & emailRecipient & ": " & ex.ToString(), 52773US, 2S, sessionId)
                 Settings.updateSettings(Nothing)
                 sendStatus = False
 
@@ -285,7 +285,7 @@ Partial Module PurchaseOrderProcessing
             generateMagicLinksResponse.errorMessage = ex.Message
             generateMagicLinksResponse.operationSucceeded = False
 
-            Logger.WriteLog(Logger.LogLevel.[Error], "generateMagicLinksForApprovePo: Exception occurred sending email to " & ": " & ex.ToString(), 52775US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "generateMagicLinksForApprovePo: Exception occurred sending email to " & ": " & ex.ToString(), 52775US, 0S, 0)
 
         End Try
 
@@ -332,7 +332,7 @@ Partial Module PurchaseOrderProcessing
 
                 enhancedMagicLinksCancelResponse = New PurchaseOrderControlWebResponse()
                 enhancedMagicLinksCancelResponse.operationSucceeded = False
-                Logger.WriteLog(Logger.LogLevel.[Error], "cancelMagicLinks: Exception occurred sending web request: " & ex.ToString(), 52776US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "cancelMagicLinks: Exception occurred sending web request: " & ex.ToString(), 52776US, 0S, 0)
 
             End Try
         End If
@@ -388,9 +388,9 @@ Partial Module PurchaseOrderProcessing
         End If
 
         If success = False Then
-            Logger.WriteLog(Logger.LogLevel.Warning, "processApproveWebMessage: failed to approve PO for " & approverEmail & ", errorMessage: " & output, 52777US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "processApproveWebMessage: failed to approve PO for " & approverEmail & ", errorMessage: " & output, 52777US, 0S, 0)
         Else
-            Logger.WriteLog(Logger.LogLevel.Info, "processApproveWebMessage: " & output, 52778US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "processApproveWebMessage: " & output, 52778US, 0S, 0)
         End If
 
     End Sub
@@ -408,7 +408,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim send As Boolean = ChangePurchaseOrderStatus(po, approverEmail, userRights, StringResolver.GetString(-54474362), 0)
 
-        If Not send Then Logger.WriteLog(Logger.LogLevel.[Error], "processUnableToApproveWebMessage: Failed to send 'Unable to approve PO via the web-app' email ", 52779US, 0S, 0)
+        If Not send Then EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "processUnableToApproveWebMessage: Failed to send 'Unable to approve PO via the web-app' email ", 52779US, 0S, 0)
 
     End Sub
 
@@ -423,7 +423,7 @@ Partial Module PurchaseOrderProcessing
     ''' </summary>
     Private Function LoadPurchaseOrderUsers(ByVal poId As Integer, sessionId As Integer) As List(Of PurchaseOrderFunctions.ItemSummary)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getApprovalsForPo for " & CStr(poId), 52780US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getApprovalsForPo for " & CStr(poId), 52780US, 2S, sessionId)
 
         Dim approvals As New List(Of PurchaseOrderFunctions.ItemSummary)()
 
@@ -438,7 +438,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim dt As DataTable = Globals.Cache.Exec(getLatestPurchaseOrderApprovals, queryParameters, sessionId)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
 
         For Each approvalRow As DataRow In dt.Rows
 
@@ -453,7 +453,7 @@ Partial Module PurchaseOrderProcessing
                 Dim userRights As PurchaseOrderFunctions.PurchaseOrderUserRights = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderUserRights)(CStr(approvalRow(StringResolver.GetString(-54358007))), JsonSettings.DefaultOptions)
                 workflow.SetDescription(userRights.name)
             Catch ex As Exception
-                Logger.WriteLog(Logger.LogLevel.[Error], "getApprovalsForPO: Exception occurred getting approver names of Purchase Order: " & ex.ToString(), 52782US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "getApprovalsForPO: Exception occurred getting approver names of Purchase Order: " & ex.ToString(), 52782US, 0S, 0)
             End Try
 
             approvals.Add(workflow)
@@ -491,16 +491,16 @@ Partial Module PurchaseOrderProcessing
                                         ByVal sessionId As Integer) As WorkflowResult
 
 
-        Logger.WriteLog(Logger.LogLevel.Debug, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
 
         If Not LicenceChecker.IsModuleLicensed(New Operation(23, StringResolver.GetString(-54494851))) Then
-            Logger.WriteLog(Logger.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed to save a Purchase Order", 52784US, 2S, sessionId)
-            Logger.WriteLog(Logger.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed... " & JsonSettings.CurrentUser.emailAddress & ", licence id " & CStr(JsonSettings.CurrentLicence.id) & ", expiry " & CStr(JsonSettings.CurrentLicence.expiryDate), 52785US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed to save a Purchase Order", 52784US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed... " & JsonSettings.CurrentUser.emailAddress & ", licence id " & CStr(JsonSettings.CurrentLicence.id) & ", expiry " & CStr(JsonSettings.CurrentLicence.expiryDate), 52785US, 2S, sessionId)
             Throw New RecoverableException("Your licence does not allow you to save a Purchase Order.")
         End If
 
         If (thePurchaseOrder.lineItems.Count = 0) Then
-            Logger.WriteLog(Logger.LogLevel.[Error], "sendPurchaseOrderToLegacy: purchase order must have at least one line item", 52786US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "sendPurchaseOrderToLegacy: purchase order must have at least one line item", 52786US, 2S, sessionId)
             Throw New RecoverableException()
         End If
 
@@ -554,7 +554,7 @@ Partial Module PurchaseOrderProcessing
             Return poMessage
         End Try
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getPurchaseOrderDataForWebApp: ", 52787US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getPurchaseOrderDataForWebApp: ", 52787US, 2S, sessionId)
 
         poMessage.supplierCodes = SupplierFunctions.SupplierCode.getSupplierCodes(Constants.ConnectionMode.Normal, False, False, True, False, Nothing, Nothing)
         poMessage.customers = CustomerFunctions.Customer.getCustomers(Constants.ConnectionMode.Normal, False, False, Constants.LoadingMode.Normal, Nothing)
@@ -576,7 +576,7 @@ Partial Module PurchaseOrderProcessing
         poMessage.supplierAddresses = AddressFunctions.SageAddress.getAddresses(Constants.ConnectionMode.Normal, AddressFunctions.SageAddressTypes.SUPPLIER, False, Nothing)
         poMessage.currencies = CurrencyFunctions.Currency.getCurrencies(Constants.ConnectionMode.Normal, False)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getPurchaseOrderDataForWebApp output generated: ", 52788US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getPurchaseOrderDataForWebApp output generated: ", 52788US, 2S, sessionId)
 
         poMessage.operationSucceeded = True
 
@@ -592,7 +592,7 @@ Partial Module PurchaseOrderProcessing
     ''' </summary>
     Friend Sub EnsureReferenceDataLoaded(ByVal sessionId As Integer)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "Starting bind of all sage lists.", 52789US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Starting bind of all sage lists.", 52789US, 2S, sessionId)
 
         Try
 
@@ -785,10 +785,10 @@ Partial Module PurchaseOrderProcessing
 
             End If
 
-            Logger.WriteLog(Logger.LogLevel.Debug, "Ending bind of all sage lists - " & Now.ToString("yyyy-MM-dd-HH.mm.ss"), 52790US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Ending bind of all sage lists - " & Now.ToString("yyyy-MM-dd-HH.mm.ss"), 52790US, 2S, sessionId)
 
         Catch ex As FatalException
-            Logger.WriteLog(Logger.LogLevel.[Error], "Fatal Exception loading lists: " & ex.Message, 52791US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Fatal Exception loading lists: " & ex.Message, 52791US, 2S, sessionId)
             ' Something went wrong and could not bind lists
             Throw
         End Try

@@ -3,6 +3,12 @@ Partial Public NotInheritable Class ReminderRunner
     Private mode As ReminderRunner.RunMode
     Private pattern As ZenneRo.CreditControllerFunctions.ReminderPattern = Nothing
 
+    Friend Enum RunMode
+        SyncCustomers
+        SendReminders
+        ApplyPatternChange
+    End Enum
+
     ''' <summary>
     ''' Private, so every runner gets a holder and a mode.
     ''' </summary>

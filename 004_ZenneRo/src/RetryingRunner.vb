@@ -243,7 +243,7 @@ Friend NotInheritable Class RetryingRunner
 
         ' SingleInstanceLock is keyed without companyId, so every locked run in the process is
         ' serialized regardless of company.
-        Using LockMutex As Mutex = SingleInstanceLock.AcquireMutex(0)
+        Using LockMutex As Mutex = SingleInstanceLock.openMutex(0)
             ' Set only after AcquireMutex returns, so the Finally releases only a mutex this
             ' thread holds.
             MutexObtained = True
@@ -339,7 +339,7 @@ Friend NotInheritable Class RetryingRunner
                 Dim MutexObtained As Boolean = False
                 ' Only FatalException is caught around this block. Any other exception thrown
                 ' while acquiring the lock or reading settings leaves RunLockedLoop.
-                Using LockMutex As Mutex = SingleInstanceLock.AcquireMutex(0)
+                Using LockMutex As Mutex = SingleInstanceLock.openMutex(0)
                     MutexObtained = True
                     Dim DataPath As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
                     Dim UserName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))

@@ -805,7 +805,7 @@ Friend NotInheritable Class SageDataCache2
         Dim sql As String = StringTable.GetString(-54358046)
         Dim parameters As New List(Of Object) From {tableName, tableKey, fileType}
         ' A result whose dnk() is not 1 is only logged, and the upgrade carries on.
-        If Me.ExecuteBatch(sql, parameters, 0, False).dnk() <> 1 Then
+        If Me.ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54282099) & tableName & StringTable.GetString(-54322193) & tableKey & StringTable.GetString(-54322193) & CStr(fileType) & StringTable.GetString(-54298159), 53304, 0, 0)
         End If
     End Sub
@@ -813,7 +813,7 @@ Friend NotInheritable Class SageDataCache2
     Private Sub UpdateTableMapEntry(tableName As String, tableKey As String, fileType As Integer)
         Dim sql As String = StringTable.GetString(-54358512)
         Dim parameters As New List(Of Object) From {tableKey, fileType, tableName}
-        If Me.ExecuteBatch(sql, parameters, 0, False).dnk() <> 1 Then
+        If Me.ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54358441) & tableName & StringTable.GetString(-54322193) & tableKey & StringTable.GetString(-54322193) & CStr(fileType) & StringTable.GetString(-54298159), 53323, 0, 0)
         End If
     End Sub

@@ -257,7 +257,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     End Sub
 
-    Friend Sub InstallBackgroundService(service As ServiceDefinition)
+    Friend Sub InstallBackgroundService(service As BackgroundServiceManagement.BackgroundService)
         ExecuteBatch(StringTable.GetString(-54275323), Nothing, 0, False)
 
     End Sub
@@ -782,7 +782,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
     Private Sub InsertKeyValue(key As String, value As String)
         Dim sql As String = StringTable.GetString(-54282166)
         Dim parameters = New List(Of Object) From {key, value}
-        If ExecuteBatch(sql, parameters, 0, False).dnk() <> 1 Then
+        If ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54282099) & key & StringTable.GetString(-54322193) & value & StringTable.GetString(-54298159), 53132, 0, 0)
         End If
     End Sub
@@ -796,7 +796,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
         Dim sql As String = StringTable.GetString(-54282019)
         Dim serviceJson As String = JsonConvert.SerializeObject(service, JsonSettings.DefaultOptions)
         Dim parameters = New List(Of Object) From {service.serviceName, serviceJson}
-        If ExecuteBatch(sql, parameters, 0, False).dnk() <> 1 Then
+        If ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54282484) & service.serviceName & StringTable.GetString(-54298159), 53133, 0, 0)
         End If
     End Sub

@@ -430,6 +430,13 @@ Partial Friend Module TransportDiscounts
         ''' An invalid percentage is logged as critical and the constructor returns early. The level
         ''' keeps 0 for its id, quantity and percentage, and the caller gets no exception.
         ''' </summary>
+        ''' <summary>
+        ''' A discount outside 0 to 100 percent.
+        ''' </summary>
+        Friend Shared Function IsInvalidPercentage(percentage As Decimal) As Boolean
+            Return percentage < 0D OrElse percentage > 100D
+        End Function
+
         Friend Sub New(levelId As Short, quantity As Decimal, discountPercentage As Decimal)
             If IsInvalidPercentage(discountPercentage) Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.CRITICAL, StringTable.GetString(-54018796) & discountPercentage.ToString() & StringTable.GetString(-54018708), 0, 0, 0)

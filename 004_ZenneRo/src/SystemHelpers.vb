@@ -410,7 +410,27 @@ Module SystemHelpers
             Call cdb(0)
         End Sub
 
+        ''' <summary>
+        ''' (Re)starts the timer: the first tick after dueTimeMs, then every interval.
+        ''' </summary>
+        Protected Sub cdb(ByVal dueTimeMs As Integer)
+            If _timer IsNot Nothing Then _timer.Dispose()
+            _timer = New System.Threading.Timer(AddressOf OnTick, _state, dueTimeMs, _intervalMs)
+        End Sub
+
+        Private Sub OnTick(ByVal state As Object)
+            Threading.Interlocked.Increment(_elapsedTicks)
+            If _callback IsNot Nothing Then _callback()
+        End Sub
+
 #Region "IDisposable"
+
+        Protected Overridable Sub __n42cbe6169d29b9de6ea7febf(ByVal disposing As Boolean)
+            If disposing AndAlso _timer IsNot Nothing Then
+                _timer.Dispose()
+                _timer = Nothing
+            End If
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             __n42cbe6169d29b9de6ea7febf(True)

@@ -1,14 +1,14 @@
 Friend NotInheritable Class WorkItem
     Private _sortOrder As Integer
     Private _maxAttempts As Integer
-    Private _owner As ModuleNumber
+    Private _owner As ModuleNameHelper.ModuleKind
     Private _isUrgent As Boolean
 
 
-    Friend Sub New(ByVal sortOrder As Integer, ByVal maxAttempts As Integer, ByVal owner As ModuleNumber, Optional ByVal isUrgent As Boolean = False)
+    Friend Sub New(ByVal sortOrder As Integer, ByVal maxAttempts As Integer, ByVal owner As ModuleNameHelper.ModuleKind, Optional ByVal isUrgent As Boolean = False)
         SetSortOrder(-1)
         SetMaxAttempts(1)
-        SetOwner(CType(1, ModuleNumber))
+        SetOwner(CType(1, ModuleNameHelper.ModuleKind))
         SetIsUrgent(False)
         SetSortOrder(sortOrder)
         SetMaxAttempts(maxAttempts)
@@ -32,11 +32,11 @@ Friend NotInheritable Class WorkItem
         _maxAttempts = value
     End Sub
 
-    Friend Function GetOwner() As ModuleNumber
+    Friend Function GetOwner() As ModuleNameHelper.ModuleKind
         Return _owner
     End Function
 
-    Friend Sub SetOwner(ByVal value As ModuleNumber)
+    Friend Sub SetOwner(ByVal value As ModuleNameHelper.ModuleKind)
         _owner = value
     End Sub
 
