@@ -375,7 +375,7 @@ Friend NotInheritable Class CompanySyncWorker
         While Not success
             Try
                 json = BuildRequestJson(StringTable.GetString(-54302874), companyTransferObject)
-                responseJson = HttpRequester.SendJson(json)
+                responseJson = HttpRequester.SendRequest(json)
 
                 companyId = theCompany.ID.ToString()
 
@@ -443,7 +443,7 @@ Friend NotInheritable Class CompanySyncWorker
             Dim responseJson As String
 
             Try
-                responseJson = HttpRequester.SendJson(BuildRequestJson(StringTable.GetString(-54303074), theCompany))
+                responseJson = HttpRequester.SendRequest(BuildRequestJson(StringTable.GetString(-54303074), theCompany))
 
                 If JsonConvert.DeserializeObject(Of SupportMessageResponse)(responseJson, JsonSettings.DefaultOptions).operationSucceeded Then
                     success = True

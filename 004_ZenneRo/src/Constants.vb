@@ -15,6 +15,136 @@ Friend Module Constants
     End Enum
 
     ''' <summary>
+    ''' How a call reaches the accounts data, under each caller's name for it. A zero mode is the
+    ''' shared connection, a non-zero one the exclusive one (GetHandle takes CBool of it, or mode
+    ''' &lt;&gt; the caller's shared name). The last six name the accounting software of a session.
+    ''' </summary>
+    Friend Enum ConnectionMode
+        NONE = 0
+        Normal = 0
+        Standard = 0
+        [Default] = 0
+        defaultConnection = 0
+        Main = 0
+        BASIC = 0
+        CurrentME = 0
+        All = 0
+        Local = 0
+        odbc = 0
+        live = 0
+        LiveDatabase = 0
+        directory = 0
+        DATA = 0
+        ADVANTAGE = 0
+        sdoReadOnly = 0
+        mdi = 0
+        purchaseLedger = 0
+        STKP = 0
+        VBSCRIPT = 0
+        act = 0
+        Direct = 1
+        DIRECTDATAACCESS = 1
+        directFileAccess = 1
+        sdoAdmin = 1
+        editOrNew = 1
+        Automated = 1
+        sdk = 1
+        SDO = 1
+        SAGE_50_WEB = 2
+        SAGE_50_CLOUD = 3
+        SAGE_50_HOSTED = 4
+        _MYOB = 5
+        MINDEE = 6
+        INTUIT_QBO = 7
+    End Enum
+
+    ''' <summary>
+    ''' How much of a record list is loaded: the standard (index) fields or the full records.
+    ''' </summary>
+    Friend Enum LoadingMode
+        STANDARD = 0
+        Normal = 0
+        LoadIndexOnly = 0
+        directFile = 0
+        FULL = 1
+        LoadFull = 1
+        All = 1
+        sdo = 1
+    End Enum
+
+    ''' <summary>
+    ''' The share mode a data file is open in, on the scale of OpenMode2.
+    ''' </summary>
+    Friend Enum ShareFlags
+        READ_WRITE = OpenMode2.sdoReadWrite
+        EXCLUSIVE = OpenMode2.sdoShareExclusive
+        WRITE = OpenMode2.sdoShareDenyWrite
+        READ = OpenMode2.sdoShareDenyRead
+        [SHARED] = OpenMode2.sdoShareDenyNone
+    End Enum
+
+    ''' <summary>
+    ''' The ledger side of an account: customers (sales) or suppliers (purchases).
+    ''' </summary>
+    Friend Enum AccountType
+        CUSTOMER = 1
+        sales = 1
+        sdoCustomer = 1
+        DocumentAccountCustomer = 1
+        SUPPLIER = 2
+        purchaseOrder = 2
+        sdoSupplier = 2
+        DocumentAccountSupplier = 2
+    End Enum
+
+    ''' <summary>
+    ''' The report heading a nominal account falls under.
+    ''' </summary>
+    Friend Enum NominalCategory
+        Sales = 0
+        Sale = 0
+        Purchase = 1
+        CostOfSales = 1
+        Expenditure = 2
+        ExpenseNominals = 2
+        Overheads = 3
+        OverheadCosts = 3
+        OtherIncome = 4
+        FixedAssets = 5
+        CurrentAssets = 6
+        CurrentLiabilities = 7
+        LongTermLiabilities = 8
+        CapitalReserves = 9
+        CapitalReservesLongTermLiabilities = 10
+        ControlAccounts = 11
+        Taxation = 12
+    End Enum
+
+    ''' <summary>
+    ''' The type code a stock movement is written with.
+    ''' </summary>
+    Friend Enum StockMovementType As Byte
+        GOODS_RECEIPT = 1
+        PURCHASE_ORDER_AMENDMENT = 2
+        assemblePartTo = 3
+        assembleUsedTo = 4
+    End Enum
+
+    ''' <summary>
+    ''' The currency cursor of the accounts data and its fields.
+    ''' </summary>
+    Friend NotInheritable Class CursorNames
+        Friend Const zzCurrencyNames As String = "zzCurrencyNames"
+    End Class
+
+    Friend NotInheritable Class Sage50Fields
+        Friend Const ZZCurrencyNames_ZSCURC As String = "ZSCURC"
+        Friend Const ZZCurrencyNames_ZSRATEC As String = "ZSRATEC"
+        Friend Const ZZCurrencyNames_ZSNMC As String = "ZSNMC"
+        Friend Const ZZCurrencyNames_ZSSYMC As String = "ZSSYMC"
+    End Class
+
+    ''' <summary>
     ''' The group an object type code falls in.
     ''' </summary>
     Friend Enum NumericConstants As Integer

@@ -1194,7 +1194,7 @@ Module Email
 		' There is no Try here. Failures from HttpRequester.rq or from JSON deserialization
 		' propagate to the caller. The request and the response use the same
 		' JsonSettings.DefaultOptions, so property naming matches in both directions.
-		Return JsonConvert.DeserializeObject(Of SendPostmarkEmailResponse)(HttpRequester.rq(BuildPostmarkRequest(StringTable.GetString(-54407283), email)), JsonSettings.DefaultOptions)
+		Return JsonConvert.DeserializeObject(Of SendPostmarkEmailResponse)(HttpRequester.SendRequest(BuildPostmarkRequest(StringTable.GetString(-54407283), email)), JsonSettings.DefaultOptions)
 
 	End Function
 
