@@ -1,0 +1,122 @@
+Imports System.Reflection
+Imports AdvantageCommonCode
+
+''' <summary>
+''' Sales invoices, read from the accounts invoice file for product versions 19 to 31, each
+''' version with its own record parser; the record number is the invoice number.
+''' </summary>
+Module SalesInvoiceFunctions
+
+    <Serializable()>
+    <Obfuscation(Exclude:=True, Feature:="renaming", ApplyToMembers:=True, StripAfterObfuscation:=False)>
+    Public Class Invoice
+        Inherits LedgerDocumentFunctions.LedgerDocument
+
+        Private Shared invoiceLock As New Object
+        Private Shared invoiceList As List(Of Invoice) = Nothing
+        Private Shared invoiceListLoaded As Boolean = False
+
+        Public Sub New()
+            documentType = LedgerDocumentFunctions.SageDocumentType.INVOICE
+        End Sub
+
+        ''' <summary>
+        ''' The header of an invoice for one order line of the order system; the caller adds the lines.
+        ''' </summary>
+        Friend Sub New(orderLine As LineItemFunctions.IxnorexOrderLineTO, accountRef As String)
+            Me.New()
+            SalesOrderFunctions.setHeaderFromOrderLine(Me, orderLine, accountRef)
+            INVOICE_DATE = orderLine.dateOfInsert
+        End Sub
+
+        Public Overrides Function Clone() As Object
+            Dim copy As Invoice = DirectCast(MemberwiseClone(), Invoice)
+            copy.lineItems = New List(Of LineItemFunctions.LineItem)(lineItems)
+            Return copy
+        End Function
+
+        Public Overrides Function toCode() As String
+            Return CStr(INVOICE_NUMBER)
+        End Function
+
+        Friend Shared Function isInvoiceListLoaded() As Boolean
+            Return invoiceListLoaded
+        End Function
+
+        Friend Shared Sub setInvoices(invoices As List(Of Invoice))
+            If invoices Is Nothing Then Exit Sub
+            SyncLock invoiceLock
+                invoiceList = New List(Of Invoice)(invoices)
+                invoiceListLoaded = True
+            End SyncLock
+        End Sub
+
+        Friend Shared Function getInvoices(connectionMode As Constants.ConnectionMode, forceReload As Boolean, firstInvoiceNumber As Integer) As List(Of Invoice)
+            If forceReload OrElse Not invoiceListLoaded Then setInvoices(readInvoicesFromDataFile())
+            SyncLock invoiceLock
+                Return invoiceList.Where(Function(i) i.INVOICE_NUMBER >= firstInvoiceNumber).ToList()
+            End SyncLock
+        End Function
+
+        Friend Shared Function getInvoiceByInvRef(invoiceNumber As Integer) As Invoice
+            Return getInvoices(Constants.ConnectionMode.Direct, False, 0).FirstOrDefault(Function(i) i.INVOICE_NUMBER = invoiceNumber)
+        End Function
+
+        ''' <summary>
+        ''' Deleting goes through the accounts package's own interface, which is not part of this
+        ''' build; the call fails as a refused delete does.
+        ''' </summary>
+        Friend Sub delete()
+            Throw New RecoverableException("The accounts package did not delete invoice " & INVOICE_NUMBER & ".")
+        End Sub
+
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Dim batch As New SageDataBatch
+            batch.SetRows(readInvoicesFromDataFile().ConvertAll(Function(i) New SageDataObjectWithHash(i, 0UI)))
+            batch.SetHasMoreData(False)
+            Return batch
+        End Function
+
+        Private Shared Function readInvoicesFromDataFile() As List(Of Invoice)
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
+            If sageVersion < 19 OrElse sageVersion > 31 Then
+                Throw New RecoverableException("Invoices cannot be read from accounts version " & sageVersion & ".")
+            End If
+            Dim invoices As New List(Of Invoice)
+            Dim rows As List(Of Byte()) = RecordFile.OpenRecords("INVOICE.DTA", Sage50FileLayout.Sage50AccountsDtaFile.INVOICE, -1, -1)
+            For i As Integer = 1 To rows.Count
+                Try
+                    Dim invoice As Invoice = parseInvoice(sageVersion, i, rows(i - 1))
+                    invoice.RecordNumber = i
+                    invoices.Add(invoice)
+                Catch ex As InvalidRecordException
+                    ' A deleted record keeps its number but is not an invoice.
+                End Try
+            Next
+            Return invoices
+        End Function
+
+        ''' <summary>
+        ''' The header only: each parser's flag is set to leave the line items out.
+        ''' </summary>
+        Private Shared Function parseInvoice(sageVersion As Integer, invoiceNumber As Integer, row As Byte()) As Invoice
+            Select Case sageVersion
+                Case 19 : Return LedgerRecordReader.BuildInvoice(invoiceNumber, row, True)
+                Case 20 : Return SageRecordParser.ReadInvoice(invoiceNumber, row, False)
+                Case 21 : Return SageRecordParser3.ParseSalesInvoice(invoiceNumber, row, True)
+                Case 22 : Return RecordParser.ParseSalesInvoice(invoiceNumber, row, False)
+                Case 23 : Return SageRecordParser4.ParseSalesInvoice(invoiceNumber, row, True)
+                Case 24 : Return RecordParsers.ParseSalesInvoice(invoiceNumber, row, True)
+                Case 25 : Return SageRecordParser2.ParseSalesInvoice(invoiceNumber, row, False)
+                Case 26 : Return SageRecordReader.BuildSalesInvoice(invoiceNumber, row, True)
+                Case 27 : Return SageRecordMapper.MapSalesInvoice(invoiceNumber, row, True)
+                Case 28 : Return RecordMapper.ReadSalesInvoice(invoiceNumber, row, True)
+                Case 29 : Return RecordLoader.LoadSalesInvoice(invoiceNumber, row, True)
+                Case 30 : Return SageRecordMapper2.ParseSalesInvoice(invoiceNumber, row, True)
+                Case Else : Return RecordParser2.ParseSalesInvoice(invoiceNumber, row, True)
+            End Select
+        End Function
+
+    End Class
+
+End Module
