@@ -63,7 +63,7 @@ Module CustomerFunctions
         Public Property partialMatchesAllowed As Boolean
         Public Property punctuationAllowed As Boolean
         Public Property customer As Customer
-        Public Property transactionType As String
+        Public Property transactionType As Object
         Friend Property comparisonOperator As WhereClauseComparisonOperator
         Public Property onlyUnpaid As Boolean
         Public Property invoice As SalesInvoiceFunctions.Invoice

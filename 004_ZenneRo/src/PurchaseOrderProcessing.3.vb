@@ -152,7 +152,7 @@ Partial Module PurchaseOrderProcessing
             parameters.Add("%" & pSearchString & "%")
         End If
 
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieved " & response.Rows.Count & " PO's, type: " & pType.ToLower & ", status: " & pWhoQueriedForPOs & ".", 52731, 2, pAdvantageClientId)
 
         Dim rowCount As Integer = 0
@@ -214,7 +214,7 @@ Partial Module PurchaseOrderProcessing
         Dim query As String = "Select po_json_data, id, raised_by_name, raised_by_email, po_status, awaiting_authorisation_in_group_id FROM records WHERE id = ?;"
         Dim parameters As New List(Of Object)
         parameters.Add(pPurchaseOrderId)
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
         ' No row or more than one row returns Nothing and is logged as an error.
         If response.Rows.Count = 1 Then
             returnValue = MapPurchaseOrderFromRow(response.Rows(0))
@@ -239,7 +239,7 @@ Partial Module PurchaseOrderProcessing
             Dim query As String = "Select po_json_data, id, raised_by_name, raised_by_email, po_status, awaiting_authorisation_in_group_id FROM records WHERE po_json_data->>'$.purchaseOrderIdentifier' = ?;"
             Dim parameters As New List(Of Object)
             parameters.Add(pPOIdentifier)
-            Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+            Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
             If response.Rows.Count = 1 Then
                 returnValue = MapPurchaseOrderFromRow(response.Rows(0))
             End If
@@ -296,7 +296,7 @@ Partial Module PurchaseOrderProcessing
         Dim query As String = "Select po_json_data, id, raised_by_name, raised_by_email, po_status, awaiting_authorisation_in_group_id FROM records WHERE id = ?;"
         Dim parameters As New List(Of Object)
         parameters.Add(pPurchaseOrderId)
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
         If response.Rows.Count = 1 Then
             returnValue = JsonConvert.DeserializeObject(Of PurchaseOrder)(response.Rows(0).Item("po_json_data"), JsonSettings.DefaultOptions)
             returnValue.id = response.Rows(0).Item("id")
@@ -317,7 +317,7 @@ Partial Module PurchaseOrderProcessing
         ' Lowercased to match SaveMemorisedPurchaseOrder, which stores the requester in lower
         ' case.
         parameters.Add(pUserEmail.ToLower)
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieved " & response.Rows.Count & " PO's memorised, email: " & pUserEmail.ToLower, 52736, 2, pAdvantageClientId)
 
@@ -343,7 +343,7 @@ Partial Module PurchaseOrderProcessing
         parameters.Add(jsonData)
         parameters.Add(pRequester.ToLower)
         parameters.Add(pPurchaseOrder.memorisedName)
-        Dim response As PageState = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId, True)
+        Dim response As PageState = Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, True)
         If response.GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Created new PO and returning it", 52737, 2, pAdvantageClientId)
             returnValue._succeeded = True
@@ -363,7 +363,7 @@ Partial Module PurchaseOrderProcessing
         Dim parameters As New List(Of Object)
         parameters.Add(jsonData)
         parameters.Add(pPurchaseOrder.memorisedName)
-        If Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
+        If Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Created new PO and NOT returning it", 52739, 2, pAdvantageClientId)
             ' The live operation is recorded only when exactly one row was inserted.
             PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordLiveOperation(AdvantageCommonCode.OperationDescriptions.BIL_TRANSACTION_PROCESS_INVOICES, "PurchaseOrders", Nothing, OperationId.PURCHASE_ORDERS_EXPRESS_PREMIUM)
@@ -381,7 +381,7 @@ Partial Module PurchaseOrderProcessing
         Dim parameters As New List(Of Object)
         parameters.Add(pPurchaseOrder.id)
         ' Success requires exactly one deleted row. A missing id returns False.
-        If Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
+        If Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Updated PO", 52741, 2, pAdvantageClientId)
             returnValue = True
         Else
@@ -399,7 +399,7 @@ Partial Module PurchaseOrderProcessing
         Dim query As String = "SELECT a.po_json_data, a.id, a.raised_by_name, a.raised_by_email, a.po_status, a.awaiting_authorisation_in_group_id FROM records a WHERE a.raised_by_email = ? AND (a.po_status = 'Unauthorised' OR a.po_status = 'Approved') ORDER BY a.nat_key_assigned DESC;"
         Dim parameters As New List(Of Object)
         parameters.Add(pAwaitingAuthorisationGroupEmail.ToLower)
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
         For Each row As DataRow In response.Rows
             Dim po As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(row("po_json_data"), JsonSettings.DefaultOptions)
             po.id = row("id")
@@ -423,7 +423,7 @@ Partial Module PurchaseOrderProcessing
         Dim query As String = "SELECT a.po_json_data, a.id, a.raised_by_name, a.raised_by_email, a.po_status, a.awaiting_authorisation_in_group_id FROM records a  WHERE awaiting_authorisation_in_group_id  IN (Select authorisation_groups.id FROM group_members JOIN authorisation_groups ON group_members.authorisation_group_id  = authorisation_groups.id WHERE group_members.po_user_rights_id = ?) OR a.po_status = 'Pending' ORDER BY a.nat_key_assigned DESC;"
         Dim parameters As New List(Of Object)
         parameters.Add(pMyId)
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
         For Each row As DataRow In response.Rows
             Dim po As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(row("po_json_data"), JsonSettings.DefaultOptions)
             po.id = row("id")
@@ -443,7 +443,7 @@ Partial Module PurchaseOrderProcessing
         Dim query As String = "SELECT po_user_rights.json_data FROM po_user_rights WHERE po_user_rights.id = ? ORDER BY po_user_rights.memorised_name;"
         Dim parameters As New List(Of Object)
         parameters.Add(pMyId)
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
         For Each row As DataRow In response.Rows
             Dim am As PurchaseOrderFunctions.PurchaseOrderUserRights = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderUserRights)(row("json_data"), JsonSettings.DefaultOptions)
 
@@ -458,7 +458,7 @@ Partial Module PurchaseOrderProcessing
         Dim query As String = "SELECT authorisation_groups.id, authorisation_groups.json_data AS json_data FROM group_members JOIN authorisation_groups ON group_members.authorisation_group_id = authorisation_groups.id WHERE group_members.po_user_rights_id = ?;"
         Dim parameters As New List(Of Object)
         parameters.Add(pMyId)
-        Dim response As DataTable = Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId)
+        Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieved " & response.Rows.Count & " authorisation groups", 52743, 2, pAdvantageClientId)
         For Each row As DataRow In response.Rows
             Dim pag As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup)(row("json_data"), JsonSettings.DefaultOptions)
@@ -569,7 +569,7 @@ Partial Module PurchaseOrderProcessing
         parameters.Add(pAction)
         parameters.Add(Now)
         parameters.Add(pPurchaseOrder.id)
-        If Globals.Cache.ExecNonQueryCommand(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
+        If Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "PO history updated", 52744, 2, pAdvantageClientId)
             Select Case pAction
                 Case "Cancelled"

@@ -436,7 +436,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim queryParameters As New List(Of Object) From {poId}
 
-        Dim dt As DataTable = Globals.Cache.Exec(getLatestPurchaseOrderApprovals, queryParameters, sessionId)
+        Dim dt As DataTable = Globals.Reporting.ExecuteQuery(getLatestPurchaseOrderApprovals, queryParameters, sessionId)
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
 
@@ -473,10 +473,10 @@ Partial Module PurchaseOrderProcessing
 
         Dim query As String = "DROP TEMPORARY TABLE IF EXISTS background_approval_versioned_list;"
         Dim queryParameters As New List(Of Object) From {StringResolver.GetString(-54299127)}
-        Globals.Cache.Exec(query, queryParameters, sessionId, False)
+        Globals.Reporting.ExecuteBatch(query, queryParameters, sessionId, False)
 
         query = "CREATE TEMPORARY TABLE background_approval_versioned_list LIKE appropriate_version.appropriate_versioned_background_approval_table;"
-        Globals.Cache.Exec(query, queryParameters, sessionId, False)
+        Globals.Reporting.ExecuteBatch(query, queryParameters, sessionId, False)
 
     End Sub
 

@@ -126,7 +126,7 @@ Partial Module PurchaseOrderProcessing
 			Return
 		End If
 
-		Dim fileContents As PurchaseOrder = Globals.EntityRepository.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		Dim fileContents As PurchaseOrder = Globals.Database.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
 		If fileContents Is Nothing Then
 			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
 		Else
@@ -201,7 +201,7 @@ Partial Module PurchaseOrderProcessing
 		' Unlike ReceiveDelivery, this does not reload the order, check for missing deliveries,
 		' release stock on order or create a GRN; c.deliveries must already hold at least one
 		' delivery.
-		Dim fileContents As PurchaseOrder = Globals.EntityRepository.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		Dim fileContents As PurchaseOrder = Globals.Database.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
 		If fileContents Is Nothing Then
 			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
 		End If
@@ -279,7 +279,7 @@ Partial Module PurchaseOrderProcessing
 		Dim whereClauses As New List(Of WhereClause)
 		whereClauses.Add(New WhereClause(StringTable.GetString(-54311138), c.ORDER_NUMBER, WhereClauseComparisonOperator.EQUALS))
 
-		Dim soLineItems As List(Of LineItem) = Globals.EntityRepository.FetchFiltered(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
+		Dim soLineItems As List(Of LineItem) = Globals.Database.FetchFiltered(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
 
 		For Each purchaseOrderlineItem As LineItem In soLineItems
 
@@ -324,7 +324,7 @@ Partial Module PurchaseOrderProcessing
 
 				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492562) & idx & StringTable.GetString(-54492604) & lineItemProduct & StringTable.GetString(-54492499) & c.ORDER_NUMBER, 52799, 0, 0)
 
-				Dim product As ProductCode = Globals.EntityRepository.Fetch(Of ProductCode)(StringTable.GetString(-54300749), lineItemProduct)
+				Dim product As ProductCode = Globals.Database.Fetch(Of ProductCode)(StringTable.GetString(-54300749), lineItemProduct)
 				If product Is Nothing Then
 					Throw New RecoverableException(StringTable.GetString(-54492516) & lineItemProduct & StringTable.GetString(-54492421))
 				Else
@@ -419,7 +419,7 @@ Partial Module PurchaseOrderProcessing
 			If Not ProductCode.isSpecialProduct(product) Then
 
 				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54485145) & lineNumber & StringTable.GetString(-54492604) & product & StringTable.GetString(-54318096), 52804, 0, 0)
-				Dim pc As ProductCode = Globals.EntityRepository.Fetch(Of ProductCode)(StringTable.GetString(-54300749), product)
+				Dim pc As ProductCode = Globals.Database.Fetch(Of ProductCode)(StringTable.GetString(-54300749), product)
 
 				If pc Is Nothing Then
 					Throw New RecoverableException(StringTable.GetString(-54492516) & product & StringTable.GetString(-54485058))
@@ -470,7 +470,7 @@ Partial Module PurchaseOrderProcessing
 		Dim args As New List(Of Object)
 		args.Add(c)
 
-		Dim poEmailTemplateDatatable As DataTable = Globals.Cache.RunSql(sql, args, d)
+		Dim poEmailTemplateDatatable As DataTable = Globals.Reporting.ExecuteQuery(sql, args, d)
 
 		If poEmailTemplateDatatable.Rows.Count > 0 Then
 			Dim row As DataRow = poEmailTemplateDatatable.Rows(0)
@@ -520,7 +520,7 @@ Partial Module PurchaseOrderProcessing
 
 		' Exactly one affected row counts as saved; otherwise only a warning is logged. The
 		' function returns True either way.
-		If Globals.Cache.RunSql(sql, args, 0, False).rowsAffected() = 1 Then
+		If Globals.Reporting.ExecuteBatch(sql, args, 0, False).GetCount() = 1 Then
 			If Not d Then
 				' Only non-default template changes are pushed to the background service.
 				PurchaseOrderControlWebIntegration.BackgroundServiceBinding.SendUpdate(StringTable.GetString(-54464736), StringTable.GetString(-54321340), Nothing, Licencing.OperationId.PURCHASE_ORDER_PROCESSING)

@@ -28,7 +28,7 @@ Module DataLoadProcessor
         BackgroundServiceManagement.EnableService(StringTable.GetString(-54315481), True, intCurrentMessageID)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Data load request, " & drmMessage.command, 58000, 58, intCurrentMessageID)
 
-        Dim lstDataRestrictionRules As List(Of String) = drmMessage.dataRestrictionRules
+        Dim lstDataRestrictionRules As DataLoadFunctions.RestrictionRules = drmMessage.dataRestrictionRules
         Try
             Select Case drmMessage.command
                 Case "getCustomers"
