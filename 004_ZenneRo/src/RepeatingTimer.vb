@@ -8,7 +8,8 @@ Imports System.Threading
 ''' little-endian, then the UTF-8 payload. A request's channel is its message type; the reply goes
 ''' back on its status channel (the type, or 255 for an error).
 ''' The callback gets (payload, connection id, listening port, channel, finished); the connection
-''' id is what SendResponse takes to find the client again.
+''' id is what SendResponse takes to find the client again. A request whose callback throws is
+''' answered on channel 255 with "error Type : message", as ProcessRequest answers its own failures.
 ''' </summary>
 Friend NotInheritable Class RepeatingTimer
 
@@ -82,7 +83,12 @@ Friend NotInheritable Class RepeatingTimer
                 If length > _maxLength Then Exit Do
                 Dim payload(CInt(length) - 1) As Byte
                 If Not ReadExactly(stream, payload, CInt(length)) Then Exit Do
-                _handler(payload, id, _port, header(0), True)
+                Try
+                    _handler(payload, id, _port, header(0), True)
+                Catch ex As Exception
+                    ' A request the handler could not take is answered on the status channel.
+                    SendResponse(Text.Encoding.UTF8.GetBytes("error " & ex.GetType.Name & " : " & ex.Message), 255, id)
+                End Try
             Loop
         Catch ex As IO.IOException
             ' The client went away mid-packet; its connection is simply dropped.

@@ -15,8 +15,8 @@ Public Class AreaAListenerTests
     End Function
 
     ''' <summary>
-    ''' 001's TcpCommClient sends two requests on one connection; the listener hands each to the
-    ''' callback with its channel and answers on that channel, in order.
+    ''' 001's TcpCommClient sends three requests on one connection; the listener hands each to the
+    ''' callback with its channel and answers on that channel in order, a failed one on 255.
     ''' </summary>
     <Fact>
     Public Sub RequestsFromTheClientAreAnsweredOnTheirChannelInOrder()
@@ -24,15 +24,16 @@ Public Class AreaAListenerTests
         Dim listener As RepeatingTimer = Nothing
         listener = New RepeatingTimer(Sub(data, conn, p, channel, finished)
                                           Dim text As String = Encoding.UTF8.GetString(data)
+                                          If text = "fail" Then Throw New InvalidOperationException("no handler")
                                           listener.SendResponse(Encoding.UTF8.GetBytes(p & ":" & text.ToUpper), CByte(channel), conn)
                                       End Sub, 9000000UI)
         listener.StartListener(port)
         Dim replies As New List(Of String)
-        Dim bothReplies As New ManualResetEvent(False)
+        Dim allReplies As New ManualResetEvent(False)
         Dim client As New TcpCommClient(Sub(bytes, channel, last)
                                             SyncLock replies
                                                 replies.Add(channel & "|" & Encoding.UTF8.GetString(bytes))
-                                                If replies.Count = 2 Then bothReplies.Set()
+                                                If replies.Count = 3 Then allReplies.Set()
                                             End SyncLock
                                         End Sub, Nothing)
         Try
@@ -40,9 +41,10 @@ Public Class AreaAListenerTests
             socket.Connect(IPAddress.Loopback, port)
             client.Connect(IPAddress.Loopback, port, socket)
             client.SendBytes(Encoding.UTF8.GetBytes("{""command"":""hello""}"), 1)
+            client.SendBytes(Encoding.UTF8.GetBytes("fail"), 3)
             client.SendBytes(Encoding.UTF8.GetBytes("second"), 6)
-            Assert.True(bothReplies.WaitOne(5000))
-            Assert.Equal({"1|" & port & ":{""COMMAND"":""HELLO""}", "6|" & port & ":SECOND"}, replies.ToArray())
+            Assert.True(allReplies.WaitOne(5000))
+            Assert.Equal({"1|" & port & ":{""COMMAND"":""HELLO""}", "255|error InvalidOperationException : no handler", "6|" & port & ":SECOND"}, replies.ToArray())
         Finally
             client.StopRunning()
             listener.StopListener()
