@@ -453,7 +453,7 @@ Public Class CollapsiblePanelContainer
     ''' </summary>
     Public Sub highlightLabel(ByVal labelName As String, ByVal backColour As Color, ByVal foreColour As Color)
 
-        If labelName.StartsWith("lbl_panel_") Then labelName = labelName.Remove(0, 7)
+        If labelName.StartsWith("lbl_panel_") Then labelName = labelName.Remove(0, 10)
 
         ' An unknown name throws KeyNotFoundException before anything is recorded or recoloured.
         Dim btn As Button = buttonList.Item(labelName)
@@ -471,7 +471,7 @@ Public Class CollapsiblePanelContainer
     ''' Scrolls a panel into view
     ''' </summary>
     Public Sub scrollToPanel(ByVal panelName As String)
-        If panelName.StartsWith("lbl_panel_") Then panelName = panelName.Remove(0, 7)
+        If panelName.StartsWith("lbl_panel_") Then panelName = panelName.Remove(0, 10)
 
         Dim btn As Button = buttonList.Item(panelName)
         ' Scrolls to the button's parent panel rather than to the button itself.
@@ -484,7 +484,7 @@ Public Class CollapsiblePanelContainer
     Public Sub performLabelClick(ByVal lblName As String)
 
         If lblName.StartsWith("lbl_panel_") Then
-            lblName = lblName.Substring(7)
+            lblName = lblName.Substring(10)
         End If
 
         ' PerformClick raises Click, so lblClicked runs with its highlighting, toggling and
