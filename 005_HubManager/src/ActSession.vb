@@ -180,7 +180,7 @@ Public NotInheritable Class ActSession
     ''' <param name="company">The company record to use to get linked contacts</param>
     ''' <returns>List of contact records</returns>
     ''' <remarks></remarks>
-    Friend Shared Function GetCompanyContacts(ByVal company As Company) As ContactList
+    Friend Shared Function GetCompanyContacts(ByVal company As Act.Framework.Companies.Company) As ContactList
         Return company.GetLinkedContacts(Nothing)
     End Function
 

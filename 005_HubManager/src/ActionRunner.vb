@@ -42,7 +42,7 @@ Friend Module ActionRunner
     Friend Function RunWithErrorHandling(ByVal mode As ErrorDisplayMode, ByVal databaseName As String, ByVal userName As String, ByVal password As String, ByVal logLevelText As String) As Boolean
         Try
             Cursor.Current = Cursors.WaitCursor
-            ActSession.LogOn(databaseName, userName, password)
+            ActSession.LogOn(userName, password, databaseName)
             Cursor.Current = Cursors.Arrow
         Catch ex As RecoverableException
             Cursor.Current = Cursors.Arrow

@@ -49,7 +49,7 @@ Public Class FrmMain
         ' Only RecoverableException is ignored; any other exception from the wizard reaches the
         ' caller.
         Try
-            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.OperationFour)
+            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.downloadSubjectContent)
         Catch ex As RecoverableException
             'do nothing.
         End Try
@@ -57,7 +57,7 @@ Public Class FrmMain
 
     Private Sub OperationTwoButton_Click(sender As Object, e As EventArgs) Handles OperationTwoButton.Click
         Try
-            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.OperationTwo)
+            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.setupScreenForSelectingDatabaseFolder)
         Catch ex As RecoverableException
             'do nothing.
         End Try
@@ -65,7 +65,7 @@ Public Class FrmMain
 
     Private Sub OperationEightButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OperationEightButton.Click
         Try
-            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.OperationEight)
+            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.pickBackupPath)
         Catch ex As RecoverableException
             'do nothing.
         End Try
@@ -73,7 +73,7 @@ Public Class FrmMain
 
     Private Sub OperationSixteenButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OperationSixteenButton.Click
         Try
-            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.OperationSixteen)
+            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.pickInstallPath)
         Catch ex As RecoverableException
             'do nothing.
         End Try
@@ -126,7 +126,7 @@ Public Class FrmMain
         ' Unlike the other wizard buttons, every exception is swallowed here, and the menus are
         ' only re-evaluated when the wizard returns without throwing.
         Try
-            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.OperationOne)
+            LicenceSetupHelper.ShowSetupWizard(LicenceSetupHelper.TerminationReason.licenceScreen)
             setLicencedMenus()
         Catch ex As Exception
             'do nothing.

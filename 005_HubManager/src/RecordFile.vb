@@ -727,8 +727,8 @@ via_brute_force:
         Dim fileAndPath As String = _fullFilename
 
         'Before writing - delete if existant to clear existing file lock
-        If (MyServices.Computer.FileSystem.FileExists(fileAndPath)) Then
-            MyServices.Computer.FileSystem.DeleteFile(fileAndPath)
+        If (My.Computer.FileSystem.FileExists(fileAndPath)) Then
+            My.Computer.FileSystem.DeleteFile(fileAndPath)
         End If
 
         'If records.Count = 0 then Create a zero length file (eg. for no sorted records written to disk)
@@ -740,7 +740,7 @@ via_brute_force:
             For Each theRecord As Byte() In _records
                 ' Each record is appended in turn, so the file on disk follows the current order
                 ' of _records.
-                MyServices.Computer.FileSystem.WriteAllBytes(fileAndPath, theRecord, True)
+                My.Computer.FileSystem.WriteAllBytes(fileAndPath, theRecord, True)
             Next
         End If
 

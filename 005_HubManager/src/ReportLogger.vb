@@ -9,6 +9,11 @@ Friend Module ReportLogger
         [Error] '                   Errors
         Fatal '                     Fatal errors
         None '                      Don't log at all
+        Trace = Debug
+        info = Information
+        Caution = Warning
+        Exception = Warning
+        errorMessage = Warning
     End Enum
 
     Friend Function GetLevelCode(ByVal level As LogLevel) As Object

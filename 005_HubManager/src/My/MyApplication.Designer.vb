@@ -16,7 +16,7 @@ Namespace My
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.HubManager.My.Forms.GUIRecordTimesheet
+            Me.MainForm = Global.HubManager.My.Forms.FrmMain
         End Sub
     End Class
 End Namespace
