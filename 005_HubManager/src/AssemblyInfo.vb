@@ -19,6 +19,8 @@ Imports System.Runtime.InteropServices
 
 <Assembly: ComVisible(False)> 
 
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("HubManager.Tests")>
+
 'The following GUID is for the ID of the typelib if this project is exposed to COM
 
 <Assembly: Guid("0a8d26d6-6202-49f0-9a61-56aed0ccc2ea")> 
