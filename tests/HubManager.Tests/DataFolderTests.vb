@@ -1,0 +1,63 @@
+Imports AdvantageCommonCode
+
+Public Class DataFolderTests
+
+    ''' <summary>An accounts data folder whose marker holds the version byte and the company name.</summary>
+    Private Shared Function AccountsFolder(version As Byte, company As String) As String
+        Dim folder As String = Dialogs.NewFolder()
+        Dim bytes As New List(Of Byte) From {version, 0, 0}
+        bytes.AddRange(Text.Encoding.GetEncoding(1252).GetBytes(company.PadRight(60)))
+        IO.File.WriteAllBytes(folder & ResourceStrings.GetString(-54035798), bytes.ToArray())
+        Return folder
+    End Function
+
+    <Fact>
+    Public Sub AccountsFolderGivesItsVersionAndCompany()
+        Dim folder As String = AccountsFolder(26, "Acme Trading Ltd")
+        Assert.Equal("26", SageConnection.ReadFileMarker(folder))
+        Assert.Equal("Acme Trading Ltd", SageConnection.ReadCompanyHeader(folder))
+        Assert.Throws(Of RecoverableException)(Function() SageConnection.ReadFileMarker(Dialogs.NewFolder()))
+    End Sub
+
+    <Fact>
+    Public Sub CredentialsCheckOffersTheDownloadWhenTheEngineIsMissing()
+        Dim folder As String = AccountsFolder(26, "Acme Trading Ltd")
+        Dim result As Boolean = True
+        Dim captions = Dialogs.Answer(Sub() result = UpdateHelper.ConfirmAndImport(Constants.ConnectionType.Database, folder, "server", "database"),
+                                      Function(f) If(f.Text = ResourceStrings.GetString(-96060373), DialogResult.No, DialogResult.OK))
+        Assert.False(result)
+        Assert.Equal({ResourceStrings.GetString(-95957639), ResourceStrings.GetString(-96060373), ResourceStrings.GetString(-96059443)}, captions)
+    End Sub
+
+    <Fact>
+    Public Sub PayrollFolderIsReadAndConfirmed()
+        Dim folder As String = Dialogs.NewFolder()
+        IO.File.WriteAllLines(folder & ResourceStrings.GetString(-95962818), {"Acme Payroll, 2024-03-31", "101, Smith"})
+        Assert.Equal("Acme Payroll 2024-03-31", PayrollDataAccess.GetCombinedRowText(folder))
+        Assert.Equal("Acme Payroll", PayrollDataAccess.GetFirstRowValue(folder))
+
+        Dim saved As Boolean = False
+        Dim captions = Dialogs.AnswerOk(Sub() saved = DialogHelper.ConfirmAndSave(folder, "payroll", "pw"))
+        Assert.True(saved)
+        Assert.Equal({ResourceStrings.GetString(-95957639), ResourceStrings.GetString(-96060073)}, captions)
+
+        captions = Dialogs.AnswerOk(Sub() saved = DialogHelper.ConfirmAndSave(Dialogs.NewFolder(), "payroll", "pw"))
+        Assert.False(saved)
+        Assert.Equal(ResourceStrings.GetString(-96060108), captions.Last())
+    End Sub
+
+    <Fact>
+    Public Sub CrmLogOnIsTestedWithTheDatabaseFileAndLoggedOff()
+        Dim database As String = IO.Path.Combine(Dialogs.NewFolder(), "crm.pad")
+        IO.File.WriteAllText(database, String.Empty)
+        Dim ok As Boolean = False
+        Dim captions = Dialogs.AnswerOk(Sub() ok = ActionRunner.ConfirmAndExecute(database, "Chris", "pw"))
+        Assert.True(ok)
+        Assert.Equal({ResourceStrings.GetString(-96060951), ResourceStrings.GetString(-96060073)}, captions)
+        Assert.Null(ActSession.Framework)
+
+        captions = Dialogs.AnswerOk(Sub() ActionRunner.ConfirmAndExecute(database & ".missing", "Chris", "pw"))
+        Assert.Equal({ResourceStrings.GetString(-96060951), ResourceStrings.GetString(-96061012)}, captions)
+    End Sub
+
+End Class
