@@ -251,6 +251,10 @@ Friend NotInheritable Class CompanySettings
       company.SetPath(Settings.getValue(ResourceStrings.GetString(-96064328) & suffix))
       company.SetPhone(Settings.getValue(ResourceStrings.GetString(-96064384) & suffix))
       company.SetAddress(Settings.getValue(ResourceStrings.GetString(-96063646) & suffix))
+      company.SetIsHidden(Settings.getBooleanValue(ResourceStrings.GetString(-96006796) & suffix))
+      company.SetCountry(Settings.getValue(ResourceStrings.GetString(-96006807) & suffix))
+      company.SetRegion(Settings.getValue(ResourceStrings.GetString(-96006817) & suffix))
+      company.SetCurrency(Settings.getValue(ResourceStrings.GetString(-96006835) & suffix))
       company.SetPort(CInt(Settings.getValue(ResourceStrings.GetString(-96063676) & suffix)))
       If company.GetPort() = -1 Then
         company.SetPort(8250 + index)

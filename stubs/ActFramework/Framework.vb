@@ -406,9 +406,19 @@ Namespace Framework.CustomEntities
     Public Class CustomSubEntity
         Public Class CustomSubEntityInitializationState
         End Class
+        Public Class FieldValues
+            Friend ReadOnly Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+            Default Public ReadOnly Property Item(name As String, kind As FieldNameType) As Object
+                Get
+                    Dim v As Object = Nothing
+                    Values.TryGetValue(name, v)
+                    Return v
+                End Get
+            End Property
+        End Class
         Public Sub New(state As CustomSubEntityInitializationState)
         End Sub
-        Public ReadOnly Property Fields As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Public ReadOnly Property Fields As New FieldValues
     End Class
 
     Public Class CustomEntityList(Of T As CustomSubEntity)
