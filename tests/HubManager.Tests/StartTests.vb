@@ -28,6 +28,15 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub WebsiteButtonReportsAnAddressThatCannotBeOpened()
+        Using main As New FrmMain()
+            Dialogs.AnswerOk(Sub() main.Show())
+            Dim captions = Dialogs.AnswerOk(Sub() main.WebsiteButton.PerformClick())
+            Assert.Equal({ResourceStrings.GetString(-95971115)}, captions)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ResetButtonOpensTheCacheMaintenanceScreen()
         Using main As New FrmMain()
             Dim opened As Form = Nothing
