@@ -77,7 +77,7 @@ Public Class SqlTable
     End Property
 End Class
 
-Public Class TableBlueprint(Of T)
+Public Class TableBlueprint(Of T As Class)
     Protected _fields As List(Of FieldBlueprint)
     Protected ReadOnly _genericType As Type
     Protected ReadOnly _hasDefaultPrimaryKey As Boolean
@@ -314,7 +314,7 @@ Public Class TableBlueprint(Of T)
 
 End Class
 
-Public Class TableCreation(Of T)
+Public Class TableCreation(Of T As Class)
     Protected ReadOnly _crud As GenericCrud
     Protected ReadOnly _mutexName As Object
     Protected _tableBlueprint As TableBlueprint(Of T)
@@ -340,7 +340,7 @@ Public Class TableCreation(Of T)
             ' The drop runs as its own call before the create, under the same mutex name.
             Dim dropTableCommand As String = ResourceStrings.bp(1875470187) & tableName
 
-            _crud.executeCudQueries(dropTableCommand, , , _mutexName)
+            _crud.executeCudQueries(dropTableCommand, Nothing, Nothing, _mutexName)
         End If
         Dim creationCommand As String = ResourceStrings.bp(1875470159) & tableName & _tableBlueprint.GetCreateTableSql
         Dim creationParameters As List(Of MySql.Data.MySqlClient.MySqlParameter) = New List(Of MySql.Data.MySqlClient.MySqlParameter)()

@@ -1,0 +1,69 @@
+''' <summary>
+''' Runs 006 against the MariaDB that before-tests.sh starts; its address comes from
+''' bin/Debug/mariadb.server ("host port database").
+''' </summary>
+Public Class PiCrudTests
+
+    Public Class Ledger
+        Public Property CODE As String
+        Public Property AMOUNT As Decimal
+    End Class
+
+    Public Class Nominal
+        Inherits Ledger
+        Public Property NAME As String
+    End Class
+
+    Private Shared Function server() As String()
+        Return IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mariadb.server")).Trim().Split(" "c)
+    End Function
+
+    ''' <summary>
+    ''' Opened as the service opens it.
+    ''' </summary>
+    Private Shared Function newPi() As PiCrud
+        Dim s As String() = server()
+        Return New PiCrud(s(0), CInt(s(1)), s(2))
+    End Function
+
+    Private Shared Function param(name As String) As MySqlParameter
+        Return New MySqlParameter With {.ParameterName = name}
+    End Function
+
+    Private Shared Function scalarOf(pi As PiCrud, sql As String) As Object
+        Using command As New MySqlCommand(sql, pi.database.connection)
+            Return command.ExecuteScalar()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ExecuteCudQueriesRunsOneStatementPerValueRowInATransaction()
+        Dim pi As PiCrud = newPi()
+        pi.executeCudQueries("CREATE TABLE cud (code VARCHAR(8) PRIMARY KEY, amount DECIMAL(10,2))", Nothing, Nothing, Nothing)
+        Dim parameters As New List(Of MySqlParameter) From {param("@code"), param("@amount")}
+        Dim rows As New List(Of List(Of Object)) From {New List(Of Object) From {"A1", 1.5D}, New List(Of Object) From {"B2", 2D}}
+
+        Assert.Equal(2, pi.executeCudQueries("INSERT INTO cud VALUES (@code, @amount)", parameters, rows, Nothing))
+        Assert.Empty(pi.errors)
+        Assert.Equal(3.5D, CDec(scalarOf(pi, "SELECT SUM(amount) FROM cud")))
+    End Sub
+
+    <Fact>
+    Public Sub AFailingRowIsRecordedInErrorsAndTheRestRunWithoutATransaction()
+        Dim pi As PiCrud = newPi()
+        pi.executeCudQueries("CREATE TABLE dup (code VARCHAR(8) PRIMARY KEY)", Nothing, Nothing, Nothing)
+        Dim parameters As New List(Of MySqlParameter) From {param("@code")}
+        Dim rows As New List(Of List(Of Object)) From {New List(Of Object) From {"A1"}, New List(Of Object) From {"A1"}}
+
+        Assert.Equal(1, pi.executeCudQueries("INSERT INTO dup VALUES (@code)", parameters, rows, Nothing))
+        Assert.Contains(pi.errors, Function(e) e.concatenatedError.Contains("Duplicate entry 'A1'"))
+        Assert.Equal(1L, CLng(scalarOf(pi, "SELECT COUNT(*) FROM dup")))
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseExistsLooksTheNameUpOnTheServer()
+        Dim pi As PiCrud = newPi()
+        Assert.True(Crud.databaseExists(pi.database.connection, server()(2)))
+        Assert.False(Crud.databaseExists(pi.database.connection, "no_such_database"))
+    End Sub
+End Class
