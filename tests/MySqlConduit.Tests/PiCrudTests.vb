@@ -39,7 +39,7 @@ Public Class PiCrudTests
     <Fact>
     Public Sub ExecuteCudQueriesRunsOneStatementPerValueRowInATransaction()
         Dim pi As PiCrud = newPi()
-        pi.executeCudQueries("CREATE TABLE cud (code VARCHAR(8) PRIMARY KEY, amount DECIMAL(10,2))", Nothing, Nothing, Nothing)
+        pi.executeCudQueries("CREATE OR REPLACE TABLE cud (code VARCHAR(8) PRIMARY KEY, amount DECIMAL(10,2))", Nothing, Nothing, Nothing)
         Dim parameters As New List(Of MySqlParameter) From {param("@code"), param("@amount")}
         Dim rows As New List(Of List(Of Object)) From {New List(Of Object) From {"A1", 1.5D}, New List(Of Object) From {"B2", 2D}}
 
@@ -51,7 +51,7 @@ Public Class PiCrudTests
     <Fact>
     Public Sub AFailingRowIsRecordedInErrorsAndTheRestRunWithoutATransaction()
         Dim pi As PiCrud = newPi()
-        pi.executeCudQueries("CREATE TABLE dup (code VARCHAR(8) PRIMARY KEY)", Nothing, Nothing, Nothing)
+        pi.executeCudQueries("CREATE OR REPLACE TABLE dup (code VARCHAR(8) PRIMARY KEY)", Nothing, Nothing, Nothing)
         Dim parameters As New List(Of MySqlParameter) From {param("@code")}
         Dim rows As New List(Of List(Of Object)) From {New List(Of Object) From {"A1"}, New List(Of Object) From {"A1"}}
 
@@ -65,5 +65,45 @@ Public Class PiCrudTests
         Dim pi As PiCrud = newPi()
         Assert.True(Crud.databaseExists(pi.database.connection, server()(2)))
         Assert.False(Crud.databaseExists(pi.database.connection, "no_such_database"))
+    End Sub
+
+    ' The jobs below stop on the hidden SQL templates (ResourceStrings returns each id as text):
+    ' the statement sent is the bare id, the server refuses it, and the refusal lands in errors,
+    ' which is where the service reads it (reportPiError).
+
+    <Fact>
+    Public Sub ReplaceUpdateAndDeleteOfRecordsHeldAsTheirBaseTypeStopOnTheHiddenTemplates()
+        Dim pi As PiCrud = newPi()
+        Dim records As New List(Of Ledger) From {New Nominal With {.CODE = "4000", .AMOUNT = 1D, .NAME = "Sales"}}
+
+        pi.replaceBaseRecordsInPi(records, 1)
+        Assert.Contains(pi.errors, Function(e) e.concatenatedError.EndsWith("Sql text is: 1875469828"))
+        pi.updateBaseRecordsInPi(records, 1)
+        Assert.Contains(pi.errors, Function(e) e.concatenatedError.EndsWith("Sql text is: 1875470253"))
+        pi.deleteRecordsFromPIInCacheFormat(records(0), New Dictionary(Of String, UInt32) From {{"4000", 7UI}}, 1)
+        Assert.Contains(pi.errors, Function(e) e.concatenatedError.EndsWith("Sql text is: 1875469935"))
+    End Sub
+
+    <Fact>
+    Public Sub SelectsWithAndWithoutConditionsAndTheSchemaReadStopOnTheHiddenSelectTemplate()
+        Dim pi As PiCrud = newPi()
+        Dim refused As Predicate(Of CrudError) = Function(e) e.concatenatedError.Contains("near '1875470280'")
+
+        Assert.Equal(0, pi.readRecords("cud", New List(Of String), New List(Of String), New List(Of List(Of Object))).Rows.Count)
+        Assert.Contains(pi.errors, refused)
+        Assert.Equal(0, pi.readRecords("cud", {"amount"}.ToList(), {"code"}.ToList(), {New List(Of Object) From {"A1"}}.ToList()).Rows.Count)
+        Assert.Contains(pi.errors, refused)
+        Assert.Empty(New SqlTable("cud", pi).columns)
+        Assert.Contains(pi.errors, refused)
+    End Sub
+
+    <Fact>
+    Public Sub CreatingATableFromAClassStopsOnTheHiddenColumnTypeMap()
+        ' Its one working constructor is Friend (no public way in), so it is called as PiCrud would.
+        Dim failure = Assert.Throws(Of Reflection.TargetInvocationException)(
+            Function() Activator.CreateInstance(GetType(TableCreation(Of Nominal)), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance,
+                                                Nothing, New Object() {newPi(), True, Nothing}, Nothing))
+        Assert.IsType(Of NotImplementedException)(failure.InnerException)
+        Assert.Equal("1875474899Int321875474869", failure.InnerException.Message)
     End Sub
 End Class

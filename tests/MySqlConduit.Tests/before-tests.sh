@@ -7,8 +7,8 @@ set -eu
 cd "$(dirname "$0")"
 data=$(mktemp -d /tmp/mysqlconduit-tests.XXXXXX)
 port=$(python3 -c 'import socket; s=socket.socket(); s.bind(("127.0.0.1", 0)); print(s.getsockname()[1])')
-echo "$data" > .mariadb-dir
-mariadb-install-db --no-defaults --user="$(id -un)" --datadir="$data/db" --auth-root-authentication-method=normal >"$data/install.log" 2>&1
+mkdir -p bin/Debug && echo "$data" > bin/Debug/mariadb.dir
+mariadb-install-db --no-defaults --user="$(id -un)" --datadir="$data/db" >"$data/install.log" 2>&1
 mariadbd --no-defaults --user="$(id -un)" --datadir="$data/db" --socket="$data/sock" --pid-file="$data/pid" \
   --port="$port" --bind-address=127.0.0.1 --skip-grant-tables --old-mode=UTF8_IS_UTF8MB3,NO_NULL_COLLATION_IDS >"$data/server.log" 2>&1 &
 for _ in $(seq 1 60); do
@@ -16,5 +16,4 @@ for _ in $(seq 1 60); do
   sleep 0.5
 done
 mariadb --no-defaults --socket="$data/sock" -e "CREATE DATABASE MySqlConduitTests"
-mkdir -p bin/Debug
 echo "127.0.0.1 $port MySqlConduitTests" > bin/Debug/mariadb.server
