@@ -97,7 +97,13 @@ Public Class FrmServerConnection
     Private Sub FrmServerConnection_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         Dim blnFormLoadCheck As Boolean = False
 
-        Dim versionResult As VersionChecking.UpdateCheckResult = VersionChecking.FetchLatestVersion("AdvantageXML", ProgramVersion, blnFormLoadCheck, Nothing)
+        ' Offline the check throws RecoverableException, which only skips the update offer.
+        Dim versionResult As VersionChecking.UpdateCheckResult
+        Try
+            versionResult = VersionChecking.FetchLatestVersion("AdvantageXML", ProgramVersion, blnFormLoadCheck, Nothing)
+        Catch ex As RecoverableException
+            Return
+        End Try
 
         Dim strFooterMessage As String = "Please download the latest version at your earliest convenience." & vbCrLf & vbCrLf & "NOTE: We try to limit the number of releases as far as possible, but if we have identified and implemented any bug fixes or enhancements, they will not be made available until this new release is rolled out."
 
