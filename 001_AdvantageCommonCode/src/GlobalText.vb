@@ -48,6 +48,12 @@ Friend Module ClientServerOps
     Friend Const UPDATE_PARAMETERS As String = "SERVERUPDATESSETTINGS"
 End Module
 
+''' <summary>Descriptions of the operations the service reports as running.</summary>
+Public Module OperationDescriptions
+    Public Const BIL_TRANSACTION_PROCESS_INVOICES As String = "Bulk invoicing: processing invoices"
+    Public Const PO_MANAGMENT_METRICS As String = "Purchase order management metrics"
+End Module
+
 ''' <summary>Setting keys the service reads through this library.</summary>
 Public Module settingList
     Public Const gridCache As String = "gridCache"

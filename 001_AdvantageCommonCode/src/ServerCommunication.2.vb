@@ -49,4 +49,9 @@ Partial Public Module ServerCommunication
         ServerMessageVersion1 = 6
     End Enum
 
+    ''' <summary>The channel the maintenance service sends its licence requests on.</summary>
+    Public NotInheritable Class ServerMessage
+        Public Const releaseLicenceServer As Integer = ServerMessageVersion.ServerMessageVersion1
+    End Class
+
 End Module
