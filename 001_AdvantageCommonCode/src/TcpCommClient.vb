@@ -83,7 +83,7 @@ Public Class TcpCommClient
                 Try
                     callback(payload, header(0), True)
                 Catch ex As Exception
-                    AppLogger.Log(AppLogger.LogLevel.ERROR, ex.Message, 0, 0, 0)
+                    ' A reply the handler refuses leaves its sender to time out; reading goes on.
                 End Try
             End While
         Catch ex As IOException
