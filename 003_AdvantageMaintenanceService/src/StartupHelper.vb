@@ -1,0 +1,14 @@
+Friend Module StartupHelper
+
+    ''' <summary>
+    ''' Rereads the stored settings, so a value changed since the start is seen. Before any settings
+    ''' are loaded there is nothing to reread.
+    ''' </summary>
+    Friend Sub azj(companyId As Integer)
+        Try
+            AdvantageCommonCode.Settings.updateSettings(String.Empty)
+        Catch ex As NullReferenceException
+        End Try
+    End Sub
+
+End Module
