@@ -60,13 +60,11 @@ End Enum
 Friend MustInherit Class ReportBase
 
     Protected ReadOnly Title As String
-    Protected ReadOnly Landscape As Boolean
     Protected ReadOnly Content As New List(Of String)
     Protected Property OutputCode As String = String.Empty
 
     Protected Sub New(title As String, landscape As Boolean)
         Me.Title = title
-        Me.Landscape = landscape
     End Sub
 
     Protected Sub AddContent(text As String, style As Object, indent As Integer, newPage As Boolean)
