@@ -126,19 +126,17 @@ Friend Module fl
 End Module
 
 ''' <summary>
-''' A transaction header read from the header data file.
+''' The common transport header, read from a record of the header data file.
 ''' </summary>
 Friend NotInheritable Class HeaderData
-    Public Property typeAsSdoInteger As Integer
-    Public Property DELETED_FLAG As Short
-    Public Property DETAILS As String
-    Public Property INV_REF As String
+    Inherits AdvantageCommonCode.TransportClasses.HeaderData
 
     ''' <summary>
     ''' The type is the first byte; the reference, details and deleted flag stand at 19, 50 and 236.
     ''' </summary>
     Friend Shared Function getHeaderDataFromDtaRecord(companyNumber As Integer, record() As Byte, accountRef As String, recordNumber As Integer, withSplits As Boolean) As HeaderData
         Return New HeaderData With {
+            .ACCOUNT_REF = accountRef,
             .typeAsSdoInteger = record(0),
             .INV_REF = ae.getString(record, 19, 30).Trim,
             .DETAILS = ae.getString(record, 50, 60).Trim,

@@ -8,16 +8,19 @@ Public Class DtaFileStoreTests
             .Cost = 1200D, .BookValue = 900D, .DepreciationRate = 25, .StartDateDays = 366, .EntryDateDays = 400}
     End Function
 
+    Private Shared Sub UseNewCompanyFolder()
+        fx.CompanyDirectory = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(fx.CompanyDirectory)
+        File.WriteAllBytes(Path.Combine(fx.CompanyDirectory, "ASTIDX.INI"), New Byte() {})
+        dh.CompanyNumber = 25
+    End Sub
+
     ''' <summary>
     ''' Assets are appended to the data file, indexed by code in sorted order, and read back.
     ''' </summary>
     <Fact>
     Public Sub SavedAssetsAreIndexedSortedAndReadBack()
-        fx.CompanyDirectory = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(fx.CompanyDirectory)
-        File.WriteAllBytes(Path.Combine(fx.CompanyDirectory, "ASTIDX.INI"), New Byte() {})
-        dh.CompanyNumber = 25
-
+        UseNewCompanyFolder()
         DtaFileStore.SaveTransactionWithIndex(Asset("VAN1", "Delivery van"), New DtaFileStore.IndexEntry With {.AccountCode = "VAN1"})
         DtaFileStore.SaveTransactionWithIndex(Asset("DESK1", "Desk"), New DtaFileStore.IndexEntry With {.AccountCode = "DESK1"})
 
@@ -33,6 +36,22 @@ Public Class DtaFileStoreTests
         Assert.Equal("Desk", desk.Description)
         Assert.Equal(1200D, desk.Cost)
         Assert.Equal(#1/1/1971#, desk.StartDate)
+    End Sub
+
+    ''' <summary>
+    ''' A saved asset with a record number is written over its record, and its index entry stays one.
+    ''' </summary>
+    <Fact>
+    Public Sub SavingAnExistingAssetRewritesItsRecord()
+        UseNewCompanyFolder()
+        DtaFileStore.SaveTransactionWithIndex(Asset("VAN1", "Delivery van"), New DtaFileStore.IndexEntry With {.AccountCode = "VAN1"})
+        Dim van = DtaFileStore.LoadTransactionAt(1)
+        van.Description = "Van, resprayed"
+        DtaFileStore.SaveTransactionWithIndex(van, New DtaFileStore.IndexEntry With {.AccountCode = "VAN1"})
+
+        Assert.Equal("Van, resprayed", DtaFileStore.LoadAllTransactions().Single().Description)
+        Assert.Equal("1", DtaFileStore.FindIndexEntry("van1").Id)
+        Assert.Null(DtaFileStore.FindIndexEntry("CAR1"))
     End Sub
 
 End Class
