@@ -2,18 +2,9 @@ Imports AdvantageCommonCode
 
 Public Class DataFolderTests
 
-    ''' <summary>An accounts data folder whose marker holds the version byte and the company name.</summary>
-    Private Shared Function AccountsFolder(version As Byte, company As String) As String
-        Dim folder As String = Dialogs.NewFolder()
-        Dim bytes As New List(Of Byte) From {version, 0, 0}
-        bytes.AddRange(Text.Encoding.GetEncoding(1252).GetBytes(company.PadRight(60)))
-        IO.File.WriteAllBytes(folder & ResourceStrings.GetString(-54035798), bytes.ToArray())
-        Return folder
-    End Function
-
     <Fact>
     Public Sub AccountsFolderGivesItsVersionAndCompany()
-        Dim folder As String = AccountsFolder(26, "Acme Trading Ltd")
+        Dim folder As String = Dialogs.AccountsFolder(26, "Acme Trading Ltd")
         Assert.Equal("26", SageConnection.ReadFileMarker(folder))
         Assert.Equal("Acme Trading Ltd", SageConnection.ReadCompanyHeader(folder))
         Assert.Throws(Of RecoverableException)(Function() SageConnection.ReadFileMarker(Dialogs.NewFolder()))
@@ -21,7 +12,7 @@ Public Class DataFolderTests
 
     <Fact>
     Public Sub CredentialsCheckOffersTheDownloadWhenTheEngineIsMissing()
-        Dim folder As String = AccountsFolder(26, "Acme Trading Ltd")
+        Dim folder As String = Dialogs.AccountsFolder(26, "Acme Trading Ltd")
         Dim result As Boolean = True
         Dim captions = Dialogs.Answer(Sub() result = UpdateHelper.ConfirmAndImport(Constants.ConnectionType.Database, folder, "server", "database"),
                                       Function(f) If(f.Text = ResourceStrings.GetString(-96060373), DialogResult.No, DialogResult.OK))
@@ -31,8 +22,7 @@ Public Class DataFolderTests
 
     <Fact>
     Public Sub PayrollFolderIsReadAndConfirmed()
-        Dim folder As String = Dialogs.NewFolder()
-        IO.File.WriteAllLines(folder & ResourceStrings.GetString(-95962818), {"Acme Payroll, 2024-03-31", "101, Smith"})
+        Dim folder As String = Dialogs.PayrollFolder()
         Assert.Equal("Acme Payroll 2024-03-31", PayrollDataAccess.GetCombinedRowText(folder))
         Assert.Equal("Acme Payroll", PayrollDataAccess.GetFirstRowValue(folder))
 

@@ -1,4 +1,5 @@
 Imports System.Threading
+Imports AdvantageCommonCode
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -41,6 +42,39 @@ Friend Module Dialogs
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "hubtests-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(path)
         Return path
+    End Function
+
+    ''' <summary>Opens the wizard for the flags and runs steps on it once it shows; other windows get OK.</summary>
+    Friend Function RunWizard(flags As LicenceSetupHelper.TerminationReason, steps As Action(Of FrmSetupWizard)) As List(Of String)
+        Return Dialogs.Answer(Sub()
+                                  Dim ex = Assert.Throws(Of RecoverableException)(Sub() LicenceSetupHelper.ShowSetupWizard(flags))
+                                  Assert.Equal(String.Empty, ex.Message)
+                              End Sub,
+                              Function(f)
+                                  Dim wizard = TryCast(f, FrmSetupWizard)
+                                  If wizard Is Nothing Then Return DialogResult.OK
+                                  f.BeginInvoke(Sub()
+                                                    steps(wizard)
+                                                    wizard.GetWizard().Cancel()
+                                                End Sub)
+                                  Return DialogResult.None
+                              End Function)
+    End Function
+
+    ''' <summary>An accounts data folder whose marker holds the version byte and the company name.</summary>
+    Friend Function AccountsFolder(version As Byte, company As String) As String
+        Dim folder As String = Dialogs.NewFolder()
+        Dim bytes As New List(Of Byte) From {version, 0, 0}
+        bytes.AddRange(Text.Encoding.GetEncoding(1252).GetBytes(company.PadRight(60)))
+        IO.File.WriteAllBytes(folder & ResourceStrings.GetString(-54035798), bytes.ToArray())
+        Return folder
+    End Function
+
+    ''' <summary>A payroll data folder: the company row, then one employee.</summary>
+    Friend Function PayrollFolder() As String
+        Dim folder As String = NewFolder()
+        IO.File.WriteAllLines(folder & ResourceStrings.GetString(-95962818), {"Acme Payroll, 2024-03-31", "101, Smith"})
+        Return folder
     End Function
 
 End Module

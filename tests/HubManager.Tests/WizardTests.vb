@@ -3,28 +3,11 @@ Imports AdvantageCommonCodeCSharp.Controls
 
 Public Class WizardTests
 
-    ''' <summary>Opens the wizard for the flags and runs steps on it once it shows; other windows get OK.</summary>
-    Private Shared Function RunWizard(flags As LicenceSetupHelper.TerminationReason, steps As Action(Of FrmSetupWizard)) As List(Of String)
-        Return Dialogs.Answer(Sub()
-                                  Dim ex = Assert.Throws(Of RecoverableException)(Sub() LicenceSetupHelper.ShowSetupWizard(flags))
-                                  Assert.Equal(String.Empty, ex.Message)
-                              End Sub,
-                              Function(f)
-                                  Dim wizard = TryCast(f, FrmSetupWizard)
-                                  If wizard Is Nothing Then Return DialogResult.OK
-                                  f.BeginInvoke(Sub()
-                                                    steps(wizard)
-                                                    wizard.GetWizard().Cancel()
-                                                End Sub)
-                                  Return DialogResult.None
-                              End Function)
-    End Function
-
     <Fact>
     Public Sub MailFlagShowsOnlyTheMailPagesAndCancelThrowsAnEmptyRecoverable()
         Dim pages As List(Of WizardPage) = Nothing
         Dim wizardForm As FrmSetupWizard = Nothing
-        RunWizard(LicenceSetupHelper.TerminationReason.downloadSubjectContent,
+        Dialogs.RunWizard(LicenceSetupHelper.TerminationReason.downloadSubjectContent,
                   Sub(w)
                       wizardForm = w
                       pages = w.GetWizard().Pages.ToList()
@@ -36,7 +19,7 @@ Public Class WizardTests
     <Fact>
     Public Sub MailPageKeepsTheUserOnABadPortOrUnconfirmedPassword()
         Dim stayed As New List(Of Boolean)
-        Dim captions = RunWizard(LicenceSetupHelper.TerminationReason.downloadSubjectContent,
+        Dim captions = Dialogs.RunWizard(LicenceSetupHelper.TerminationReason.downloadSubjectContent,
                                  Sub(w)
                                      w.GetWizard().Next()
                                      w.SqlAuthRadio.Checked = True
