@@ -46,19 +46,27 @@ Friend Module Dialogs
 
     ''' <summary>Opens the wizard for the flags and runs steps on it once it shows; other windows get OK.</summary>
     Friend Function RunWizard(flags As LicenceSetupHelper.TerminationReason, steps As Action(Of FrmSetupWizard)) As List(Of String)
-        Return Dialogs.Answer(Sub()
-                                  Dim ex = Assert.Throws(Of RecoverableException)(Sub() LicenceSetupHelper.ShowSetupWizard(flags))
-                                  Assert.Equal(String.Empty, ex.Message)
-                              End Sub,
-                              Function(f)
-                                  Dim wizard = TryCast(f, FrmSetupWizard)
-                                  If wizard Is Nothing Then Return DialogResult.OK
-                                  f.BeginInvoke(Sub()
-                                                    steps(wizard)
-                                                    wizard.GetWizard().Cancel()
-                                                End Sub)
-                                  Return DialogResult.None
-                              End Function)
+        Dim failure As Exception = Nothing
+        Dim captions = Dialogs.Answer(Sub()
+                                          Dim ex = Assert.Throws(Of RecoverableException)(Sub() LicenceSetupHelper.ShowSetupWizard(flags))
+                                          Assert.Equal(String.Empty, ex.Message)
+                                      End Sub,
+                                      Function(f)
+                                          Dim wizard = TryCast(f, FrmSetupWizard)
+                                          If wizard Is Nothing Then Return DialogResult.OK
+                                          f.BeginInvoke(Sub()
+                                                            Try
+                                                                steps(wizard)
+                                                            Catch ex As Exception
+                                                                failure = ex
+                                                            Finally
+                                                                wizard.GetWizard().Cancel()
+                                                            End Try
+                                                        End Sub)
+                                          Return DialogResult.None
+                                      End Function)
+        If failure IsNot Nothing Then Throw failure
+        Return captions
     End Function
 
     ''' <summary>An accounts data folder whose marker holds the version byte and the company name.</summary>

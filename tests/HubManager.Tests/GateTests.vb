@@ -1,4 +1,5 @@
 Imports AdvantageCommonCode
+Imports AdvantageCommonCodeCSharp.Controls
 
 ''' <summary>Jobs that need the unlocked library, settings and a licence.</summary>
 Public Class GateTests
@@ -68,6 +69,50 @@ Public Class GateTests
             CompanySettings.SaveCompanies({company}.ToList())
             Dim loaded As CompanySettings = CompanySettings.LoadCompanies().Single()
             Assert.Equal({"crm.pad", "Chris", "pw", "True", "8300"}, {loaded.GetCountry(), loaded.GetRegion(), loaded.GetCurrency(), CStr(loaded.GetIsHidden()), CStr(loaded.GetPort())})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PortPageNeedsANumber()
+        Using gate As New BehindTheGate()
+            Dim landed As WizardPage = Nothing
+            Dialogs.RunWizard(LicenceSetupHelper.TerminationReason.setupScreenForSelectingDatabaseFolder,
+                              Sub(w)
+                                  w.GetWizard().Next()
+                                  w.AdvanceButton.PerformClick()
+                                  Assert.Same(w.PortPage, w.GetWizard().SelectedPage)
+                                  w.PortBox.Text = String.Empty
+                                  Assert.Throws(Of InvalidCastException)(Sub() w.GetWizard().Next())
+                                  w.PortBox.Text = "8300"
+                                  w.GetWizard().Next()
+                                  landed = w.GetWizard().SelectedPage
+                              End Sub)
+            Assert.NotNull(landed)
+            Assert.Equal(landed.Title, ResourceStrings.GetString(-95965430))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServicePageReportsAStopItCannotMakeAndKeepsNextOff()
+        Using gate As New BehindTheGate()
+            Dim report As String = Nothing
+            Dim nextEnabled As Boolean = True
+            Dialogs.RunWizard(LicenceSetupHelper.TerminationReason.setupScreenForSelectingDatabaseFolder,
+                              Sub(w)
+                                  w.GetWizard().Next()
+                                  w.AdvanceButton.PerformClick()
+                                  w.GetWizard().Next()
+                                  w.GetWizard().Next()
+                                  Dim deadline As Date = Date.Now.AddSeconds(20)
+                                  Do While report Is Nothing AndAlso Date.Now < deadline
+                                      Application.DoEvents()
+                                      Threading.Thread.Sleep(50)
+                                      report = w.ServicePage.Controls.OfType(Of Label)().Select(Function(l) l.Text).FirstOrDefault(Function(t) t.StartsWith(ResourceStrings.GetString(-95962519)))
+                                  Loop
+                                  nextEnabled = w.GetWizard().NextEnabled
+                              End Sub)
+            Assert.NotNull(report)
+            Assert.False(nextEnabled)
         End Using
     End Sub
 
