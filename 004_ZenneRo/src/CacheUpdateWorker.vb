@@ -747,7 +747,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 runCompletedSuccessfully = ContextCleanup.UpdateDataCache(details.dataCacheRow, details.fileLastModifiedTime, details.updateType, details.dataFileType)
 
             Case "ControlWebRequest"
-                runCompletedSuccessfully = WebappMessageProcessing.ProcessControlWebRequest(Of PurchaseOrderProcessing.PurchaseOrderControlWebResponse)(jobData.Destination).operationSucceeded
+                runCompletedSuccessfully = WebappMessageProcessing.processSupportTicketMessagesResponse(Of PurchaseOrderProcessing.PurchaseOrderControlWebResponse)(jobData.Destination).operationSucceeded
 
             Case "ServerSync"
                 ServerSyncJob.FlushAll(jobData.Destination)

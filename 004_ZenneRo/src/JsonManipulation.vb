@@ -221,7 +221,7 @@ Module JsonManipulation
     Friend Function GetUserList(ByVal productShortName As String) As List(Of User)
         ' This goes out to the server. Parse and server failures come back as RecoverableException
         ' from ParseUserList.
-        Return ParseUserList(Payload.performRequestAndGetResponse(SerializeUserListRequest(productShortName)))
+        Return ParseUserList(HttpRequester.SendRequest(SerializeUserListRequest(productShortName)))
     End Function
 
     ''' <summary>

@@ -277,7 +277,7 @@ Partial Module PurchaseOrderProcessing
 
         Try
 
-            generateMagicLinksResponse = JsonConvert.DeserializeObject(Of PurchaseOrderControlWebResponse)(Payload.SendPostRequest(BuildControlWebRequest(po, emailRecipient)), JsonSettings.DefaultOptions)
+            generateMagicLinksResponse = JsonConvert.DeserializeObject(Of PurchaseOrderControlWebResponse)(HttpRequester.SendRequest(BuildControlWebRequest(po, emailRecipient)), JsonSettings.DefaultOptions)
 
         Catch ex As Exception
 
@@ -326,7 +326,7 @@ Partial Module PurchaseOrderProcessing
 
             Try
 
-                enhancedMagicLinksCancelResponse = JsonConvert.DeserializeObject(Of PurchaseOrderControlWebResponse)(Payload.SendPostRequest(BuildInvalidateLinksRequest(po, invalidateLinksForAllPoVersions)), JsonSettings.DefaultOptions)
+                enhancedMagicLinksCancelResponse = JsonConvert.DeserializeObject(Of PurchaseOrderControlWebResponse)(HttpRequester.SendRequest(BuildInvalidateLinksRequest(po, invalidateLinksForAllPoVersions)), JsonSettings.DefaultOptions)
 
             Catch ex As Exception
 
