@@ -23,6 +23,10 @@ Friend NotInheritable Class Company
         _id = value
     End Sub
 
+    Friend Function GetCompanyId() As Integer
+        Return GetId()
+    End Function
+
     Friend Function GetTcpPort() As Integer
         Return _tcpPort
     End Function
@@ -46,6 +50,10 @@ Friend NotInheritable Class Company
     Friend Sub SetDataPath(ByVal value As String)
         _dataPath = value
     End Sub
+
+    Friend Function GetDataFolderPath() As String
+        Return GetDataPath()
+    End Function
 
     Friend Function GetDataPathPayroll() As String
         Return _dataPathPayroll

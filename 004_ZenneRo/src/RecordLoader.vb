@@ -1739,30 +1739,30 @@ Friend Module RecordLoader
         Dim statement As LedgerRecord = New LedgerRecord
         With statement
             ' CDec throws OverflowException on NaN, infinity or a double beyond Decimal's range.
-            .Amount(CDec(Sage50FileLayout.ReadDouble(data, 128)))
-            .PostDate(Sage50FileLayout.ReadDate(data, 126))
-            .Period(Sage50FileLayout.ReadInt16(data, 180))
-            .Description(Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim)
-            .Flags(Sage50FileLayout.ReadInt32(data, 176))
-            .Balance(Sage50FileLayout.ReadDouble(data, 136))
-            .Department(Sage50FileLayout.ReadInt32(data, 156))
-            .Project(Sage50FileLayout.ReadInt32(data, 168))
-            .Category(Sage50FileLayout.ReadInt32(data, 172))
-            .DueDate(Sage50FileLayout.ReadDate(data, 325))
-            .CreatedDate(Sage50FileLayout.ReadDate(data, 333))
-            .Note(Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim)
-            .BlockNumber(Sage50FileLayout.ReadInt32(data, 160))
-            .LinkNumber(Sage50FileLayout.ReadInt32(data, 164))
+            .Amount = CDec(Sage50FileLayout.ReadDouble(data, 128))
+            .PostDate = Sage50FileLayout.ReadDate(data, 126)
+            .Period = Sage50FileLayout.ReadInt16(data, 180)
+            .Description = Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim
+            .Flags = Sage50FileLayout.ReadInt32(data, 176)
+            .Balance = Sage50FileLayout.ReadDouble(data, 136)
+            .Department = Sage50FileLayout.ReadInt32(data, 156)
+            .Project = Sage50FileLayout.ReadInt32(data, 168)
+            .Category = Sage50FileLayout.ReadInt32(data, 172)
+            .DueDate = Sage50FileLayout.ReadDate(data, 325)
+            .CreatedDate = Sage50FileLayout.ReadDate(data, 333)
+            .Note = Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim
+            .BlockNumber = Sage50FileLayout.ReadInt32(data, 160)
+            .LinkNumber = Sage50FileLayout.ReadInt32(data, 164)
             ' Sequence must be set before the label lookup, which reads it back through
             ' .Sequence().
-            .Sequence(CInt(data(0)))
+            .Sequence = CInt(data(0))
 
             Dim typeLabel As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(.Sequence())
-            .Code(typeLabel.type)
-            .Title(typeLabel.name)
+            .Code = typeLabel.type
+            .Title = typeLabel.name
 
-            .Checksum(Sage50FileLayout.ReadInt16(data, 152))
-            .Memo(Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim)
+            .Checksum = Sage50FileLayout.ReadInt16(data, 152)
+            .Memo = Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim
         End With
 
         Return statement

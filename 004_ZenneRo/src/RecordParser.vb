@@ -1389,28 +1389,28 @@ Module RecordParser
 
         ' CDec throws OverflowException for NaN, infinity or values beyond Decimal range, so one
         ' malformed amount fails the whole record.
-        result.Amount(CDec(Sage50FileLayout.ReadDouble(data, 128)))
-        result.PostDate(Sage50FileLayout.ReadDate(data, 126))
-        result.Period(CInt(Sage50FileLayout.ReadInt16(data, 180)))
-        result.Description(Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim)
-        result.Flags(Sage50FileLayout.ReadInt32(data, 176))
-        result.Balance(Sage50FileLayout.ReadDouble(data, 136))
-        result.Department(Sage50FileLayout.ReadInt32(data, 156))
-        result.Project(Sage50FileLayout.ReadInt32(data, 168))
-        result.Category(Sage50FileLayout.ReadInt32(data, 172))
-        result.DueDate(Sage50FileLayout.ReadDate(data, 325))
-        result.CreatedDate(Sage50FileLayout.ReadDate(data, 333))
-        result.Note(Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim)
-        result.BlockNumber(Sage50FileLayout.ReadInt32(data, 160))
-        result.LinkNumber(Sage50FileLayout.ReadInt32(data, 164))
+        result.Amount = CDec(Sage50FileLayout.ReadDouble(data, 128))
+        result.PostDate = Sage50FileLayout.ReadDate(data, 126)
+        result.Period = CInt(Sage50FileLayout.ReadInt16(data, 180))
+        result.Description = Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim
+        result.Flags = Sage50FileLayout.ReadInt32(data, 176)
+        result.Balance = Sage50FileLayout.ReadDouble(data, 136)
+        result.Department = Sage50FileLayout.ReadInt32(data, 156)
+        result.Project = Sage50FileLayout.ReadInt32(data, 168)
+        result.Category = Sage50FileLayout.ReadInt32(data, 172)
+        result.DueDate = Sage50FileLayout.ReadDate(data, 325)
+        result.CreatedDate = Sage50FileLayout.ReadDate(data, 333)
+        result.Note = Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim
+        result.BlockNumber = Sage50FileLayout.ReadInt32(data, 160)
+        result.LinkNumber = Sage50FileLayout.ReadInt32(data, 164)
         ' Sequence must be set before it is read back on the next line to derive Code and Title
         ' from the type byte.
-        result.Sequence(CInt(data(0)))
+        result.Sequence = CInt(data(0))
         Dim typeLabel = HeaderData.sdoIntegerToType(result.Sequence())
-        result.Code(typeLabel.type)
-        result.Title(typeLabel.name)
-        result.Checksum(CInt(Sage50FileLayout.ReadInt16(data, 152)))
-        result.Memo(Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim)
+        result.Code = typeLabel.type
+        result.Title = typeLabel.name
+        result.Checksum = CInt(Sage50FileLayout.ReadInt16(data, 152))
+        result.Memo = Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim
 
         Return result
     End Function

@@ -1283,28 +1283,28 @@ Module RecordParser2
     Friend Function ParseJournalRecord(ByVal data As Byte()) As LedgerRecord
 
         Dim record As LedgerRecord = New LedgerRecord()
-        record.Amount(CDec(Sage50FileLayout.ReadDouble(data, 128)))
-        record.PostDate(Sage50FileLayout.ReadDate(data, 126))
-        record.Period(CInt(Sage50FileLayout.ReadInt16(data, 180)))
-        record.Description(Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim)
-        record.Flags(Sage50FileLayout.ReadInt32(data, 176))
-        record.Balance(Sage50FileLayout.ReadDouble(data, 136))
-        record.Department(Sage50FileLayout.ReadInt32(data, 156))
-        record.Project(Sage50FileLayout.ReadInt32(data, 168))
-        record.Category(Sage50FileLayout.ReadInt32(data, 172))
-        record.DueDate(Sage50FileLayout.ReadDate(data, 325))
-        record.CreatedDate(Sage50FileLayout.ReadDate(data, 333))
-        record.Note(Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim)
-        record.BlockNumber(Sage50FileLayout.ReadInt32(data, 160))
-        record.LinkNumber(Sage50FileLayout.ReadInt32(data, 164))
-        record.Sequence(CInt(data(0)))
+        record.Amount = CDec(Sage50FileLayout.ReadDouble(data, 128))
+        record.PostDate = Sage50FileLayout.ReadDate(data, 126)
+        record.Period = CInt(Sage50FileLayout.ReadInt16(data, 180))
+        record.Description = Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim
+        record.Flags = Sage50FileLayout.ReadInt32(data, 176)
+        record.Balance = Sage50FileLayout.ReadDouble(data, 136)
+        record.Department = Sage50FileLayout.ReadInt32(data, 156)
+        record.Project = Sage50FileLayout.ReadInt32(data, 168)
+        record.Category = Sage50FileLayout.ReadInt32(data, 172)
+        record.DueDate = Sage50FileLayout.ReadDate(data, 325)
+        record.CreatedDate = Sage50FileLayout.ReadDate(data, 333)
+        record.Note = Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim
+        record.BlockNumber = Sage50FileLayout.ReadInt32(data, 160)
+        record.LinkNumber = Sage50FileLayout.ReadInt32(data, 164)
+        record.Sequence = CInt(data(0))
         '
         Dim tlabel As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(record.Sequence())
-        record.Code(tlabel.type)
-        record.Title(tlabel.name)
+        record.Code = tlabel.type
+        record.Title = tlabel.name
         '
-        record.Checksum(CInt(Sage50FileLayout.ReadInt16(data, 152)))
-        record.Memo(Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim)
+        record.Checksum = CInt(Sage50FileLayout.ReadInt16(data, 152))
+        record.Memo = Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim
         Return record
     End Function
 

@@ -1312,7 +1312,7 @@ Friend Module RecordParsers
         ' Byte 0 is used both as Sequence and as the transaction type code looked up below.
         record.Sequence = CInt(data(0))
         Dim typeLabel As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(record.Sequence)
-        record.TransactionType = typeLabel.type
+        record.Code = typeLabel.type
         record.Title = typeLabel.name
         record.Checksum = CInt(Sage50FileLayout.ReadInt16(data, 152))
         record.Memo = Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim()

@@ -1186,6 +1186,8 @@ Module Sage50FileLayout
         CURRENCY_RECORD = 57
         ADJUSTMENT = 58
         PRICE_LIST_INDEX = 59
+        Header = 60
+        STATUS_CODE = 61
     End Enum
 
     ''' <summary>

@@ -1348,27 +1348,27 @@ Friend Module SageRecordMapper
 
     Friend Function MapTransactionRecord(fileRecord As Byte()) As LedgerRecord
         Dim record As New LedgerRecord
-        record.Amount(CDec(Sage50FileLayout.ReadDouble(fileRecord, 128)))
-        record.PostDate(Sage50FileLayout.ReadDate(fileRecord, 126))
-        record.Period(Sage50FileLayout.ReadInt16(fileRecord, 180))
-        record.Description(Sage50FileLayout.ReadCp1252String(fileRecord, 32, 60).Trim)
-        record.Flags(Sage50FileLayout.ReadInt32(fileRecord, 176))
-        record.Balance(Sage50FileLayout.ReadDouble(fileRecord, 136))
-        record.Department(Sage50FileLayout.ReadInt32(fileRecord, 156))
-        record.Project(Sage50FileLayout.ReadInt32(fileRecord, 168))
-        record.Category(Sage50FileLayout.ReadInt32(fileRecord, 172))
-        record.DueDate(Sage50FileLayout.ReadDate(fileRecord, 325))
-        record.CreatedDate(Sage50FileLayout.ReadDate(fileRecord, 333))
-        record.Note(Sage50FileLayout.ReadCp1252String(fileRecord, 1, 30).Trim)
-        record.BlockNumber(Sage50FileLayout.ReadInt32(fileRecord, 160))
-        record.LinkNumber(Sage50FileLayout.ReadInt32(fileRecord, 164))
+        record.Amount = CDec(Sage50FileLayout.ReadDouble(fileRecord, 128))
+        record.PostDate = Sage50FileLayout.ReadDate(fileRecord, 126)
+        record.Period = Sage50FileLayout.ReadInt16(fileRecord, 180)
+        record.Description = Sage50FileLayout.ReadCp1252String(fileRecord, 32, 60).Trim
+        record.Flags = Sage50FileLayout.ReadInt32(fileRecord, 176)
+        record.Balance = Sage50FileLayout.ReadDouble(fileRecord, 136)
+        record.Department = Sage50FileLayout.ReadInt32(fileRecord, 156)
+        record.Project = Sage50FileLayout.ReadInt32(fileRecord, 168)
+        record.Category = Sage50FileLayout.ReadInt32(fileRecord, 172)
+        record.DueDate = Sage50FileLayout.ReadDate(fileRecord, 325)
+        record.CreatedDate = Sage50FileLayout.ReadDate(fileRecord, 333)
+        record.Note = Sage50FileLayout.ReadCp1252String(fileRecord, 1, 30).Trim
+        record.BlockNumber = Sage50FileLayout.ReadInt32(fileRecord, 160)
+        record.LinkNumber = Sage50FileLayout.ReadInt32(fileRecord, 164)
         ' Sequence must be set before the next line reads it back for the type lookup.
-        record.Sequence(CInt(fileRecord(0)))
+        record.Sequence = CInt(fileRecord(0))
         Dim typeLabel As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(record.Sequence())
-        record.Code(typeLabel.type)
-        record.Title(typeLabel.name)
-        record.Checksum(CInt(Sage50FileLayout.ReadInt16(fileRecord, 152)))
-        record.Memo(Sage50FileLayout.ReadCp1252String(fileRecord, 93, 32).Trim)
+        record.Code = typeLabel.type
+        record.Title = typeLabel.name
+        record.Checksum = CInt(Sage50FileLayout.ReadInt16(fileRecord, 152))
+        record.Memo = Sage50FileLayout.ReadCp1252String(fileRecord, 93, 32).Trim
         Return record
     End Function
 

@@ -1332,28 +1332,28 @@ Friend Module SageRecordParser2
 
         ' CDec throws OverflowException for NaN or infinity and rounds to at most 15 significant
         ' digits.
-        t.Amount(CDec(ReadDouble(data, 128)))
-        t.PostDate(ReadDate(data, 126))
-        t.Period(CInt(ReadInt16(data, 180)))
-        t.Description(ReadCp1252String(data, 32, 60).Trim)
-        t.Flags(ReadInt32(data, 176))
-        t.Balance(ReadDouble(data, 136))
-        t.Department(ReadInt32(data, 156))
-        t.Project(ReadInt32(data, 168))
-        t.Category(ReadInt32(data, 172))
-        t.DueDate(ReadDate(data, 325))
-        t.CreatedDate(ReadDate(data, 333))
-        t.Note(ReadCp1252String(data, 1, 30).Trim)
-        t.BlockNumber(ReadInt32(data, 160))
-        t.LinkNumber(ReadInt32(data, 164))
-        t.Sequence(CInt(data(0)))
+        t.Amount = CDec(ReadDouble(data, 128))
+        t.PostDate = ReadDate(data, 126)
+        t.Period = CInt(ReadInt16(data, 180))
+        t.Description = ReadCp1252String(data, 32, 60).Trim
+        t.Flags = ReadInt32(data, 176)
+        t.Balance = ReadDouble(data, 136)
+        t.Department = ReadInt32(data, 156)
+        t.Project = ReadInt32(data, 168)
+        t.Category = ReadInt32(data, 172)
+        t.DueDate = ReadDate(data, 325)
+        t.CreatedDate = ReadDate(data, 333)
+        t.Note = ReadCp1252String(data, 1, 30).Trim
+        t.BlockNumber = ReadInt32(data, 160)
+        t.LinkNumber = ReadInt32(data, 164)
+        t.Sequence = CInt(data(0))
         ' Sequence must be set before this lookup, because the type code and title are derived
         ' from it.
         Dim trType As TransactionTypeLabel = HeaderData.sdoIntegerToType(t.Sequence())
-        t.Code(trType.type)
-        t.Title(trType.name)
-        t.Checksum(CInt(ReadInt16(data, 152)))
-        t.Memo(ReadCp1252String(data, 93, 32).Trim)
+        t.Code = trType.type
+        t.Title = trType.name
+        t.Checksum = CInt(ReadInt16(data, 152))
+        t.Memo = ReadCp1252String(data, 93, 32).Trim
         Return t
     End Function
 

@@ -1262,28 +1262,28 @@ Friend Module SageRecordParser3
         Dim record As New LedgerRecord
         ' CDec throws OverflowException for a NaN or out-of-range value, which fails the whole
         ' summary.
-        record.Amount(CDec(Sage50FileLayout.ReadDouble(buffer, 128)))
-        record.PostDate(Sage50FileLayout.ReadDate(buffer, 126))
-        record.Period(Sage50FileLayout.ReadInt16(buffer, 180))
-        record.Description(Sage50FileLayout.ReadCp1252String(buffer, 32, 60).Trim)
-        record.Flags(Sage50FileLayout.ReadInt32(buffer, 176))
-        record.Balance(Sage50FileLayout.ReadDouble(buffer, 136))
-        record.Department(Sage50FileLayout.ReadInt32(buffer, 156))
-        record.Project(Sage50FileLayout.ReadInt32(buffer, 168))
-        record.Category(Sage50FileLayout.ReadInt32(buffer, 172))
-        record.DueDate(Sage50FileLayout.ReadDate(buffer, 325))
-        record.CreatedDate(Sage50FileLayout.ReadDate(buffer, 333))
-        record.Note(Sage50FileLayout.ReadCp1252String(buffer, 1, 30).Trim)
-        record.BlockNumber(Sage50FileLayout.ReadInt32(buffer, 160))
-        record.LinkNumber(Sage50FileLayout.ReadInt32(buffer, 164))
-        record.Sequence(CInt(buffer(0)))
+        record.Amount = CDec(Sage50FileLayout.ReadDouble(buffer, 128))
+        record.PostDate = Sage50FileLayout.ReadDate(buffer, 126)
+        record.Period = Sage50FileLayout.ReadInt16(buffer, 180)
+        record.Description = Sage50FileLayout.ReadCp1252String(buffer, 32, 60).Trim
+        record.Flags = Sage50FileLayout.ReadInt32(buffer, 176)
+        record.Balance = Sage50FileLayout.ReadDouble(buffer, 136)
+        record.Department = Sage50FileLayout.ReadInt32(buffer, 156)
+        record.Project = Sage50FileLayout.ReadInt32(buffer, 168)
+        record.Category = Sage50FileLayout.ReadInt32(buffer, 172)
+        record.DueDate = Sage50FileLayout.ReadDate(buffer, 325)
+        record.CreatedDate = Sage50FileLayout.ReadDate(buffer, 333)
+        record.Note = Sage50FileLayout.ReadCp1252String(buffer, 1, 30).Trim
+        record.BlockNumber = Sage50FileLayout.ReadInt32(buffer, 160)
+        record.LinkNumber = Sage50FileLayout.ReadInt32(buffer, 164)
+        record.Sequence = CInt(buffer(0))
         ' The type label is looked up from byte 0, the same value that was just stored as
         ' Sequence.
         Dim label As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(record.Sequence())
-        record.Code(label.type)
-        record.Title(label.name)
-        record.Checksum(CInt(Sage50FileLayout.ReadInt16(buffer, 152)))
-        record.Memo(Sage50FileLayout.ReadCp1252String(buffer, 93, 32).Trim)
+        record.Code = label.type
+        record.Title = label.name
+        record.Checksum = CInt(Sage50FileLayout.ReadInt16(buffer, 152))
+        record.Memo = Sage50FileLayout.ReadCp1252String(buffer, 93, 32).Trim
         Return record
     End Function
 

@@ -1389,32 +1389,32 @@ Module SageRecordParser4
         Dim result As New LedgerRecord()
         ' CDec on the stored double throws OverflowException for NaN, infinity or a value beyond
         ' Decimal's range. That fails the whole record.
-        result.Amount(CDec(Sage50FileLayout.ReadDouble(data, 128)))
-        result.PostDate(Sage50FileLayout.ReadDate(data, 126))
-        result.Period(Sage50FileLayout.ReadInt16(data, 180))
-        result.Description(Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim)
-        result.Flags(Sage50FileLayout.ReadInt32(data, 176))
-        result.Balance(Sage50FileLayout.ReadDouble(data, 136))
-        result.Department(Sage50FileLayout.ReadInt32(data, 156))
-        result.Project(Sage50FileLayout.ReadInt32(data, 168))
-        result.Category(Sage50FileLayout.ReadInt32(data, 172))
-        result.DueDate(Sage50FileLayout.ReadDate(data, 325))
-        result.CreatedDate(Sage50FileLayout.ReadDate(data, 333))
-        result.Note(Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim)
-        result.BlockNumber(Sage50FileLayout.ReadInt32(data, 160))
-        result.LinkNumber(Sage50FileLayout.ReadInt32(data, 164))
+        result.Amount = CDec(Sage50FileLayout.ReadDouble(data, 128))
+        result.PostDate = Sage50FileLayout.ReadDate(data, 126)
+        result.Period = Sage50FileLayout.ReadInt16(data, 180)
+        result.Description = Sage50FileLayout.ReadCp1252String(data, 32, 60).Trim
+        result.Flags = Sage50FileLayout.ReadInt32(data, 176)
+        result.Balance = Sage50FileLayout.ReadDouble(data, 136)
+        result.Department = Sage50FileLayout.ReadInt32(data, 156)
+        result.Project = Sage50FileLayout.ReadInt32(data, 168)
+        result.Category = Sage50FileLayout.ReadInt32(data, 172)
+        result.DueDate = Sage50FileLayout.ReadDate(data, 325)
+        result.CreatedDate = Sage50FileLayout.ReadDate(data, 333)
+        result.Note = Sage50FileLayout.ReadCp1252String(data, 1, 30).Trim
+        result.BlockNumber = Sage50FileLayout.ReadInt32(data, 160)
+        result.LinkNumber = Sage50FileLayout.ReadInt32(data, 164)
         ' The type code is the first byte, widened to Integer. It is read back two lines below for
         ' the type lookup.
-        result.Sequence(CInt(data(0)))
+        result.Sequence = CInt(data(0))
 
         ' Sequence() is read back after being set from data(0) above, so this lookup must stay
         ' after that line. The mapped type and name then go into Code and Title.
         Dim typeLabel As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(result.Sequence())
-        result.Code(typeLabel.type)
-        result.Title(typeLabel.name)
+        result.Code = typeLabel.type
+        result.Title = typeLabel.name
 
-        result.Checksum(Sage50FileLayout.ReadInt16(data, 152))
-        result.Memo(Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim)
+        result.Checksum = Sage50FileLayout.ReadInt16(data, 152)
+        result.Memo = Sage50FileLayout.ReadCp1252String(data, 93, 32).Trim
         Return result
     End Function
 

@@ -1,0 +1,135 @@
+Module CustomerFunctions
+
+    ''' <summary>
+    ''' A sales-ledger account, read from the customer data file by the per-version parsers.
+    ''' </summary>
+    <Serializable()>
+    Public Class Customer
+        Inherits SageDataObject
+
+        Public Property ACCOUNT_MANAGER As String
+        Public Property ACCOUNT_ON_HOLD As Byte
+        Public Property ACCOUNT_REF As String
+        Public Property ACCOUNT_STATUS As Short
+        Public Property ADDRESS_1 As String
+        Public Property ADDRESS_2 As String
+        Public Property ADDRESS_3 As String
+        Public Property ADDRESS_4 As String
+        Public Property ADDRESS_5 As String
+        Public Property ANALYSIS_1 As String
+        Public Property ANALYSIS_2 As String
+        Public Property ANALYSIS_3 As String
+        Public Property ANALYSIS_4 As String
+        Public Property ANALYSIS_5 As String
+        Public Property ANALYSIS_6 As String
+        Public Property BALANCE As Double
+        Public Property CONTACT_NAME As String
+        Public Property COUNTRY_CODE As String
+        Public Property CREDIT_LIMIT As Decimal
+        Public Property CREDIT_MTH1 As Decimal
+        Public Property CREDIT_MTH10 As Decimal
+        Public Property CREDIT_MTH11 As Decimal
+        Public Property CREDIT_MTH12 As Decimal
+        Public Property CREDIT_MTH2 As Decimal
+        Public Property CREDIT_MTH3 As Decimal
+        Public Property CREDIT_MTH4 As Decimal
+        Public Property CREDIT_MTH5 As Decimal
+        Public Property CREDIT_MTH6 As Decimal
+        Public Property CREDIT_MTH7 As Decimal
+        Public Property CREDIT_MTH8 As Decimal
+        Public Property CREDIT_MTH9 As Decimal
+        Public Property CREDIT_POSITION As Short
+        Public Property CURRENCY As Integer
+        Public Property DEF_NOM_CODE As String
+        Public Property DEF_TAX_CODE As Short
+        Public Property DEL_ADDRESS_1 As String
+        Public Property DEL_ADDRESS_2 As String
+        Public Property DEL_ADDRESS_3 As String
+        Public Property DEL_ADDRESS_4 As String
+        Public Property DEL_ADDRESS_5 As String
+        Public Property DEL_NAME As String
+        Public Property DEPT_NUMBER As Short
+        Public Property DISCOUNT_RATE As Double
+        Public Property DISCOUNT_TYPE As Short
+        Public Property E_MAIL As String
+        Public Property E_MAIL2 As String
+        Public Property E_MAIL3 As String
+        Public Property E_MAIL4 As String
+        Public Property E_MAIL5 As String
+        Public Property E_MAIL6 As String
+        Public Property FIRST_HEADER As Integer
+        Public Property INACTIVE_FLAG As Byte
+        Public Property INVOICE_MTH1 As Decimal
+        Public Property INVOICE_MTH10 As Decimal
+        Public Property INVOICE_MTH11 As Decimal
+        Public Property INVOICE_MTH12 As Decimal
+        Public Property INVOICE_MTH2 As Decimal
+        Public Property INVOICE_MTH3 As Decimal
+        Public Property INVOICE_MTH4 As Decimal
+        Public Property INVOICE_MTH5 As Decimal
+        Public Property INVOICE_MTH6 As Decimal
+        Public Property INVOICE_MTH7 As Decimal
+        Public Property INVOICE_MTH8 As Decimal
+        Public Property INVOICE_MTH9 As Decimal
+        Public Property LAST_HEADER As Integer
+        Public Property LAST_INV_DATE As Date
+        Public Property LAST_PAY_DATE As Date
+        Public Property NAME As String
+        Public Property NO_OF_HEADER As Integer
+        Public Property OVERRIDE_PRODUCT_NOMINAL As Byte
+        Public Property OVERRIDE_PRODUCT_TAX As Byte
+        Public Property PAYMENT_CF As Decimal
+        Public Property PAYMENT_DUE_DAYS As Short
+        Public Property PAYMENT_DUE_FROM As Integer
+        Public Property PAYMENT_MTH1 As Decimal
+        Public Property PAYMENT_MTH10 As Decimal
+        Public Property PAYMENT_MTH11 As Decimal
+        Public Property PAYMENT_MTH12 As Decimal
+        Public Property PAYMENT_MTH2 As Decimal
+        Public Property PAYMENT_MTH3 As Decimal
+        Public Property PAYMENT_MTH4 As Decimal
+        Public Property PAYMENT_MTH5 As Decimal
+        Public Property PAYMENT_MTH6 As Decimal
+        Public Property PAYMENT_MTH7 As Decimal
+        Public Property PAYMENT_MTH8 As Decimal
+        Public Property PAYMENT_MTH9 As Decimal
+        Public Property PRICE_LIST_REF As String
+        Public Property RECEIPT_MTH1 As Decimal
+        Public Property RECEIPT_MTH10 As Decimal
+        Public Property RECEIPT_MTH11 As Decimal
+        Public Property RECEIPT_MTH12 As Decimal
+        Public Property RECEIPT_MTH2 As Decimal
+        Public Property RECEIPT_MTH3 As Decimal
+        Public Property RECEIPT_MTH4 As Decimal
+        Public Property RECEIPT_MTH5 As Decimal
+        Public Property RECEIPT_MTH6 As Decimal
+        Public Property RECEIPT_MTH7 As Decimal
+        Public Property RECEIPT_MTH8 As Decimal
+        Public Property RECEIPT_MTH9 As Decimal
+        Public Property RECORD_CREATE_DATE As Date
+        Public Property RECORD_MODIFY_DATE As Date
+        Public Property SALES_REP As String
+        Public Property SETTLEMENT_DISC_RATE As Double
+        Public Property SETTLEMENT_DUE_DAYS As Short
+        Public Property TELEPHONE As String
+        Public Property TELEPHONE_2 As String
+        Public Property TRADER_FOREIGN_BALANCE As Decimal
+        Public Property VAT_REG_NUMBER As String
+        Public Property WWW As String
+        Public Property fullyLoaded As Boolean
+        Public Property new_ACCOUNT_REF As String
+        Public Property new_INACTIVE_FLAG As Byte
+        Public Property new_NAME As String
+        Public Property RecordNumber As Integer
+
+        Public Overrides Function toCode() As String
+            Return ACCOUNT_REF
+        End Function
+
+        Friend Overrides Function getRecordNumber() As Integer
+            Return RecordNumber
+        End Function
+
+    End Class
+
+End Module

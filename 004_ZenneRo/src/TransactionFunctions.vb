@@ -1,0 +1,41 @@
+Module TransactionFunctions
+
+    ''' <summary>
+    ''' Transaction types by the number the accounting package stores in the first byte of a header,
+    ''' split and ledger record; SplitDetails.getPostingsForTransactionType posts each number.
+    ''' </summary>
+    Public Enum TransactionTypes
+        sdoSI = 1
+        sdoSC = 2
+        sdoSR = 3
+        sdoSA = 4
+        sdoSD = 5
+        sdoPI = 6
+        sdoPC = 7
+        sdoPP = 8
+        sdoPA = 9
+        sdoPD = 10
+        sdoBP = 11
+        sdoBR = 12
+        sdoCP = 13
+        sdoCR = 14
+        sdoJD = 15
+        sdoJC = 16
+        sdoVP = 17
+        sdoVR = 18
+    End Enum
+
+    ''' <summary>
+    ''' The short code of a transaction type (SI, BP, ...) and its description.
+    ''' </summary>
+    Friend NotInheritable Class TransactionTypeLabel
+        Friend type As String
+        Friend name As String
+
+        Friend Sub New(type As String, name As String)
+            Me.type = type
+            Me.name = name
+        End Sub
+    End Class
+
+End Module
