@@ -1,0 +1,75 @@
+Imports System.IO
+
+<Collection("AreaB session")>
+Public Class AreaBDataFileTests
+
+    ''' <summary>
+    ''' One customer record of the version-26 layout: reference, name, balance (at the version's
+    ''' base offset), the last-invoice day number and the e-mail address.
+    ''' </summary>
+    Private Shared Function CustomerRecord(accountRef As String, name As String, balance As Double, lastInvoice As Date) As Byte()
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.SALES) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, accountRef, 0, 8)
+        Sage50FileLayout.WriteFixedString(record, name, 9, 60)
+        Sage50FileLayout.WriteDouble(record, balance, SageRecordReader.RecordBaseOffset)
+        Sage50FileLayout.WriteDayNumber(record, lastInvoice, SageRecordReader.RecordBaseOffset + 8)
+        Sage50FileLayout.WriteFixedString(record, accountRef.ToLower() & "@example.com", 1693, 255)
+        Sage50FileLayout.WriteOADate(record, New Date(2024, 3, 1, 9, 30, 0), 5329)
+        Return record
+    End Function
+
+    Private Shared Function WriteDataFile(folder As String, ParamArray records As Byte()()) As String
+        Dim path As String = IO.Path.Combine(folder, "SALES")
+        Using stream As New FileStream(path, FileMode.Create)
+            For Each record In records
+                stream.Write(record, 0, record.Length)
+            Next
+        End Using
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub ReadsVersion26CustomerRecordsThroughRecordFileAndItsParser()
+        UseProductCode(26)
+        Dim path As String = WriteDataFile(NewDataFolder(),
+                                           CustomerRecord("ACME01", "Acme Supplies Ltd", 1520.75, New Date(2024, 2, 14)),
+                                           CustomerRecord("BETA02", "Beta Traders", -40.5, New Date(2023, 11, 30)))
+
+        Dim file As New RecordFile(path, Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.SALES))
+        Dim records As List(Of Byte()) = file.LoadWithRetry(-1, -1)
+        Dim customers = records.Select(Function(r) SageRecordReader.BuildCustomer(r)).ToList()
+
+        Assert.Equal(2, customers.Count)
+        Assert.Equal("ACME01", customers(0).ACCOUNT_REF)
+        Assert.Equal("Acme Supplies Ltd", customers(0).NAME)
+        Assert.Equal(1520.75D, customers(0).BALANCE)
+        Assert.Equal(New Date(2024, 2, 14), customers(0).LAST_INV_DATE)
+        Assert.Equal("acme01@example.com", customers(0).E_MAIL)
+        Assert.Equal(New Date(2024, 3, 1, 9, 30, 0), customers(0).RECORD_MODIFY_DATE)
+        Assert.True(customers(0).fullyLoaded)
+        Assert.Equal("BETA02", customers(1).toCode())
+        Assert.Equal(-40.5D, customers(1).BALANCE)
+    End Sub
+
+    <Fact>
+    Public Sub ADeletedCustomerRecordIsRejected()
+        UseProductCode(26)
+        Dim record As Byte() = CustomerRecord("GONE01", "Deleted", 0, New Date(2024, 1, 1))
+        record(0) = 255
+        Assert.Throws(Of InvalidRecordException)(Function() SageRecordReader.BuildCustomer(record))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsARangeOfRecordsFromAGivenRecordNumber()
+        UseProductCode(26)
+        Dim path As String = WriteDataFile(NewDataFolder(),
+                                           CustomerRecord("A1", "First", 1, New Date(2024, 1, 1)),
+                                           CustomerRecord("A2", "Second", 2, New Date(2024, 1, 1)),
+                                           CustomerRecord("A3", "Third", 3, New Date(2024, 1, 1)))
+        Dim file As New RecordFile(path, Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.SALES))
+        ' Start at record 2 and read at most 1000 records, as the batch loader does.
+        Dim names = file.LoadWithRetry(2, 1000).Select(Function(r) SageRecordReader.BuildCustomer(r).NAME).ToList()
+        Assert.Equal(New String() {"Second", "Third"}, names)
+    End Sub
+
+End Class
