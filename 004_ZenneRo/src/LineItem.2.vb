@@ -475,6 +475,7 @@ Partial Module LineItemFunctions
     Partial Public Class IxnorexOrderLineTO
 
 
+#If False Then ' duplicate of the fields of IxnorexOrderLineTO in LineItemFunctions.7.vb
         ''' <summary>
         ''' Maps publication names to short prefixes. Keys must match exactly, including case.
         ''' </summary>
@@ -507,6 +508,7 @@ Partial Module LineItemFunctions
         Private _dateOfInsert As Date
         Private _operatorFromSQL As String
         Private _salesRep As String
+#End If
 
         Friend Sub New()
         End Sub

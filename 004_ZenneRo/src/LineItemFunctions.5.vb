@@ -1,4 +1,4 @@
-Module LineItemFunctions
+Partial Module LineItemFunctions
 
     Partial Public Class LineItem
         Inherits SageDataObject

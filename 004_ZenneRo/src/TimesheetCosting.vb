@@ -2,6 +2,10 @@ Imports Newtonsoft.Json
 
 Module TimesheetCosting
 
+    ' The queue of web-app messages; timesheet messages have MessageTypeID 4.
+    Private Const TABLE_SERVICE_QUEUE As String = "ServiceQueue"
+    Private Const DELETE_QUEUE_ITEM As String = "delete from " & TABLE_SERVICE_QUEUE & " where QueueItemID = ?"
+
     Friend Sub RunProjectCosting()
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Converting timesheets...", 65500, 0, 0)
 
@@ -22,7 +26,7 @@ Module TimesheetCosting
         Dim tsList As New BatchIndex()
         tsList.Batches(New Dictionary(Of Date, Dictionary(Of String, TimesheetSummary)))
         ' Clears the shared rate table so rates from an earlier run do not carry over.
-        TimesheetSummary.SetHourEntries(CType(Nothing, Dictionary(Of Integer, CreateTimesheetRate)))
+        TimesheetSummary.SetRateTable(Nothing)
 
         For Each m In LoadTimesheetMessages()
 
@@ -65,7 +69,7 @@ Module TimesheetCosting
 
                 ' The rate table was cleared at the start of the run, so it is created here the
                 ' first time a rate is seen.
-                If TimesheetSummary.GetRateTable() Is Nothing Then TimesheetSummary.SetHourEntries(New Dictionary(Of Integer, CreateTimesheetRate))
+                If TimesheetSummary.GetRateTable() Is Nothing Then TimesheetSummary.SetRateTable(New Dictionary(Of Integer, CreateTimesheetRate))
 
                 ' The table is shared by all sheets, so the first rate seen for a rateId is kept
                 ' and later ones are ignored.
@@ -93,7 +97,7 @@ Module TimesheetCosting
 
         ' Totals are computed only after every message has been added, so each sum covers the
         ' whole batch.
-        For Each resources In tsList.Batches().Values
+        For Each resources As Dictionary(Of String, TimesheetSummary) In tsList.Batches().Values
             For Each resource As TimesheetSummary In resources.Values
                 resource.CalculateRateTotals()
             Next
