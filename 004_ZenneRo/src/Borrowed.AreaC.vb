@@ -270,3 +270,9 @@ Friend NotInheritable Class BatchIndex
     Friend Sub ProcessDueBatches()
     End Sub
 End Class
+
+Friend Module HttpRequester
+    Friend Function rq(json As String) As String
+        Throw New NotSupportedException("HttpRequester.rq")
+    End Function
+End Module
