@@ -29,7 +29,7 @@ Module AutoBackupFunctions
 
          ' Set in the constructor, so every instance of this request carries the AutoBackupMonitor
          ' type.
-         messageType = BasicRequestMessage.MessageType.AutoBackupMonitor
+         messageType = AdvantageCommonCode.ServerCommunication.MessageTypes.AUTO_BACKUP_MONITOR
       End Sub
 
       Public Property version As Integer = 1

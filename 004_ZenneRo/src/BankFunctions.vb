@@ -105,7 +105,7 @@ Public Module BankFunctions
                         bankCodesLookup = bankCodes.ToDictionary(Function(c) c.ACCOUNT_REF)
                     Catch ex As Exception
                         bankCodesLookup = New Dictionary(Of String, BankCode)
-                        Logger.WriteLog(Logger.LogLevel.Error, "Error creating bank code lookup dictionary: " & ex.Message, 37539, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error creating bank code lookup dictionary: " & ex.Message, 37539, 0, 0)
                     End Try
 
                     bankCodesLoaded = True
@@ -166,7 +166,7 @@ Public Module BankFunctions
 
             ' only try again if we are in sdk mode
             If connectionMode = Constants.ConnectionMode.sdk AndAlso Not bankCodeListContainsAccountRef(accountRefToFind) Then
-                Logger.WriteLog(Logger.LogLevel.Info, "Bank code " & accountRefToFind & " not found in bank codes list. Loading bank codes again before rechecking...", 37538, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Bank code " & accountRefToFind & " not found in bank codes list. Loading bank codes again before rechecking...", 37538, 0, 0)
                 ' Waits 2 seconds and reloads once, so a bank added on another thread can appear.
                 ' If it is still missing, the search below throws.
                 Threading.Thread.Sleep(2000)
@@ -186,7 +186,7 @@ Public Module BankFunctions
         Private Shared Sub loadBankCodes(connectionMode As Constants.ConnectionMode)
             If Not AdvantageCommonCode.Settings.getBooleanValue(Constants.SettingsKeys.disableDirectFileAccess) Then
                 ' see if we can do direct file access
-                Dim sageVersion As Integer = SageHost.GetProductCode()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 ' Only product codes 21 to 31 use the data files. Any other code falls through to
                 ' the query, and so does a run where direct access is disabled.
                 If sageVersion >= 21 AndAlso sageVersion <= 31 Then
@@ -199,7 +199,7 @@ Public Module BankFunctions
             Dim newBankCodes As List(Of BankCode) = New List(Of BankCode)
 
             ' read codes from db
-            Dim cmd = SageHost.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
+            Dim cmd = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
             ' Read positions on the first row. The loop handles the current row before testing
             ' MoveNext, so that first row is included.
             cmd.Read()
@@ -223,7 +223,7 @@ Public Module BankFunctions
 
         Private Shared Sub loadBanksByDirectFileAccess(sageVersion As Integer)
             Dim newBankCodes As List(Of BankCode) = New List(Of BankCode)
-            Logger.WriteLog(Logger.LogLevel.Info, "Loading bank data from dta files", 37532, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Loading bank data from dta files", 37532, 37, 0)
 
             Dim accountRef As String
             Dim bank As BankCode
@@ -234,10 +234,10 @@ Public Module BankFunctions
 
             ' get index values - stored on the "BNKINDEX" file
             bankDataFileRowsInIndexOrder = RecordFile.OpenRecords(Sage50FileNames.ACCOUNTS_BNKINDEX_DTA, Sage50FileLayout.Sage50AccountsDtaFile.BNKINDEX, -1, -1)
-            Logger.WriteLog(Logger.LogLevel.Info, "Get bank bytes from index file", 37533, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Get bank bytes from index file", 37533, 37, 0)
 
             bankDataFileRowsInDtaOrder = RecordFile.OpenRecords(Sage50FileNames.ACCOUNTS_BANK_DTA, Sage50FileLayout.Sage50AccountsDtaFile.BANK, -1, -1)
-            Logger.WriteLog(Logger.LogLevel.Info, "Get bank bytes from bank data file", 37534, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Get bank bytes from bank data file", 37534, 37, 0)
 
             ' self doing a lookup as the a dta file index link stores the record number of the bank record in the BNKINDEX record.
             ' bank dta record index is zero based, but the BNKINDEX link is 1-based. So subtract 1 from the index
@@ -295,12 +295,12 @@ Public Module BankFunctions
             Next
 
             setBankCodes(newBankCodes)
-            Logger.WriteLog(Logger.LogLevel.Info, "Loaded banks", 37536, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Loaded banks", 37536, 37, 0)
         End Sub
 
         Friend Shared Function loadBankRecordByAccountRef(connectionMode As Constants.ConnectionMode, accountRef As String) As BankCode
             Dim result = New BankCode
-            Dim cmd = SageHost.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
+            Dim cmd = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
             ' The ref is set on the field before Read(False). When Read returns False the ref
             ' counts as not found and ReportGenerationException is thrown.
             cmd.Fields.Item("ACCOUNT_REF").Value = accountRef
@@ -338,7 +338,7 @@ Public Module BankFunctions
             ' find the account ref record in the bank index file
             nArr = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BNKINDEX)
             dtaFilePath = AdvantageCommonCode.Settings.getValue(Constants.Sage50.SettingsKeys.advDataFolder) & Sage50FileNames.ACCOUNTS_PREFIX
-            sageVersion = SageHost.GetProductCode()
+            sageVersion = SageAccountsSession.GetProductCode()
 
             Dim binIndexFile As New RecordFile(dtaFilePath & Sage50FileNames.ACCOUNTS_BNKINDEX_DTA, nArr)
 
@@ -418,7 +418,7 @@ Public Module BankFunctions
         Friend Shared Function updateRecordByDirectFileAccess(bank As BankCode) As Boolean
             Dim success = True
 
-            Dim sageVersion As Integer = SageHost.GetProductCode()
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
             Dim dtaFilePath As String = RecordFile.GetDataDirectory()
 
             Dim binNominalFile As New RecordFile(dtaFilePath & Sage50FileNames.ACCOUNTS_BANK_DTA, Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BANK))

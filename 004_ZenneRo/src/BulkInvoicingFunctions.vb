@@ -40,7 +40,7 @@ Module BulkInvoicingFunctions
         ''' </summary>
         Public Sub New()
             MyBase.New()
-            MyBase.messageType = ServerJsonManipulation.MessageType.BULK_INVOICE
+            MyBase.messageType = ServerCommunication.MessageTypes.BULK_INVOICING
         End Sub
 
     End Class

@@ -68,7 +68,7 @@ Module CategoryFunctions
 
 
         Private Shared Sub loadCategories(connectionMode As Constants.ConnectionMode)
-            loadCategoriesByDirectFileAccess(SageHost.GetProductCode())
+            loadCategoriesByDirectFileAccess(SageAccountsSession.GetProductCode())
         End Sub
 
         Friend Shared Sub loadCategoriesByDirectFileAccess(ByVal sageVersion As Integer)
@@ -137,7 +137,7 @@ Module CategoryFunctions
             End While
 
             setCategories(newCategoryList)
-            Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54276511), 37584, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54276511), 37584, 0, 0)
 
         End Sub
 

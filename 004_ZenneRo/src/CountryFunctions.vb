@@ -136,7 +136,7 @@ Friend Module CountryFunctions
                             ' later ones are logged and dropped. Contains is a linear scan, so
                             ' building the list is quadratic in its length.
                             If countryList.Contains(candidate, New CountryCodeComparer) Then
-                                Logger.WriteLog(Logger.LogLevel.Warning, "Found an invalid country (" & candidate.COUNTRY_CODE & ") in list, ignoring it", 55003, 0, 0)
+                                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Found an invalid country (" & candidate.COUNTRY_CODE & ") in list, ignoring it", 55003, 0, 0)
                             Else
                                 countryList.Add(candidate)
                             End If
@@ -785,7 +785,7 @@ Friend Module CountryFunctions
         ''' </summary>
         Friend Shared Sub loadCountries(ByVal connectionMode As Constants.ConnectionMode)
             If Not Settings.getBooleanValue(SETTING_KEY_MUST_HAVE_ODBC) Then
-                Dim sageVersion As Integer = SageHost.GetProductCode()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 Select Case sageVersion
                     Case 21 To 31
                         loadCountriesByDirectFileAccess(sageVersion)
@@ -795,7 +795,7 @@ Friend Module CountryFunctions
             Dim newCountryList As New List(Of Country)
 
             ' The first argument is True for any mode other than DATA.
-            Dim countryCDSet As Object = SageHost.GetHandle(connectionMode <> Constants.ConnectionMode.DATA, False).CreateObject("COUNTRY_DATA")
+            Dim countryCDSet As Object = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.DATA, False).CreateObject("COUNTRY_DATA")
             ' The loop body runs before the first MoveNext test, so the record MoveFirst lands
             ' on is always read. The loop ends when MoveNext returns False.
             countryCDSet.MoveFirst()
@@ -814,7 +814,7 @@ Friend Module CountryFunctions
                     ' id, so the two paths can be told apart in the log. setCountries filters
                     ' again anyway.
                     If newCountryList.Contains(newCountry, New CountryCodeComparer) Then
-                        Logger.WriteLog(Logger.LogLevel.Warning, "Found an invalid country (" & newCountry.COUNTRY_CODE & ") in list, ignoring it", 55004, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Found an invalid country (" & newCountry.COUNTRY_CODE & ") in list, ignoring it", 55004, 0, 0)
                     Else
                         newCountryList.Add(newCountry)
                     End If
@@ -832,11 +832,11 @@ Friend Module CountryFunctions
         Friend Shared Sub loadCountriesByDirectFileAccess(ByVal sageVersion As Integer)
             Dim newCountryList As New List(Of Country)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "Getting data from the country file", 55000, 55, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Getting data from the country file", 55000, 55, 0)
 
             Dim countryRecords As List(Of Byte()) = RecordFile.OpenRecords("COUNTRY.DTA", Sage50FileLayout.Sage50AccountsDtaFile.COUNTRY, -1, -1)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "Finished getting data from the country file", 55001, 55, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Finished getting data from the country file", 55001, 55, 0)
 
             ' rowCount is 1-based and counts every record, including ones skipped for an empty
             ' code. For example, the third record gets RecordNumber 3 even if the second was
@@ -884,7 +884,7 @@ Friend Module CountryFunctions
             ' written.
             setCountries(newCountryList)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "Finished decoding country data", 55002, 55, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Finished decoding country data", 55002, 55, 0)
         End Sub
 
         ''' <summary>

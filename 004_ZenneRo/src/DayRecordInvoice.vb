@@ -529,7 +529,7 @@ Public NotInheritable Class DayRecordInvoice
                 m.LinkedLedgerDocument2().lineItems = Me.removeChangedLineItemsFromIbFromDb(m.LinkedLedgerDocument2().lineItems)
             Else
                 d.SetRecordNumber(0)
-                m.Customer2(StringTable.GetString(-54428511))
+                m.Customer2 = StringTable.GetString(-54428511)
                 ' Changes this record's separate-invoice option, so the later grouping lookup and
                 ' SaveLedgerEntry use the replaced value.
                 Me.set_SeparateInvoiceOption(m.Customer2(), c)
@@ -1156,21 +1156,21 @@ Public NotInheritable Class DayRecordInvoice
     ''' <returns>the document request</returns>
     Private Function generateCreateSageDocument(ByVal c As DocumentToCreate) As DocumentCreationRequest
         Dim theDocumentSkeleton As New DocumentCreationRequest
-        theDocumentSkeleton.DocumentType2(c)
+        theDocumentSkeleton.DocumentType2 = c
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "now running generateCreateSageDocument with " & [Enum].GetName(GetType(DocumentToCreate), c), 17535US, 0S, 0)
 
         Dim thisQuantity = Convert.ToDecimal(Me.quantity)
-        theDocumentSkeleton.Payload(StringTable.GetString(-54429599))
+        theDocumentSkeleton.Payload = StringTable.GetString(-54429599)
 
         'First define the document type, customer or supplier and the entity name.
         Select Case c
             Case DocumentToCreate.PrimaryCustomerInvoice
-                theDocumentSkeleton.LinkedLedgerDocument2(New SalesInvoiceFunctions.Invoice)
+                theDocumentSkeleton.LinkedLedgerDocument2 = New SalesInvoiceFunctions.Invoice
                 theDocumentSkeleton.LinkedLedgerDocument2().documentType = SageDocumentType.INVOICE
                 theDocumentSkeleton.LinkedLedgerDocument2().theInvoiceType = InvoiceType.SalesInvoice
-                theDocumentSkeleton.Number2(Me.Customer_Invoice_Account)
-                theDocumentSkeleton.Reference2(Me.Customer_Invoice_Date_Option)
-                theDocumentSkeleton.Notes2(Me.Customer_Invoice_Type.Trim)
+                theDocumentSkeleton.Number2 = Me.Customer_Invoice_Account
+                theDocumentSkeleton.Reference2 = Me.Customer_Invoice_Date_Option
+                theDocumentSkeleton.Notes2 = Me.Customer_Invoice_Type.Trim
                 SetPrimaryCustomer(Globals.Database.Fetch(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, theDocumentSkeleton.Number2()))
                 If Me.GetPrimaryCustomer() IsNot Nothing Then
                     theDocumentSkeleton.LinkedLedgerDocument2().NAME = Me.GetPrimaryCustomer().NAME
@@ -1198,23 +1198,23 @@ Public NotInheritable Class DayRecordInvoice
                     Dim t = Me.weight_net / 1000
                 End If
 
-                theDocumentSkeleton.Customer2(Me.Customer_Create_Separate_Invoice)
-                theDocumentSkeleton.Supplier2(Me.Customer_Invoice_Date_Option)
+                theDocumentSkeleton.Customer2 = Me.Customer_Create_Separate_Invoice
+                theDocumentSkeleton.Supplier2 = Me.Customer_Invoice_Date_Option
                 ' Set when the primary invoice carries haulage or a surcharge. The recipient
                 ' invoice and the purchase order never set it.
                 If Me.haulage_price <> 0 Then
-                    theDocumentSkeleton.Total2(True)
+                    theDocumentSkeleton.Total2 = True
                 End If
                 If Me.Surcharge_Applied <> 0 Then
-                    theDocumentSkeleton.Total2(True)
+                    theDocumentSkeleton.Total2 = True
                 End If
             Case DocumentToCreate.SecondaryCustomerInvoice
-                theDocumentSkeleton.LinkedLedgerDocument2(New SalesInvoiceFunctions.Invoice)
+                theDocumentSkeleton.LinkedLedgerDocument2 = New SalesInvoiceFunctions.Invoice
                 theDocumentSkeleton.LinkedLedgerDocument2().documentType = SageDocumentType.INVOICE
                 theDocumentSkeleton.LinkedLedgerDocument2().theInvoiceType = InvoiceType.SalesInvoice
-                theDocumentSkeleton.Number2(Me.Recipient_Invoice_Account)
-                theDocumentSkeleton.Reference2(Me.Recipient_Invoice_Date_Option)
-                theDocumentSkeleton.Notes2(Me.Recipient_Invoice_Type.Trim)
+                theDocumentSkeleton.Number2 = Me.Recipient_Invoice_Account
+                theDocumentSkeleton.Reference2 = Me.Recipient_Invoice_Date_Option
+                theDocumentSkeleton.Notes2 = Me.Recipient_Invoice_Type.Trim
                 SetSecondaryCustomer(Globals.Database.Fetch(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, theDocumentSkeleton.Number2()))
                 If Me.GetSecondaryCustomer() IsNot Nothing Then
                     theDocumentSkeleton.LinkedLedgerDocument2().NAME = Me.GetSecondaryCustomer().NAME
@@ -1242,14 +1242,14 @@ Public NotInheritable Class DayRecordInvoice
                     Dim t = Me.weight_net / 1000
                 End If
 
-                theDocumentSkeleton.Customer2(Me.Recipient_Create_Separate_Invoice)
-                theDocumentSkeleton.Supplier2(Me.Recipient_Invoice_Date_Option)
+                theDocumentSkeleton.Customer2 = Me.Recipient_Create_Separate_Invoice
+                theDocumentSkeleton.Supplier2 = Me.Recipient_Invoice_Date_Option
             Case DocumentToCreate.PurchaseOrder
-                theDocumentSkeleton.LinkedLedgerDocument2(New PurchaseOrderFunctions.PurchaseOrder)
+                theDocumentSkeleton.LinkedLedgerDocument2 = New PurchaseOrderFunctions.PurchaseOrder
                 theDocumentSkeleton.LinkedLedgerDocument2().documentType = SageDocumentType.PURCHASE_ORDER
-                theDocumentSkeleton.Number2(Me.Customer_SelfBill_Account)
-                theDocumentSkeleton.Reference2(Me.Customer_Invoice_Date_Option)
-                theDocumentSkeleton.Notes2(Me.Customer_Invoice_Type.Trim)
+                theDocumentSkeleton.Number2 = Me.Customer_SelfBill_Account
+                theDocumentSkeleton.Reference2 = Me.Customer_Invoice_Date_Option
+                theDocumentSkeleton.Notes2 = Me.Customer_Invoice_Type.Trim
                 Me.SetSupplier(Globals.Database.Fetch(Of SupplierCode)(SupplierCode.indx_SUPP_CODE, theDocumentSkeleton.Number2()))
                 If Me.GetSupplier() IsNot Nothing Then
                     theDocumentSkeleton.LinkedLedgerDocument2().NAME = Me.GetSupplier().NAME
@@ -1280,8 +1280,8 @@ Public NotInheritable Class DayRecordInvoice
                     Dim t = Me.weight_net / 1000
                 End If
 
-                theDocumentSkeleton.Customer2(Me.Customer_Create_Separate_Invoice)
-                theDocumentSkeleton.Supplier2(Me.Customer_Invoice_Date_Option)
+                theDocumentSkeleton.Customer2 = Me.Customer_Create_Separate_Invoice
+                theDocumentSkeleton.Supplier2 = Me.Customer_Invoice_Date_Option
 
         End Select
 

@@ -56,7 +56,7 @@ Module DepartmentFunctions
                         departmentCodesLookup = departmentCodes.ToDictionary(Function(c) c.DEPT_REF)
                     Catch ex As Exception
                         departmentCodesLookup = New Dictionary(Of String, DepartmentCode)
-                        Logger.WriteLog(Logger.LogLevel.Warning, "Exception building department code lookup: " & ex.Message, 39003, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Exception building department code lookup: " & ex.Message, 39003, 0, 0)
                     End Try
                     departmentCodesLoaded = True
                 End SyncLock
@@ -93,7 +93,7 @@ Module DepartmentFunctions
 
         Friend Shared Sub loadDepartmentCodes(connectionMode As Constants.ConnectionMode, includeBlankDepartmentNames As Boolean)
             If AdvantageCommonCode.Settings.getBooleanValue("Debug.Connection.DisableDirectFileAccess") = False Then
-                Dim sageVersion As Integer = SageHost.GetSageVersion()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 ' Only versions 21 to 31 are read straight from the data file, each with its own
                 ' parser below. Any other version, or the debug setting, uses the connection.
                 If sageVersion >= 21 AndAlso sageVersion <= 31 Then
@@ -104,7 +104,7 @@ Module DepartmentFunctions
 
 
             Dim newDepartmentList As New List(Of DepartmentCode)
-            Dim departmentAccess As Object = SageHost.GetConnection(connectionMode <> Constants.ConnectionMode.ADVANTAGE, False).getTable("DEPARTM")
+            Dim departmentAccess As Object = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.ADVANTAGE, False).getTable("DEPARTM")
             ' The loop body reads the current record before JumpNext is first checked, so the
             ' first record is always read.
             departmentAccess.JumpFirst()
@@ -128,9 +128,9 @@ Module DepartmentFunctions
         Friend Shared Sub loadDepartmentsByDirectFileAccess(sageVersion As Integer, includeBlankDepartmentNames As Boolean)
             Dim newDepartmentList As New List(Of DepartmentCode)
 
-            Logger.WriteLog(Logger.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39000, 39, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39000, 39, 0)
             Dim DepartmentRecords As List(Of Byte()) = RecordFile.OpenRecords(Constants.sf.DiskDB, Sage50FileLayout.Sage50AccountsDtaFile.DEPARTM, -1, -1)
-            Logger.WriteLog(Logger.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39001, 39, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39001, 39, 0)
             For i As Integer = 1 To DepartmentRecords.Count
                 Dim deptRecord As Byte() = DepartmentRecords(i - 1)
                 Dim currentCode As DepartmentCode = Nothing
@@ -166,7 +166,7 @@ Module DepartmentFunctions
                 End If
             Next
             setDepartmentCodes(newDepartmentList)
-            Logger.WriteLog(Logger.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39002, 39, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39002, 39, 0)
         End Sub
 
         ''' <summary>

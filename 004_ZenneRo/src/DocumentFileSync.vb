@@ -362,7 +362,7 @@ Friend Module DocumentFileSync
         Try
             ' The setting key is built from the current company's id, so each company can have its
             ' own folder.
-            folder = Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
+            folder = Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         Catch ex As FatalException
             ' If the company setting throws FatalException, the site folder is used instead.
             folder = Settings.getValue(StringTable.GetString(-54327060))

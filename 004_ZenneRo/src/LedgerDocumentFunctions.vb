@@ -323,7 +323,7 @@ Module LedgerDocumentFunctions
                     parentDocument = PurchaseOrderFunctions.PurchaseOrder.getPurchaseOrderByOrderNumber(aLineItem.INVOICE_NUMBER)
 
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47024, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47024, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
 
             End Select
@@ -368,7 +368,7 @@ Module LedgerDocumentFunctions
                 Case SageDocumentType.PURCHASE_ORDER
                     Return Constants.AccountType.sdoSupplier
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47027, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47027, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
             End Select
 
@@ -628,9 +628,9 @@ Module LedgerDocumentFunctions
             Select Case documentType
 
                 Case SageDocumentType.INVOICE
-                    Logger.WriteLog(Logger.LogLevel.Information, "Calling Sage AddNew on Invoice API", 22004, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Calling Sage AddNew on Invoice API", 22004, 0, 0)
 
-                    oInvoicePost = SageHost.GetHandle(False, False).AddNew("SalesInvoiceListSDO")
+                    oInvoicePost = SageAccountsSession.GetHandle(False, False).AddNew("SalesInvoiceListSDO")
                     ' Set the invoice type accordingly.
                     Select Case theInvoiceType
                         ' The API invoice type comes from theInvoiceType. AddNew has already run
@@ -659,34 +659,34 @@ Module LedgerDocumentFunctions
 
                 Case SageDocumentType.SALES_ORDER
 
-                    Logger.WriteLog(Logger.LogLevel.Information, "Calling Sage AddNew on SO API", 22005, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Calling Sage AddNew on SO API", 22005, 0, 0)
                     'NB here 0 = order, 1 = quote
-                    oInvoicePost = SageHost.GetHandle(False, False).AddNew("SalesOrderListSDO")
+                    oInvoicePost = SageAccountsSession.GetHandle(False, False).AddNew("SalesOrderListSDO")
 
                     oInvoicePost.SetFields("ORDER_NUMBER").GetValue = ORDER_NUMBER
                     oInvoicePost.SetFields("ORDER_TYPE").GetValue = CByte(ORDER_TYPE)
                     oInvoicePost.SetFields("ORDER_DATE").GetValue = ORDER_DATE
 
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47025, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47025, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
             End Select
 
             ' Note that we add the account links between the customer and invoice on the invoice header.
-            Logger.WriteLog(Logger.LogLevel.Information, "Set up customer details ", 22006, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Set up customer details ", 22006, 0, 0)
 
-            oInvoicePost.SetFields("ACCOUNT_REF").GetValue = StringHelpers.TruncateText(ACCOUNT_REF, 8) '@@ If ACCOUNT_REF has been incorrectly entered as longer than 8 characters, problems will be prevented by truncating to 8 characters. @@
+            oInvoicePost.SetFields("ACCOUNT_REF").GetValue = DataHelpers.TruncateText(ACCOUNT_REF, 8) '@@ If ACCOUNT_REF has been incorrectly entered as longer than 8 characters, problems will be prevented by truncating to 8 characters. @@
             ' Text caps in this block: 8 for account and bank codes, 30 for telephone, contact and
             ' payment reference, 7 for order number, and 60 for names, addresses, notes, taken-by
             ' and customer order number.
-            oInvoicePost.SetFields("DELIVERY_NAME").GetValue = StringHelpers.TruncateText(DELIVERY_NAME, 60)
-            oInvoicePost.SetFields("DEL_ADDRESS_1").GetValue = StringHelpers.TruncateText(DEL_ADDRESS_1, 60)
-            oInvoicePost.SetFields("DEL_ADDRESS_2").GetValue = StringHelpers.TruncateText(DEL_ADDRESS_2, 60)
-            oInvoicePost.SetFields("DEL_ADDRESS_3").GetValue = StringHelpers.TruncateText(DEL_ADDRESS_3, 60)
-            oInvoicePost.SetFields("DEL_ADDRESS_4").GetValue = StringHelpers.TruncateText(DEL_ADDRESS_4, 60)
-            oInvoicePost.SetFields("DEL_ADDRESS_5").GetValue = StringHelpers.TruncateText(DEL_ADDRESS_5, 60)
+            oInvoicePost.SetFields("DELIVERY_NAME").GetValue = DataHelpers.TruncateText(DELIVERY_NAME, 60)
+            oInvoicePost.SetFields("DEL_ADDRESS_1").GetValue = DataHelpers.TruncateText(DEL_ADDRESS_1, 60)
+            oInvoicePost.SetFields("DEL_ADDRESS_2").GetValue = DataHelpers.TruncateText(DEL_ADDRESS_2, 60)
+            oInvoicePost.SetFields("DEL_ADDRESS_3").GetValue = DataHelpers.TruncateText(DEL_ADDRESS_3, 60)
+            oInvoicePost.SetFields("DEL_ADDRESS_4").GetValue = DataHelpers.TruncateText(DEL_ADDRESS_4, 60)
+            oInvoicePost.SetFields("DEL_ADDRESS_5").GetValue = DataHelpers.TruncateText(DEL_ADDRESS_5, 60)
             oInvoicePost.SetFields("CUST_DISC_RATE").GetValue = CUST_DISC_RATE
-            oInvoicePost.SetFields("CUST_TEL_NUMBER").GetValue = StringHelpers.TruncateText(CUST_TEL_NUMBER, 30)
+            oInvoicePost.SetFields("CUST_TEL_NUMBER").GetValue = DataHelpers.TruncateText(CUST_TEL_NUMBER, 30)
             oInvoicePost.SetFields("GLOBAL_TAX_CODE").GetValue = GLOBAL_TAX_CODE
             oInvoicePost.SetFields("SETTLEMENT_DISC_RATE").GetValue = SETTLEMENT_DISC_RATE
             oInvoicePost.SetFields("SETTLEMENT_DUE_DAYS").GetValue = SETTLEMENT_DUE_DAYS
@@ -706,26 +706,26 @@ Module LedgerDocumentFunctions
             oInvoicePost.SetFields("CARR_TAX").setValue = CARR_TAX
             oInvoicePost.SetFields("CARR_NOM_CODE").setValue = CARR_NOM_CODE
             oInvoicePost.SetFields("CARR_DEPT_NUMBER").GetValue = CARR_DEPT_NUMBER
-            oInvoicePost.SetFields("NAME").GetValue = StringHelpers.TruncateText(NAME, 60) '@@ Name must have an upper limit of 60 characters in the setFieldByName command to avoid problems caused in values being too long. This should be raised in the GUI via data input forms also. @@
+            oInvoicePost.SetFields("NAME").GetValue = DataHelpers.TruncateText(NAME, 60) '@@ Name must have an upper limit of 60 characters in the setFieldByName command to avoid problems caused in values being too long. This should be raised in the GUI via data input forms also. @@
 
-            oInvoicePost.SetFields("ADDRESS_1").GetValue = StringHelpers.TruncateText(ADDRESS_1, 60)
-            oInvoicePost.SetFields("ADDRESS_2").GetValue = StringHelpers.TruncateText(ADDRESS_2, 60)
-            oInvoicePost.SetFields("ADDRESS_3").GetValue = StringHelpers.TruncateText(ADDRESS_3, 60)
-            oInvoicePost.SetFields("ADDRESS_4").GetValue = StringHelpers.TruncateText(ADDRESS_4, 60)
-            oInvoicePost.SetFields("ADDRESS_5").GetValue = StringHelpers.TruncateText(ADDRESS_5, 60)
-            oInvoicePost.SetFields("BANK_CODE").GetValue = StringHelpers.TruncateText(BANK_CODE, 8)
-            oInvoicePost.SetFields("NOTES_1").GetValue = StringHelpers.TruncateText(NOTES_1, 60)
-            oInvoicePost.SetFields("NOTES_2").GetValue = StringHelpers.TruncateText(NOTES_2, 60)
-            oInvoicePost.SetFields("NOTES_3").GetValue = StringHelpers.TruncateText(NOTES_3, 60)
-            oInvoicePost.SetFields("CONTACT_NAME").GetValue = StringHelpers.TruncateText(CONTACT_NAME, 30)
+            oInvoicePost.SetFields("ADDRESS_1").GetValue = DataHelpers.TruncateText(ADDRESS_1, 60)
+            oInvoicePost.SetFields("ADDRESS_2").GetValue = DataHelpers.TruncateText(ADDRESS_2, 60)
+            oInvoicePost.SetFields("ADDRESS_3").GetValue = DataHelpers.TruncateText(ADDRESS_3, 60)
+            oInvoicePost.SetFields("ADDRESS_4").GetValue = DataHelpers.TruncateText(ADDRESS_4, 60)
+            oInvoicePost.SetFields("ADDRESS_5").GetValue = DataHelpers.TruncateText(ADDRESS_5, 60)
+            oInvoicePost.SetFields("BANK_CODE").GetValue = DataHelpers.TruncateText(BANK_CODE, 8)
+            oInvoicePost.SetFields("NOTES_1").GetValue = DataHelpers.TruncateText(NOTES_1, 60)
+            oInvoicePost.SetFields("NOTES_2").GetValue = DataHelpers.TruncateText(NOTES_2, 60)
+            oInvoicePost.SetFields("NOTES_3").GetValue = DataHelpers.TruncateText(NOTES_3, 60)
+            oInvoicePost.SetFields("CONTACT_NAME").GetValue = DataHelpers.TruncateText(CONTACT_NAME, 30)
             oInvoicePost.SetFields("COURIER").GetValue = COURIER
-            oInvoicePost.SetFields("TAKEN_BY").GetValue = StringHelpers.TruncateText(TAKEN_BY, 60)
-            oInvoicePost.SetFields("ORDER_NUMBER").GetValue = StringHelpers.TruncateText(ORDER_NUMBER, 7)
-            oInvoicePost.SetFields("PAYMENT_REF").GetValue = StringHelpers.TruncateText(PAYMENT_REF, 30)
+            oInvoicePost.SetFields("TAKEN_BY").GetValue = DataHelpers.TruncateText(TAKEN_BY, 60)
+            oInvoicePost.SetFields("ORDER_NUMBER").GetValue = DataHelpers.TruncateText(ORDER_NUMBER, 7)
+            oInvoicePost.SetFields("PAYMENT_REF").GetValue = DataHelpers.TruncateText(PAYMENT_REF, 30)
             ' This always sends an empty string. The header's PAYMENT_TAX_CODE property is not
             ' posted.
             oInvoicePost.SetFields("PAYMENT_TAX_CODE").GetValue = ""
-            oInvoicePost.SetFields("CUST_ORDER_NUMBER").GetValue = StringHelpers.TruncateText(CUST_ORDER_NUMBER, 60)
+            oInvoicePost.SetFields("CUST_ORDER_NUMBER").GetValue = DataHelpers.TruncateText(CUST_ORDER_NUMBER, 60)
             oInvoicePost.SetFields("QUOTE_STATUS").GetValue = QUOTE_STATUS
             oInvoicePost.SetFields("AMOUNT_PREPAID").GetValue = BASE_AMOUNT_PAID
             ' AMOUNT_PREPAID is assigned twice. The second assignment wins, so the field ends up
@@ -733,7 +733,7 @@ Module LedgerDocumentFunctions
             oInvoicePost.SetFields("AMOUNT_PREPAID").GetValue = AMOUNT_PREPAID
 
             ' Analysis fields were added in 2015.
-            If SageHost.GetProductCode() >= 22 Then
+            If SageAccountsSession.GetProductCode() >= 22 Then
                 oInvoicePost.SetFields("ANALYSIS_1").GetValue = ANALYSIS_1
                 oInvoicePost.SetFields("ANALYSIS_2").GetValue = ANALYSIS_2
                 oInvoicePost.SetFields("ANALYSIS_3").GetValue = ANALYSIS_3
@@ -751,13 +751,13 @@ Module LedgerDocumentFunctions
                         oInvoicePost.SetFields("due_date").GetValue = DUE_DATE
 
                     Case Else
-                        Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47020, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47020, 0, 0)
                         Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
                 End Select
             End If
 
             If documentType = SageDocumentType.INVOICE Then
-                If SageHost.GetProductCode() >= 23 Then
+                If SageAccountsSession.GetProductCode() >= 23 Then
                     ' The payment due date is sent only for invoices at product code 23 or above,
                     ' and only when it differs from the default DateTime. Any exception raised by
                     ' the assignment is discarded, so the invoice still posts without the date.
@@ -772,12 +772,12 @@ Module LedgerDocumentFunctions
             End If
 
             ' Set Up customer email
-            If SageHost.GetProductCode() >= 18 Then
+            If SageAccountsSession.GetProductCode() >= 18 Then
                 oInvoicePost.SetFields("EMAILED").GetValue = EMAILED
             End If
 
             ' Set the courier number (added 2016)
-            If SageHost.GetProductCode() >= 20 Then
+            If SageAccountsSession.GetProductCode() >= 20 Then
                 ' The number from the Navigator to pass if they are using Courier Link
                 oInvoicePost.SetFields("GDN_NUMBER").GetValue = GDN_NUMBER
             End If
@@ -929,7 +929,7 @@ Module LedgerDocumentFunctions
                         oInvoiceDetail.getFields.getFieldByName("due_date").GetValue = theLineItem.DUE_DATE
 
                     Case Else
-                        Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47021, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47021, 0, 0)
                         Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
                 End Select
             End If
@@ -976,13 +976,13 @@ Module LedgerDocumentFunctions
             If documentType = SageDocumentType.SALES_ORDER Then
                 ' For sales orders EXT_ORDER_REF is written a second time, capped at 30
                 ' characters. This later value replaces the uncapped one set above.
-                oInvoiceDetail.getFields.getFieldByName("EXT_ORDER_REF").GetValue = StringHelpers.TruncateText(theLineItem.EXT_ORDER_REF, 30)
+                oInvoiceDetail.getFields.getFieldByName("EXT_ORDER_REF").GetValue = DataHelpers.TruncateText(theLineItem.EXT_ORDER_REF, 30)
                 oInvoiceDetail.getFields.getFieldByName("EXT_ORDER_LINE_REF").GetValue = theLineItem.EXT_ORDER_LINE_REF
             End If
 
             ' We should pass in the INT 1 if we want a credit note to
             ' be marked as negative or the value is smaller than zero negative.
-            If SageHost.GetProductCode() >= 24 And documentType = SageDocumentType.INVOICE And (theLineItem.NET_AMOUNT < 0 Or theLineItem.IS_NEGATIVE_LINE = 1) Then
+            If SageAccountsSession.GetProductCode() >= 24 And documentType = SageDocumentType.INVOICE And (theLineItem.NET_AMOUNT < 0 Or theLineItem.IS_NEGATIVE_LINE = 1) Then
                 oInvoiceDetail.getFields("IS_NEGATIVE_LINE").GetValue = 1
             End If
 
@@ -1028,7 +1028,7 @@ Module LedgerDocumentFunctions
                     Exit Sub
             End Select
 
-            sageRecord = SageHost.GetHandle(False, False).Find(recordName)
+            sageRecord = SageAccountsSession.GetHandle(False, False).Find(recordName)
             sageRecord.getFields.getFieldByName(recordNumberFieldName).GetValue = vatRecordNumber
             If sageRecord.Update(False) Then
                 ' The totals are written only when both the record load and CalculateTax succeed.
@@ -1043,13 +1043,13 @@ Module LedgerDocumentFunctions
                     If Not sageRecord.Update() Then
                         ' We are better off presenting the warning so that the entry can be be corrected
                         ' in Sage and then the next stage taken.
-                        Logger.WriteLog(Logger.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " failed to update Sage. This is a warning condition as Calculate Tax function not available and attempt to set value has failed. It may be that you need to make a small change to the vat value in Sage.", 0, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " failed to update Sage. This is a warning condition as Calculate Tax function not available and attempt to set value has failed. It may be that you need to make a small change to the vat value in Sage.", 0, 0, 0)
                     End If
                 Else
-                    Logger.WriteLog(Logger.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " after doing Calculate Tax did not succeed", 0, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " after doing Calculate Tax did not succeed", 0, 0, 0)
                 End If
             Else
-                Logger.WriteLog(Logger.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " did not succeed", 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Call of UPDATE on Sage for " & recordName & " did not succeed", 0, 0, 0)
             End If
 
             sageRecord = Nothing
@@ -1062,7 +1062,7 @@ Module LedgerDocumentFunctions
         ''' and correct the value on the affected line.
         ''' </summary>
         Private Sub checkRoundingErrors()
-            Logger.WriteLog(Logger.LogLevel.Debug, "About to check any rounding errors", 22007, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "About to check any rounding errors", 22007, 0, 0)
 
             ' Firstly now scan totals to see if any diffrences crept in. Note
             ' it currently overides exact amounts due to foreign exchange.
@@ -1078,7 +1078,7 @@ Module LedgerDocumentFunctions
                             invoiceNumber = ORDER_NUMBER
                         Case SageDocumentType.PURCHASE_ORDER
                         Case Else
-                            Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47026, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47026, 0, 0)
                             Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
                     End Select
 
@@ -1098,7 +1098,7 @@ Module LedgerDocumentFunctions
         ''' </summary>
         Private Sub fixRoundingError(invoiceNumber As Integer, lineNumber As Integer, correctFullNetAmount As Double)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "Found rounding error on this line at ITEM_NUMBER ", 22008, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Found rounding error on this line at ITEM_NUMBER ", 22008, 0, 0)
 
             ' Let's now fix it. Fix the BASE_FULL_NET value on the matching line.
             Dim availableLines As Object
@@ -1114,7 +1114,7 @@ Module LedgerDocumentFunctions
                     documentNumberFieldName = "ORDER_NUMBER"
             End Select
 
-            Dim sageRecord As Object = SageHost.GetHandle(False, False).Find(recordTypeAsString)
+            Dim sageRecord As Object = SageAccountsSession.GetHandle(False, False).Find(recordTypeAsString)
             sageRecord.getFields.getFieldByName(documentNumberFieldName).GetValue = invoiceNumber
             If sageRecord.Update(False) Then
                 availableLines = sageRecord.DETAILS
@@ -1232,7 +1232,7 @@ Module LedgerDocumentFunctions
                         newLineItem.DUE_DATE = parentDocumentDueDate
                     End If
                 Case Else
-                    Logger.WriteLog(Logger.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47022, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "LedgerDocument derived enumeration value of " & documentType, 47022, 0, 0)
                     Throw New NotImplementedException(MESSAGE_LOCAL_ENUMERATION_NOT_HANDLED)
             End Select
 
@@ -1276,7 +1276,7 @@ Module LedgerDocumentFunctions
                 End If
             End If
 
-            Logger.WriteLog(Logger.LogLevel.Information, "9. Status value of " & STATUS, 47010, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "9. Status value of " & STATUS, 47010, 0, 0)
 
         End Sub
 
@@ -1422,8 +1422,8 @@ Module LedgerDocumentFunctions
             Me.selected = instanceToClone.selected
             ' documents and targetCustomerEmailIds are deep-cloned only when present. Otherwise
             ' this instance keeps its own values.
-            If Not instanceToClone.documents Is Nothing Then Me.documents = StringHelpers.DeepClone(Of List(Of AttachedDocument))(instanceToClone.documents)
-            If Not instanceToClone.targetCustomerEmailIds Is Nothing Then Me.targetCustomerEmailIds = StringHelpers.DeepClone(Of List(Of Integer))(instanceToClone.targetCustomerEmailIds)
+            If Not instanceToClone.documents Is Nothing Then Me.documents = DataHelpers.DeepClone(Of List(Of AttachedDocument))(instanceToClone.documents)
+            If Not instanceToClone.targetCustomerEmailIds Is Nothing Then Me.targetCustomerEmailIds = DataHelpers.DeepClone(Of List(Of Integer))(instanceToClone.targetCustomerEmailIds)
             Me.deliveryInvoiced = instanceToClone.deliveryInvoiced
             Me.carriageDeliveryId = instanceToClone.carriageDeliveryId
             Me.categoryDiscountsApply = instanceToClone.categoryDiscountsApply
@@ -1444,6 +1444,7 @@ Module LedgerDocumentFunctions
         INVOICE = 0
         SALES_ORDER = 1
         PURCHASE_ORDER = 2
+        CREDIT = 3
         None = 99
     End Enum
 

@@ -478,7 +478,7 @@ Module NominalFunctions
 
                     nominalCodesLookup = _
                         New Dictionary(Of String, NominalCode)
-                    Logger.WriteLog(Logger.LogLevel.Error, _
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, _
                         "setNominalCodes - caught exception trying to create lookup from list. Exception message : " _
                         & ex.Message, 36537US, 0S, 0 _
                         )
@@ -496,7 +496,7 @@ Module NominalFunctions
 
                     nominalCodesByRecordNumber = _
                         New Dictionary(Of Integer, NominalCode)
-                    Logger.WriteLog(Logger.LogLevel.Error, _
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, _
                         "setNominalCodes - caught exception trying to create lookup from list. Exception message : " _
                         & ex.Message, 36538US, 0S, 0 _
                         )
@@ -685,7 +685,7 @@ Module NominalFunctions
 
             If Not AdvantageCommonCode.Settings.getBooleanValue("USE_TEST_CLASS") Then
 
-                Dim sageVersion As Integer = SageHost.GetProductCode()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
 
                 Select Case sageVersion
 
@@ -702,7 +702,7 @@ Module NominalFunctions
             Dim resultList As New List(Of NominalCode)
 
             ' The handle is opened for writing unless the mode is read-only.
-            Dim setupDataSDOB As Object = SageHost.GetHandle(connectionMode <> Constants.ConnectionMode.sdoReadOnly, False).CreateObject("NominalData")
+            Dim setupDataSDOB As Object = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.sdoReadOnly, False).CreateObject("NominalData")
 
             setupDataSDOB.MoveFirst()
 
@@ -762,7 +762,7 @@ Module NominalFunctions
 
             setNominalCodes(loadNominalCodesDirect(connectionMode, sageVersion))
 
-            Logger.WriteLog(Logger.LogLevel.Information, "NominalFunctions.loadNominalsByDirectFileAccess - nominal codes were loaded via direct file access", _
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "NominalFunctions.loadNominalsByDirectFileAccess - nominal codes were loaded via direct file access", _
                                 36536US, 36S, 0)
 
         End Sub
@@ -778,19 +778,19 @@ Module NominalFunctions
 
             Dim resultList As New List(Of NominalCode)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", 36532US, 36S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", 36532US, 36S, 0)
 
             Dim indexFileContents As List(Of Byte()) = _
                    RecordFile.OpenRecords("loadNominalCodesThroughDirectAccess", _
                                         Sage50FileLayout.Sage50AccountsDtaFile.NOMINDEX, -1, -1)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - nom index loaded", 36533US, 36S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - nom index loaded", 36533US, 36S, 0)
 
             Dim dataFileContents As List(Of Byte()) = _
                    RecordFile.OpenRecords("NOMINAL.DTA", _
                    Sage50FileLayout.Sage50AccountsDtaFile.NOMINAL, -1, -1)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - nom data loaded", 36534US, 36S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - nom data loaded", 36534US, 36S, 0)
 
             Dim indexAccountRef As String
 
@@ -932,7 +932,7 @@ Module NominalFunctions
 
             Dim result As NominalCode = Nothing
 
-            Logger.WriteLog(Logger.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", _
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "loadNominalCodesDirect - loading nominal codes via direct file access", _
                    36532US, 36S, 0)
 
             Dim indexFileContents As List(Of Byte()) = _
@@ -982,7 +982,7 @@ Module NominalFunctions
 
             Dim result As NominalCode = Nothing
 
-            Dim sageVersion As Integer = SageHost.GetProductCode()
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
 
             Dim directDataFilesPath As String = _
                 RecordFile.GetDataDirectory()
@@ -1271,7 +1271,7 @@ Module NominalFunctions
         ''' </summary>
         Friend Sub update()
 
-            Dim setupDataToUpdate As Object = SageHost.GetHandle(False, False).CreateObject("NominalData")
+            Dim setupDataToUpdate As Object = SageAccountsSession.GetHandle(False, False).CreateObject("NominalData")
 
             If setupDataToUpdate.MoveTo(RecordNumber) Then
 
@@ -1355,7 +1355,7 @@ Module NominalFunctions
         ''' </summary>
         Friend Sub updatePriorYearValues(priorYearValues() As Dictionary(Of String, Decimal()))
 
-            Dim nominalDataToUpdate As Object = SageHost.GetHandle(False, False).CreateObject("NominalData")
+            Dim nominalDataToUpdate As Object = SageAccountsSession.GetHandle(False, False).CreateObject("NominalData")
 
             If nominalDataToUpdate.MoveTo(RecordNumber) Then
 
@@ -1451,9 +1451,9 @@ Module NominalFunctions
 
             Dim result As String = String.Empty
 
-            SageHost.ConnectSession(Constants.ConnectionMode.sdoReadOnly, False, 0S, 0, False, False)
+            SageAccountsSession.ConnectSession(Constants.ConnectionMode.sdoReadOnly, False, 0S, 0, False, False)
 
-            Dim nominalCodeData As Object = SageHost.GetHandle(False, False).CreateObject("NominalData")
+            Dim nominalCodeData As Object = SageAccountsSession.GetHandle(False, False).CreateObject("NominalData")
 
             If nominalCodeData.Read(9) Then
 
@@ -1461,7 +1461,7 @@ Module NominalFunctions
 
             End If
 
-            SageHost.ReleaseSession(False, True, False)
+            SageAccountsSession.ReleaseSession(False, True, False)
 
             Return result
 

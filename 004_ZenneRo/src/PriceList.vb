@@ -102,7 +102,7 @@ Public Class PriceList
                     priceListLookup = priceLists.ToDictionary(Function(item As PriceList) Chr(item.type) & item.reference)
                 Catch ex As Exception
                     priceListLookup = New Dictionary(Of String, PriceList)()
-                    Logger.WriteLog(Logger.LogLevel.Error, StringResolver.GetString(-54523003) & ex.Message, 44005, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringResolver.GetString(-54523003) & ex.Message, 44005, 0, 0)
                 End Try
                 priceListsLoaded = True
             End SyncLock
@@ -116,7 +116,7 @@ Public Class PriceList
         ' Versions 21 to 31 are read from the data files unless this setting is true. Other
         ' versions, or the setting being true, use the data interface below.
         If Not Settings.getBooleanValue(StringResolver.GetString(-54304161)) Then
-            Dim sageVersion As Integer = SageHost.GetProductCode()
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
             Select Case sageVersion
                 Case 21 To 31
                     loadPriceListsByDirectFileAccess(sageVersion)
@@ -125,7 +125,7 @@ Public Class PriceList
         End If
 
         lists = New List(Of PriceList)()
-        recordSet = CallByName(SageHost.GetHandle(CBool(mode), False), StringResolver.GetString(-54523364), CallType.Get, StringResolver.GetString(-54352312))
+        recordSet = CallByName(SageAccountsSession.GetHandle(CBool(mode), False), StringResolver.GetString(-54523364), CallType.Get, StringResolver.GetString(-54352312))
         CallByName(recordSet, StringResolver.GetString(-54326975), CallType.Method)
 
         ' The body runs before the end test, so the first record is always read. A record that
@@ -146,7 +146,7 @@ Public Class PriceList
                     lists.Add(item)
                 End If
             Catch ex As Exception
-                Logger.WriteLog(Logger.LogLevel.Error, StringResolver.GetString(-54523279) & ex.Message, 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringResolver.GetString(-54523279) & ex.Message, 0, 0, 0)
             End Try
         Loop Until Not CallByName(recordSet, StringResolver.GetString(-54326799), CallType.Get)
 
@@ -161,11 +161,11 @@ Public Class PriceList
         Dim recordPosition As Integer
         Dim result As New List(Of PriceList)()
 
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523305), 44000, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523305), 44000, 44, 0)
         Dim indexRecords As List(Of Byte()) = RecordFile.OpenRecords(StringResolver.GetString(-54523221), Sage50FileLayout.Sage50AccountsDtaFile.PRLSTIDX, -1, -1)
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523236), 44001, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523236), 44001, 44, 0)
         Dim dataRecords As List(Of Byte()) = RecordFile.OpenRecords(StringResolver.GetString(-54349655), Sage50FileLayout.Sage50AccountsDtaFile.PRLST, -1, -1)
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523182), 44002, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523182), 44002, 44, 0)
 
         For index = 0 To indexRecords.Count - 1
             Dim indexRecord As Byte() = indexRecords(index)
@@ -212,7 +212,7 @@ Public Class PriceList
         Next
 
         setPriceLists(result)
-        Logger.WriteLog(Logger.LogLevel.Information, StringResolver.GetString(-54523525), 44004, 44, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.GetString(-54523525), 44004, 44, 0)
     End Sub
 
     ''' <summary>

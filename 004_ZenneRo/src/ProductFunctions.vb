@@ -904,7 +904,7 @@ Module ProductFunctions
             Dim dtaFileInfo As New RecordFile(dataFilePath + INCLUDE_STOCK, Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.STOCK))
             Dim commitAfterNumberOfRecords As Boolean
             Dim allDataFileByteArrays As List(Of Byte()) = dtaFileInfo.ReadRecords(-1, -1)
-            Dim stockCodeAtOffset As Integer = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54443580), Stock_code)
+            Dim stockCodeAtOffset As Integer = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54443580), ProductFunctions.Stock_code)
             Dim discountTableStockCodeStringAtOffset As Integer = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54443580), Disc_code_A)
             Dim thisFileInfoStockCodeString As String
             Dim discountTableStockCodeString As String

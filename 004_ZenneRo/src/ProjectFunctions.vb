@@ -140,7 +140,7 @@ Module ProjectFunctions
                         projectsDictionary = projects.ToDictionary(Function(c) c.Value.ProjectID, Function(c) c.Value)
                     Catch ex As Exception
                         projectsDictionary = New Dictionary(Of Integer, Project)
-                        Logger.WriteLog(Logger.LogLevel.Fatal, "E41003: Dictionary relating to list of projects is unreliable: " & ex.Message, 41003, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "E41003: Dictionary relating to list of projects is unreliable: " & ex.Message, 41003, 0, 0)
                     End Try
 
                     ' StatusPostings True lets the dummy pass the postings filter in
@@ -169,12 +169,12 @@ Module ProjectFunctions
             End If
         End Sub
         Friend Sub update()
-            Dim customerData As Object = SageHost.GetHandle(False, False).CustomerData
+            Dim customerData As Object = SageAccountsSession.GetHandle(False, False).CustomerData
             ' With an empty CustomerReference, the customer object is assigned without a Seek.
             If CustomerReference <> String.Empty Then
                 customerData.Seek(CustomerReference)
             End If
-            Dim dtbProectData As Object = SageHost.GetHandle(False, False).ProjectData
+            Dim dtbProectData As Object = SageAccountsSession.GetHandle(False, False).ProjectData
             If dtbProectData.Seek(Reference) Then
                 dtbProectData.CUSTOMER = customerData
                 If Not dtbProectData.Update Then
@@ -200,7 +200,7 @@ Module ProjectFunctions
             If (AdvantageCommonCode.Settings.getBooleanValue("OutlookExportDisableDirectFileAccess") = False) Then
 
                 'We can load the projects with direct file access if the version is compatible
-                Dim sageVersion As Integer = SageHost.GetProductCode()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 ' Only these product codes read the files directly. Any other code, or the
                 ' disabling setting, falls through to the data-object load below.
                 Select Case sageVersion
@@ -216,8 +216,8 @@ Module ProjectFunctions
 
             ' This local variable shadows the shared projects field. The shared list is only
             ' replaced through setProjects.
-            Dim projects As Object = SageHost.GetHandle(CBool(connectionMode), False).Recordset
-            Dim projectRecord As Object = SageHost.GetHandle(CBool(connectionMode), False).ProjectRecord
+            Dim projects As Object = SageAccountsSession.GetHandle(CBool(connectionMode), False).Recordset
+            Dim projectRecord As Object = SageAccountsSession.GetHandle(CBool(connectionMode), False).ProjectRecord
 
             For Each projectRecord In projects
                 proj = New Project
@@ -269,12 +269,12 @@ Module ProjectFunctions
             Dim proj As Project = Nothing
             Dim projectArray As List(Of Project) = New List(Of Project)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "Loading project index...", 41000, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Loading project index...", 41000, 0, 0)
             Dim projectIndex As List(Of Byte()) = RecordFile.OpenRecords("PROJIX", Sage50FileLayout.Sage50AccountsDtaFile.PROJIX, -1, -1)
-            Logger.WriteLog(Logger.LogLevel.Information, "Loading projects...", 41001, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Loading projects...", 41001, 0, 0)
             Dim projectDta As List(Of Byte()) = RecordFile.OpenRecords("PROJECT", Sage50FileLayout.Sage50AccountsDtaFile.PROJECT, -1, -1)
 
-            Logger.WriteLog(Logger.LogLevel.Information, "Sorting data...", 41002, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Sorting data...", 41002, 0, 0)
             ' Index order drives the load. Each index row supplies the reference and a 1-based
             ' record number into PROJECT.
             For i As Integer = 0 To projectIndex.Count - 1
@@ -308,13 +308,13 @@ Module ProjectFunctions
             Next
 
             setProjects(projectArray)
-            Logger.WriteLog(Logger.LogLevel.Information, "Projects loaded.", 41004, 41, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Projects loaded.", 41004, 41, 0)
 
         End Sub
         Friend Shared Function loadProjectByDirectFileAccess(projectId As Integer) As Project
 
             'Project is existing
-            Dim sageVersion As Integer = SageHost.GetProductCode()
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
             Dim sageDirectory As String = RecordFile.GetDataDirectory()
 
             Dim proj As Project = Nothing
@@ -371,7 +371,7 @@ Module ProjectFunctions
             Const mode As FileMode = FileMode.Open
             Dim RecordBytes(correctedLength - 1) As Byte
             Dim fieldLen As Integer
-            Dim sageVersionNumber As Integer = SageHost.GetProductCode()
+            Dim sageVersionNumber As Integer = SageAccountsSession.GetProductCode()
             Dim sageDirectory As String = RecordFile.GetDataDirectory()
 
             Dim projectDta As FileStream = Nothing
@@ -564,7 +564,7 @@ Module ProjectFunctions
             Dim memoText As String = Nothing
             ' The path is built from the parent of the settings path. Reference "ab1" reads
             ' PROJECT_AB1_NOTE_01.AHT, the first note file only.
-            Dim memoFilePath As String = Directory.GetParent(SageHost.ReadCurrentSettingsKey()).FullName & "\Sage_Companies\Project_Notes\PROJECT_" & Reference.ToUpper & "_NOTE_01.AHT"
+            Dim memoFilePath As String = Directory.GetParent(SageAccountsSession.ReadCurrentSettingsKey()).FullName & "\Sage_Companies\Project_Notes\PROJECT_" & Reference.ToUpper & "_NOTE_01.AHT"
             If File.Exists(memoFilePath) Then
                 memoText = getMemoFileContents(memoFilePath)
             Else
@@ -600,7 +600,7 @@ Module ProjectFunctions
             'This function ADDs the SUPPLIED NET VALUE to the project committed COST
             'To be used when adding/removing committed costs in relation to the posting of stock invoices/credit/purchase returns
 
-            Dim dtbProjects As Object = SageHost.GetHandle(False, False).ProjectCostData
+            Dim dtbProjects As Object = SageAccountsSession.GetHandle(False, False).ProjectCostData
 
             If dtbProjects.Seek(projectId) Then
 
@@ -610,25 +610,25 @@ Module ProjectFunctions
 
                 ' A failed update or a missing project is logged, not thrown.
                 If Not dtbProjects.Update() Then
-                    Logger.WriteLog(Logger.LogLevel.Fatal, "Committed Costs not adjusted", 41006, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Committed Costs not adjusted", 41006, 0, 0)
                     Return
                 End If
             Else
-                Logger.WriteLog(Logger.LogLevel.Fatal, "Project " & projectId & " not found in Sage", 41007, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project " & projectId & " not found in Sage", 41007, 0, 0)
             End If
         End Sub
         Friend Shared Sub setProjectCommittedCost(projectId As Integer, netAmount As Decimal)
             'This function sets the project committed to net amount
             'To be used when adjusting purchase costs as part of the adjust actual costs process.
-            Dim dtbProjects As Object = SageHost.GetHandle(False, False).ProjectCostTable
+            Dim dtbProjects As Object = SageAccountsSession.GetHandle(False, False).ProjectCostTable
 
             If dtbProjects.Seek(projectId) Then
                 dtbProjects.COMMITTED_COST = netAmount
                 If Not dtbProjects.Update() Then
-                    Logger.WriteLog(Logger.LogLevel.Fatal, "Project not set to committed cost passed", 41008, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project not set to committed cost passed", 41008, 0, 0)
                 End If
             Else
-                Logger.WriteLog(Logger.LogLevel.Fatal, "Project " & projectId & " not found in Sage", 41009, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project " & projectId & " not found in Sage", 41009, 0, 0)
             End If
 
             ' The COM handle is released after either outcome.
@@ -653,17 +653,17 @@ Module ProjectFunctions
                 projectTransactionsArray = ProjectTransaction.GetTransactionsByProject(ProjectID)
             Else
 
-                Logger.WriteLog(Logger.LogLevel.Information, "Loading project transactions directly from file for project " & ProjectID & " (" & Reference & ")", 41013, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Loading project transactions directly from file for project " & ProjectID & " (" & Reference & ")", 41013, 0, 0)
                 projectTransactionsArray = New List(Of ProjectTransaction)
 
                 ' An empty Reference still stores an empty list and marks it loaded.
                 If Reference <> String.Empty Then
 
                     'Initialise variables
-                    Logger.WriteLog(Logger.LogLevel.Information, "Initialising objects", 41014, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Initialising objects", 41014, 0, 0)
 
 
-                    Dim projectTransactionData As Object = SageHost.GetHandle(False, False).ProjectTransactionData
+                    Dim projectTransactionData As Object = SageAccountsSession.GetHandle(False, False).ProjectTransactionData
 
                     Dim projectTransactions As Object = Nothing
                     Dim projectTransaction As Object = Nothing
@@ -671,7 +671,7 @@ Module ProjectFunctions
                     Dim customer As Object = Nothing
                     Dim nominal As Object = Nothing
 
-                    Logger.WriteLog(Logger.LogLevel.Information, "Initialised successfully, attempting to seek the project: " & Reference & ".", 41015, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Initialised successfully, attempting to seek the project: " & Reference & ".", 41015, 0, 0)
                     If projectTransactionData.Seek(Reference) Then
 
                         projectTransactions = projectTransactionData.TRANSACTIONS
@@ -715,7 +715,7 @@ Module ProjectFunctions
                         Next
 
                     Else
-                        Logger.WriteLog(Logger.LogLevel.Fatal, "Project not found: " & Reference & ".", 0, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project not found: " & Reference & ".", 0, 0, 0)
 
                     End If
 
@@ -726,7 +726,7 @@ Module ProjectFunctions
                         SystemHelpers.ReleaseComObject(customer)
                         SystemHelpers.ReleaseComObject(nominal)
                     Catch ex As Exception
-                        Logger.WriteLog(Logger.LogLevel.Exception, "E41019: Project transaction objects could not be removed." & ex.ToString, 41019, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "E41019: Project transaction objects could not be removed." & ex.ToString, 41019, 0, 0)
                     End Try
 
                     Try
@@ -734,10 +734,10 @@ Module ProjectFunctions
                         SystemHelpers.ReleaseComObject(projectTransactions)
                         SystemHelpers.ReleaseComObject(projectTransactionData)
                     Catch ex As Exception
-                        Logger.WriteLog(Logger.LogLevel.Exception, "E41020: Project transaction datafile could not be removed." & ex.ToString, 41020, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "E41020: Project transaction datafile could not be removed." & ex.ToString, 41020, 0, 0)
                     End Try
 
-                    Logger.WriteLog(Logger.LogLevel.Information, "Load successful", 41018, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Load successful", 41018, 0, 0)
                 End If
             End If
 
@@ -785,7 +785,7 @@ Module ProjectFunctions
                 'Now check the value of the bucket..
                 If proj.CommittedCost <> calcCost Then
                     'Now need to either add or remove the difference
-                    Logger.WriteLog(Logger.LogLevel.Information, "Project " & proj.Reference & " had a committed cost of a " & proj.CommittedCost & " when it should have been " & calcCost & ".", 41010, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Project " & proj.Reference & " had a committed cost of a " & proj.CommittedCost & " when it should have been " & calcCost & ".", 41010, 0, 0)
 
                     ' Both the in-memory value and the package value are set; the cached
                     ' project list is not touched.
@@ -794,11 +794,11 @@ Module ProjectFunctions
 
                 Else
                     'Committed costs match - no change required
-                    Logger.WriteLog(Logger.LogLevel.Information, "Project " & proj.Reference & " committed cost of a " & proj.CommittedCost & " matches the sum of associated transactions ", 41011, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Project " & proj.Reference & " committed cost of a " & proj.CommittedCost & " matches the sum of associated transactions ", 41011, 0, 0)
                 End If
 
             Catch ex As Exception
-                Logger.WriteLog(Logger.LogLevel.Fatal, "Error when adjusting cost.  Stage 2 for project ID: " & projectId & " failed. Transaction cost could not be corrected: " & ex.ToString, 41012, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Error when adjusting cost.  Stage 2 for project ID: " & projectId & " failed. Transaction cost could not be corrected: " & ex.ToString, 41012, 0, 0)
             End Try
 
 

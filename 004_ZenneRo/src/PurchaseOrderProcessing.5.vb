@@ -20,14 +20,14 @@ Partial Module PurchaseOrderProcessing
 
         ' GetName gives Nothing for a value that is not defined in the enum, so the log shows only
         ' the prefix. Such a value then matches no case below.
-        Logger.WriteLog(Logger.LogLevel.Info, "Purchase Order Email of Type: " & System.Enum.GetName(GetType(PurchaseOrderFunctions.PurchaseOrderEmailType), emailType), 52767US, 0S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Purchase Order Email of Type: " & System.Enum.GetName(GetType(PurchaseOrderFunctions.PurchaseOrderEmailType), emailType), 52767US, 0S, 0)
 
         '   JIRA PUR-1045 stop emails for customers that don't want or cannot save POC deliveries
         Dim pocSettings As PurchaseOrderFunctions.PocSystemSettings = GetSystemSettings()
         ' Returns True without building or queueing anything, so callers see a disabled send the
         ' same as a successful one.
         If pocSettings.disableEmailNotifications Then
-            Logger.WriteLog(Logger.LogLevel.Debug, "sendPoEmail: emails disabled by customer setting", 52768US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "sendPoEmail: emails disabled by customer setting", 52768US, 2S, sessionId)
             Return True
         End If
 
@@ -48,7 +48,7 @@ Partial Module PurchaseOrderProcessing
             raisedByName = po.raisedByName
         End If
 
-        Dim emailDescriptor As EmailBuilder = Nothing
+        Dim emailDescriptor As PurchaseOrderEmail2 = Nothing
         ' Always True here, so doNotBccInternalEmails alone decides whether the BCC account is
         ' left out.
         Dim includeFirstLineApprovalSpan As Boolean = True
@@ -60,48 +60,48 @@ Partial Module PurchaseOrderProcessing
             PurchaseOrderFunctions.PurchaseOrderEmailType.URGENT_EMAIL,
             PurchaseOrderFunctions.PurchaseOrderEmailType.DOCUMENT_ATTACHED_NOTIFICATION
 
-                emailDescriptor = EmailBuilder.CreatePurchaseOrderEmail(po, pocSettings, emailType, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreatePurchaseOrderEmail(po, pocSettings, emailType, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.CANCEL_EMAIL
-                emailDescriptor = EmailBuilder.CreateAuthorisationRequestEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateAuthorisationRequestEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.APPROVE_EMAIL
-                emailDescriptor = EmailBuilder.CreateApprovalEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateApprovalEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.REJECT_EMAIL
-                emailDescriptor = EmailBuilder.CreateRejectionEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateRejectionEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.PO_MARKED_COMPLETE_EMAIL
-                emailDescriptor = EmailBuilder.CreateOrderStatusEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderStatusEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.PARTIAL_DELIVERY_RECEIVED_EMAIL
-                emailDescriptor = EmailBuilder.CreateOrderStatusReminderEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderStatusReminderEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.SAGE_RECONCILIATION
 
-                emailDescriptor = EmailBuilder.CreateOrderListEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderListEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.DELIVERY_NOT_SAVED
 
-                emailDescriptor = EmailBuilder.CreateOrderCancelledEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderCancelledEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.PDF_NOT_SENT
 
-                emailDescriptor = EmailBuilder.CreateOrderHeldEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderHeldEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.UNABLE_TO_APPROVE_PO_VIA_WEBAPP_EMAIL
 
-                emailDescriptor = EmailBuilder.CreateErrorNotificationEmail(po, pocSettings, webAppAction, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateErrorNotificationEmail(po, pocSettings, webAppAction, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.MARKED_COMPLETE_EXTERNALLY_EMAIL
 
-                emailDescriptor = EmailBuilder.CreateOrderStatusUpdateEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderStatusUpdateEmail(po, pocSettings, sessionId)
 
         End Select
 
         If (emailDescriptor Is Nothing) Then
 
-            Logger.WriteLog(Logger.LogLevel.[Error], "sendPoEmail: emailDescriptor is null", 52769US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "sendPoEmail: emailDescriptor is null", 52769US, 0S, 0)
 
             emailSendStatus = False
 
@@ -122,9 +122,9 @@ Partial Module PurchaseOrderProcessing
             ' Either case returns False with nothing queued. The recipient check runs before the
             ' sender check.
             If emailDescriptor.GetRecipients().Count = 0 Then
-                Logger.WriteLog(Logger.LogLevel.Warning, "sendPoEmail: no attachments to send...", 52770US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPoEmail: no attachments to send...", 52770US, 0S, 0)
             ElseIf String.IsNullOrEmpty(emailFromAddress) Then
-                Logger.WriteLog(Logger.LogLevel.Warning, "sendPoEmail: emailFromAddress is blank", 52771US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPoEmail: emailFromAddress is blank", 52771US, 0S, 0)
             Else
 
                 emailSendStatus = SendEmailToRecipients(raisedBy,
@@ -178,7 +178,7 @@ Partial Module PurchaseOrderProcessing
         If Not pocSettings.bccAllEmailsTo.isNullEmptyOrWhiteSpace() Then
 
             If (includeFirstLineApprovalSpan And pocSettings.doNotBccInternalEmails) Then
-                Logger.WriteLog(Logger.LogLevel.Warning, "Not BCCing Default account due to setting doNotBccInternalEmails", 52848US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Not BCCing Default account due to setting doNotBccInternalEmails", 52848US, 0S, 0)
             Else
                 defaultBcc.Add(pocSettings.bccAllEmailsTo)
             End If
@@ -211,7 +211,7 @@ Partial Module PurchaseOrderProcessing
             Dim modifiedEmailBody As String = emailBody.Replace(StringResolver.GetString(-54516600), tokenValue)
             Try
 
-                EmailSender.QueueEmail(raisedBy,
+                EmailDispatcher.QueueEmail(raisedBy,
                                        emailFromAddress,
                                        New List(Of String) From {emailRecipient},
                                        displayNameOfSender,
@@ -224,11 +224,11 @@ Partial Module PurchaseOrderProcessing
                                        attachments,
                                        False)
 
-                Logger.WriteLog(Logger.LogLevel.Debug, "sendPoEmail: emails sent OK to " & emailRecipientsString & StringResolver.GetString(-54384263) & emailSubject, 52772US, 2S, sessionId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "sendPoEmail: emails sent OK to " & emailRecipientsString & StringResolver.GetString(-54384263) & emailSubject, 52772US, 2S, sessionId)
 
             Catch ex As Exception
 
-                Logger.WriteLog(Logger.LogLevel.[Error], "sendPoEmail: Exception occurred sending email to " & emailRecipient & ": " & ex.ToString(), 52773US, 2S, sessionId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "sendPoEmail: Exception occurred sending email to " & emailRecipient & ": " & ex.ToString(), 52773US, 2S, sessionId)
                 Settings.updateSettings(Nothing)
                 sendStatus = False
 
@@ -240,7 +240,7 @@ Partial Module PurchaseOrderProcessing
 
         ' Runs once after every copy is queued, including when some recipients failed or none were
         ' given.
-        EmailSender.StartSending(sessionId)
+        EmailDispatcher.StartSending(sessionId)
 
         Return sendStatus
 
@@ -256,7 +256,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim sb As New StringBuilder()
 
-        Dim labelHtmlText As String = StringResolver.GetString(-54489327) & CStr(SessionContext.CurrentCompany.GetCompanyId()) & StringResolver.GetString(-54489251)
+        Dim labelHtmlText As String = StringResolver.GetString(-54489327) & CStr(SessionContext.CurrentCompany.GetId()) & StringResolver.GetString(-54489251)
 
         sb.Append(Email.BuildTemplateBody("You were issued a Purchase Order awaiting your authorisation", labelHtmlText, StringResolver.GetString(-54398200)))
 
@@ -285,7 +285,7 @@ Partial Module PurchaseOrderProcessing
             generateMagicLinksResponse.errorMessage = ex.Message
             generateMagicLinksResponse.operationSucceeded = False
 
-            Logger.WriteLog(Logger.LogLevel.[Error], "generateMagicLinksForApprovePo: Exception occurred sending email to " & ": " & ex.ToString(), 52775US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "generateMagicLinksForApprovePo: Exception occurred sending email to " & ": " & ex.ToString(), 52775US, 0S, 0)
 
         End Try
 
@@ -306,7 +306,7 @@ Partial Module PurchaseOrderProcessing
                                                                                                     .emailAddress = emailRecipient,
                                                                                                     .awaitingAuthorisationInGroupId = po.awaitingAuthorisationInGroup,
                                                                                                     .licenceId = Licence.getLicence().id,
-                                                                                                    .companyId = SessionContext.CurrentCompany.GetCompanyId()}
+                                                                                                    .companyId = SessionContext.CurrentCompany.GetId()}
 
         Return JsonConvert.SerializeObject(message, JsonSettings.DefaultOptions)
 
@@ -332,7 +332,7 @@ Partial Module PurchaseOrderProcessing
 
                 enhancedMagicLinksCancelResponse = New PurchaseOrderControlWebResponse()
                 enhancedMagicLinksCancelResponse.operationSucceeded = False
-                Logger.WriteLog(Logger.LogLevel.[Error], "cancelMagicLinks: Exception occurred sending web request: " & ex.ToString(), 52776US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "cancelMagicLinks: Exception occurred sending web request: " & ex.ToString(), 52776US, 0S, 0)
 
             End Try
         End If
@@ -352,7 +352,7 @@ Partial Module PurchaseOrderProcessing
                                                                                                     .poVersion = po.poVersion,
                                                                                                     .awaitingAuthorisationInGroupId = po.awaitingAuthorisationInGroup,
                                                                                                    .licenceId = Licence.getLicence().id,
-                                                                                                   .companyId = SessionContext.CurrentCompany.GetCompanyId(),
+                                                                                                   .companyId = SessionContext.CurrentCompany.GetId(),
                                                                                                    .invalidateLinksForAllPoVersions = invalidateLinksForAllPoVersions}
 
         Return JsonConvert.SerializeObject(message, JsonSettings.DefaultOptions)
@@ -375,10 +375,10 @@ Partial Module PurchaseOrderProcessing
 
         If (po.awaitingAuthorisationInGroup = webAppMessage.awaitingAuthorisationInGroupId) Then
             Try
-                Dim response As ApprovalService.Outcome = AuthorisePurchaseOrder(po, approverEmail, 0)
+                Dim response As ServerMessaging.Outcome = AuthorisePurchaseOrder(po, approverEmail, 0)
                 success = response._succeeded
                 output = response._message
-            Catch ex As ApprovalException
+            Catch ex As ValidationException
                 success = False
                 output = ex.Message
             End Try
@@ -388,9 +388,9 @@ Partial Module PurchaseOrderProcessing
         End If
 
         If success = False Then
-            Logger.WriteLog(Logger.LogLevel.Warning, "processApproveWebMessage: failed to approve PO for " & approverEmail & ", errorMessage: " & output, 52777US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "processApproveWebMessage: failed to approve PO for " & approverEmail & ", errorMessage: " & output, 52777US, 0S, 0)
         Else
-            Logger.WriteLog(Logger.LogLevel.Info, "processApproveWebMessage: " & output, 52778US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "processApproveWebMessage: " & output, 52778US, 0S, 0)
         End If
 
     End Sub
@@ -408,7 +408,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim send As Boolean = ChangePurchaseOrderStatus(po, approverEmail, userRights, StringResolver.GetString(-54474362), 0)
 
-        If Not send Then Logger.WriteLog(Logger.LogLevel.[Error], "processUnableToApproveWebMessage: Failed to send 'Unable to approve PO via the web-app' email ", 52779US, 0S, 0)
+        If Not send Then EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "processUnableToApproveWebMessage: Failed to send 'Unable to approve PO via the web-app' email ", 52779US, 0S, 0)
 
     End Sub
 
@@ -423,7 +423,7 @@ Partial Module PurchaseOrderProcessing
     ''' </summary>
     Private Function LoadPurchaseOrderUsers(ByVal poId As Integer, sessionId As Integer) As List(Of PurchaseOrderFunctions.ItemSummary)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getApprovalsForPo for " & CStr(poId), 52780US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getApprovalsForPo for " & CStr(poId), 52780US, 2S, sessionId)
 
         Dim approvals As New List(Of PurchaseOrderFunctions.ItemSummary)()
 
@@ -438,7 +438,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim dt As DataTable = SessionContext.Cache.Exec(getLatestPurchaseOrderApprovals, queryParameters, sessionId)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
 
         For Each approvalRow As DataRow In dt.Rows
 
@@ -453,7 +453,7 @@ Partial Module PurchaseOrderProcessing
                 Dim userRights As PurchaseOrderFunctions.PurchaseOrderUserRights = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderUserRights)(CStr(approvalRow(StringResolver.GetString(-54358007))), JsonSettings.DefaultOptions)
                 workflow.SetDescription(userRights.name)
             Catch ex As Exception
-                Logger.WriteLog(Logger.LogLevel.[Error], "getApprovalsForPO: Exception occurred getting approver names of Purchase Order: " & ex.ToString(), 52782US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "getApprovalsForPO: Exception occurred getting approver names of Purchase Order: " & ex.ToString(), 52782US, 0S, 0)
             End Try
 
             approvals.Add(workflow)
@@ -488,19 +488,19 @@ Partial Module PurchaseOrderProcessing
     ''' </summary>
     Friend Function StartPurchaseOrderWorkflow(ByVal thePurchaseOrder As PurchaseOrderFunctions.PurchaseOrder,
                                         ByVal isEdiRequest As Boolean,
-                                        ByVal sessionId As Integer) As WorkflowResult
+                                        ByVal sessionId As Integer) As ServiceState
 
 
-        Logger.WriteLog(Logger.LogLevel.Debug, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
 
         If Not LicenceChecker.IsModuleLicensed(New Operation(23, StringResolver.GetString(-54494851))) Then
-            Logger.WriteLog(Logger.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed to save a Purchase Order", 52784US, 2S, sessionId)
-            Logger.WriteLog(Logger.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed... " & JsonSettings.CurrentUser.emailAddress & ", licence id " & CStr(JsonSettings.CurrentLicence.id) & ", expiry " & CStr(JsonSettings.CurrentLicence.expiryDate), 52785US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed to save a Purchase Order", 52784US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed... " & JsonSettings.CurrentUser.emailAddress & ", licence id " & CStr(JsonSettings.CurrentLicence.id) & ", expiry " & CStr(JsonSettings.CurrentLicence.expiryDate), 52785US, 2S, sessionId)
             Throw New RecoverableException("Your licence does not allow you to save a Purchase Order.")
         End If
 
         If (thePurchaseOrder.lineItems.Count = 0) Then
-            Logger.WriteLog(Logger.LogLevel.[Error], "sendPurchaseOrderToLegacy: purchase order must have at least one line item", 52786US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "sendPurchaseOrderToLegacy: purchase order must have at least one line item", 52786US, 2S, sessionId)
             Throw New RecoverableException()
         End If
 
@@ -530,7 +530,7 @@ Partial Module PurchaseOrderProcessing
 
         End If
 
-        Dim wrEvent As New PurchaseOrderWorkflow(sendToLegacyAction, JsonConvert.SerializeObject(thePurchaseOrder, JsonSettings.DefaultOptions), WorkflowCatalog.ModuleKind.PURCHASE_ORDER_PROCESSING)
+        Dim wrEvent As New ScheduledTask(sendToLegacyAction, JsonConvert.SerializeObject(thePurchaseOrder, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
 
         Return wrEvent.Dispatch(True, sessionId)
 
@@ -554,7 +554,7 @@ Partial Module PurchaseOrderProcessing
             Return poMessage
         End Try
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getPurchaseOrderDataForWebApp: ", 52787US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getPurchaseOrderDataForWebApp: ", 52787US, 2S, sessionId)
 
         poMessage.supplierCodes = SupplierFunctions.SupplierCode.getSupplierCodes(Constants.ConnectionMode.Normal, False, False, True, False, Nothing, Nothing)
         poMessage.customers = CustomerFunctions.Customer.getCustomers(Constants.ConnectionMode.Normal, False, False, Constants.LoadingMode.Normal, Nothing)
@@ -576,7 +576,7 @@ Partial Module PurchaseOrderProcessing
         poMessage.supplierAddresses = AddressFunctions.SageAddress.getAddresses(Constants.ConnectionMode.Normal, AddressFunctions.SageAddressTypes.SUPPLIER, False, Nothing)
         poMessage.currencies = CurrencyFunctions.Currency.getCurrencies(Constants.ConnectionMode.Normal, False)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "getPurchaseOrderDataForWebApp output generated: ", 52788US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getPurchaseOrderDataForWebApp output generated: ", 52788US, 2S, sessionId)
 
         poMessage.operationSucceeded = True
 
@@ -587,142 +587,142 @@ Partial Module PurchaseOrderProcessing
     ''' <summary>
     ''' Each list is fetched only when not already loaded, and its flag is checked again after the
     ''' set. The first list still not loaded is reported with its fetch name and throws
-    ''' DataNotLoadedException. Lists after it are not tried, and lists loaded before it stay
+    ''' SageServiceException. Lists after it are not tried, and lists loaded before it stay
     ''' loaded, so a retry fetches only the rest.
     ''' </summary>
     Friend Sub EnsureReferenceDataLoaded(ByVal sessionId As Integer)
 
-        Logger.WriteLog(Logger.LogLevel.Debug, "Starting bind of all sage lists.", 52789US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Starting bind of all sage lists.", 52789US, 2S, sessionId)
 
         Try
 
             If Not SupplierFunctions.SupplierCode.isSupplierListLoaded() Then
 
-                SupplierFunctions.SupplierCode.setSupplierCodes(ReferenceDataLoader(Of List(Of SupplierFunctions.SupplierCode)).Fetch("getSupplierCodes"), True)
+                SupplierFunctions.SupplierCode.setSupplierCodes(SageDataCache(Of List(Of SupplierFunctions.SupplierCode)).Fetch("getSupplierCodes"), True)
 
                 If Not SupplierFunctions.SupplierCode.isSupplierListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getSupplierCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - supplier list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getSupplierCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - supplier list not received from Sage")
                 End If
 
             End If
 
             If Not CustomerFunctions.Customer.isCustomerListLoaded() Then
 
-                CustomerFunctions.Customer.setCustomers(ReferenceDataLoader(Of List(Of CustomerFunctions.Customer)).Fetch("getCustomers"), True, True)
+                CustomerFunctions.Customer.setCustomers(SageDataCache(Of List(Of CustomerFunctions.Customer)).Fetch("getCustomers"), True, True)
 
                 If Not CustomerFunctions.Customer.isCustomerListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getCustomers")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - customer list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCustomers")
+                    Throw New SageServiceException("Unable to process Purchase Order - customer list not received from Sage")
                 End If
 
             End If
 
             If Not NominalFunctions.NominalCode.isNominalListLoaded() Then
 
-                NominalFunctions.NominalCode.setNominalCodes(ReferenceDataLoader(Of List(Of NominalFunctions.NominalCode)).Fetch("getNominalCodes"))
+                NominalFunctions.NominalCode.setNominalCodes(SageDataCache(Of List(Of NominalFunctions.NominalCode)).Fetch("getNominalCodes"))
 
                 If Not NominalFunctions.NominalCode.isNominalListLoaded Then
-                    ErrorReporter.HandleFileChanged("getNominalCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Nominal list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getNominalCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Nominal list not received from Sage")
                 End If
 
             End If
 
             If Not DepartmentFunctions.DepartmentCode.isDepartmentListLoaded() Then
 
-                DepartmentFunctions.DepartmentCode.setDepartmentCodes(ReferenceDataLoader(Of List(Of DepartmentFunctions.DepartmentCode)).Fetch("getDepartments"))
+                DepartmentFunctions.DepartmentCode.setDepartmentCodes(SageDataCache(Of List(Of DepartmentFunctions.DepartmentCode)).Fetch("getDepartments"))
 
                 If Not DepartmentFunctions.DepartmentCode.isDepartmentListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getDepartments")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Department list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getDepartments")
+                    Throw New SageServiceException("Unable to process Purchase Order - Department list not received from Sage")
                 End If
 
             End If
 
             If Not ProductFunctions.ProductCode.isProductListLoaded() Then
 
-                ProductFunctions.ProductCode.setProductCodes(ReferenceDataLoader(Of List(Of ProductFunctions.ProductCode)).Fetch("getProductCodes"), True)
+                ProductFunctions.ProductCode.setProductCodes(SageDataCache(Of List(Of ProductFunctions.ProductCode)).Fetch("getProductCodes"), True)
 
                 If Not ProductFunctions.ProductCode.isProductListLoaded Then
-                    ErrorReporter.HandleFileChanged("getProductCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Product list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getProductCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Product list not received from Sage")
                 End If
 
             End If
 
             If Not ProjectFunctions.Project.isProjectListLoaded() Then
 
-                ProjectFunctions.Project.setProjects(ReferenceDataLoader(Of List(Of ProjectFunctions.Project)).Fetch("getProjects"))
+                ProjectFunctions.Project.setProjects(SageDataCache(Of List(Of ProjectFunctions.Project)).Fetch("getProjects"))
 
                 If Not ProjectFunctions.Project.isProjectListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getProjects")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Project list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getProjects")
+                    Throw New SageServiceException("Unable to process Purchase Order - Project list not received from Sage")
                 End If
 
             End If
 
             If Not CostCodeFunctions.CostCode.isCostCodeListLoaded() Then
 
-                CostCodeFunctions.CostCode.setCostCodes(ReferenceDataLoader(Of List(Of CostCodeFunctions.CostCode)).Fetch("getCostCodes"))
+                CostCodeFunctions.CostCode.setCostCodes(SageDataCache(Of List(Of CostCodeFunctions.CostCode)).Fetch("getCostCodes"))
 
                 If Not CostCodeFunctions.CostCode.isCostCodeListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getCostCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Cost Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCostCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Cost Code list not received from Sage")
                 End If
             End If
 
             If Not TaxFunctions.TaxCode.isTaxCodeListLoaded Then
 
-                TaxFunctions.TaxCode.setTaxCodes(ReferenceDataLoader(Of List(Of TaxFunctions.TaxCode)).Fetch("getTaxCodes"))
+                TaxFunctions.TaxCode.setTaxCodes(SageDataCache(Of List(Of TaxFunctions.TaxCode)).Fetch("getTaxCodes"))
 
                 If Not TaxFunctions.TaxCode.isTaxCodeListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getTaxCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Tax Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getTaxCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Tax Code list not received from Sage")
                 End If
 
             End If
 
             If Not CharityFundFunctions.CharityFund.isCharityFundListLoaded() Then
 
-                CharityFundFunctions.CharityFund.setCharityFunds(ReferenceDataLoader(Of List(Of CharityFundFunctions.CharityFund)).Fetch("getCharityFunds"))
+                CharityFundFunctions.CharityFund.setCharityFunds(SageDataCache(Of List(Of CharityFundFunctions.CharityFund)).Fetch("getCharityFunds"))
 
                 If Not CharityFundFunctions.CharityFund.isCharityFundListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getCharityFunds")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Charity Fund Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCharityFunds")
+                    Throw New SageServiceException("Unable to process Purchase Order - Charity Fund Code list not received from Sage")
                 End If
 
             End If
 
             If Not SetupDataFunctions.SetupData.isSetupDataLoaded() Then
 
-                SetupDataFunctions.SetupData.setSetupData(ReferenceDataLoader(Of SetupDataFunctions.SetupData).Fetch("getSetupData"))
+                SetupDataFunctions.SetupData.setSetupData(SageDataCache(Of SetupDataFunctions.SetupData).Fetch("getSetupData"))
 
                 If Not SetupDataFunctions.SetupData.isSetupDataLoaded() Then
-                    ErrorReporter.HandleFileChanged("getSetupData")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Setup Data Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getSetupData")
+                    Throw New SageServiceException("Unable to process Purchase Order - Setup Data Code list not received from Sage")
                 End If
 
             End If
 
             If Not PriceList.arePriceListsLoaded Then
 
-                PriceList.setPriceLists(ReferenceDataLoader(Of List(Of PriceList)).Fetch("getPriceLists"))
+                PriceList.setPriceLists(SageDataCache(Of List(Of PriceList)).Fetch("getPriceLists"))
 
                 If Not PriceList.arePriceListsLoaded Then
-                    ErrorReporter.HandleFileChanged("getPriceLists")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Price List list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getPriceLists")
+                    Throw New SageServiceException("Unable to process Purchase Order - Price List list not received from Sage")
                 End If
 
             End If
 
             If Not Price.arePricesLoaded Then
 
-                Price.setPrices(ReferenceDataLoader(Of List(Of Price)).Fetch("getPrices"), True)
+                Price.setPrices(SageDataCache(Of List(Of Price)).Fetch("getPrices"), True)
 
                 If Not Price.arePricesLoaded Then
-                    ErrorReporter.HandleFileChanged("getPrices")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Prices List list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getPrices")
+                    Throw New SageServiceException("Unable to process Purchase Order - Prices List list not received from Sage")
                 End If
 
             End If
@@ -730,11 +730,11 @@ Partial Module PurchaseOrderProcessing
             If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.COMPANY) Then
 
                 AddressFunctions.SageAddress.setAddresses(AddressFunctions.SageAddressTypes.COMPANY,
-                                                          ReferenceDataLoader(Of List(Of AddressFunctions.SageAddress)).Fetch("getCompanyAddresses"), True)
+                                                          SageDataCache(Of List(Of AddressFunctions.SageAddress)).Fetch("getCompanyAddresses"), True)
 
                 If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.COMPANY) Then
-                    ErrorReporter.HandleFileChanged("getCompanyAddresses")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Company Address list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCompanyAddresses")
+                    Throw New SageServiceException("Unable to process Purchase Order - Company Address list not received from Sage")
                 End If
 
             End If
@@ -742,11 +742,11 @@ Partial Module PurchaseOrderProcessing
             If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.CUSTOMER) Then
 
                 AddressFunctions.SageAddress.setAddresses(AddressFunctions.SageAddressTypes.CUSTOMER,
-                                                          ReferenceDataLoader(Of List(Of AddressFunctions.SageAddress)).Fetch("getCustomerAddresses"), True)
+                                                          SageDataCache(Of List(Of AddressFunctions.SageAddress)).Fetch("getCustomerAddresses"), True)
 
                 If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.CUSTOMER) Then
-                    ErrorReporter.HandleFileChanged("getCustomerAddresses")
-                    Throw New DataNotLoadedException(StringResolver.GetString(-54490718))
+                    DataCacheRefresher.HandleFileChanged("getCustomerAddresses")
+                    Throw New SageServiceException(StringResolver.GetString(-54490718))
                 End If
 
             End If
@@ -754,41 +754,41 @@ Partial Module PurchaseOrderProcessing
             If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.SUPPLIER) Then
 
                 AddressFunctions.SageAddress.setAddresses(AddressFunctions.SageAddressTypes.SUPPLIER,
-                                                          ReferenceDataLoader(Of List(Of AddressFunctions.SageAddress)).Fetch("getSupplierAddresses"), True)
+                                                          SageDataCache(Of List(Of AddressFunctions.SageAddress)).Fetch("getSupplierAddresses"), True)
 
                 If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.SUPPLIER) Then
-                    ErrorReporter.HandleFileChanged("getSupplierAddresses")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Supplier Address list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getSupplierAddresses")
+                    Throw New SageServiceException("Unable to process Purchase Order - Supplier Address list not received from Sage")
                 End If
 
             End If
 
             If Not FinancialBudgetFunctions.FinancialBudget.isFinancialBudgetListLoaded Then
 
-                FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(ReferenceDataLoader(Of List(Of FinancialBudgetFunctions.FinancialBudget)).Fetch("getFinancialBudgets"))
+                FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(SageDataCache(Of List(Of FinancialBudgetFunctions.FinancialBudget)).Fetch("getFinancialBudgets"))
 
                 If Not FinancialBudgetFunctions.FinancialBudget.isFinancialBudgetListLoaded Then
-                    ErrorReporter.HandleFileChanged("getFinancialBudgets")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Financial budget list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getFinancialBudgets")
+                    Throw New SageServiceException("Unable to process Purchase Order - Financial budget list not received from Sage")
                 End If
 
             End If
 
             If Not ProjectStatus.isProjectStatusListLoaded Then
 
-                ProjectStatus.setProjectStatuses(ReferenceDataLoader(Of List(Of ProjectStatus)).Fetch("getProjectStatuses"))
+                ProjectStatus.setProjectStatuses(SageDataCache(Of List(Of ProjectStatus)).Fetch("getProjectStatuses"))
 
                 If Not ProjectStatus.isProjectStatusListLoaded Then
-                    ErrorReporter.HandleFileChanged("getProjectStatuses")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Project Status list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getProjectStatuses")
+                    Throw New SageServiceException("Unable to process Purchase Order - Project Status list not received from Sage")
                 End If
 
             End If
 
-            Logger.WriteLog(Logger.LogLevel.Debug, "Ending bind of all sage lists - " & Now.ToString("yyyy-MM-dd-HH.mm.ss"), 52790US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Ending bind of all sage lists - " & Now.ToString("yyyy-MM-dd-HH.mm.ss"), 52790US, 2S, sessionId)
 
         Catch ex As FatalException
-            Logger.WriteLog(Logger.LogLevel.[Error], "Fatal Exception loading lists: " & ex.Message, 52791US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Fatal Exception loading lists: " & ex.Message, 52791US, 2S, sessionId)
             ' Something went wrong and could not bind lists
             Throw
         End Try

@@ -182,7 +182,7 @@ Partial Module PurchaseOrderProcessing
     Friend Sub ApplyExternalInvoices(splits As List(Of NewSplit))
 
         Dim splitJson As String = BuildNewSplitsRequest(splits)
-        Dim w As New ScheduledTask(ACCOUNTANCY_DESTINATION.PURCHASE_ORDER_FILE, splitJson, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
+        Dim w As New ScheduledTask(ACCOUNTANCY_DESTINATION.CONTROL_WEB_REQUEST, splitJson, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
         w.Dispatch(False, 0)
 
     End Sub
@@ -193,7 +193,7 @@ Partial Module PurchaseOrderProcessing
         Dim x As New PurchaseOrderControlWebRequest
         x.messageType = "Splits Transfer"
         x.licenceId = AdvantageCommonCode.Licencing.Licence.getLicence.id
-        x.companyId = CurrentCompany.GetCompanyId()
+        x.companyId = CurrentCompany.GetId()
         x.newSplits = splits
 
         Return JsonConvert.SerializeObject(x, JsonSettings.DefaultOptions)
@@ -252,7 +252,7 @@ Partial Module PurchaseOrderProcessing
         Catch ex As Exception
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error in PurchaseOrderProcessing.cleanUpAndBuildSettings: " & ex.ToString, 52812, 0, 0)
         End Try
-        Settings.setValue("PurchaseOrderProcessedForDepartmentFilter " & CompanySettings.BuildKeySuffix(CurrentCompany.GetCompanyId()), "True")
+        Settings.setValue("PurchaseOrderProcessedForDepartmentFilter " & CompanySettings.BuildKeySuffix(CurrentCompany.GetId()), "True")
         Settings.saveSettings()
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Initial PO sync complete.", 52813, 0, 0)
 

@@ -112,7 +112,7 @@ Friend Module StockUpdateFunctions
                     ' ToDictionary throws ArgumentException on a duplicate recordNumber; by then
                     ' resetList has run, so the list is set but the lookup is Nothing and the
                     ' loaded flag stays False.
-                    stockTransactionsRecNumLookup = stockTransactions.ToDictionary(Of StockTransaction, Integer)(Function(stockTrans As StockTransaction) stockTrans.recordNumber)
+                    stockTransactionsRecNumLookup = stockTransactions.ToDictionary(Of Integer)(Function(stockTrans As StockTransaction) stockTrans.recordNumber)
                     stockTransactionsLoaded = True
                 End SyncLock
             End If

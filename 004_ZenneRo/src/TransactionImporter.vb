@@ -46,7 +46,7 @@ Public NotInheritable Class TransactionImporter
         Dim excelDocument As Global.AdvantageCommonCode.ExcelDocument = Nothing
         Dim worksheet As Global.AdvantageCommonCode.ExcelWorksheet = Nothing
         Try
-            excelDocument = JsonSettings.ExcelReader.getExcelFileContents(tempSpreadsheetFile)
+            excelDocument = JsonSettings.caj.getExcelFileContents(tempSpreadsheetFile)
             worksheet = excelDocument.getFirstWorksheet()
         Catch ex As Global.AdvantageCommonCode.RecoverableException
             ' A recoverable read failure ends the import without adding anything to ErrorsByRow,

@@ -6,7 +6,6 @@ Public Class AreaCPdfTests
     ' landscape taken from PdfSettings.
     <Fact>
     Public Sub ConvertHtmlToPdf_ReturnsPdfWithTextAndFooter()
-        Globals.SessionContext.SetCompanyId(0)
         Dim settings As New PdfSettings
         settings.SetLandscape(True)
 

@@ -1,0 +1,173 @@
+Imports ZenneRo.PriceFunctions
+
+''' <summary>Tax, price, line, BOM and posting rules of the business functions, on data set in memory.</summary>
+<Collection("AreaC shared caches")>
+Public Class AreaCBusinessTests
+
+    Private Shared Sub SetUpCompany()
+        SetupDataFunctions.SetupData.setSetupData(New SetupDataFunctions.SetupData With {.STOCK_QTYDP = 2, .STOCK_UNITDP = 2, .FINYEAR_MONTH = 3, .S1_TAX_CODE = 0, .S2_TAX_CODE = 0, .S3_TAX_CODE = 0})
+        TaxFunctions.TaxCode.setTaxCodes(New List(Of TaxFunctions.TaxCode) From {
+            New TaxFunctions.TaxCode With {.taxRateNumber = 0, .RATE = 0D},
+            New TaxFunctions.TaxCode With {.taxRateNumber = 1, .RATE = 20D},
+            New TaxFunctions.TaxCode With {.taxRateNumber = 2, .RATE = 17.5D}})
+    End Sub
+
+    Private Shared Function Product(code As String, Optional taxCode As Short = 1) As ProductFunctions.ProductCode
+        Return New ProductFunctions.ProductCode With {.STOCK_CODE = code, .TAX_CODE = taxCode}
+    End Function
+
+    ' Job: tax gross/net.
+    <Fact>
+    Public Sub Tax_NetToGrossAndBack()
+        SetUpCompany()
+        Assert.Equal(120D, TaxFunctions.TaxCode.netToGross(100D, 1))
+        Assert.Equal(117.5D, TaxFunctions.TaxCode.netToGross(100D, 2))
+        Assert.Equal(100D, TaxFunctions.TaxCode.grossToNet(120D, 1))
+        Assert.Equal(8.33D, TaxFunctions.TaxCode.grossToNet(10D, 1))
+        Assert.Throws(Of RecordExceptions.RecordFormatException)(Function() TaxFunctions.TaxCode.getTaxRate(100))
+    End Sub
+
+    <Fact>
+    Public Sub Tax_LineCodeComesFromOverrideThenAccountThenProduct()
+        SetUpCompany()
+        CustomerFunctions.Customer.setCustomers(New List(Of CustomerFunctions.Customer) From {
+            New CustomerFunctions.Customer With {.ACCOUNT_REF = "OVR", .DEF_TAX_CODE = 0, .OVERRIDE_PRODUCT_TAX = 1},
+            New CustomerFunctions.Customer With {.ACCOUNT_REF = "STD", .DEF_TAX_CODE = 0, .OVERRIDE_PRODUCT_TAX = 0}}, True, True)
+
+        Dim line = New LineItemFunctions.LineItem(New SalesInvoiceFunctions.Invoice With {.ACCOUNT_REF = "OVR"})
+        line.setLineProduct(Product("WIDGET", 2))
+        Assert.Equal(0S, TaxFunctions.TaxCode.calculate(line))
+
+        line.parentDocument.ACCOUNT_REF = "STD"
+        Assert.Equal(2S, TaxFunctions.TaxCode.calculate(line))
+
+        line.taxCodeIsOverridden = True
+        line.TAX_CODE = 1
+        Assert.Equal(1S, TaxFunctions.TaxCode.calculate(line))
+    End Sub
+
+    ' Job: line totals (discount, net, tax and gross of a line).
+    <Fact>
+    Public Sub LineItem_DiscountNetTaxGross()
+        SetUpCompany()
+        Dim line = New LineItemFunctions.LineItem(New SalesInvoiceFunctions.Invoice With {.ACCOUNT_REF = "STD"})
+        line.taxCodeIsOverridden = True
+        line.TAX_CODE = 1
+        line.QTY_ORDER = 3D
+        line.UNIT_PRICE = 10D
+        line.changeInDiscountRate(10D)
+
+        Assert.Equal(30D, line.FULL_NET_AMOUNT)
+        Assert.Equal(27D, line.NET_AMOUNT)
+        Assert.Equal(20D, line.TAX_RATE)
+        Assert.Equal(5.4D, line.TAX_AMOUNT)
+        Assert.Equal(32.4D, line.grossAmount)
+    End Sub
+
+    ' Job: price rules.
+    <Theory>
+    <InlineData(Price.DiscountAppType.FIXED, 7.77, 7.77)>
+    <InlineData(Price.DiscountAppType.DECREASE_PERCENT, 15, 17)>
+    <InlineData(Price.DiscountAppType.DECREASE_VALUE, 2.5, 17.5)>
+    <InlineData(Price.DiscountAppType.MARKUP_COST, 25, 12.5)>
+    <InlineData(Price.DiscountAppType.MARKUP_VALUE, 1, 11)>
+    <InlineData(Price.DiscountAppType.MARKUP_SALES, 10, 22)>
+    Public Sub Price_RecalculatesByDiscountType(kind As Price.DiscountAppType, value As Decimal, expected As Decimal)
+        Dim p As New Price With {.discountType = kind, .value = value, .rounderMethod = RounderMethod.ROUND_TO, .rounderDirection = RounderDirection.NEAREST, .rounderMultipleOf = 0.01D, .type = PriceListType.SPECIAL}
+        Assert.Equal(expected, p.calculateCurrentPrice(20D, 10D))
+    End Sub
+
+    <Theory>
+    <InlineData(RounderMethod.ROUND_TO, RounderDirection.UP, 0.05, 0, 12.35)>
+    <InlineData(RounderMethod.ROUND_TO, RounderDirection.DOWN, 0.05, 0, 12.3)>
+    <InlineData(RounderMethod.MULTIPLES_OF, RounderDirection.UP, 1, -0.01, 12.99)>
+    <InlineData(RounderMethod.MULTIPLES_OF, RounderDirection.NEAREST, 0.5, 0, 12.5)>
+    Public Sub Price_Rounding(method As RounderMethod, direction As RounderDirection, multiple As Decimal, adjustment As Decimal, expected As Decimal)
+        Assert.Equal(expected, CDec(New Price().roundPrice(12.34D, method, direction, adjustment, multiple)))
+    End Sub
+
+    ' The customer's price list and quantity discount table give the unit price and discounts.
+    <Fact>
+    Public Sub PriceCalculation_PriceListAndQuantityDiscount()
+        SetUpCompany()
+        Dim widget = Product("WIDGET")
+        widget.SALES_PRICE = 20.0
+        widget.LAST_PURCHASE_PRICE = 10D
+        widget.addDiscountTable("A")
+        widget.addDiscountTable("B")
+        widget.discountTables(1).discountBreaks(0).quantity = 10D
+        widget.discountTables(1).discountBreaks(0).rate = 5D
+        widget.discountTables(1).discountBreaks(1).quantity = 50D
+        widget.discountTables(1).discountBreaks(1).rate = 10D
+        CustomerFunctions.Customer.setCustomers(New List(Of CustomerFunctions.Customer) From {
+            New CustomerFunctions.Customer With {.ACCOUNT_REF = "TRADE", .PRICE_LIST_REF = "TRADE", .DISCOUNT_TYPE = CustomerDiscountType.QUANTITY_DISCOUNT_B}}, True, True)
+        PriceListCache.PriceLists = New List(Of PriceList) From {New PriceList With {.type = PriceListType.CUSTOMER, .reference = "TRADE"}}
+        PriceListCache.Prices = New List(Of Price) From {New Price With {.type = PriceListType.CUSTOMER, .extRef = "TRADE", .stockCode = "WIDGET", .discountType = Price.DiscountAppType.MARKUP_COST, .value = 50, .rounderMethod = RounderMethod.ROUND_TO, .rounderDirection = RounderDirection.NEAREST, .rounderMultipleOf = 0.01D}}
+
+        Dim calc As New PriceCalculation(Constants.AccountType.sales, widget, "TRADE", 20D, Nothing, Nothing, Nothing, Nothing)
+        Assert.Equal(15D, calc.unitPrice)
+        Assert.Equal(5D, calc.customerDiscount)
+        Assert.Equal(300D, calc.getFullNetAmount())
+        Assert.Equal(15D, calc.getSaleDiscountValue())
+
+        ' An overriding price replaces the list price; discounts compound.
+        Dim overridden As New PriceCalculation(Constants.AccountType.sales, widget, "TRADE", 60D, 12D, 10D, Nothing, Nothing)
+        Assert.Equal(12D, overridden.getUnitPrice())
+        Assert.Equal(10D, overridden.customerDiscount)
+        Assert.Equal(19D, overridden.additionalDiscount)
+    End Sub
+
+    ' Job: BOM cost and how many can be assembled.
+    <Fact>
+    Public Sub Bom_CostAndMaxAssemble()
+        SetUpCompany()
+        Dim kit = Product("KIT")
+        kit.isBom = True
+        kit.components = New Dictionary(Of Integer, ProductFunctions.BomComponent) From {{1, New ProductFunctions.BomComponent("A", 4D)}, {2, New ProductFunctions.BomComponent("B", 3D)}}
+        Dim a = Product("A")
+        a.LAST_PURCHASE_PRICE = 2.5D
+        a.QTY_IN_STOCK = 13D
+        a.QTY_ALLOCATED = 1D
+        Dim b = Product("B")
+        b.LAST_PURCHASE_PRICE = 1.2D
+        b.QTY_IN_STOCK = 10D
+        ProductFunctions.ProductCode.setProductCodes(New List(Of ProductFunctions.ProductCode) From {kit, a, b}, True)
+
+        kit.calculateBomCostPrice()
+        Assert.Equal(13.6D, kit.calculatedCostPrice)
+        Assert.Equal(3, kit.calculateMaxAssemble())
+        Assert.Equal("W217_na", Product("PLAIN").calculateBomCostPrice())
+    End Sub
+
+    ' Job: posting rules - a sales invoice split posts its net, the debtors total and the tax,
+    ' and the postings balance.
+    <Fact>
+    Public Sub SplitDetails_SalesInvoicePostings()
+        SetUpCompany()
+        TaxFunctions.ControlData.setControlData(New TaxFunctions.ControlData With {.DEBTORS_NO = 5, .STAX_NO = 6})
+        NominalFunctions.NominalCode.setNominalCodes(New List(Of NominalFunctions.NominalCode) From {
+            New NominalFunctions.NominalCode With {.RecordNumber = 5, .ACCOUNT_REF = "1100"},
+            New NominalFunctions.NominalCode With {.RecordNumber = 6, .ACCOUNT_REF = "2200"}})
+        Dim split As New SplitData With {.typeAsSdoInteger = 1, .NOMINAL_CODE = "4000", .netAmount = 100D, .taxAmount = 20D, .transactionDate = New Date(2024, 5, 1), .POSTED_DATE = New Date(2024, 5, 2)}
+
+        Dim postings = SplitDetails.createSplitDetails(split, 0, False)
+
+        Assert.Equal({4000, 1100, 2200}, postings.Select(Function(p) p.NOMINAL_CODE_AS_INTEGER).ToArray())
+        Assert.Equal({-100D, 120D, -20D}, postings.Select(Function(p) p.AMOUNT).ToArray())
+        Assert.Equal(0D, postings.Sum(Function(p) p.AMOUNT))
+        ' May 2024 falls in the financial year that starts in April 2024 and ends in 2025.
+        Assert.Equal(2025S, postings(0).tranFinYear)
+    End Sub
+
+    <Fact>
+    Public Sub SetupData_FinancialPeriodFromDate()
+        SetUpCompany()
+        Dim march = SetupDataFunctions.SetupData.getPeriodFromDate(New Date(2024, 3, 31))
+        Assert.Equal(2024, march.glYear)
+        Assert.Equal(11, march.periodNumber)
+        Dim april = SetupDataFunctions.SetupData.getPeriodFromDate(New Date(2024, 4, 1))
+        Assert.Equal(2025, april.glYear)
+        Assert.Equal(0, april.periodNumber)
+        Assert.Equal("0.00", SetupDataFunctions.SetupData.getQuantityFormat())
+    End Sub
+End Class
