@@ -170,4 +170,16 @@ Public Class AreaCBusinessTests
         Assert.Equal(0, april.periodNumber)
         Assert.Equal("0.00", SetupDataFunctions.SetupData.getQuantityFormat())
     End Sub
+    ' The reminder amounts: past due and coming due add up, credit notes come off.
+    <Fact>
+    Public Sub CreditControl_AgingTotals()
+        CustomerFunctions.Customer.setCustomers(New List(Of CustomerFunctions.Customer) From {New CustomerFunctions.Customer With {.ACCOUNT_REF = "LATE", .CREDIT_LIMIT = 500D}}, True, True)
+        Dim h = Function(amount As Decimal) New HeaderData With {.ACCOUNT_REF = "LATE", .outstandingAmount = amount}
+        Dim totals = CreditControllerOperations.CalculateAgingTotals(New List(Of HeaderData) From {h(-30D)}, New List(Of HeaderData) From {h(100D), h(50D)}, New List(Of HeaderData) From {h(20D)}, Nothing, Date.Today)
+        Assert.Equal(150D, totals.GetPastDue())
+        Assert.Equal(170D, totals.GetGrossDue())
+        Assert.Equal(30D, totals.GetInCredit())
+        Assert.Equal(140D, totals.GetTotalBalance())
+        Assert.Equal(500D, totals.GetCreditLimit())
+    End Sub
 End Class
