@@ -40,7 +40,6 @@ Imports ZenneRo.SupplierFunctions
 Imports ZenneRo.TaxFunctions
 Imports ZenneRo.TransactionFunctions
 
-' The part below this line and above the #If is what the files in the build use now.
 Partial Friend Module EventLogWriter
     Friend Enum LogLevel As Integer
         TRACE = 0
@@ -348,33 +347,6 @@ Partial Friend Module Globals
     Friend Importer As Object = Nothing
 End Module
 
-#If Not AREA_C_WITH_001 Then
-Friend NotInheritable Class StartupCoordinator
-    Friend Shared Function GetThreadContext() As IndexHolder
-        Return New IndexHolder(0)
-    End Function
-End Class
-
-Module ModuleNameHelper
-    Friend Enum ModuleKind
-        PURCHASE_ORDER_PROCESSING
-        CUSTOMER_PROCESSING
-        CRM_ACCOUNTS_PRODUCTS_INTEGRATION
-        PROJECT_COSTING
-        BULK_INVOICING
-        SYSTEM
-        PI_INTEGRATION
-        DRALANIX_INTEGRATION
-        DB_SYNC_SALES_LEDGER
-        BULLHORN_INTEGRATION
-        CREDIT_LIMIT_BREACH_NOTIFICATIONS
-        TRANSACTION_IMPORTER
-        WELLATIA_DAYBOOK_IMPORTER
-        BOM_STOCK_QUANTITY_ADJUSTER
-        DATA_CACHE
-    End Enum
-End Module
-#Else
 
 
 <Serializable()> Public MustInherit Class SageDataObject
@@ -4169,4 +4141,3 @@ End Function
 Throw New NotSupportedException()
 End Sub
 End Class
-#End If
