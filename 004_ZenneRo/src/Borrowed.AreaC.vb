@@ -1,6 +1,11 @@
-' Borrowed.AreaC.vb: minimal copies of types owned by areas A and B of 004 (start, settings, data layer),
-' holding only the members that area C's files call. The lead drops this file at merge in favour of the
-' owners' types.
+' Borrowed.AreaC.vb: copies of types owned by areas A, B and D of 004 (start, settings, stores, data layer,
+' integrations), so that area C's files build before the owners' files do. The lead drops this file at merge
+' in favour of the owners' types. Two parts:
+' - by hand, above the skeletons: the types and members area C calls that no owner file declares yet
+'   (what the owners must provide), with working queries on SQLite for Globals' stores and throwing bodies
+'   elsewhere;
+' - generated skeletons of the owners' files that area C calls (declarations as written there, bodies that
+'   throw NotSupportedException; Sage50FileLayout.DateFromDayNumber and GetBaseDate keep their bodies).
 
 Imports System.IO
 Imports System.Text
