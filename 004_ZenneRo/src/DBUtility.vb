@@ -2,6 +2,13 @@ Imports AdvantageCommonCode
 
 Public NotInheritable Class DataAccess
 
+    ' The same SQL Server settings that DatabaseConnection reads.
+    Private Const KEYNAME_HOSTNAME As String = "SqlServer"
+    Private Const KEYNAME_DATABASE As String = "SqlDatabase"
+    Private Const KEYNAME_SERVER_USER As String = "SqlUser"
+    Private Const KEYNAME_SERVER_PASSWORD As String = "SqlPassword"
+    Private Const SQL_PARAMETER_DELIMITER As String = "@"
+
     Private _sqlConnection As SqlClient.SqlConnection
 
     Private databaseName As String
@@ -193,27 +200,27 @@ Public NotInheritable Class DataAccess
                         aTO = New TransferRecord
 
                         With DirectCast(aTO, TransferRecord)
-                            .RecordId = _rdr.GetGuid(0)
+                            .RecordId(_rdr.GetGuid(0))
                             ' For a bad creation date, the record gets SqlDateTime.MinValue
                             ' instead of dropping the row.
                             Try
-                                .CreatedAt = ReadDate(_rdr, 1)
+                                .CreatedAt(ReadDate(_rdr, 1))
                             Catch e As Exception
-                                .CreatedAt = SqlTypes.SqlDateTime.MinValue
+                                .CreatedAt(SqlTypes.SqlDateTime.MinValue)
                             End Try
                             ' For a status that cannot be read as a byte, the record gets 0
                             ' instead of dropping the row.
                             Try
-                                .StatusCode = _rdr.GetByte(2)
+                                .StatusCode(_rdr.GetByte(2))
                             Catch e As Exception
-                                .StatusCode = 0
+                                .StatusCode(0)
                             End Try
                         End With
                     Case "active_companies"
                         aTO = New TransferRecord
 
                         With DirectCast(aTO, TransferRecord)
-                            .RecordId = _rdr.GetGuid(0)
+                            .RecordId(_rdr.GetGuid(0))
                         End With
 
                     Case "actCompanyData"
@@ -230,8 +237,8 @@ Public NotInheritable Class DataAccess
                             .CompanyEmail = ReadString(_rdr, 5, False)
                             ' Bit columns are stored as Int16 flags, so True becomes 1 and False
                             ' becomes 0.
-                            .TELVEVEX = Convert.ToInt16(_rdr.GetBoolean(6))
-                            .LORBETRA = Convert.ToInt16(_rdr.GetBoolean(7))
+                            .BFPA = Convert.ToInt16(_rdr.GetBoolean(6))
+                            .BFPDA = Convert.ToInt16(_rdr.GetBoolean(7))
                             .LINE1 = ReadString(_rdr, 8, False)
                             .LINE2 = ReadString(_rdr, 9, False)
                             .LINE3 = ReadString(_rdr, 10, False)

@@ -10,7 +10,7 @@ Public NotInheritable Class DaybookImportWatcher
 
     Friend Sub Start()
         Dim licence As AdvantageCommonCode.Licencing.Licence = AdvantageCommonCode.Licencing.Licence.getLicence()
-        Dim licensed As Boolean = (Not licence Is Nothing AndAlso licence.isOperationLicensed(AdvantageCommonCode.Licencing.Operation.getOperationById(AdvantageCommonCode.Licencing.OperationId.ESSENTIAL_DAYBOOK_FILES_IMPORTING)))
+        Dim licensed As Boolean = (Not licence Is Nothing AndAlso licence.isOperationLicensed(AdvantageCommonCode.Licencing.Operation.getOperationById(AdvantageCommonCode.Licencing.OperationId.PH_HULL_DAYBOOK_IMPORT_PROCESS)))
 
         If Not licensed Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54515259), 37600US, 0S, 0)

@@ -37,7 +37,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
         End If
 
         'Check if the licence for the operation is enabled
-        If Licencing.Licence.getLicence() Is Nothing OrElse Not Licencing.Licence.getLicence().isOperationLicensed(Licencing.Operation.getOperationById(Licencing.OperationId.DRALANIX_OUTBOUND_PROCESSING_EXECUTION)) Then
+        If Licencing.Licence.getLicence() Is Nothing OrElse Not Licencing.Licence.getLicence().isOperationLicensed(Licencing.Operation.getOperationById(Licencing.OperationId.DRALANIX_INTEGRATION)) Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "DralaNixIo - Not starting Integration Service - not licenced", 37521, 0, 0)
             Return
         End If
@@ -465,6 +465,23 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
 #End Region
 
 #Region "Classes"
+    ''' <summary>
+    ''' The three supplier folders. SolraTec order files arrive in the test folder and delivery
+    ''' documents for the companies in the other folder.
+    ''' </summary>
+    Friend Enum WatchFolder
+        SUPPLIER_PRODUCTION = 0
+        SUPPLIER_TEST = 1
+        SUPPLIER_OTHER = 2
+        SolraTec = SUPPLIER_TEST
+        Companies = SUPPLIER_OTHER
+    End Enum
+
+    Friend Enum OrderBatchKind
+        Created
+        Updated
+    End Enum
+
     <Serializable()>
     <Obfuscation(ApplyToMembers:=True, Exclude:=True, Feature:="renaming", StripAfterObfuscation:=False)>
     Public Class CsvContentsForCreatedOrUpdatedPurchaseOrders

@@ -70,7 +70,7 @@ Public NotInheritable Class IxnorexOrderExporter
         Dim user As String = AdvantageCommonCode.Settings.getParameter(StringTable.GetString(-54004776)).value
         Dim password As String = AdvantageCommonCode.Settings.getParameter(StringTable.GetString(-54005071)).value
 
-        masterConn = New DataAccess(server, database, user, password)
+        masterConn = New DataAccess(server, database, password, user)
 
     End Sub
 
@@ -958,7 +958,7 @@ Public NotInheritable Class IxnorexOrderExporter
 
     Private Sub runJobs()
 
-        If Licence.getLicence().isOperationLicensed(Operation.getOperationById(OperationId.IxnorexInterface)) Then
+        If Licence.getLicence().isOperationLicensed(Operation.getOperationById(OperationId.IXNOREX_HERALD_SAGE_INTEGRATION)) Then
 
             Dim lastDailyRun As Date = Date.MinValue
 
@@ -1056,4 +1056,71 @@ Public NotInheritable Class IxnorexOrderExporter
 
     End Sub
 
+End Class
+
+''' <summary>
+''' One customer as the ixnorex stored procedure returns it, or as it is read back from an
+''' accounts customer record.
+''' </summary>
+Public NotInheritable Class IxnorexCustomerTO
+    Public Property ipaCustId As Long
+    Public Property sageAccNo As String
+    Public Property company As String
+    Public Property addressOne As String
+    Public Property addressTwo As String
+    Public Property addressThree As String
+    Public Property addressFour As String
+    Public Property addressFive As String
+    Public Property email As String
+    Public Property contactFirstName As String
+    Public Property contactLastName As String
+    Public Property dialCode As String
+    Public Property telephoneNumber As String
+    Public Property onCreditHold As Boolean
+    Public Property customerNote As String
+
+    ''' <summary>
+    ''' Columns are read by position in the order of the properties above.
+    ''' </summary>
+    Friend Sub New(record As IDataRecord)
+        ipaCustId = DataHelpers.ReadValue(record, 0)
+        sageAccNo = DataHelpers.ReadValue(record, 1)
+        company = DataHelpers.ReadValue(record, 2)
+        addressOne = DataHelpers.ReadValue(record, 3)
+        addressTwo = DataHelpers.ReadValue(record, 4)
+        addressThree = DataHelpers.ReadValue(record, 5)
+        addressFour = DataHelpers.ReadValue(record, 6)
+        addressFive = DataHelpers.ReadValue(record, 7)
+        email = DataHelpers.ReadValue(record, 8)
+        contactFirstName = DataHelpers.ReadValue(record, 9)
+        contactLastName = DataHelpers.ReadValue(record, 10)
+        dialCode = DataHelpers.ReadValue(record, 11)
+        telephoneNumber = DataHelpers.ReadValue(record, 12)
+        onCreditHold = DataHelpers.ReadValue(record, 13)
+        customerNote = DataHelpers.ReadValue(record, 14)
+    End Sub
+
+    ''' <summary>
+    ''' The contact name is split at its first space into first and last name.
+    ''' </summary>
+    Friend Sub New(customer As Customer)
+        sageAccNo = customer.ACCOUNT_REF
+        company = customer.ANALYSIS_1
+        addressOne = customer.ADDRESS_1
+        addressTwo = customer.ADDRESS_2
+        addressThree = customer.ADDRESS_3
+        addressFour = customer.ADDRESS_4
+        addressFive = customer.ADDRESS_5
+        email = customer.E_MAIL
+        Dim contact As String = If(customer.CONTACT_NAME, String.Empty).Trim()
+        Dim space As Integer = contact.IndexOf(" "c)
+        contactFirstName = If(space < 0, contact, contact.Substring(0, space))
+        contactLastName = If(space < 0, String.Empty, contact.Substring(space + 1))
+        telephoneNumber = customer.TELEPHONE
+        onCreditHold = customer.ACCOUNT_ON_HOLD
+    End Sub
+
+    Friend Shared Function callConstructor(record As IDataRecord) As IxnorexCustomerTO
+        Return New IxnorexCustomerTO(record)
+    End Function
 End Class

@@ -51,7 +51,7 @@ Public NotInheritable Class PurchaseOrderImporter
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "The email address " & userEmailAddress & " is not a valid user within Adv b2b to process documents", 37587, 0, 0)
                 Exit Sub
             End If
-            Dim filesToProcess As List(Of String) = FileHelper.getFiles(GetFolderRootPath(WatchFolder.Companies), AdvantageCommonCode.FileHelper.SortType.MODIFIED_TIME, New List(Of String) From {"test"}, New List(Of String) From {".xlsx"})
+            Dim filesToProcess As List(Of String) = FileHelper.getFiles(GetFolderRootPath(WatchFolder.Companies), AdvantageCommonCode.FileHelper.SortType.DateAscending, New List(Of String) From {"test"}, New List(Of String) From {".xlsx"})
 
             For Each file In filesToProcess
                 _dataTable = FileHelper.importToDataTable(file)

@@ -59,7 +59,7 @@ Public NotInheritable Class PurchaseOrderImporter2
     Try
       ' Files are taken oldest first by creation date, so earlier orders are submitted before
       ' later ones. Only CSV files are read.
-      For Each solraTecFilePath In FileHelper.getFiles(DralaNixIntegrationService.GetFolderRootPath(DralaNixIntegrationService.WatchFolder.SolraTec), FileHelper.SortType.DateCreated, New List(Of String) From {FileHelper.FileExtensions.CSV}, New List(Of String) From {"EvtLogWriter"}) ' loop round all files in input folder
+      For Each solraTecFilePath In FileHelper.getFiles(DralaNixIntegrationService.GetFolderRootPath(DralaNixIntegrationService.WatchFolder.SolraTec), FileHelper.SortType.DateAscending, New List(Of String) From {"EvtLogWriter"}, New List(Of String) From {".csv"}) ' loop round all files in input folder
         SolraTecData = FileHelper.importToDataTable(solraTecFilePath)
 
         ' Every code is checked before any order is built, so a file with a missing supplier or
@@ -179,6 +179,42 @@ Public NotInheritable Class PurchaseOrderImporter2
   End Function
 End Class
 
+''' <summary>
+''' Column names of the SolraTec order file and of the cache tables it is checked against.
+''' </summary>
+Friend NotInheritable Class TableColumnNames
+  Friend NotInheritable Class ApplicationSpecificProcessing
+    Friend NotInheritable Class SolraTecFile
+      Friend Const BUYER_ID As String = "BUYER_ID"
+      Friend Const QUANTITY As String = "QUANTITY"
+      Friend Const PROJECT_NUMBER As String = "PROJECT_NUMBER"
+      Friend Const NEED_BY_DATE As String = "NEED_BY_DATE"
+    End Class
+  End Class
+  Friend NotInheritable Class ProductCodeDetails
+    Friend Const VENDOR_STOCK_NUMBER As String = "VENDOR_STOCK_NUMBER"
+  End Class
+  Friend NotInheritable Class LedgerDocument
+    Friend Const ANALYSIS_1 As String = "ANALYSIS_1"
+  End Class
+  Friend NotInheritable Class SupplierCode
+    Friend Const ACCOUNT_REF As String = "ACCOUNT_REF"
+  End Class
+  Friend NotInheritable Class ProductCode
+    Friend Const STOCK_CODE As String = "STOCK_CODE"
+  End Class
+End Class
+
+Friend Module TableNames
+  Friend ReadOnly SUPPLIER_CODES As String = StringTable.GetString(-54300881)
+  Friend ReadOnly PRODUCT_CODES As String = StringTable.GetString(-54300749)
+End Module
+
+Friend Module SettingCodes
+  ' The user who processes supplier documents, as for the delivery-note importer.
+  Friend Const USER_EMAIL_ADDRESS As String = "deliverynote_email"
+End Module
+
 Module ImportHelpers
   Partial Public NotInheritable Class ImportRecord
     Public AccountReference As String
@@ -218,5 +254,49 @@ Module ImportHelpers
       SetCurrentRow(0)
       RowCount = 0
     End Sub
+
+    ' The record's own address in its data file (the 4-byte value the parsers read at 1476). The
+    ' parsers of each version set it under their own name.
+    Private recordAddress As Integer
+
+    Friend Sub SetCurrentRow(row As Integer)
+      currentRow = row
+    End Sub
+
+    Friend Sub SetRecordNumber(value As Integer)
+      recordAddress = value
+    End Sub
+
+    Friend Sub SetRecordId(value As Integer)
+      SetRecordNumber(value)
+    End Sub
+
+    Friend Sub SetRecordIndex(value As Integer)
+      SetRecordNumber(value)
+    End Sub
+
+    Friend Sub SetContactId(value As Integer)
+      SetRecordNumber(value)
+    End Sub
+
+    Friend Sub SetUnitFactor(value As Integer)
+      SetRecordNumber(value)
+    End Sub
+
+    Friend Sub SetLicenseNumber(value As Integer)
+      SetRecordNumber(value)
+    End Sub
+
+    Friend Sub SetVatNumber(value As Integer)
+      SetRecordNumber(value)
+    End Sub
+
+    Friend Sub byn(value As Integer)
+      SetRecordNumber(value)
+    End Sub
+
+    Friend Function GetInvRecurAddress() As Integer
+      Return recordAddress
+    End Function
   End Class
 End Module
