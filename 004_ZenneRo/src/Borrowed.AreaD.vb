@@ -311,6 +311,14 @@ Friend Module WebappMessageProcessing
     End Sub
     Friend Sub SendWebTableUpdate(details As WebTableUpdateJobDetails, base64txt As String)
     End Sub
+    Friend Function CompressGzip(bytes As Byte()) As Byte()
+        Using mem As New IO.MemoryStream()
+            Using gzip As New IO.Compression.GZipStream(mem, IO.Compression.CompressionMode.Compress, True)
+                gzip.Write(bytes, 0, bytes.Length)
+            End Using
+            Return mem.ToArray()
+        End Using
+    End Function
     Public Class WebTableUpdateJobDetails
         Public Property tableName As String
         Public Property updateType As String

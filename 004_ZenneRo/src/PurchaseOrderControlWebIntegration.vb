@@ -21,6 +21,63 @@ Friend Module PurchaseOrderControlWebIntegration
         Friend Sub New(service As BackgroundServiceManagement.BackgroundService, holder As IndexHolder)
             _holder = holder
         End Sub
+
+        ''' <summary>
+        ''' Sends every expected table to the web app once per process, then stays alive until the
+        ''' service aborts the thread.
+        ''' </summary>
+        Friend Sub Run()
+            StartupCoordinator.SetThreadContext(_holder)
+            Try
+                If Not _procsUpdated Then
+                    For Each tableName As String In _procsExpected
+                        SendTableUpdate(New WebappMessageProcessing.WebTableUpdateJobDetails With {.tableName = tableName, .updateType = "full"})
+                    Next
+                    _procsUpdated = True
+                End If
+                Threading.Thread.Sleep(Threading.Timeout.Infinite)
+            Catch ex As Threading.ThreadAbortException
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Purchase order web integration stopping", 21030, 0, 0)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Queues the table's update as a WebTableUpdate job, which the scheduled-job loop sends
+        ''' through SendTableUpdate.
+        ''' </summary>
+        Friend Shared Sub RecordOperation(updateType As String, tableName As String, userEmailAddress As Object, operation As AdvantageCommonCode.Licencing.OperationId)
+            Dim details As New WebappMessageProcessing.WebTableUpdateJobDetails With {.tableName = tableName, .updateType = updateType, .userEmailAddress = CStr(userEmailAddress)}
+            Dim task As New ScheduledTask("WebTableUpdate", Newtonsoft.Json.JsonConvert.SerializeObject(details), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
+            task.Dispatch(False, 0)
+        End Sub
+
+        ''' <summary>
+        ''' Sends the table's update at once instead of queueing it.
+        ''' </summary>
+        Friend Shared Sub RecordLiveOperation(updateType As String, tableName As String, userEmailAddress As Object, operation As AdvantageCommonCode.Licencing.OperationId)
+            SendTableUpdate(New WebappMessageProcessing.WebTableUpdateJobDetails With {.tableName = tableName, .updateType = updateType, .userEmailAddress = CStr(userEmailAddress)})
+        End Sub
+
+        Friend Shared Sub SendUpdate(updateType As String, tableName As String, userEmailAddress As Object, operation As AdvantageCommonCode.Licencing.OperationId)
+            RecordLiveOperation(updateType, tableName, userEmailAddress, operation)
+        End Sub
+
+        ''' <summary>
+        ''' Reads the table's rows from the data cache and sends them as gzip-compressed, base64
+        ''' encoded JSON. A table that cannot be read is logged and not sent.
+        ''' </summary>
+        Friend Shared Sub SendTableUpdate(details As WebappMessageProcessing.WebTableUpdateJobDetails)
+            Dim rows As DataTable
+            Try
+                rows = Globals.Database.ExecuteQuery("SELECT * FROM [" & details.tableName & "]", Nothing, 0)
+            Catch ex As Exception
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Cannot read table " & details.tableName & " for the web app: " & ex.Message, 21031, 0, 0)
+                Return
+            End Try
+            Dim json As String = Newtonsoft.Json.JsonConvert.SerializeObject(rows)
+            Dim zipped As Byte() = WebappMessageProcessing.CompressGzip(Text.Encoding.UTF8.GetBytes(json))
+            WebappMessageProcessing.SendWebTableUpdate(details, Convert.ToBase64String(zipped))
+        End Sub
     End Class
 
     ''' <summary>
