@@ -75,6 +75,7 @@ Namespace Global.AdvantageCommonCode
 
     Public Module Licencing
         Public Enum OperationId
+            ACT_SUPPORT_PORTAL_INTEGRATION = 60
             IXNOREX_HERALD_SAGE_INTEGRATION = 86
             DRALANIX_INTEGRATION = 99
             AUTOMATED_TRANSACTION_IMPORTER = 124
@@ -95,6 +96,7 @@ Namespace Global.AdvantageCommonCode
         End Class
 
         Public Class Licence
+            Public id As Integer
             Public Shared Function getLicence() As Licence
                 Return Nothing
             End Function
@@ -127,6 +129,7 @@ Friend Module EventLogWriter
         VBS_
         Info
         INF_
+        Verbose
         Information
         Warning
         WRN_
@@ -307,6 +310,8 @@ Friend Module DataCacheClasses
 End Module
 
 Friend Module WebappMessageProcessing
+    Friend Sub ProcessOperationMessages(operationId As AdvantageCommonCode.Licencing.OperationId)
+    End Sub
     Friend Sub PostDataToWebapp(websiteKey As String, base64Contents As String, objectType As String)
     End Sub
     Friend Sub SendWebTableUpdate(details As WebTableUpdateJobDetails, base64txt As String)
@@ -319,6 +324,14 @@ Friend Module WebappMessageProcessing
             Return mem.ToArray()
         End Using
     End Function
+    Public Class CreateContactMessage
+        Public Property licenceId As Integer
+        Public Property actCompanyName As String
+        Public Property userId As Integer
+        Public Property firstName As String
+        Public Property surname As String
+        Public Property emailAddress As String
+    End Class
     Public Class WebTableUpdateJobDetails
         Public Property tableName As String
         Public Property updateType As String
@@ -626,4 +639,29 @@ Partial Friend Module BackgroundServiceManagement
     Friend Class BackgroundService
         Friend serviceName As String
     End Class
+End Module
+
+Friend Module LicenceLookup
+    Friend Function IsModuleLicensed(ByVal c As AdvantageCommonCode.Licencing.Operation) As Boolean
+        Dim licence = AdvantageCommonCode.Licencing.Licence.getLicence()
+        Return licence IsNot Nothing AndAlso licence.isOperationLicensed(c)
+    End Function
+End Module
+
+Friend Module DatabaseHelpers
+    Friend Function GetRecordValue(ByRef dbCommand As SqlClient.SqlDataReader, ByVal dataReader As IDataRecord, ByVal value As String, ByVal dataType As Type) As Object
+        Dim i As Integer = dataReader.GetOrdinal(value)
+        Return If(dataReader.IsDBNull(i), Nothing, dataReader.GetValue(i))
+    End Function
+    Friend Sub ReplaceNullParameters(ByRef cmd As SqlClient.SqlCommand)
+        For Each param As SqlClient.SqlParameter In cmd.Parameters
+            If param.Value Is Nothing Then param.Value = DBNull.Value
+        Next
+    End Sub
+End Module
+
+Friend Module HttpRequester
+    Friend Function SendJson(json As String) As String
+        Return String.Empty
+    End Function
 End Module

@@ -103,7 +103,7 @@ Friend NotInheritable Class CompanySyncWorker
 
     Private Sub publishContacts()
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54302140), 62008, 19, 0)
-        WebappMessageProcessing.ProcessOperationMessages(OperationId.ExportContacts)
+        WebappMessageProcessing.ProcessOperationMessages(OperationId.ACT_SUPPORT_PORTAL_INTEGRATION)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54302060), 62010, 19, 0)
     End Sub
 
@@ -143,10 +143,10 @@ Friend NotInheritable Class CompanySyncWorker
         Try
             ActSessionManager.LogOnFromSettings()
 
-            Dim companiesList As List(Of Company) = New List(Of Company)
+            Dim companiesList As List(Of Act.Framework.Companies.Company) = New List(Of Act.Framework.Companies.Company)
             Dim companies As CompanyList = ActSessionManager.Session.Companies.GetCompanies(Nothing, Nothing)
 
-            For Each currentCompany As Company In companies
+            For Each currentCompany As Act.Framework.Companies.Company In companies
                 companiesList.Add(currentCompany)
             Next
 
@@ -193,7 +193,7 @@ Friend NotInheritable Class CompanySyncWorker
             End Try
 
 
-            Dim companiesToSend As List(Of Company) = getCompaniesToPush(weeksStartTime)
+            Dim companiesToSend As List(Of Act.Framework.Companies.Company) = getCompaniesToPush(weeksStartTime)
             sendCompanies(companiesToSend)
             companiesToSend.Clear()
             companiesToSend = Nothing
@@ -223,18 +223,18 @@ Friend NotInheritable Class CompanySyncWorker
     ''' contacts modified or created in that window. Duplicates are dropped with List.Contains,
     ''' which uses the Company type's Equals.
     ''' </summary>
-    Private Function getCompaniesToPush(minutes As Integer) As List(Of Company)
-        Dim returnValue As List(Of Company) = New List(Of Company)
+    Private Function getCompaniesToPush(minutes As Integer) As List(Of Act.Framework.Companies.Company)
+        Dim returnValue As List(Of Act.Framework.Companies.Company) = New List(Of Act.Framework.Companies.Company)
 
         Dim modifiedCompanies As CompanyList = ActSessionManager.FindCompaniesModifiedSince(minutes)
 
-        For Each currentCompany As Company In modifiedCompanies
+        For Each currentCompany As Act.Framework.Companies.Company In modifiedCompanies
             returnValue.Add(currentCompany)
         Next
 
         Dim createdCompanies As CompanyList = ActSessionManager.FindCompaniesCreatedSince(minutes)
 
-        For Each currentCompany As Company In createdCompanies
+        For Each currentCompany As Act.Framework.Companies.Company In createdCompanies
             If Not returnValue.Contains(currentCompany) Then
                 returnValue.Add(currentCompany)
             End If
@@ -254,7 +254,7 @@ Friend NotInheritable Class CompanySyncWorker
 
                     If modifiedCompanies3 IsNot Nothing Then
 
-                        For Each currentCompany As Company In modifiedCompanies3
+                        For Each currentCompany As Act.Framework.Companies.Company In modifiedCompanies3
                             If Not returnValue.Contains(currentCompany) Then
                                 returnValue.Add(currentCompany)
                             End If
@@ -285,7 +285,7 @@ Friend NotInheritable Class CompanySyncWorker
 
                     If modifiedCompanies4 IsNot Nothing Then
 
-                        For Each currentCompany As Company In modifiedCompanies4
+                        For Each currentCompany As Act.Framework.Companies.Company In modifiedCompanies4
                             If Not returnValue.Contains(currentCompany) Then
                                 returnValue.Add(currentCompany)
                             End If
@@ -310,10 +310,10 @@ Friend NotInheritable Class CompanySyncWorker
 
     End Function
 
-    Private Sub sendCompanies(companiesToSend As List(Of Company))
+    Private Sub sendCompanies(companiesToSend As List(Of Act.Framework.Companies.Company))
         Dim sentOneCompanyOrMore As Boolean = False
 
-        For Each currentCompany As Company In companiesToSend
+        For Each currentCompany As Act.Framework.Companies.Company In companiesToSend
 
             Dim hashCode As String = getCompanyHash(currentCompany)
             ' Only companies whose reference field starts with one of four prefixes, compared
@@ -339,7 +339,7 @@ Friend NotInheritable Class CompanySyncWorker
 
     End Sub
 
-    Private Function sendCompany(theCompany As Company, asReference As String) As Boolean
+    Private Function sendCompany(theCompany As Act.Framework.Companies.Company, asReference As String) As Boolean
         ' The name is percent-encoded, e.g. "A & B" becomes "A%20%26%20B"; customerValue is sent
         ' as read.
         Dim companyTransferObject As New CompanyTO() With {.actId = theCompany.ID.ToString,
@@ -476,14 +476,14 @@ Friend NotInheritable Class CompanySyncWorker
         Return JsonConvert.SerializeObject(companyobject, JsonSettings.DefaultOptions)
     End Function
 
-    Private Shared Function getCompanyHash(actCompany As Company) As String
+    Private Shared Function getCompanyHash(actCompany As Act.Framework.Companies.Company) As String
         Return ActSessionManager.GetFieldValue(actCompany, StringTable.GetString(-54303484))
     End Function
 
     ''' <summary>
     ''' Contacts that fail the checks below are dropped, not sent with blanks.
     ''' </summary>
-    Private Shared Function getCompanyActivityContacts(actcompany As Company) As List(Of ContactTO)
+    Private Shared Function getCompanyActivityContacts(actcompany As Act.Framework.Companies.Company) As List(Of ContactTO)
         Dim returnValue As List(Of ContactTO) = New List(Of ContactTO)
         Dim companyContacts As ContactList = actcompany.GetContacts(Nothing)
 
@@ -547,7 +547,7 @@ Friend NotInheritable Class CompanySyncWorker
         Return returnValue
     End Function
 
-    Private Shared Function getCompanyContracts(actCompany As Company) As List(Of SupportContractTO)
+    Private Shared Function getCompanyContracts(actCompany As Act.Framework.Companies.Company) As List(Of SupportContractTO)
         Dim returnValue As List(Of SupportContractTO) = New List(Of SupportContractTO)
 
         Dim entityName As String = StringTable.GetString(-54303237)
@@ -558,7 +558,7 @@ Friend NotInheritable Class CompanySyncWorker
         If subEntityManager IsNot Nothing Then
             ' The sort field is the same one read as endDate below, so contracts arrive ordered by
             ' end date ascending.
-            Dim customSubEntities As CustomEntityList(Of ExtendedSubEntity) = subEntityManager.GetCustomSubEntities(actCompany, New SortCriteria() {New SortCriteria(subEntityManager.GetCustomEntityFieldDescriptor(StringTable.GetString(-54303263), FieldNameType.Display), ListSortDirection.Ascending)})
+            Dim customSubEntities As CustomEntityList(Of ExtendedSubEntity) = subEntityManager.GetCustomSubEntities(actCompany, New Act.Framework.SortCriteria() {New Act.Framework.SortCriteria(subEntityManager.GetCustomEntityFieldDescriptor(StringTable.GetString(-54303263), FieldNameType.Display), ListSortDirection.Ascending)})
 
             If customSubEntities IsNot Nothing AndAlso customSubEntities.Count > 0 Then
 

@@ -706,7 +706,100 @@ Module CrmToGeopal
                 ' have been done.
                 CrmOwnerId = CInt(crmJob.dict(StringTable.GetString(-54335116)))
             End Sub
+
+            Private Function checkTemplate(templateName As String) As ValidationOutcome
+                If String.IsNullOrEmpty(templateName) Then Return ValidationOutcome.NoTemplate
+                Return If(TemplateNames.ContainsKey(templateName), ValidationOutcome.Valid, ValidationOutcome.UnknownTemplate)
+            End Function
+
+            Private Function validate() As ValidationOutcome
+                Return TemplateValidation
+            End Function
+
+            ''' <summary>
+            ''' Every mapped CRM column applies to a valid template.
+            ''' </summary>
+            Private Function getApplicableFields() As Dictionary(Of String, GeopalFieldId)
+                Return FieldIds
+            End Function
+
+            ''' <summary>
+            ''' A CRM user with no matching platform employee is recorded on the CRM job and ends
+            ''' this job's booking.
+            ''' </summary>
+            Private Function getGeopalEmployeeId(crmUserId As Integer) As Integer
+                If employeeMatchingDict IsNot Nothing AndAlso employeeMatchingDict.ContainsKey(crmUserId) Then Return employeeMatchingDict(crmUserId)
+                updateGeopalStatusFieldInCRM(CrmJobId, "No platform employee matches CRM user " & crmUserId)
+                Throw New RecoverableException("No platform employee matches CRM user " & crmUserId)
+            End Function
+
+            ''' <summary>
+            ''' Books the job on the platform with its template fields, and records the platform's
+            ''' answer in the CRM status field.
+            ''' </summary>
+            Friend Sub namedBook()
+                Dim job As New Dictionary(Of String, Object) From {
+                    {"job_reference", JobReference}, {"description", Description},
+                    {"planned_start", PlannedStart}, {"planned_end", PlannedEnd},
+                    {"employee_id", GeopalEmployeeId}, {"owner_id", GeopalOwnerId}, {"fields", fieldValues}}
+                Dim geopalClient As New Geopal.GeopalClient(StringTable.GetString(-54331916))
+                geopalClient.setEmployeeId(employeeId)
+                geopalClient.setPrivateKey(privateKey)
+                Dim answer As String = geopalClient.post(Newtonsoft.Json.JsonConvert.SerializeObject(job, JsonSettings.DefaultOptions))
+                updateGeopalStatusFieldInCRM(CrmJobId, answer)
+            End Sub
         End Class
+
+        Friend Enum ValidationOutcome
+            Valid
+            NoTemplate
+            UnknownTemplate
+        End Enum
+
+        ''' <summary>
+        ''' Platform field ids; each FieldN member is the field numbered N.
+        ''' </summary>
+        Friend Enum GeopalFieldId
+            JobTemplate = 0
+            Field62265 = 62265
+            Field62266 = 62266
+            Field62359 = 62359
+            Field63175 = 63175
+            Field63176 = 63176
+            Field63177 = 63177
+            Field63178 = 63178
+            Field63179 = 63179
+            Field63180 = 63180
+            Field63181 = 63181
+            Field63182 = 63182
+            Field63183 = 63183
+            Field63184 = 63184
+            Field63185 = 63185
+            Field63186 = 63186
+            Field63187 = 63187
+            Field63188 = 63188
+            Field63189 = 63189
+            Field63190 = 63190
+            Field63191 = 63191
+            Field63192 = 63192
+            Field63193 = 63193
+            Field63194 = 63194
+            Field63195 = 63195
+            Field63196 = 63196
+            Field63197 = 63197
+            Field63198 = 63198
+            Field63199 = 63199
+            Field63200 = 63200
+            Field63201 = 63201
+            Field63202 = 63202
+            Field63203 = 63203
+            Field63204 = 63204
+            Field63205 = 63205
+            Field63206 = 63206
+            Field69485 = 69485
+            Field74073 = 74073
+            Field74074 = 74074
+        End Enum
 
     End Class
 

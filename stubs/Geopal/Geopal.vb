@@ -1,5 +1,5 @@
 ' Stand-in for the Geopal web API client library, which is not served by any package registry. It
-' sends a GET to the address it is made with, signed with the employee id and private key the
+' sends a GET (or a POST of a JSON body) to the address it is made with, signed with the employee id and private key the
 ' caller sets, and returns the response body; the employee list classes are what callers
 ' deserialise that body into.
 Imports System.Net
@@ -24,19 +24,36 @@ Public Class GeopalClient
     End Sub
 
     ''' <summary>
+    ''' Sends the JSON body with a POST, signed as get is, and returns the response body.
+    ''' </summary>
+    Public Function post(body As String) As String
+        Using client As WebClient = SignedClient()
+            client.Headers.Add(HttpRequestHeader.ContentType, "application/json")
+            Return client.UploadString(address, "POST", body)
+        End Using
+    End Function
+
+    ''' <summary>
     ''' The signature is the hex HMAC-SHA256, keyed with the private key, of the address, the
     ''' employee id and the UTC timestamp sent beside it.
     ''' </summary>
     Public Function [get]() As String
+        Using client As WebClient = SignedClient()
+            Return client.DownloadString(address)
+        End Using
+    End Function
+
+    Private Function SignedClient() As WebClient
         Dim timestamp As String = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ")
-        Using client As New WebClient(), hmac As New HMACSHA256(Encoding.UTF8.GetBytes(If(privateKey, String.Empty)))
+        Dim client As New WebClient()
+        Using hmac As New HMACSHA256(Encoding.UTF8.GetBytes(If(privateKey, String.Empty)))
             Dim signature As Byte() = hmac.ComputeHash(Encoding.UTF8.GetBytes(address & employeeId & timestamp))
             client.Encoding = Encoding.UTF8
             client.Headers.Add("X-Employee-Id", employeeId)
             client.Headers.Add("X-Timestamp", timestamp)
             client.Headers.Add("X-Signature", BitConverter.ToString(signature).Replace("-", "").ToLowerInvariant())
-            Return client.DownloadString(address)
         End Using
+        Return client
     End Function
 End Class
 
