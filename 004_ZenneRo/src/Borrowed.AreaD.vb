@@ -339,10 +339,6 @@ Friend Module WebappMessageProcessing
     End Class
 End Module
 
-Friend Module ProductFileImporter
-    Friend Sub Execute()
-    End Sub
-End Module
 
 Friend NotInheritable Class TransferRecord
     Inherits TransferObject

@@ -340,7 +340,7 @@ Friend NotInheritable Class FolderWatchService
 
         ' The company-specific key suffix is appended, so each company has its own root directory
         ' setting.
-        Dim root_directory As String = Settings.getValue("abm_import_root_directory_path") & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId())
+        Dim root_directory As String = Settings.getValue("abm_import_root_directory_path" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetCompanyId()))
 
         If root_directory Is Nothing = True Then
 
