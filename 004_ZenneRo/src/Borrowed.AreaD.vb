@@ -661,3 +661,99 @@ Friend Module HttpRequester
         Return String.Empty
     End Function
 End Module
+
+Friend Module Sage50FileLayout
+    Friend Enum Sage50AccountsDtaFile
+        INVRECUR
+    End Enum
+End Module
+
+Partial Public Class RecordFile
+    Friend Shared Function OpenRecords(ByVal PsFilename As String, ByVal PoDatafile As Sage50FileLayout.Sage50AccountsDtaFile, ByVal PnFieldStartOffset As Integer, ByVal PnFieldLength As Integer) As List(Of Byte())
+        Return New List(Of Byte())
+    End Function
+End Class
+
+Public NotInheritable Class SageAccountsSession
+    Friend Shared Function GetProductCode() As Integer
+        Return 0
+    End Function
+End Class
+
+Friend Module LedgerRecordReader
+    Friend Function BuildAccountRecord(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module SageRecordParser
+    Friend Function ReadLedgerAccount(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module SageRecordParser3
+    Friend Function ParseContact(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module RecordParser
+    Friend Function ParseContact(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module SageRecordParser4
+    Friend Function ParseLedgerRecord(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module RecordParsers
+    Friend Function ParseContact(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module SageRecordParser2
+    Friend Function ParseLedgerEntry(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module SageRecordReader
+    Friend Function BuildContactRecord(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module SageRecordMapper
+    Friend Function MapCompanyRecord(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module RecordMapper
+    Friend Function ReadContact(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module RecordLoader
+    Friend Function LoadLedgerRecord(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module SageRecordMapper2
+    Friend Function ParseAccount(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module
+
+Friend Module RecordParser2
+    Friend Function ParseContactRecord(data As Byte()) As ImportHelpers.ImportRecord
+        Return New ImportHelpers.ImportRecord
+    End Function
+End Module

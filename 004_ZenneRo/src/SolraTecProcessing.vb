@@ -298,5 +298,35 @@ Module ImportHelpers
     Friend Function GetInvRecurAddress() As Integer
       Return recordAddress
     End Function
+
+    ''' <summary>
+    ''' Reads every record of the data file with the account-record parser of the data version;
+    ''' deleted records, which the parsers reject, are left out.
+    ''' </summary>
+    Friend Shared Function getSubscribedPriceModuleItems(dataFile As Sage50FileLayout.Sage50AccountsDtaFile) As List(Of ImportRecord)
+      Dim items As New List(Of ImportRecord)
+      Dim productCode As Integer = SageAccountsSession.GetProductCode()
+      For Each data As Byte() In RecordFile.OpenRecords(dataFile.ToString() & ".DTA", dataFile, -1, -1)
+        Try
+          Select Case productCode
+            Case 19 : items.Add(LedgerRecordReader.BuildAccountRecord(data))
+            Case 20 : items.Add(SageRecordParser.ReadLedgerAccount(data))
+            Case 21 : items.Add(SageRecordParser3.ParseContact(data))
+            Case 22 : items.Add(RecordParser.ParseContact(data))
+            Case 23 : items.Add(SageRecordParser4.ParseLedgerRecord(data))
+            Case 24 : items.Add(RecordParsers.ParseContact(data))
+            Case 25 : items.Add(SageRecordParser2.ParseLedgerEntry(data))
+            Case 26 : items.Add(SageRecordReader.BuildContactRecord(data))
+            Case 27 : items.Add(SageRecordMapper.MapCompanyRecord(data))
+            Case 28 : items.Add(RecordMapper.ReadContact(data))
+            Case 29 : items.Add(RecordLoader.LoadLedgerRecord(data))
+            Case 30 : items.Add(SageRecordMapper2.ParseAccount(data))
+            Case 31 : items.Add(RecordParser2.ParseContactRecord(data))
+          End Select
+        Catch ex As InvalidRecordException
+        End Try
+      Next
+      Return items
+    End Function
   End Class
 End Module
