@@ -97,9 +97,13 @@ Namespace Global.AdvantageCommonCode
 
         Public Class Licence
             Public id As Integer
+            Private Shared theLicence As Licence = Nothing
             Public Shared Function getLicence() As Licence
-                Return Nothing
+                Return theLicence
             End Function
+            Public Shared Sub setupDefaultLicence(productShortName As String)
+                theLicence = New Licence
+            End Sub
             Public Function isOperationLicensed(theOperation As Operation) As Boolean
                 Return False
             End Function

@@ -22,6 +22,8 @@ Public Class AreaDFolderWatchTests
             {"abm_send_file_with_email", "False"}}
             Settings.addParameter(kv.Key, kv.Key, kv.Value, "", Settings.ParameterType.STR, False, False, Settings.SettingsSection.GLOBALS, False, Nothing)
         Next
+        ' The program's own fallback licence, which licenses no module.
+        Licencing.Licence.setupDefaultLicence(String.Empty)
         Dim company As New ZenneRo.Company()
         company.SetId(0)
         Globals.CurrentCompany = company
