@@ -3,8 +3,19 @@
 ' follow the owners' files where those are visible.
 
 Namespace Global.AdvantageCommonCode
+    Friend Module DisplayDefaults
+        Friend CurrentValue As String
+    End Module
+
     Public Class Settings
-        Private Shared values As Dictionary(Of String, Parameter) = Nothing
+        Private Shared currentSettings As Settings
+        Private Property parameters As Dictionary(Of String, Parameter)
+        Private Property globalParameterValues As Dictionary(Of String, String)
+        Private settingsNameSpace As String
+        Private _settingsFileName As String
+
+        Private Sub New()
+        End Sub
 
         Public Class Parameter
             Public key As String
@@ -19,48 +30,33 @@ Namespace Global.AdvantageCommonCode
             STR
         End Enum
 
-        Public Shared Sub createEmptySettingsInstance(_defaultProgramDataFolder As String, _settingsFileName As String, _settingsNameSpace As String, password As String)
-            values = New Dictionary(Of String, Parameter)
-        End Sub
-
         Public Shared Function addParameter(key As String, displayName As String, value As String, description As String, parameterType As ParameterType, isGlobalToSection As Boolean, isHiddenSetting As Boolean, section As SettingsSection, isEncrypted As Boolean, browseFilter As String) As Parameter
             Dim p As New Parameter With {.key = key, .value = value}
-            values(key) = p
+            currentSettings.parameters.Add(key, p)
             Return p
         End Function
 
         Public Shared Function getParameter(parameterName As String) As Parameter
-            If values Is Nothing Then Return Nothing
-            If Not values.ContainsKey(parameterName) Then Throw New FatalException("No parameter " & parameterName & " exists. Coding error.")
-            Return values(parameterName)
+            If currentSettings Is Nothing Then Return Nothing
+            If Not currentSettings.parameters.ContainsKey(parameterName) Then Throw New FatalException("No parameter " & parameterName & " exists. Coding error.")
+            Return currentSettings.parameters(parameterName)
         End Function
 
         Public Shared Function getValue(parameterName As String) As String
-            If values Is Nothing Then Return String.Empty
+            If currentSettings Is Nothing Then Return String.Empty
             Return getParameter(parameterName).value
         End Function
 
         Public Shared Function getBooleanValue(parameterName As String) As Boolean
-            If values Is Nothing Then Return False
+            If currentSettings Is Nothing Then Return False
             Return UCase(getParameter(parameterName).value) = "TRUE"
         End Function
 
         Public Shared Function getNumericValue(parameterName As String) As Integer
-            If values Is Nothing Then Return Nothing
+            If currentSettings Is Nothing Then Return Nothing
             Dim v As String = getParameter(parameterName).value
             Return If(IsNumeric(v), CInt(v), 0)
         End Function
-
-        Public Shared Sub setValue(parameterName As String, parameterValue As String)
-            If values Is Nothing Then Return
-            getParameter(parameterName).value = parameterValue
-        End Sub
-
-        Public Shared Sub updateSettings(Optional logFilePath As String = Nothing)
-        End Sub
-
-        Public Shared Sub saveSettings()
-        End Sub
 
         Public Shared Function getDateValue(parameterName As String) As Date
             Dim d As Date
@@ -68,8 +64,19 @@ Namespace Global.AdvantageCommonCode
             Return d
         End Function
 
+        Public Shared Sub setValue(parameterName As String, parameterValue As String)
+            If currentSettings Is Nothing Then Return
+            getParameter(parameterName).value = parameterValue
+        End Sub
+
         Public Shared Sub setValue(parameterName As String, parameterValue As Date)
             getParameter(parameterName).value = parameterValue.ToString
+        End Sub
+
+        Public Shared Sub updateSettings(Optional logFilePath As String = Nothing)
+        End Sub
+
+        Public Shared Sub saveSettings()
         End Sub
     End Class
 
@@ -101,9 +108,7 @@ Namespace Global.AdvantageCommonCode
             Public Shared Function getLicence() As Licence
                 Return theLicence
             End Function
-            Public Shared Sub setupDefaultLicence(productShortName As String)
-                theLicence = New Licence
-            End Sub
+            Public licencedModules As New List(Of Object)
             Public Function isOperationLicensed(theOperation As Operation) As Boolean
                 Return False
             End Function

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports AdvantageCommonCode
 
 ''' <summary>
 ''' The Act! side of the company sync, on an Act! database of the stand-in with two companies: the
@@ -13,11 +12,8 @@ Public Class AreaDActTests
     Public Sub AContactIsCreatedForItsCompanyInTheActDatabase()
         Dim database As String = Path.Combine(Path.GetTempPath(), "areaD-" & Guid.NewGuid().ToString("N") & ".pad")
         File.WriteAllText(database, String.Empty)
-        Settings.createEmptySettingsInstance(Path.GetTempPath(), "settings.xml", "ZenneRo.Tests", "pw")
-        For Each kv In New Dictionary(Of String, String) From {
-            {"LoginFromApplicationSettings", "True"}, {"ActUserName", "service"}, {"ActPassword", ""}, {"ActDatabasePath", database}}
-            Settings.addParameter(kv.Key, kv.Key, kv.Value, "", Settings.ParameterType.STR, False, False, Settings.SettingsSection.GLOBALS, False, Nothing)
-        Next
+        AreaDSettings.NewSettings(Path.GetTempPath(), New Dictionary(Of String, String) From {
+            {"LoginFromApplicationSettings", "True"}, {"ActUserName", "service"}, {"ActPassword", ""}, {"ActDatabasePath", database}})
         Dim company As New ZenneRo.Company()
         company.SetId(0)
         Globals.CurrentCompany = company

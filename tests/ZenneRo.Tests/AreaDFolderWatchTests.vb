@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Reflection
-Imports AdvantageCommonCode
 
 ''' <summary>
 ''' The transaction-import folder watcher (FolderWatchService). Its Run stops at the licence check
@@ -13,17 +12,12 @@ Public Class AreaDFolderWatchTests
 
     Public Sub New()
         root = Path.Combine(Path.GetTempPath(), "areaD-import-" & Guid.NewGuid().ToString("N"))
-        Settings.createEmptySettingsInstance(root, "settings.xml", "ZenneRo.Tests", "pw")
-        For Each kv In New Dictionary(Of String, String) From {
+        AreaDSettings.NewSettings(root, New Dictionary(Of String, String) From {
             {"abm_import_root_directory_path", root},
             {"abm_import_move_unknown_file_types_to_processed_folder", "False"},
             {"abm_enable_moving_system_generated_files_to_processed", "False"},
             {"abm_advantage_email_addresses_for_import_history", ""},
-            {"abm_send_file_with_email", "False"}}
-            Settings.addParameter(kv.Key, kv.Key, kv.Value, "", Settings.ParameterType.STR, False, False, Settings.SettingsSection.GLOBALS, False, Nothing)
-        Next
-        ' The program's own fallback licence, which licenses no module.
-        Licencing.Licence.setupDefaultLicence(String.Empty)
+            {"abm_send_file_with_email", "False"}})
         Dim company As New ZenneRo.Company()
         company.SetId(0)
         Globals.CurrentCompany = company

@@ -1,0 +1,25 @@
+Imports System.Reflection
+Imports AdvantageCommonCode
+
+''' <summary>
+''' The settings store's password and the licence are behind hidden strings, so the area-D tests
+''' start behind them: an empty settings store is set up the way createEmptySettingsInstance does
+''' after its password check, and the current licence is one with no module licensed.
+''' </summary>
+Friend Module AreaDSettings
+    Private Const Any As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
+
+    Friend Sub NewSettings(folder As String, values As Dictionary(Of String, String))
+        Dim store As Settings = DirectCast(Activator.CreateInstance(GetType(Settings), True), Settings)
+        GetType(Settings).GetProperty("parameters", Any).SetValue(store, New Dictionary(Of String, Settings.Parameter))
+        GetType(Settings).GetProperty("globalParameterValues", Any).SetValue(store, New Dictionary(Of String, String))
+        GetType(Settings).GetField("settingsNameSpace", Any).SetValue(store, "adv")
+        GetType(Settings).GetField("_settingsFileName", Any).SetValue(store, "settings.xml")
+        GetType(Settings).Assembly.GetType("AdvantageCommonCode.DisplayDefaults").GetField("CurrentValue", Any).SetValue(Nothing, folder)
+        GetType(Settings).GetField("currentSettings", Any).SetValue(Nothing, store)
+        For Each kv In values
+            Settings.addParameter(kv.Key, kv.Key, kv.Value, "", Settings.ParameterType.STR, False, False, Settings.SettingsSection.GLOBALS, False, Nothing)
+        Next
+        GetType(Licencing.Licence).GetField("theLicence", Any).SetValue(Nothing, New Licencing.Licence())
+    End Sub
+End Module
