@@ -186,7 +186,7 @@ Public Module BankFunctions
         Private Shared Sub loadBankCodes(connectionMode As Constants.ConnectionMode)
             If Not AdvantageCommonCode.Settings.getBooleanValue(Constants.SettingsKeys.disableDirectFileAccess) Then
                 ' see if we can do direct file access
-                Dim sageVersion As Integer = SageHost.GetProductCode()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 ' Only product codes 21 to 31 use the data files. Any other code falls through to
                 ' the query, and so does a run where direct access is disabled.
                 If sageVersion >= 21 AndAlso sageVersion <= 31 Then
@@ -199,7 +199,7 @@ Public Module BankFunctions
             Dim newBankCodes As List(Of BankCode) = New List(Of BankCode)
 
             ' read codes from db
-            Dim cmd = SageHost.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
+            Dim cmd = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
             ' Read positions on the first row. The loop handles the current row before testing
             ' MoveNext, so that first row is included.
             cmd.Read()
@@ -300,7 +300,7 @@ Public Module BankFunctions
 
         Friend Shared Function loadBankRecordByAccountRef(connectionMode As Constants.ConnectionMode, accountRef As String) As BankCode
             Dim result = New BankCode
-            Dim cmd = SageHost.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
+            Dim cmd = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
             ' The ref is set on the field before Read(False). When Read returns False the ref
             ' counts as not found and ReportGenerationException is thrown.
             cmd.Fields.Item("ACCOUNT_REF").Value = accountRef
@@ -338,7 +338,7 @@ Public Module BankFunctions
             ' find the account ref record in the bank index file
             nArr = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BNKINDEX)
             dtaFilePath = AdvantageCommonCode.Settings.getValue(Constants.Sage50.SettingsKeys.advDataFolder) & Sage50FileNames.ACCOUNTS_PREFIX
-            sageVersion = SageHost.GetProductCode()
+            sageVersion = SageAccountsSession.GetProductCode()
 
             Dim binIndexFile As New RecordFile(dtaFilePath & Sage50FileNames.ACCOUNTS_BNKINDEX_DTA, nArr)
 
@@ -418,7 +418,7 @@ Public Module BankFunctions
         Friend Shared Function updateRecordByDirectFileAccess(bank As BankCode) As Boolean
             Dim success = True
 
-            Dim sageVersion As Integer = SageHost.GetProductCode()
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
             Dim dtaFilePath As String = RecordFile.GetDataDirectory()
 
             Dim binNominalFile As New RecordFile(dtaFilePath & Sage50FileNames.ACCOUNTS_BANK_DTA, Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BANK))

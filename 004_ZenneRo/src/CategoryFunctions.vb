@@ -68,7 +68,7 @@ Module CategoryFunctions
 
 
         Private Shared Sub loadCategories(connectionMode As Constants.ConnectionMode)
-            loadCategoriesByDirectFileAccess(SageHost.GetProductCode())
+            loadCategoriesByDirectFileAccess(SageAccountsSession.GetProductCode())
         End Sub
 
         Friend Shared Sub loadCategoriesByDirectFileAccess(ByVal sageVersion As Integer)

@@ -785,7 +785,7 @@ Friend Module CountryFunctions
         ''' </summary>
         Friend Shared Sub loadCountries(ByVal connectionMode As Constants.ConnectionMode)
             If Not Settings.getBooleanValue(SETTING_KEY_MUST_HAVE_ODBC) Then
-                Dim sageVersion As Integer = SageHost.GetProductCode()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 Select Case sageVersion
                     Case 21 To 31
                         loadCountriesByDirectFileAccess(sageVersion)
@@ -795,7 +795,7 @@ Friend Module CountryFunctions
             Dim newCountryList As New List(Of Country)
 
             ' The first argument is True for any mode other than DATA.
-            Dim countryCDSet As Object = SageHost.GetHandle(connectionMode <> Constants.ConnectionMode.DATA, False).CreateObject("COUNTRY_DATA")
+            Dim countryCDSet As Object = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.DATA, False).CreateObject("COUNTRY_DATA")
             ' The loop body runs before the first MoveNext test, so the record MoveFirst lands
             ' on is always read. The loop ends when MoveNext returns False.
             countryCDSet.MoveFirst()

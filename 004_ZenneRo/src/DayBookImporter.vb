@@ -150,7 +150,7 @@ Public NotInheritable Class DayBookImporter
 
         ' The joined string is serialized as a JSON string for the scheduled task.
         Dim m As New ScheduledTask(StringTable.GetString(-54319130), JsonConvert.SerializeObject(files, JsonSettings.DefaultOptions),
-            ModuleNameHelper.ModuleKind.PH_HULL_DAYBOOK_IMPORTER)
+            ModuleNameHelper.ModuleKind.WELLATIA_DAYBOOK_IMPORTER)
 
         m.Dispatch(True, 0)
 

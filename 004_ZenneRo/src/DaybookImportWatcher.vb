@@ -10,7 +10,7 @@ Public NotInheritable Class DaybookImportWatcher
 
     Friend Sub Start()
         Dim licence As AdvantageCommonCode.Licencing.Licence = AdvantageCommonCode.Licencing.Licence.getLicence()
-        Dim licensed As Boolean = (Not licence Is Nothing AndAlso licence.isOperationLicensed(AdvantageCommonCode.Licencing.Operation.getOperationById(AdvantageCommonCode.Licencing.OperationId.ESSENTIAL_DAYBOOK_FILES_IMPORTING)))
+        Dim licensed As Boolean = (Not licence Is Nothing AndAlso licence.isOperationLicensed(AdvantageCommonCode.Licencing.Operation.getOperationById(AdvantageCommonCode.Licencing.OperationId.PH_HULL_DAYBOOK_IMPORT_PROCESS)))
 
         If Not licensed Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54515259), 37600US, 0S, 0)
@@ -96,7 +96,7 @@ Public NotInheritable Class DaybookImportWatcher
         ' a later file arriving at the same path is ignored.
         If queuedFiles.Contains(filePath) Then Exit Sub
         queuedFiles.Add(filePath)
-        Dim task As New ScheduledTask(StringTable.GetString(-54317969), JsonConvert.SerializeObject(filePath, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PH_HULL_DAYBOOK_IMPORTER)
+        Dim task As New ScheduledTask(StringTable.GetString(-54317969), JsonConvert.SerializeObject(filePath, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.WELLATIA_DAYBOOK_IMPORTER)
         task.Dispatch(False, 0)
     End Sub
     Friend Shared Function GetBaseFolder() As String

@@ -93,7 +93,7 @@ Module DepartmentFunctions
 
         Friend Shared Sub loadDepartmentCodes(connectionMode As Constants.ConnectionMode, includeBlankDepartmentNames As Boolean)
             If AdvantageCommonCode.Settings.getBooleanValue("Debug.Connection.DisableDirectFileAccess") = False Then
-                Dim sageVersion As Integer = SageHost.GetSageVersion()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 ' Only versions 21 to 31 are read straight from the data file, each with its own
                 ' parser below. Any other version, or the debug setting, uses the connection.
                 If sageVersion >= 21 AndAlso sageVersion <= 31 Then
@@ -104,7 +104,7 @@ Module DepartmentFunctions
 
 
             Dim newDepartmentList As New List(Of DepartmentCode)
-            Dim departmentAccess As Object = SageHost.GetConnection(connectionMode <> Constants.ConnectionMode.ADVANTAGE, False).getTable("DEPARTM")
+            Dim departmentAccess As Object = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.ADVANTAGE, False).getTable("DEPARTM")
             ' The loop body reads the current record before JumpNext is first checked, so the
             ' first record is always read.
             departmentAccess.JumpFirst()

@@ -116,7 +116,7 @@ Public Class PriceList
         ' Versions 21 to 31 are read from the data files unless this setting is true. Other
         ' versions, or the setting being true, use the data interface below.
         If Not Settings.getBooleanValue(StringResolver.GetString(-54304161)) Then
-            Dim sageVersion As Integer = SageHost.GetProductCode()
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
             Select Case sageVersion
                 Case 21 To 31
                     loadPriceListsByDirectFileAccess(sageVersion)
@@ -125,7 +125,7 @@ Public Class PriceList
         End If
 
         lists = New List(Of PriceList)()
-        recordSet = CallByName(SageHost.GetHandle(CBool(mode), False), StringResolver.GetString(-54523364), CallType.Get, StringResolver.GetString(-54352312))
+        recordSet = CallByName(SageAccountsSession.GetHandle(CBool(mode), False), StringResolver.GetString(-54523364), CallType.Get, StringResolver.GetString(-54352312))
         CallByName(recordSet, StringResolver.GetString(-54326975), CallType.Method)
 
         ' The body runs before the end test, so the first record is always read. A record that

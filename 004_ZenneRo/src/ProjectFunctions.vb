@@ -169,12 +169,12 @@ Module ProjectFunctions
             End If
         End Sub
         Friend Sub update()
-            Dim customerData As Object = SageHost.GetHandle(False, False).CustomerData
+            Dim customerData As Object = SageAccountsSession.GetHandle(False, False).CustomerData
             ' With an empty CustomerReference, the customer object is assigned without a Seek.
             If CustomerReference <> String.Empty Then
                 customerData.Seek(CustomerReference)
             End If
-            Dim dtbProectData As Object = SageHost.GetHandle(False, False).ProjectData
+            Dim dtbProectData As Object = SageAccountsSession.GetHandle(False, False).ProjectData
             If dtbProectData.Seek(Reference) Then
                 dtbProectData.CUSTOMER = customerData
                 If Not dtbProectData.Update Then
@@ -200,7 +200,7 @@ Module ProjectFunctions
             If (AdvantageCommonCode.Settings.getBooleanValue("OutlookExportDisableDirectFileAccess") = False) Then
 
                 'We can load the projects with direct file access if the version is compatible
-                Dim sageVersion As Integer = SageHost.GetProductCode()
+                Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
                 ' Only these product codes read the files directly. Any other code, or the
                 ' disabling setting, falls through to the data-object load below.
                 Select Case sageVersion
@@ -216,8 +216,8 @@ Module ProjectFunctions
 
             ' This local variable shadows the shared projects field. The shared list is only
             ' replaced through setProjects.
-            Dim projects As Object = SageHost.GetHandle(CBool(connectionMode), False).Recordset
-            Dim projectRecord As Object = SageHost.GetHandle(CBool(connectionMode), False).ProjectRecord
+            Dim projects As Object = SageAccountsSession.GetHandle(CBool(connectionMode), False).Recordset
+            Dim projectRecord As Object = SageAccountsSession.GetHandle(CBool(connectionMode), False).ProjectRecord
 
             For Each projectRecord In projects
                 proj = New Project
@@ -314,7 +314,7 @@ Module ProjectFunctions
         Friend Shared Function loadProjectByDirectFileAccess(projectId As Integer) As Project
 
             'Project is existing
-            Dim sageVersion As Integer = SageHost.GetProductCode()
+            Dim sageVersion As Integer = SageAccountsSession.GetProductCode()
             Dim sageDirectory As String = RecordFile.GetDataDirectory()
 
             Dim proj As Project = Nothing
@@ -371,7 +371,7 @@ Module ProjectFunctions
             Const mode As FileMode = FileMode.Open
             Dim RecordBytes(correctedLength - 1) As Byte
             Dim fieldLen As Integer
-            Dim sageVersionNumber As Integer = SageHost.GetProductCode()
+            Dim sageVersionNumber As Integer = SageAccountsSession.GetProductCode()
             Dim sageDirectory As String = RecordFile.GetDataDirectory()
 
             Dim projectDta As FileStream = Nothing
@@ -564,7 +564,7 @@ Module ProjectFunctions
             Dim memoText As String = Nothing
             ' The path is built from the parent of the settings path. Reference "ab1" reads
             ' PROJECT_AB1_NOTE_01.AHT, the first note file only.
-            Dim memoFilePath As String = Directory.GetParent(SageHost.ReadCurrentSettingsKey()).FullName & "\Sage_Companies\Project_Notes\PROJECT_" & Reference.ToUpper & "_NOTE_01.AHT"
+            Dim memoFilePath As String = Directory.GetParent(SageAccountsSession.ReadCurrentSettingsKey()).FullName & "\Sage_Companies\Project_Notes\PROJECT_" & Reference.ToUpper & "_NOTE_01.AHT"
             If File.Exists(memoFilePath) Then
                 memoText = getMemoFileContents(memoFilePath)
             Else
@@ -600,7 +600,7 @@ Module ProjectFunctions
             'This function ADDs the SUPPLIED NET VALUE to the project committed COST
             'To be used when adding/removing committed costs in relation to the posting of stock invoices/credit/purchase returns
 
-            Dim dtbProjects As Object = SageHost.GetHandle(False, False).ProjectCostData
+            Dim dtbProjects As Object = SageAccountsSession.GetHandle(False, False).ProjectCostData
 
             If dtbProjects.Seek(projectId) Then
 
@@ -620,7 +620,7 @@ Module ProjectFunctions
         Friend Shared Sub setProjectCommittedCost(projectId As Integer, netAmount As Decimal)
             'This function sets the project committed to net amount
             'To be used when adjusting purchase costs as part of the adjust actual costs process.
-            Dim dtbProjects As Object = SageHost.GetHandle(False, False).ProjectCostTable
+            Dim dtbProjects As Object = SageAccountsSession.GetHandle(False, False).ProjectCostTable
 
             If dtbProjects.Seek(projectId) Then
                 dtbProjects.COMMITTED_COST = netAmount
@@ -663,7 +663,7 @@ Module ProjectFunctions
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Initialising objects", 41014, 0, 0)
 
 
-                    Dim projectTransactionData As Object = SageHost.GetHandle(False, False).ProjectTransactionData
+                    Dim projectTransactionData As Object = SageAccountsSession.GetHandle(False, False).ProjectTransactionData
 
                     Dim projectTransactions As Object = Nothing
                     Dim projectTransaction As Object = Nothing

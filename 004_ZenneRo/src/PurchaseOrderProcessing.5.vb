@@ -48,7 +48,7 @@ Partial Module PurchaseOrderProcessing
             raisedByName = po.raisedByName
         End If
 
-        Dim emailDescriptor As EmailBuilder = Nothing
+        Dim emailDescriptor As PurchaseOrderEmail2 = Nothing
         ' Always True here, so doNotBccInternalEmails alone decides whether the BCC account is
         ' left out.
         Dim includeFirstLineApprovalSpan As Boolean = True
@@ -60,42 +60,42 @@ Partial Module PurchaseOrderProcessing
             PurchaseOrderFunctions.PurchaseOrderEmailType.URGENT_EMAIL,
             PurchaseOrderFunctions.PurchaseOrderEmailType.DOCUMENT_ATTACHED_NOTIFICATION
 
-                emailDescriptor = EmailBuilder.CreatePurchaseOrderEmail(po, pocSettings, emailType, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreatePurchaseOrderEmail(po, pocSettings, emailType, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.CANCEL_EMAIL
-                emailDescriptor = EmailBuilder.CreateAuthorisationRequestEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateAuthorisationRequestEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.APPROVE_EMAIL
-                emailDescriptor = EmailBuilder.CreateApprovalEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateApprovalEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.REJECT_EMAIL
-                emailDescriptor = EmailBuilder.CreateRejectionEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateRejectionEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.PO_MARKED_COMPLETE_EMAIL
-                emailDescriptor = EmailBuilder.CreateOrderStatusEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderStatusEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.PARTIAL_DELIVERY_RECEIVED_EMAIL
-                emailDescriptor = EmailBuilder.CreateOrderStatusReminderEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderStatusReminderEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.SAGE_RECONCILIATION
 
-                emailDescriptor = EmailBuilder.CreateOrderListEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderListEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.DELIVERY_NOT_SAVED
 
-                emailDescriptor = EmailBuilder.CreateOrderCancelledEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderCancelledEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.PDF_NOT_SENT
 
-                emailDescriptor = EmailBuilder.CreateOrderHeldEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderHeldEmail(po, pocSettings, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.UNABLE_TO_APPROVE_PO_VIA_WEBAPP_EMAIL
 
-                emailDescriptor = EmailBuilder.CreateErrorNotificationEmail(po, pocSettings, webAppAction, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateErrorNotificationEmail(po, pocSettings, webAppAction, sessionId)
 
             Case PurchaseOrderFunctions.PurchaseOrderEmailType.MARKED_COMPLETE_EXTERNALLY_EMAIL
 
-                emailDescriptor = EmailBuilder.CreateOrderStatusUpdateEmail(po, pocSettings, sessionId)
+                emailDescriptor = PurchaseOrderEmail2.CreateOrderStatusUpdateEmail(po, pocSettings, sessionId)
 
         End Select
 
@@ -211,7 +211,7 @@ Partial Module PurchaseOrderProcessing
             Dim modifiedEmailBody As String = emailBody.Replace(StringResolver.GetString(-54516600), tokenValue)
             Try
 
-                EmailSender.QueueEmail(raisedBy,
+                EmailDispatcher.QueueEmail(raisedBy,
                                        emailFromAddress,
                                        New List(Of String) From {emailRecipient},
                                        displayNameOfSender,
@@ -240,7 +240,7 @@ Partial Module PurchaseOrderProcessing
 
         ' Runs once after every copy is queued, including when some recipients failed or none were
         ' given.
-        EmailSender.StartSending(sessionId)
+        EmailDispatcher.StartSending(sessionId)
 
         Return sendStatus
 
@@ -375,10 +375,10 @@ Partial Module PurchaseOrderProcessing
 
         If (po.awaitingAuthorisationInGroup = webAppMessage.awaitingAuthorisationInGroupId) Then
             Try
-                Dim response As ApprovalService.Outcome = AuthorisePurchaseOrder(po, approverEmail, 0)
+                Dim response As ServerMessaging.Outcome = AuthorisePurchaseOrder(po, approverEmail, 0)
                 success = response._succeeded
                 output = response._message
-            Catch ex As ApprovalException
+            Catch ex As ValidationException
                 success = False
                 output = ex.Message
             End Try
@@ -488,7 +488,7 @@ Partial Module PurchaseOrderProcessing
     ''' </summary>
     Friend Function StartPurchaseOrderWorkflow(ByVal thePurchaseOrder As PurchaseOrderFunctions.PurchaseOrder,
                                         ByVal isEdiRequest As Boolean,
-                                        ByVal sessionId As Integer) As WorkflowResult
+                                        ByVal sessionId As Integer) As ServiceState
 
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
@@ -530,7 +530,7 @@ Partial Module PurchaseOrderProcessing
 
         End If
 
-        Dim wrEvent As New PurchaseOrderWorkflow(sendToLegacyAction, JsonConvert.SerializeObject(thePurchaseOrder, JsonSettings.DefaultOptions), WorkflowCatalog.ModuleKind.PURCHASE_ORDER_PROCESSING)
+        Dim wrEvent As New ScheduledTask(sendToLegacyAction, JsonConvert.SerializeObject(thePurchaseOrder, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
 
         Return wrEvent.Dispatch(True, sessionId)
 
@@ -587,7 +587,7 @@ Partial Module PurchaseOrderProcessing
     ''' <summary>
     ''' Each list is fetched only when not already loaded, and its flag is checked again after the
     ''' set. The first list still not loaded is reported with its fetch name and throws
-    ''' DataNotLoadedException. Lists after it are not tried, and lists loaded before it stay
+    ''' SageServiceException. Lists after it are not tried, and lists loaded before it stay
     ''' loaded, so a retry fetches only the rest.
     ''' </summary>
     Friend Sub EnsureReferenceDataLoaded(ByVal sessionId As Integer)
@@ -598,131 +598,131 @@ Partial Module PurchaseOrderProcessing
 
             If Not SupplierFunctions.SupplierCode.isSupplierListLoaded() Then
 
-                SupplierFunctions.SupplierCode.setSupplierCodes(ReferenceDataLoader(Of List(Of SupplierFunctions.SupplierCode)).Fetch("getSupplierCodes"), True)
+                SupplierFunctions.SupplierCode.setSupplierCodes(SageDataCache(Of List(Of SupplierFunctions.SupplierCode)).Fetch("getSupplierCodes"), True)
 
                 If Not SupplierFunctions.SupplierCode.isSupplierListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getSupplierCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - supplier list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getSupplierCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - supplier list not received from Sage")
                 End If
 
             End If
 
             If Not CustomerFunctions.Customer.isCustomerListLoaded() Then
 
-                CustomerFunctions.Customer.setCustomers(ReferenceDataLoader(Of List(Of CustomerFunctions.Customer)).Fetch("getCustomers"), True, True)
+                CustomerFunctions.Customer.setCustomers(SageDataCache(Of List(Of CustomerFunctions.Customer)).Fetch("getCustomers"), True, True)
 
                 If Not CustomerFunctions.Customer.isCustomerListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getCustomers")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - customer list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCustomers")
+                    Throw New SageServiceException("Unable to process Purchase Order - customer list not received from Sage")
                 End If
 
             End If
 
             If Not NominalFunctions.NominalCode.isNominalListLoaded() Then
 
-                NominalFunctions.NominalCode.setNominalCodes(ReferenceDataLoader(Of List(Of NominalFunctions.NominalCode)).Fetch("getNominalCodes"))
+                NominalFunctions.NominalCode.setNominalCodes(SageDataCache(Of List(Of NominalFunctions.NominalCode)).Fetch("getNominalCodes"))
 
                 If Not NominalFunctions.NominalCode.isNominalListLoaded Then
-                    ErrorReporter.HandleFileChanged("getNominalCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Nominal list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getNominalCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Nominal list not received from Sage")
                 End If
 
             End If
 
             If Not DepartmentFunctions.DepartmentCode.isDepartmentListLoaded() Then
 
-                DepartmentFunctions.DepartmentCode.setDepartmentCodes(ReferenceDataLoader(Of List(Of DepartmentFunctions.DepartmentCode)).Fetch("getDepartments"))
+                DepartmentFunctions.DepartmentCode.setDepartmentCodes(SageDataCache(Of List(Of DepartmentFunctions.DepartmentCode)).Fetch("getDepartments"))
 
                 If Not DepartmentFunctions.DepartmentCode.isDepartmentListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getDepartments")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Department list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getDepartments")
+                    Throw New SageServiceException("Unable to process Purchase Order - Department list not received from Sage")
                 End If
 
             End If
 
             If Not ProductFunctions.ProductCode.isProductListLoaded() Then
 
-                ProductFunctions.ProductCode.setProductCodes(ReferenceDataLoader(Of List(Of ProductFunctions.ProductCode)).Fetch("getProductCodes"), True)
+                ProductFunctions.ProductCode.setProductCodes(SageDataCache(Of List(Of ProductFunctions.ProductCode)).Fetch("getProductCodes"), True)
 
                 If Not ProductFunctions.ProductCode.isProductListLoaded Then
-                    ErrorReporter.HandleFileChanged("getProductCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Product list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getProductCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Product list not received from Sage")
                 End If
 
             End If
 
             If Not ProjectFunctions.Project.isProjectListLoaded() Then
 
-                ProjectFunctions.Project.setProjects(ReferenceDataLoader(Of List(Of ProjectFunctions.Project)).Fetch("getProjects"))
+                ProjectFunctions.Project.setProjects(SageDataCache(Of List(Of ProjectFunctions.Project)).Fetch("getProjects"))
 
                 If Not ProjectFunctions.Project.isProjectListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getProjects")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Project list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getProjects")
+                    Throw New SageServiceException("Unable to process Purchase Order - Project list not received from Sage")
                 End If
 
             End If
 
             If Not CostCodeFunctions.CostCode.isCostCodeListLoaded() Then
 
-                CostCodeFunctions.CostCode.setCostCodes(ReferenceDataLoader(Of List(Of CostCodeFunctions.CostCode)).Fetch("getCostCodes"))
+                CostCodeFunctions.CostCode.setCostCodes(SageDataCache(Of List(Of CostCodeFunctions.CostCode)).Fetch("getCostCodes"))
 
                 If Not CostCodeFunctions.CostCode.isCostCodeListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getCostCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Cost Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCostCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Cost Code list not received from Sage")
                 End If
             End If
 
             If Not TaxFunctions.TaxCode.isTaxCodeListLoaded Then
 
-                TaxFunctions.TaxCode.setTaxCodes(ReferenceDataLoader(Of List(Of TaxFunctions.TaxCode)).Fetch("getTaxCodes"))
+                TaxFunctions.TaxCode.setTaxCodes(SageDataCache(Of List(Of TaxFunctions.TaxCode)).Fetch("getTaxCodes"))
 
                 If Not TaxFunctions.TaxCode.isTaxCodeListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getTaxCodes")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Tax Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getTaxCodes")
+                    Throw New SageServiceException("Unable to process Purchase Order - Tax Code list not received from Sage")
                 End If
 
             End If
 
             If Not CharityFundFunctions.CharityFund.isCharityFundListLoaded() Then
 
-                CharityFundFunctions.CharityFund.setCharityFunds(ReferenceDataLoader(Of List(Of CharityFundFunctions.CharityFund)).Fetch("getCharityFunds"))
+                CharityFundFunctions.CharityFund.setCharityFunds(SageDataCache(Of List(Of CharityFundFunctions.CharityFund)).Fetch("getCharityFunds"))
 
                 If Not CharityFundFunctions.CharityFund.isCharityFundListLoaded() Then
-                    ErrorReporter.HandleFileChanged("getCharityFunds")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Charity Fund Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCharityFunds")
+                    Throw New SageServiceException("Unable to process Purchase Order - Charity Fund Code list not received from Sage")
                 End If
 
             End If
 
             If Not SetupDataFunctions.SetupData.isSetupDataLoaded() Then
 
-                SetupDataFunctions.SetupData.setSetupData(ReferenceDataLoader(Of SetupDataFunctions.SetupData).Fetch("getSetupData"))
+                SetupDataFunctions.SetupData.setSetupData(SageDataCache(Of SetupDataFunctions.SetupData).Fetch("getSetupData"))
 
                 If Not SetupDataFunctions.SetupData.isSetupDataLoaded() Then
-                    ErrorReporter.HandleFileChanged("getSetupData")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Setup Data Code list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getSetupData")
+                    Throw New SageServiceException("Unable to process Purchase Order - Setup Data Code list not received from Sage")
                 End If
 
             End If
 
             If Not PriceList.arePriceListsLoaded Then
 
-                PriceList.setPriceLists(ReferenceDataLoader(Of List(Of PriceList)).Fetch("getPriceLists"))
+                PriceList.setPriceLists(SageDataCache(Of List(Of PriceList)).Fetch("getPriceLists"))
 
                 If Not PriceList.arePriceListsLoaded Then
-                    ErrorReporter.HandleFileChanged("getPriceLists")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Price List list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getPriceLists")
+                    Throw New SageServiceException("Unable to process Purchase Order - Price List list not received from Sage")
                 End If
 
             End If
 
             If Not Price.arePricesLoaded Then
 
-                Price.setPrices(ReferenceDataLoader(Of List(Of Price)).Fetch("getPrices"), True)
+                Price.setPrices(SageDataCache(Of List(Of Price)).Fetch("getPrices"), True)
 
                 If Not Price.arePricesLoaded Then
-                    ErrorReporter.HandleFileChanged("getPrices")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Prices List list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getPrices")
+                    Throw New SageServiceException("Unable to process Purchase Order - Prices List list not received from Sage")
                 End If
 
             End If
@@ -730,11 +730,11 @@ Partial Module PurchaseOrderProcessing
             If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.COMPANY) Then
 
                 AddressFunctions.SageAddress.setAddresses(AddressFunctions.SageAddressTypes.COMPANY,
-                                                          ReferenceDataLoader(Of List(Of AddressFunctions.SageAddress)).Fetch("getCompanyAddresses"), True)
+                                                          SageDataCache(Of List(Of AddressFunctions.SageAddress)).Fetch("getCompanyAddresses"), True)
 
                 If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.COMPANY) Then
-                    ErrorReporter.HandleFileChanged("getCompanyAddresses")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Company Address list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getCompanyAddresses")
+                    Throw New SageServiceException("Unable to process Purchase Order - Company Address list not received from Sage")
                 End If
 
             End If
@@ -742,11 +742,11 @@ Partial Module PurchaseOrderProcessing
             If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.CUSTOMER) Then
 
                 AddressFunctions.SageAddress.setAddresses(AddressFunctions.SageAddressTypes.CUSTOMER,
-                                                          ReferenceDataLoader(Of List(Of AddressFunctions.SageAddress)).Fetch("getCustomerAddresses"), True)
+                                                          SageDataCache(Of List(Of AddressFunctions.SageAddress)).Fetch("getCustomerAddresses"), True)
 
                 If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.CUSTOMER) Then
-                    ErrorReporter.HandleFileChanged("getCustomerAddresses")
-                    Throw New DataNotLoadedException(StringResolver.GetString(-54490718))
+                    DataCacheRefresher.HandleFileChanged("getCustomerAddresses")
+                    Throw New SageServiceException(StringResolver.GetString(-54490718))
                 End If
 
             End If
@@ -754,33 +754,33 @@ Partial Module PurchaseOrderProcessing
             If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.SUPPLIER) Then
 
                 AddressFunctions.SageAddress.setAddresses(AddressFunctions.SageAddressTypes.SUPPLIER,
-                                                          ReferenceDataLoader(Of List(Of AddressFunctions.SageAddress)).Fetch("getSupplierAddresses"), True)
+                                                          SageDataCache(Of List(Of AddressFunctions.SageAddress)).Fetch("getSupplierAddresses"), True)
 
                 If Not AddressFunctions.SageAddress.isAddressListLoaded(AddressFunctions.SageAddressTypes.SUPPLIER) Then
-                    ErrorReporter.HandleFileChanged("getSupplierAddresses")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Supplier Address list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getSupplierAddresses")
+                    Throw New SageServiceException("Unable to process Purchase Order - Supplier Address list not received from Sage")
                 End If
 
             End If
 
             If Not FinancialBudgetFunctions.FinancialBudget.isFinancialBudgetListLoaded Then
 
-                FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(ReferenceDataLoader(Of List(Of FinancialBudgetFunctions.FinancialBudget)).Fetch("getFinancialBudgets"))
+                FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(SageDataCache(Of List(Of FinancialBudgetFunctions.FinancialBudget)).Fetch("getFinancialBudgets"))
 
                 If Not FinancialBudgetFunctions.FinancialBudget.isFinancialBudgetListLoaded Then
-                    ErrorReporter.HandleFileChanged("getFinancialBudgets")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Financial budget list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getFinancialBudgets")
+                    Throw New SageServiceException("Unable to process Purchase Order - Financial budget list not received from Sage")
                 End If
 
             End If
 
             If Not ProjectStatus.isProjectStatusListLoaded Then
 
-                ProjectStatus.setProjectStatuses(ReferenceDataLoader(Of List(Of ProjectStatus)).Fetch("getProjectStatuses"))
+                ProjectStatus.setProjectStatuses(SageDataCache(Of List(Of ProjectStatus)).Fetch("getProjectStatuses"))
 
                 If Not ProjectStatus.isProjectStatusListLoaded Then
-                    ErrorReporter.HandleFileChanged("getProjectStatuses")
-                    Throw New DataNotLoadedException("Unable to process Purchase Order - Project Status list not received from Sage")
+                    DataCacheRefresher.HandleFileChanged("getProjectStatuses")
+                    Throw New SageServiceException("Unable to process Purchase Order - Project Status list not received from Sage")
                 End If
 
             End If

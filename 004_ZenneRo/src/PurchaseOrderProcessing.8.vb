@@ -182,7 +182,7 @@ Partial Module PurchaseOrderProcessing
     Friend Sub ApplyExternalInvoices(splits As List(Of NewSplit))
 
         Dim splitJson As String = BuildNewSplitsRequest(splits)
-        Dim w As New ScheduledTask(ACCOUNTANCY_DESTINATION.PURCHASE_ORDER_FILE, splitJson, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
+        Dim w As New ScheduledTask(ACCOUNTANCY_DESTINATION.CONTROL_WEB_REQUEST, splitJson, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
         w.Dispatch(False, 0)
 
     End Sub

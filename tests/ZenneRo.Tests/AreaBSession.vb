@@ -15,6 +15,8 @@ Friend Module AreaBSession
     Friend Function NewDataFolder() As String
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "areab-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(folder)
+        ' RecordFile takes its temp folder from the settings store.
+        AreaDSettings.NewSettings(folder, New Dictionary(Of String, String) From {{StringTable.GetString(-54407179), folder}})
         Return folder
     End Function
 
