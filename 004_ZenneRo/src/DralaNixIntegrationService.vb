@@ -367,7 +367,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
             End If
             whereClauses(0).SetFilterValue(orderId)
             whereClauses(1).SetFilterValue(purchaseOrder.FIRST_ITEM)
-            purchaseOrder.lineItems = Globals.Database.FetchFiltered(Of LineItemFunctions.LineItem)(lineItemKey, whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).ToItemList()
+            purchaseOrder.lineItems = Globals.Database.FetchFiltered(Of LineItemFunctions.LineItem)(lineItemKey, whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
             If Not purchaseOrder.lineItems.hasItems() Then
                 result = False
                 Exit For

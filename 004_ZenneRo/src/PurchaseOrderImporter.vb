@@ -150,7 +150,7 @@ Public NotInheritable Class PurchaseOrderImporter
             Dim orderNumber As Integer = CInt(grouping.First()("Ord"))
             Dim order As PurchaseOrder = Globals.Database.Fetch(Of PurchaseOrder)(NameOf(Customer.CUSTOMER_CODE), orderNumber.ToString())
             Dim whereClauses As New List(Of WhereClause) From {New WhereClause(StringTable.GetString(-54311138), orderNumber, WhereClauseComparisonOperator.EQUALS)}
-            order.lineItems = Globals.Database.FetchFiltered(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).ToRecordList()
+            order.lineItems = Globals.Database.FetchFiltered(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
             For Each row In grouping
                 Dim stockCode = row("Code").ToString()
                 Dim product As ProductCode = Globals.Database.FetchByField(Of ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode)

@@ -493,7 +493,7 @@ Partial Module PurchaseOrderProcessing
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
 
-        If Not LicenceChecker.IsModuleLicensed(New Operation(23, StringResolver.GetString(-54494851))) Then
+        If Not LicenceLookup.IsModuleLicensed(New Operation(23, StringResolver.GetString(-54494851))) Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed to save a Purchase Order", 52784US, 2S, sessionId)
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed... " & JsonSettings.CurrentUser.emailAddress & ", licence id " & CStr(JsonSettings.CurrentLicence.id) & ", expiry " & CStr(JsonSettings.CurrentLicence.expiryDate), 52785US, 2S, sessionId)
             Throw New RecoverableException("Your licence does not allow you to save a Purchase Order.")

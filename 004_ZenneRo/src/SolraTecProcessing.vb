@@ -295,6 +295,15 @@ Module ImportHelpers
       SetRecordNumber(value)
     End Sub
 
+    Friend Property RecordId As Integer
+      Get
+        Return recordAddress
+      End Get
+      Set(value As Integer)
+        SetRecordNumber(value)
+      End Set
+    End Property
+
     Friend Function GetInvRecurAddress() As Integer
       Return recordAddress
     End Function

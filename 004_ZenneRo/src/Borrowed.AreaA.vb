@@ -1,6 +1,6 @@
-' Borrowed.AreaC.vb: minimal copies of types owned by areas A and B of 004 (start, settings, data layer),
-' holding only the members that area C's files call. The lead drops this file at merge in favour of the
-' owners' types.
+' BORROWED, NOT THE PROJECT'S CODE: minimal copies of area A's types (start, settings, stores,
+' messaging, scheduling) whose own files are still in NotCompilingYet, holding only the members that
+' the compiling files call. Each copy goes when its owner's file compiles.
 
 Imports System.IO
 Imports System.Text
@@ -12,33 +12,45 @@ Imports SQLighter
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Serialization
 Imports AdvantageCommonCode
-Imports ZenneRo.Sage50FileLayout
-Imports ZenneRo.AddressFunctions
-Imports ZenneRo.BankFunctions
-Imports ZenneRo.CategoryFunctions
-Imports ZenneRo.CharityFundFunctions
-Imports ZenneRo.ChartOfAccountsFunctions
-Imports ZenneRo.CostCodeFunctions
-Imports ZenneRo.CountryFunctions
-Imports ZenneRo.CurrencyFunctions
-Imports ZenneRo.CustomerFunctions
-Imports ZenneRo.DepartmentFunctions
-Imports ZenneRo.FinancialBudgetFunctions
-Imports ZenneRo.GoodsNoteFunctions
 Imports ZenneRo.LedgerDocumentFunctions
-Imports ZenneRo.LineItemFunctions
-Imports ZenneRo.NominalFunctions
-Imports ZenneRo.PriceFunctions
-Imports ZenneRo.ProductFunctions
-Imports ZenneRo.ProjectFunctions
-Imports ZenneRo.PurchaseOrderFunctions
-Imports ZenneRo.SalesInvoiceFunctions
-Imports ZenneRo.SalesOrderFunctions
-Imports ZenneRo.SetupDataFunctions
-Imports ZenneRo.StockUpdateFunctions
-Imports ZenneRo.SupplierFunctions
-Imports ZenneRo.TaxFunctions
-Imports ZenneRo.TransactionFunctions
+
+Friend Module StartupChecks
+    Friend Function CheckLicense() As Boolean
+        Throw New NotImplementedException()
+    End Function
+
+    Friend Function PrefixMessage(ByVal message As String) As String
+        Return StringTable.GetString(-54052749) & message
+    End Function
+
+    Friend Function IsEnabled() As Boolean
+        Return False
+    End Function
+
+    Friend Sub Notify(ByVal companyId As Integer, ByVal ticketType As Integer, ByVal message As String)
+        Throw New NotImplementedException()
+    End Sub
+End Module
+
+' Area A's RecordBatch (ZenneRoRequestResponseMessageClasses.vb) holds these lists as
+' buyersToCopy/shelvesToCopy/usersToCopy; area B calls them under the names below.
+Partial Class RecordBatch
+    Private recordsToAdd As New List(Of String)
+    Private recordsToUpdate As New List(Of String)
+    Private recordsToDelete As New List(Of String)
+
+    Friend Function getRecordsToAdd() As List(Of String)
+        Return recordsToAdd
+    End Function
+
+    Friend Function getRecordsToUpdate() As List(Of String)
+        Return recordsToUpdate
+    End Function
+
+    Friend Function getRecordsToDelete() As List(Of String)
+        Return recordsToDelete
+    End Function
+End Class
 
 Partial Friend Module EventLogWriter
     Friend Enum LogLevel As Integer
@@ -227,32 +239,12 @@ Partial Friend Module Globals
     Friend Importer As Object = Nothing
 End Module
 
-Partial Module HttpRequester
-    Friend Function rq(json As String) As String
-        Throw New NotSupportedException("HttpRequester.rq")
-    End Function
-End Module
-
 Partial Friend Module ServerMessaging
     Friend NotInheritable Class Outcome
         Friend _succeeded As Boolean = False
         Friend _message As String = String.Empty
         Friend _code As Integer = -1
     End Class
-End Module
-
-Friend Module DataLoadFunctions
-    Public Class RestrictionRules
-        Public Property fieldName As String
-        Public Property ruleType As RestrictionRuleType
-        Public Property fieldValues As List(Of String) = Nothing
-    End Class
-
-    Public Enum RestrictionRuleType
-        EQUALS = 0
-        NOT_EQUAL_TO = 1
-        CONTAINED_IN = 2
-    End Enum
 End Module
 
 Partial Friend Module WebappMessageProcessing
@@ -290,133 +282,6 @@ Friend Class ScheduledTask
     End Function
 End Class
 
-Partial Class HeaderData
-    Public Enum RequiredInformationCheck
-        Spreadsheet
-    End Enum
-    Public Property headerRecordNumber As Integer
-    Public Property currencyCode As String
-    Public Property currencyId As Integer
-    Public Property exchangeRate As Double
-    Public Property ref As String
-    Public Property BANK_CODE_AS_INTEGER As Integer
-    Public Property splits As New List(Of SplitData)
-    Friend Property spreadsheetRowNumber As Integer = -1
-    Friend Property detailsTruncated As Boolean
-    Friend Property extraRefTruncated As Boolean
-    Friend Property refTruncated As Boolean
-    Friend Property lineErrors As New List(Of String)
-    Friend Property allocationRefs As List(Of String)
-    Friend Property doReversal As Boolean
-    Friend Property reversalDate As Date
-    Friend Property linkToPoc As Boolean
-    Friend Property savePostingNumbers As Boolean
-    Friend Function getNetAmount() As Decimal
-        Return NET_AMOUNT
-    End Function
-    Friend Function getTaxAmount() As Decimal
-        Return TAX_AMOUNT
-    End Function
-    Friend Shared Function getSdoIntegerForTypeString(typeString As String) As Integer
-        Throw New NotSupportedException()
-    End Function
-    Friend Shared Function disallowedTransactionType(typeString As String) As Boolean
-        Throw New NotSupportedException()
-    End Function
-    Friend Shared Function ensureTransactionImportsBalance(headers As List(Of HeaderData)) As List(Of String)
-        Throw New NotSupportedException()
-    End Function
-    Friend Shared Function getHeaders(connectionMode As Constants.ConnectionMode, forceReload As Boolean) As List(Of HeaderData)
-        Throw New NotSupportedException()
-    End Function
-    Friend Shared Function getHeaderDataByRecordNumber(recordNumber As Integer, forceReload As Boolean) As HeaderData
-        Throw New NotSupportedException()
-    End Function
-    Friend Function checkAllRequiredInformationIsPresent(check As RequiredInformationCheck) As List(Of String)
-        Throw New NotSupportedException()
-    End Function
-    Friend Function verifyAccountsExist() As List(Of String)
-        Throw New NotSupportedException()
-    End Function
-    Friend Function reverseJournal(refPrefix As String, extraRefPrefix As String) As HeaderData
-        Throw New NotSupportedException()
-    End Function
-    Friend Sub createSingleTransactionPostOnceLoggedOn()
-        Throw New NotSupportedException()
-    End Sub
-End Class
-
-Partial Module TransactionFunctions
-    Friend NotInheritable Class TransactionTypeHelper
-        Friend Shared Function isCreditDocument(t As TransactionTypes) As Boolean
-            Throw New NotSupportedException()
-        End Function
-    End Class
-    Friend NotInheritable Class Constants
-        Friend Shared docTypesThatDoNotUseVatCodes As New List(Of String)
-    End Class
-    Friend cashTransactionTypes As New List(Of String)
-    Friend duplicateReferenceWarningOptions As New List(Of String)
-    Friend Function deq(value As String) As Object
-        Throw New NotSupportedException()
-    End Function
-    Friend Function DecodeTaxCode(value As String) As Object
-        Throw New NotSupportedException()
-    End Function
-    Friend Function IdentifyWarnings(connectionMode As ZenneRo.Constants.ConnectionMode, headers As List(Of HeaderData)) As List(Of String)
-        Throw New NotSupportedException()
-    End Function
-    Friend Function ConsolidateHeaders(headers As List(Of HeaderData)) As List(Of HeaderData)
-        Throw New NotSupportedException()
-    End Function
-End Module
-
-Partial Module Constants
-    Friend NotInheritable Class SettingsKeys
-        Friend Const disableDirectFileAccess As String = "disableDirectFileAccess"
-    End Class
-    Friend NotInheritable Class Sage50
-        Friend NotInheritable Class SettingsKeys
-            Friend Const advDataFolder As String = "advDataFolder"
-        End Class
-    End Class
-    Friend NotInheritable Class sf
-        Friend Const DiskDB As String = "DEPARTM"
-    End Class
-    Friend Const customLineItemStockCode As String = "customLineItemStockCode"
-    Friend Const purchaseOrderNotFoundPrefix As String = "purchaseOrderNotFoundPrefix"
-    Friend Const notFoundSuffix As String = "notFoundSuffix"
-End Module
-
-''' <summary>Record lookups by table and key, and the accounting session's close.</summary>
-Friend NotInheritable Class RecordLookupCache
-    Friend Function FindRecord(tableName As String, key As String) As Object
-        Throw New NotSupportedException()
-    End Function
-    Friend Sub Reset()
-    End Sub
-    Friend Sub CloseAccountingSoftware()
-        Throw New NotSupportedException()
-    End Sub
-End Class
-
-Partial Module RecordExceptions
-    Friend ReadOnly EmptyPlaceholder As New RecordLookupCache
-End Module
-
-Friend Module Payload
-    Friend Function SendPostRequest(json As String) As String
-        Throw New NotSupportedException()
-    End Function
-End Module
-
-Friend Module LicenceChecker
-    ''' <summary>Refuses: the licence is not checked in this copy.</summary>
-    Friend Function IsModuleLicensed(operation As Object) As Boolean
-        Return False
-    End Function
-End Module
-
 Partial Friend Module JsonSettings
     Friend commonCodeLibrary As AdvantageCommonCode.AdvantageCommonCodeLibrary = Nothing
     Friend CurrentUser As Object = Nothing
@@ -441,23 +306,6 @@ Partial Friend Module BackgroundServiceManagement
     End Sub
 End Module
 
-Partial Module Sage50FileLayout
-    Friend Enum Sage50BankDataFile
-        FIRSTSPLIT
-        LASTSPLIT
-        NOOFSPLIT
-        NOOFTRAN
-        FOREIGN_BALANCE
-    End Enum
-End Module
-
-Partial Module PurchaseOrderFunctions
-    Public Class PurchaseOrderEmail
-        Public Property po As PurchaseOrder
-        Public Property emailType As PurchaseOrderEmailType
-    End Class
-End Module
-
 Friend Class AdvantageRepository
 End Class
 
@@ -471,14 +319,6 @@ End Class
 Partial Friend Module WebappMessageProcessing
     Partial Public Class PurchaseOrderApprovalMessage
         Public Property awaitingAuthorisationInGroupId As Integer
-    End Class
-End Module
-
-Partial Module GoodsNoteFunctions
-    Partial Class GoodsReceivedNote
-        Friend Shared Sub deleteRecordByRecordNumber(recordNumber As Integer)
-            Throw New NotSupportedException()
-        End Sub
     End Class
 End Module
 
@@ -527,6 +367,7 @@ End Function
 Throw New NotSupportedException()
 End Function
 End Module
+
 ' skeleton of SystemHelpers.vb
 Module SystemHelpers
     Private _random As Random
@@ -627,169 +468,7 @@ MyBase.New(Nothing, timerName, intervalMs, delayMs)
 End Sub
 End Class
 End Module
-' skeleton of RecordsetReader.vb
-Friend NotInheritable Class RecordsetReader
-    Private connection As Object
-    Private recordset As Object
-    Private tableName As String
-    Private filterFields As List(Of String)
-    Private filterClauses As List(Of String)
-    Private selectColumns As List(Of String)
-    Friend Sub New(tableName As String)
-End Sub
-    Friend Sub AddSelectColumn(column As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Sub AddFilter(field As String, clause As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Sub BuildAndExecute()
-Throw New NotSupportedException()
-End Sub
-    Friend Sub OpenConnection()
-Throw New NotSupportedException()
-End Sub
-    Friend Function IsAtEnd() As Boolean
-Throw New NotSupportedException()
-End Function
-    Friend Function GetFieldValue(fieldName As String) As Object
-Throw New NotSupportedException()
-End Function
-    Friend Sub AdvanceRecord()
-Throw New NotSupportedException()
-End Sub
-    Friend Sub CloseAll()
-Throw New NotSupportedException()
-End Sub
-End Class
-' skeleton of DataCacheRefresher.vb
-Friend NotInheritable Class DataCacheRefresher
-    Private Shared cachedTables As List(Of String)
-    Private Shared cacheInfo As Dictionary(Of String, CacheBuffer)
-    Private Shared fileWatchers As Dictionary(Of String, FileSystemWatcher)
-    Private Shared threadContext As IndexHolder
-    Private Shared initialDataLoadDone As Boolean
-    Private Shared initialDataLoadDoneLock As Object
-    Private Shared companyDatabaseLock As Object
-    Private Shared companyDataCachesInProgress As List(Of String)
-    Friend Sub New(service As BackgroundServiceManagement.BackgroundService, context As IndexHolder)
-End Sub
-    Friend Shared Function IsInitialLoadComplete() As Boolean
-Throw New NotSupportedException()
-End Function
-    Friend Sub Execute()
-Throw New NotSupportedException()
-End Sub
-    Private Sub waitForInitialisationComplete()
-Throw New NotSupportedException()
-End Sub
-    Private Sub startCompanyDatabaseCache()
-Throw New NotSupportedException()
-End Sub
-    Private Sub refreshLocalCacheFiles()
-Throw New NotSupportedException()
-End Sub
-    Private Sub startLicensedModuleProcessing(dataCacheFilesConfig As List(Of CacheFileSettings))
-Throw New NotSupportedException()
-End Sub
-    Private Sub checkForChangedFiles(dataCacheFilesConfig As List(Of CacheFileSettings), config As FilterOptions)
-Throw New NotSupportedException()
-End Sub
-    Private Sub loadCacheFiles(ByRef dataCacheFilesConfig As List(Of CacheFileSettings), config As FilterOptions, priorToLoad As Boolean, loadOrder As Integer)
-Throw New NotSupportedException()
-End Sub
-    Private Function processCacheFile(ByRef cacheFile As CacheFileSettings, folder As String) As Boolean
-Throw New NotSupportedException()
-End Function
-    Private Shared Sub doInitialDataLoad(cacheFile As CacheFileSettings, fileData As SageDataCacheFileData, folder As String)
-Throw New NotSupportedException()
-End Sub
-    Private Shared Sub refreshInMemoryData(cacheFile As CacheFileSettings)
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Sub HandleFileChanged(tableName As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Sub LoadProcessTables(processKind As ModuleNameHelper.ModuleKind)
-Throw New NotSupportedException()
-End Sub
-    Private Sub watchTable(ByVal filePath As String)
-Throw New NotSupportedException()
-End Sub
-    Private Sub stopWatchingTables()
-Throw New NotSupportedException()
-End Sub
-    Private Sub removeOldTables()
-Throw New NotSupportedException()
-End Sub
-    Private Function getDataCacheConfigFromDB() As List(Of CacheFileSettings)
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function FindDataFile(ByVal key As String) As CacheFileSettings
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function GetBooleanFlag(ByVal key As String) As Boolean
-Throw New NotSupportedException()
-End Function
-    Private Shared Function getListFromDatabase(ByVal key As String, ByVal logContext As Integer) As List(Of String)
-Throw New NotSupportedException()
-End Function
-    Friend Shared Sub SetListMembership(ByVal entry As String, ByVal key As String, ByVal include As Boolean, ByVal logContext As Integer)
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Function ListContains(ByVal entry As String, ByVal key As String, ByVal logContext As Integer) As Boolean
-Throw New NotSupportedException()
-End Function
-    Friend Shared Sub RunServiceCommand(ByVal command As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Function CheckCommandResult(ByVal command As String) As Boolean
-Throw New NotSupportedException()
-End Function
-    Friend Shared Sub SaveFileData(ByRef fileData As SageDataCacheFileData)
-Throw New NotSupportedException()
-End Sub
-    Private Shared Function isCachedTable(ByVal tablename As String) As Boolean
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function LoadFileData(sageDataPath As String, ByVal tablename As String) As SageDataCacheFileData
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function AnyDataCached() As Boolean
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function ReadSettingValue(key As String) As String
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function LoadFilesForTable(ByVal key As String) As List(Of CacheFileSettings)
-Throw New NotSupportedException()
-End Function
-    Friend Shared Sub RegisterTable(ByVal tableName As String, ByVal processBy As Integer)
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Sub RunGuardedProcess(tableName As String, records As RecordBatch, sageDataType As Integer)
-Throw New NotSupportedException()
-End Sub
-    Private Shared Function companyDataCacheInProgress(login As String) As Boolean
-Throw New NotSupportedException()
-End Function
-    Private Shared Sub addCompanyDataCacheInProgress(login As String)
-Throw New NotSupportedException()
-End Sub
-    Private Shared Sub removeCompanyDataCacheInProgress(login As String)
-Throw New NotSupportedException()
-End Sub
-    Private Shared Sub notifyModules(tableName As String, records As RecordBatch, sageDataType As Integer)
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Sub ProcessWhenReady(ByVal key As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Function WaitForInitialLoad(ByVal description As String, ByVal timeoutMessage As String) As Boolean
-Throw New NotSupportedException()
-End Function
-    Public Delegate Function ConditionCheck() As Boolean
-End Class
+
 ' skeleton of CacheUpdateWorker.vb (CacheUpdateWorker)
 Partial Friend NotInheritable Class CacheUpdateWorker
     Private unbroadcastWebappMessageCount As Integer
@@ -869,12 +548,14 @@ End Class
         Friend Delegate Sub JobAction()
 End Class
 End Class
+
 ' skeleton of LogForwarder.vb
 Friend Module LogForwarder
     Friend Sub ForwardLog(ByVal level As LogLevel, ByVal moduleKind As ModuleNameHelper.ModuleKind, ByVal message As String, ByVal transactionID As Int32)
 Throw New NotSupportedException()
 End Sub
 End Module
+
 ' skeleton of StartupCoordinator.vb (StartupCoordinator, DocumentCreationRequest, ValidationException, ErrorMessageBuilder)
 Friend NotInheritable Class StartupCoordinator
     Friend Company As ZenneRo.Company
@@ -916,6 +597,7 @@ End Function
 Throw New NotSupportedException()
 End Sub
 End Class
+
 Friend NotInheritable Class DocumentCreationRequest
     Private _documentToCreate As DocumentToCreate
     Private _invoiceId As String
@@ -1000,12 +682,14 @@ Set
 End Set
 End Property
 End Class
+
 Public NotInheritable Class ValidationException
     Inherits Exception
     Public Sub New(message As String)
 MyBase.New(message)
 End Sub
 End Class
+
 Friend NotInheritable Class ErrorMessageBuilder
     Friend Shared Function ResolveMessageText(key As String) As String
 Throw New NotSupportedException()
@@ -1014,25 +698,7 @@ End Function
 Throw New NotSupportedException()
 End Function
 End Class
-' skeleton of SageDataCache.vb
-Friend NotInheritable Class SageDataCache(Of thisObject As Class)
-    Private Shared lastActions As Dictionary(Of String, Date)
-    Friend Shared Function Fetch(pObjectType As String) As thisObject
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function Query(pObjectType As String, pExport As Boolean) As List(Of SageDataObject)
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function QueryRows(pObjectType As String) As List(Of SageDataObject)
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function Deserialize(pObjectType As String, pExportedObjects As List(Of SageDataObject)) As thisObject
-Throw New NotSupportedException()
-End Function
-    Private Shared Function dupCheck(pObjectType As String, pLastDate As Date) As Boolean
-Throw New NotSupportedException()
-End Function
-End Class
+
 ' skeleton of ConsoleProgramFunctions.vb (EmailDispatcher)
 Friend Module EmailDispatcher
     Private _sendingBatchEmails As Boolean
@@ -1055,6 +721,7 @@ End Sub
 Throw New NotSupportedException()
 End Sub
 End Module
+
 ' skeleton of ZenneRoRequestResponseMessageClasses.vb (RecordBatch)
 Friend NotInheritable Class RecordBatch
     Private buyersToCopy As List(Of String)
@@ -1084,34 +751,102 @@ End Sub
 Throw New NotSupportedException()
 End Function
 End Class
-' skeleton of CacheFileManager.cms.vb
-Friend NotInheritable Class CacheFileManager
-    Protected FileBytes As Byte()
-    Protected FileName As String
-    Protected FileDirectory As String
-    Protected FilePath As String
-    Protected IsPrepared As Boolean
-    Protected Sub New()
-End Sub
-    Protected Friend Sub New(ByVal Data As Byte())
-End Sub
-    Friend Function GetFilePath() As String
-Throw New NotSupportedException()
-End Function
-    Friend Sub SetFileLocation(ByVal FileName As String, ByVal OutputDirectory As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Sub Prepare()
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Sub RunToolAndReplace(ByVal Source As String, ByVal Option1 As Integer, ByVal SourceFile As String, ByVal OutputFile As String, ByVal Option2 As Boolean)
-Throw New NotSupportedException()
-End Sub
-End Class
 
 ' Area A's BackgroundServiceHolders.vb (not compiling yet) holds the service threads.
 Friend Module BackgroundServiceHolders
     Friend Sub HoldThread(ByVal context As IndexHolder)
         Throw New NotSupportedException()
+    End Sub
+End Module
+
+Partial Module JsonSettings
+    Friend programDataPath As String = String.Empty
+    Friend programDataAltPath As String = String.Empty
+End Module
+
+Friend Module ContextCleanup
+    Friend Sub CloseConnection()
+    End Sub
+End Module
+
+Partial Class ScheduledTask
+    Friend Shared Dispatched As New List(Of String)
+    Private code As String
+    Private data As String
+End Class
+
+Partial Friend Class DatabaseBase
+    Friend Function FetchByField(Of T)(table As String, field As String, value As String) As T
+        Return Nothing
+    End Function
+    Friend Function getObjectById(Of T)(table As String, field As String, value As String) As T
+        Return Nothing
+    End Function
+End Class
+
+Partial Module WebappMessageProcessing
+    Friend Sub ProcessOperationMessages(operationId As AdvantageCommonCode.Licencing.OperationId)
+    End Sub
+    Friend Sub PostDataToWebapp(websiteKey As String, base64Contents As String, objectType As String)
+    End Sub
+    Friend Sub SendWebTableUpdate(details As WebTableUpdateJobDetails, base64txt As String)
+    End Sub
+    Friend Function CompressGzip(bytes As Byte()) As Byte()
+        Using mem As New IO.MemoryStream()
+            Using gzip As New IO.Compression.GZipStream(mem, IO.Compression.CompressionMode.Compress, True)
+                gzip.Write(bytes, 0, bytes.Length)
+            End Using
+            Return mem.ToArray()
+        End Using
+    End Function
+    Public Class CreateContactMessage
+        Public Property licenceId As Integer
+        Public Property actCompanyName As String
+        Public Property userId As Integer
+        Public Property firstName As String
+        Public Property surname As String
+        Public Property emailAddress As String
+    End Class
+    Public Class WebTableUpdateJobDetails
+        Public Property tableName As String
+        Public Property updateType As String
+        Public Property userEmailAddress As String
+    End Class
+End Module
+
+Friend NotInheritable Class TransferRecord
+    Inherits TransferObject
+    Private m_RecordId As Guid
+    Private m_CreatedAt As DateTime
+    Private m_StatusCode As Short
+    Public Function RecordId() As Guid
+        Return m_RecordId
+    End Function
+    Public Sub RecordId(ByVal value As Guid)
+        m_RecordId = value
+    End Sub
+    Public Function CreatedAt() As DateTime
+        Return m_CreatedAt
+    End Function
+    Public Sub CreatedAt(ByVal value As DateTime)
+        m_CreatedAt = value
+    End Sub
+    Public Function StatusCode() As Short
+        Return m_StatusCode
+    End Function
+    Public Sub StatusCode(ByVal value As Short)
+        m_StatusCode = value
+    End Sub
+End Class
+
+Friend Module DatabaseHelpers
+    Friend Function GetRecordValue(ByRef dbCommand As SqlClient.SqlDataReader, ByVal dataReader As IDataRecord, ByVal value As String, ByVal dataType As Type) As Object
+        Dim i As Integer = dataReader.GetOrdinal(value)
+        Return If(dataReader.IsDBNull(i), Nothing, dataReader.GetValue(i))
+    End Function
+    Friend Sub ReplaceNullParameters(ByRef cmd As SqlClient.SqlCommand)
+        For Each param As SqlClient.SqlParameter In cmd.Parameters
+            If param.Value Is Nothing Then param.Value = DBNull.Value
+        Next
     End Sub
 End Module
