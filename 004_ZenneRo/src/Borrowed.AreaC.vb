@@ -119,6 +119,18 @@ Partial Module LineItemFunctions
         Private _comment2 As String 'LITM COMMENT 2
         Private _stockCode As String
         Private _lineProduct As ProductFunctions.ProductCode 'LITM STOCK CODE
+        Friend Shared Function isLineItemListLoaded(documentType As LedgerDocumentFunctions.SageDocumentType) As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setLineItems(ByVal documentType As SageDocumentType, ByVal newLineItems As List(Of LineItem))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getLineItems(documentType As LedgerDocumentFunctions.SageDocumentType, connectionMode As Constants.ConnectionMode, forceReload As Boolean) As List(Of LineItem)
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function loadBatchFromSageFile(ByVal nextRecordNumberToLoad As Integer, ByVal documentType As SageDocumentType) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -171,6 +183,28 @@ Partial Module ProductFunctions
         Friend Property new_DESCRIPTION As String
         Friend Property new_INACTIVE_FLAG As Short
         Friend Property fullyLoaded As Boolean = False
+        Friend Shared Function isProductListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setProductCodes(newProductCodes As List(Of ProductCode),
+                                          fullyLoadedValueToSetForAll As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getProductCodes(sdoConnectionMode As ConnectionMode,
+                                          forceReload As Boolean,
+                                          includeSpecialProducts As Boolean,
+                                          productLoadingMode As LoadingMode,
+                                          includeInactive As Boolean,
+                                          Optional restrict As Boolean = False,
+                                          Optional allowedList As List(Of String) = Nothing) As List(Of ProductCode)
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function getSpecialProductsListWithHash() As List(Of SageDataObjectWithHash)
+            Throw New NotImplementedException()
+        End Function
     End Class
     <Serializable()> Public Class StockCategory
         Inherits SageDataObject
@@ -182,6 +216,16 @@ Partial Module ProductFunctions
             Return CStr(CInt(categoryNumber))
         End Function
         Public Property categoryNumber As Short
+        Friend Shared Function isStockCategoryListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setStockCategories(newStockCategories As List(Of StockCategory))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getStockCategories(sdoConnectionMode As ConnectionMode,
+                                                  forceReload As Boolean) As List(Of StockCategory)
+            Throw New NotImplementedException()
+        End Function
     End Class
     Public Class BomComponent
         Public Sub New()
@@ -231,6 +275,18 @@ Partial Module AddressFunctions
         Public Property taxCodeName As String
         Public Property vatNumber As String
         Public Property supplier As String
+        Friend Shared Function isAddressListLoaded(addressType As SageAddressTypes) As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setAddresses(addressType As SageAddressTypes, newAddresses As List(Of SageAddress), fullyLoadedValueToSetForAll As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getAddresses(sageConnectionMode As Constants.ConnectionMode, addressType As SageAddressTypes, forceReload As Boolean, Optional accountRefFilter As String = Nothing) As List(Of SageAddress)
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer, addressType As SageAddressTypes) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
     End Class
     Public Enum SageAddressTypes
         COMPANY
@@ -286,6 +342,18 @@ End Module
     Public Property costCodeId() As Integer
     Public Property outstandingAmount() As Decimal
     Public Property foreignOutstandingAmount() As Decimal
+    Friend Shared Function isSplitListLoaded() As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Shared Sub setSplitData(newSplits As List(Of SplitData))
+        Throw New NotImplementedException()
+    End Sub
+    Friend Shared Function getSplits(mode As ConnectionMode, forceReload As Boolean) As List(Of SplitData)
+        Throw New NotImplementedException()
+    End Function
+    Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+        Throw New NotImplementedException()
+    End Function
 End Class
 <Serializable()> Public Class ProjectStatus
     Inherits SageDataObject
@@ -335,6 +403,15 @@ End Class
     Dim _name As String
     Dim _reference As String
     Dim _allowPostings As Boolean
+    Friend Shared Function isProjectStatusListLoaded() As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Shared Sub setProjectStatuses(newProjectStatuses As List(Of ProjectStatus))
+        Throw New NotImplementedException()
+    End Sub
+    Friend Shared Function getProjectStatuses(mode As Constants.ConnectionMode, ByVal forceReload As Boolean) As List(Of ProjectStatus)
+        Throw New NotImplementedException()
+    End Function
 End Class
 <Serializable()> Public Class PriceList
     Inherits SageDataObject
@@ -350,6 +427,15 @@ End Class
     Public Property hasStaticPrices As Boolean
     Public Property name As String
     Public Property type As PriceFunctions.PriceListType
+    Friend Shared Function arePriceListsLoaded() As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Shared Sub setPriceLists(newPriceLists As List(Of PriceList))
+        Throw New NotImplementedException()
+    End Sub
+    Friend Shared Function getPriceLists(mode As Constants.ConnectionMode, forceReload As Boolean) As List(Of PriceList)
+        Throw New NotImplementedException()
+    End Function
 End Class
 <Serializable()> Public Class Price
     Inherits SageDataObject
@@ -380,6 +466,18 @@ End Class
         MARKUP_VALUE
         MARKUP_SALES
     End Enum
+    Friend Shared Function arePricesLoaded() As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Shared Sub setPrices(ByVal newPrices As List(Of Price), ByVal fullyLoadedValueToSetForAll As Boolean)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Shared Function getPrices(
+                            ByVal connectionMode As Constants.ConnectionMode,
+                            ByVal loadingMode As Constants.LoadingMode,
+                            ByVal forceReload As Boolean) As List(Of Price)
+        Throw New NotImplementedException()
+    End Function
 End Class
 <Serializable()> Public Class ProjectTransaction
     Inherits SageDataObject
@@ -397,6 +495,12 @@ End Class
     Public Property CostCode As Integer
     Public Property transactionDate As DateTime
     Public Property Project As Integer
+    Friend Shared Function GetAllTransactions() As List(Of ProjectTransaction)
+        Throw New NotImplementedException()
+    End Function
+    Friend Shared Function BuildBatch(ByVal databaseVersion As Integer) As SageDataBatch
+        Throw New NotImplementedException()
+    End Function
 End Class
 <Serializable()> Public Class SplitDetails
     Inherits SageDataObject
@@ -409,12 +513,40 @@ End Class
         Return TRAN_NUMBER
     End Function
     Public Property TRAN_NUMBER As Integer
+    Public Shared Function createSplitDetails(aSplitData As SplitData, theCompanyId As Integer, forceSavingOfBankTransactionsUntilHeaderDataIsLoaded As Boolean) As List(Of SplitDetails)
+        Throw New NotImplementedException()
+    End Function
+    Public Property HEADER_NUMBER As Integer
+    Public Property NOMINAL_CODE_AS_INTEGER As Integer
+    Public Property tranDateMonth As Short
+    Public Property tranDateYear As Short
+    Public Property tranFinYear As Short
+    Public Property AMOUNT As Decimal
+    Public Property postFinYear As Short
+    Public Property postDateMonth As Short
+    Public Property postDateYear As Short
 End Class
 Public Class ReportDataException
     Inherits Exception
     Public Sub New(message As String)
         MyBase.New(message)
     End Sub
+End Class
+Public Class WhereClause
+    Friend Sub New(field As String, value As Object, Optional comparisonOperator As ZenneRo.CustomerFunctions.WhereClauseComparisonOperator = ZenneRo.CustomerFunctions.WhereClauseComparisonOperator.EQUALS)
+    End Sub
+    Friend Function GetFieldName() As String
+        Throw New NotImplementedException()
+    End Function
+    Friend Function GetComparisonOperator() As ZenneRo.CustomerFunctions.WhereClauseComparisonOperator
+        Throw New NotImplementedException()
+    End Function
+    Friend Sub SetFilterValue(value As Object)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Function GetFilterValue() As Object
+        Throw New NotImplementedException()
+    End Function
 End Class
 
 Partial Module ProjectFunctions
@@ -449,8 +581,54 @@ Partial Module ProjectFunctions
         Public Property StatusName As String
         Public Property StatusReference As String
         Public Property StatusPostings As Boolean
+        Friend Shared Function isProjectListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setProjects(ByVal newProjects As List(Of Project))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getProjects(connectionMode As Constants.ConnectionMode, forceReload As Boolean, includeDummyProject As Boolean, Optional restrict As Boolean = False, Optional allowedList As List(Of String) = Nothing, Optional dataRestrictionRules As Object = Nothing) As List(Of Project)
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
     End Class
     Public Class ProjectCostAnalysis
+        Public Property projectId As Integer
+        Public Property actuals As List(Of ProjectActualCostOrRevenue)
+        Public Property actualCosts As Decimal
+        Friend Property mayBeOutOfDate As Boolean = False
+        Public Property committed As List(Of ProjectFutureCost)
+        Public Property committedCosts As Decimal
+        Public Property revenueItems As List(Of ProjectActualCostOrRevenue)
+        Public Property revenue As Decimal
+    End Class
+    Public Class ProjectActualCostOrRevenue
+        Public Property tranDate As DateTime
+        Public Property tranNumber As Integer
+        Public Property projTranNumber As Integer
+        Public Property netAmount As Decimal
+        Public Property tranType As String
+        Public Property departmentNumber As Short
+        Public Property details As String
+        Public Property costCodeRef As String
+        Public Property accountRef As String
+        Public Property reference As String
+        Public Property quantity As Object
+    End Class
+    Public Class ProjectFutureCost
+        Public Property orderDate As DateTime
+        Public Property costCodeId As Integer
+        Public Property productCode As String
+        Public Property orderNumber As Integer
+        Public Property orderRef As String
+        Public Property QTY_ORDER As Decimal
+        Public Property QTY_INVOICED As Decimal
+        Public Property UNIT_PRICE As Decimal
+        Public Property DISCOUNT_AMOUNT As Decimal
+        Public Property DESCRIPTION As String
+        Public Property DEPT_NUMBER As String
     End Class
 End Module
 
@@ -594,6 +772,19 @@ Partial Module NominalFunctions
         Public Property PRIOR_YR2_MTH8 As Decimal
         Public Property PRIOR_YR2_MTH9 As Decimal
         Public Property PRIOR_YR2_MTH10 As Decimal
+        Friend Shared Function isNominalListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setNominalCodes(newNominalCodes As List(Of NominalCode))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getNominalCodes(connectionMode As Constants.ConnectionMode, _
+                                        forceReload As Boolean, _
+                                        Optional restrict As Boolean = False, _
+                                        Optional allowedList As List(Of String) = Nothing _
+                                        ) As List(Of NominalCode)
+            Throw New NotImplementedException()
+        End Function
     End Class
     Public Enum NominalAccountType
         sdoTypeNormal = 1 ' Type of nominal account.
@@ -615,6 +806,15 @@ Partial Module DepartmentFunctions
         Public Property RecordNumber As Integer
         Friend Property new_DEPT_REF As String
         Public Property NAME As String
+        Friend Shared Function isDepartmentListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setDepartmentCodes(newDepartmentCodes As List(Of DepartmentCode))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getDepartmentCodes(connectionMode As Constants.ConnectionMode, forceReload As Boolean, includeBlankDepartmentNames As Boolean, Optional restrict As Boolean = False, Optional allowedList As List(Of String) = Nothing) As List(Of DepartmentCode)
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -634,6 +834,15 @@ Partial Module CurrencyFunctions
         Public Property EXCHANGE_RATE As Decimal
         Public Property NAME As String
         Public Property SYMBOL As String
+        Friend Shared Function isCurrencyDataLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setCurrencies(newCurrencies As List(Of Currency))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getCurrencies(connectionMode As Constants.ConnectionMode, forceReload As Boolean) As List(Of Currency)
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -652,6 +861,18 @@ Partial Module CostCodeFunctions
         Public Property CostCodeID As Integer
         Public Property Reference As String
         Public Property Description As String
+        Friend Shared Function isCostCodeListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setCostCodes(newCostCodes As List(Of CostCode))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getCostCodes(mode As Constants.ConnectionMode, forceReload As Boolean, includeDummyCostCode As Boolean, Optional restrict As Boolean = False, Optional allowedList As List(Of String) = Nothing) As List(Of CostCode)
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function getCostCodeFromList(costCodeRefToFind As Integer, includeDummyCostCode As Boolean) As CostCode
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -673,6 +894,18 @@ Partial Module CharityFundFunctions
         Public Property NOMINAL As String
         Public Property BALANCE As Decimal
         Public Property OPENING_BALANCE As Decimal
+        Friend Shared Function isCharityFundListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setCharityFunds(newCharityFunds As List(Of CharityFund))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function getCharityFunds(connectionMode As Constants.ConnectionMode, forceReload As Boolean, includeDummyCharityFund As Boolean, Optional restrict As Boolean = False, Optional allowedList As List(Of String) = Nothing) As List(Of CharityFund)
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -706,6 +939,21 @@ Partial Module StockUpdateFunctions
         Property [TYPE] As Byte
         Property costCodeId As Integer
         Property projectId As Integer
+        Friend Shared Function isStockTransactionListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setStockTransaction(ByVal newStockTransactions As List(Of StockTransaction))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getStockTransactions(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean) As List(Of StockTransaction)
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function loadBatchFromSageFile(ByVal nextRecordNumberToLoad As Integer) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
+        Friend Function typeAsString() As String
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -719,6 +967,12 @@ Partial Module PurchaseOrderFunctions
             Throw New NotImplementedException()
         End Function
         Friend Overrides Function getRecordNumber() As Integer
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function getPurchaseOrders(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean, ByVal loadingMode As Constants.LoadingMode) As List(Of PurchaseOrder)
             Throw New NotImplementedException()
         End Function
     End Class
@@ -742,6 +996,18 @@ Partial Module FinancialBudgetFunctions
         Public Property Year As Short
         Public Property Actual As Decimal
         Public Property Budget As Decimal
+        Friend Shared Function isFinancialBudgetListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setFinancialBudgets(newFinancialBudgets As List(Of FinancialBudget))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getFinancialBudgets(connectionMode As Constants.ConnectionMode, forceReload As Boolean) As List(Of FinancialBudget)
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function loadBatchFromSageFile(ByVal nextRecordNumberToLoad As Integer) As SageDataBatch
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -759,6 +1025,9 @@ Partial Module CountryFunctions
         Property COUNTRY_NAME As String
         Property EU_MEMBER As Short
         Property VAT_FORMAT As String
+        Friend Shared Function getCountries(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean) As List(Of Country)
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -795,6 +1064,16 @@ Partial Module ChartOfAccountsFunctions
         Public Property RECORD_CREATE_DATE As Date
         Public Property RECORD_DELETED As Short
         Public Property RECORD_MODIFY_DATE As Date
+        Friend Shared Function isChartListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setCharts(ByVal newCharts As List(Of ChartData))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getCharts(ByVal connectionMode As Constants.ConnectionMode,
+                                 ByVal forceReload As Boolean) As List(Of ChartData)
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -812,6 +1091,15 @@ Partial Module CategoryFunctions
         Public Property HIGH As Integer
         Public Property LOW As Integer
         Public Property NAME As String
+        Friend Shared Function areCategoriesLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setCategories(ByVal newCharts As List(Of Category))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getCategories(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean) As List(Of Category)
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -839,6 +1127,15 @@ Partial Module BankFunctions
         Friend Property LAST_SPLIT As Integer
         Friend Property NO_OF_SPLIT As Integer
         Friend Property NO_OF_TRAN As Integer
+        Friend Shared Function isDataLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Sub setBankCodes(newBankCodes As List(Of BankCode))
+            Throw New NotImplementedException()
+        End Sub
+        Friend Shared Function getBankCodes(connectionMode As Constants.ConnectionMode, forceReload As Boolean) As List(Of BankCode)
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -859,6 +1156,13 @@ Partial Module TaxFunctions
             Throw New NotImplementedException()
         End Sub
         Friend Shared Function getTaxCodeFromList(ByVal taxRateNumberToFind As String) As TaxCode
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function isTaxCodeListLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function getTaxCodes(ByVal connectionMode As Constants.ConnectionMode,
+                                           ByVal forceReload As Boolean) As List(Of TaxCode)
             Throw New NotImplementedException()
         End Function
     End Class
@@ -892,6 +1196,13 @@ Partial Module TaxFunctions
         Public Property STAX_NO() As Integer
         Public Property SUSPENSE_NO() As Integer
         Public Property VATLIABILITY_NO() As Integer
+        Friend Shared Function isControlDataLoaded() As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Friend Shared Function getControlData(ByVal connectionMode As Constants.ConnectionMode,
+                                ByVal forceReload As Boolean) As ControlData
+            Throw New NotImplementedException()
+        End Function
     End Class
 End Module
 
@@ -1000,6 +1311,9 @@ Partial Module LedgerDocumentFunctions
         Public Property SUPP_DISC_RATE As Decimal
         Public Property SUPP_ORDER_NUMBER As String
         Public Property SUPP_TEL_NUMBER As String
+        Friend Function getLedgerDocumentDescription(Optional showDetailsInLists As Boolean = False) As String
+            Throw New NotImplementedException()
+        End Function
     End Class
     Public Enum SageDocumentType
         INVOICE = 0

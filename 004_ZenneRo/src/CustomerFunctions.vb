@@ -1,6 +1,23 @@
 Module CustomerFunctions
 
     ''' <summary>
+    ''' How a where-clause compares its column: with a value, a list, a pattern, or another column.
+    ''' </summary>
+    Public Enum WhereClauseComparisonOperator
+        EQUALS
+        NOT_EQUALS
+        [IN]
+        [LIKE]
+        GREATER_THAN
+        GREATER_THAN_OR_EQUAL_TO
+        LESS_THAN
+        LESS_THAN_OR_EQUAL_TO
+        GREATER_THAN_OTHER_COLUMN
+        LESS_THAN_OTHER_COLUMN
+        UNSPECIFIED
+    End Enum
+
+    ''' <summary>
     ''' A sales-ledger account, read from the customer data file by the per-version parsers.
     ''' </summary>
     <Serializable()>
@@ -121,6 +138,58 @@ Module CustomerFunctions
         Public Property new_INACTIVE_FLAG As Byte
         Public Property new_NAME As String
         Public Property RecordNumber As Integer
+
+        Friend Shared Property DATA_FILE_NAME As String = "SALES"
+        Friend Shared Property DATA_FILE_TYPE As Integer = Sage50FileLayout.Sage50AccountsDtaFile.SALES
+
+        Private Shared customerLock As New Object
+        Private Shared customers As List(Of Customer) = Nothing
+
+        ''' <summary>
+        ''' The customers of the data file, read once and kept; forceReload reads the file again.
+        ''' </summary>
+        Friend Shared Function getCustomers(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean, ByVal restrict As Boolean, ByVal loadingMode As Constants.LoadingMode, ByVal dataRestrictionRules As Object) As List(Of Customer)
+            SyncLock customerLock
+                If forceReload OrElse customers Is Nothing Then
+                    customers = LoadAllBatches(AddressOf loadBatchFromSageFile).Cast(Of Customer).ToList()
+                End If
+                Return customers
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Up to 999 customers from the given record number on. Each record carries its own
+        ''' account reference.
+        ''' </summary>
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Return LoadBatch(nextRecordNumberToLoad, Nothing, 0, DATA_FILE_NAME, DATA_FILE_TYPE, Nothing, Nothing, Nothing, AddressOf getCustomerFromDtaRecord)
+        End Function
+
+        ''' <summary>
+        ''' Reads one record with the parser of the data version; a deleted record gives Nothing.
+        ''' </summary>
+        Friend Shared Function getCustomerFromDtaRecord(ByVal sageVersion As Integer, dataFileRow As Byte(), ByVal indexKey As Object, ByVal dataFileRecordNumber As Integer, ByVal isDataCacheLoad As Boolean) As SageDataObject
+            Dim result As Customer = Nothing
+            Try
+                Select Case sageVersion
+                    Case 21 : result = SageRecordParser3.ParseCustomer(dataFileRow)
+                    Case 22 : result = RecordParser.ParseCustomer(dataFileRow)
+                    Case 23 : result = SageRecordParser4.ParseCustomer(dataFileRow)
+                    Case 24 : result = RecordParsers.ParseCustomer(dataFileRow)
+                    Case 25 : result = SageRecordParser2.ParseCustomer(dataFileRow)
+                    Case 26 : result = SageRecordReader.BuildCustomer(dataFileRow)
+                    Case 27 : result = SageRecordMapper.MapCustomer(dataFileRow)
+                    Case 28 : result = RecordMapper.ReadCustomer(dataFileRow)
+                    Case 29 : result = RecordLoader.LoadCustomer(dataFileRow)
+                    Case 30 : result = SageRecordMapper2.ParseCustomer(dataFileRow)
+                    Case 31 : result = RecordParser2.ParseCustomer(dataFileRow)
+                End Select
+            Catch ex As InvalidRecordException
+                Return Nothing
+            End Try
+            If result IsNot Nothing Then result.RecordNumber = dataFileRecordNumber
+            Return result
+        End Function
 
         Public Overrides Function toCode() As String
             Return ACCOUNT_REF

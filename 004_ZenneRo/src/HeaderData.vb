@@ -67,6 +67,64 @@ Public Class HeaderData
         Return New TransactionFunctions.TransactionTypeLabel(transactionType.ToString().Substring(3), typeNames(transactionType))
     End Function
 
+    Friend Shared Property DATA_FILE_NAME As String = "HEADER"
+    Friend Shared Property DATA_FILE_TYPE As Integer = Sage50FileLayout.Sage50AccountsDtaFile.HEADER
+
+    Private Shared headersLock As New Object
+    Private Shared headers As List(Of HeaderData) = Nothing
+
+    ''' <summary>
+    ''' The records of the data file, read once and kept; forceReload reads the file again.
+    ''' </summary>
+    Friend Shared Function getHeaders(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean) As List(Of HeaderData)
+        SyncLock headersLock
+            If forceReload OrElse headers Is Nothing Then
+                headers = LoadAllBatches(AddressOf loadBatchFromSageFile).Cast(Of HeaderData).ToList()
+            End If
+            Return headers
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Up to 999 records from the given record number on. The account reference is read from the record.
+    ''' </summary>
+    Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+        Return LoadBatch(nextRecordNumberToLoad, Nothing, 0, DATA_FILE_NAME, DATA_FILE_TYPE, Nothing, Nothing, AddressOf getAccountRefFromHeader, AddressOf getHeaderDataFromDtaRecord)
+    End Function
+
+    ''' <summary>
+''' The account reference, the 8 bytes after the type byte.
+''' </summary>
+Friend Shared Function getAccountRefFromHeader(dataFileRow As Byte()) As Object
+    Return Sage50FileLayout.ReadCp1252String(dataFileRow, 1, 8).Trim
+End Function
+
+    ''' <summary>
+    ''' Reads one record with the parser of the data version; a deleted record gives Nothing.
+    ''' </summary>
+    Friend Shared Function getHeaderDataFromDtaRecord(ByVal sageVersion As Integer, dataFileRow As Byte(), ByVal indexKey As Object, ByVal dataFileRecordNumber As Integer, ByVal isDataCacheLoad As Boolean) As SageDataObject
+        Dim result As HeaderData = Nothing
+        Try
+            Select Case sageVersion
+                Case 21 : result = SageRecordParser3.ParseHeader(CStr(indexKey), dataFileRow)
+                Case 22 : result = RecordParser.ParseHeaderData(CStr(indexKey), dataFileRow)
+                Case 23 : result = SageRecordParser4.ParseHeaderData(CStr(indexKey), dataFileRow)
+                Case 24 : result = RecordParsers.ParseHeaderData(CStr(indexKey), dataFileRow)
+                Case 25 : result = SageRecordParser2.ParseHeader(CStr(indexKey), dataFileRow)
+                Case 26 : result = SageRecordReader.BuildHeader(CStr(indexKey), dataFileRow)
+                Case 27 : result = SageRecordMapper.MapHeader(CStr(indexKey), dataFileRow)
+                Case 28 : result = RecordMapper.ReadHeader(CStr(indexKey), dataFileRow)
+                Case 29 : result = RecordLoader.LoadHeader(CStr(indexKey), dataFileRow)
+                Case 30 : result = SageRecordMapper2.ParseHeaderData(CStr(indexKey), dataFileRow)
+                Case 31 : result = RecordParser2.ParseHeaderData(CStr(indexKey), dataFileRow)
+            End Select
+        Catch ex As InvalidRecordException
+            Return Nothing
+        End Try
+        If result IsNot Nothing Then result.RecordNumber = dataFileRecordNumber
+        Return result
+    End Function
+
     Public Overrides Function toCode() As String
         Return CStr(UNIQUE_REF)
     End Function

@@ -805,7 +805,7 @@ Friend NotInheritable Class SageDataCache2
         Dim sql As String = StringTable.GetString(-54358046)
         Dim parameters As New List(Of Object) From {tableName, tableKey, fileType}
         ' A result whose dnk() is not 1 is only logged, and the upgrade carries on.
-        If Me.ExecuteBatch(sql, parameters, 0, False).dnk() <> 1 Then
+        If Me.ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54282099) & tableName & StringTable.GetString(-54322193) & tableKey & StringTable.GetString(-54322193) & CStr(fileType) & StringTable.GetString(-54298159), 53304, 0, 0)
         End If
     End Sub
@@ -813,7 +813,7 @@ Friend NotInheritable Class SageDataCache2
     Private Sub UpdateTableMapEntry(tableName As String, tableKey As String, fileType As Integer)
         Dim sql As String = StringTable.GetString(-54358512)
         Dim parameters As New List(Of Object) From {tableKey, fileType, tableName}
-        If Me.ExecuteBatch(sql, parameters, 0, False).dnk() <> 1 Then
+        If Me.ExecuteBatch(sql, parameters, 0, False).GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54358441) & tableName & StringTable.GetString(-54322193) & tableKey & StringTable.GetString(-54322193) & CStr(fileType) & StringTable.GetString(-54298159), 53323, 0, 0)
         End If
     End Sub
@@ -821,7 +821,7 @@ Friend NotInheritable Class SageDataCache2
     Private Sub ClearCompanyTables()
         ' The prefix is matched in upper case. Each name the query returns goes through the same
         ' statement prefix ResetTable uses, and a final statement then runs with the prefix bound.
-        Dim companyPrefix As String = Globals.CurrentCompany.ekb() & StringTable.GetString(-54300513)
+        Dim companyPrefix As String = Globals.CurrentCompany.GetName() & StringTable.GetString(-54300513)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54358361) & companyPrefix & StringTable.GetString(-54325462), 53307, 0, 0)
         Dim table As DataTable = Me.ExecuteQuery(StringTable.GetString(-54358319), New List(Of Object) From {companyPrefix.ToUpper()}, 0)
         Dim sql As String
@@ -1342,7 +1342,7 @@ Friend NotInheritable Class SageDataCache2
                 description = document.getLedgerDocumentDescription(False)
                 parameters = New List(Of Object) From {description, CStr(recordNumber)}
                 ' A false agz() result is treated as a failed update.
-                If Not Me.ExecuteBatch(sql, parameters, 0, False).agz() Then
+                If Not Me.ExecuteBatch(sql, parameters, 0, False).GetEnabled() Then
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54359841) & headerTable & StringTable.GetString(-54301985) & CStr(recordNumber) & StringTable.GetString(-54359868), 53313, 0, 0)
                     success = False
                     Exit For
@@ -1510,7 +1510,7 @@ Friend NotInheritable Class SageDataCache2
 
             deleteParameters = New List(Of Object) From {deletedNumber}
             ' A false agz() result counts as a failure and stops the remaining deletions.
-            If Not Me.ExecuteBatch(deleteSql, deleteParameters, 0, False).agz() Then
+            If Not Me.ExecuteBatch(deleteSql, deleteParameters, 0, False).GetEnabled() Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54360172) & headerTable & StringTable.GetString(-54301985) & CStr(deletedNumber) & StringTable.GetString(-54360066), 53330, 0, 0)
                 success = False
                 Exit For
@@ -1525,7 +1525,7 @@ Friend NotInheritable Class SageDataCache2
         ' placeholders must hold exactly one placeholder per parameter, joined with the separator
         ' used by the caller, or the statement and its parameters will not line up.
         Dim sqlEnd As String = StringTable.GetString(-54298159)
-        Return Me.ExecuteBatch(sqlStart & placeholders.ToString() & sqlEnd, parameters, 0, False).agz()
+        Return Me.ExecuteBatch(sqlStart & placeholders.ToString() & sqlEnd, parameters, 0, False).GetEnabled()
     End Function
 
 #End Region

@@ -11,7 +11,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
     ''' kept on the instance and read by the loader overload below, so that overload follows the
     ''' latest update call.
     ''' </summary>
-    Friend Overrides Sub __n899faaf37ebde8c136e328ec(ByVal dataFile As SageDataCacheFileData, ByVal newModifiedTimestamp As DateTime, ByVal cacheUpdate As DataCacheUpdateType)
+    Friend Overrides Sub saveDataSection(ByVal dataFile As SageDataCacheFileData, ByVal newModifiedTimestamp As DateTime, ByVal cacheUpdate As DataCacheUpdateType)
 
         If AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54304161)) Then
             Me._copyFromSageLiveDatabaseDone = True
@@ -77,7 +77,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
     ''' <summary>
     ''' Before any update has run, the flag is False.
     ''' </summary>
-    Friend Overrides Function __n899faaf37ebde8c136e328ec(ByVal key As String, ByVal serviceId As Integer) As SageDataBatch
-        Return SageBatchFactory.loadSageDataObject(key, serviceId, Me._copyFromSageLiveDatabaseDone)
+    Friend Overrides Function getSageData(ByVal key As String, ByVal serviceId As Integer) As SageDataBatch
+        Return SageBatchFactory.getSageDataBatch(key, serviceId, Me._copyFromSageLiveDatabaseDone)
     End Function
 End Class

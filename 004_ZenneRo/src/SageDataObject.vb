@@ -1482,6 +1482,21 @@ Imports AdvantageCommonCodeCSharp
         Return ret
     End Function
     ''' <summary>
+    ''' Reads a whole data file through a batch loader, one batch after another from record 1, for
+    ''' the classes whose full lists come from the data files.
+    ''' </summary>
+    Friend Shared Function LoadAllBatches(loadBatch As Func(Of Integer, SageDataBatch)) As List(Of SageDataObject)
+        Dim records As New List(Of SageDataObject)
+        Dim nextRecordNumber As Integer = 1
+        Do
+            Dim batch As SageDataBatch = loadBatch(nextRecordNumber)
+            records.AddRange(batch.GetRows().Select(Function(row) row.GetObject()))
+            If Not batch.GetHasMoreData() Then Return records
+            nextRecordNumber = batch.GetNextBatchStartRecordNumber()
+        Loop
+    End Function
+
+    ''' <summary>
     ''' Reads one batch of up to 999 data objects with hashes, starting at the record number in
     ''' maxObjectsToFind. The four delegates are passed through to getBatchInternal and are not
     ''' replaced here.

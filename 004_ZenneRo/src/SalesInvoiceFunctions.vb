@@ -8,6 +8,64 @@ Module SalesInvoiceFunctions
     Public Class Invoice
         Inherits LedgerDocumentFunctions.LedgerDocument
 
+        Friend Shared Property DATA_FILE_NAME As String = "INVOICE"
+        Friend Shared Property DATA_FILE_TYPE As Integer = Sage50FileLayout.Sage50AccountsDtaFile.INVOICE
+
+        Private Shared invoicesLock As New Object
+        Private Shared invoices As List(Of Invoice) = Nothing
+
+        ''' <summary>
+        ''' The records of the data file, read once and kept; forceReload reads the file again.
+        ''' </summary>
+        Friend Shared Function getInvoices(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean, ByVal invoiceType As Integer) As List(Of Invoice)
+            SyncLock invoicesLock
+                If forceReload OrElse invoices Is Nothing Then
+                    invoices = LoadAllBatches(AddressOf loadBatchFromSageFile).Cast(Of Invoice).ToList()
+                End If
+                Return invoices
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Up to 999 records from the given record number on. The invoice number is read from the record.
+        ''' </summary>
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Return LoadBatch(nextRecordNumberToLoad, Nothing, 0, DATA_FILE_NAME, DATA_FILE_TYPE, Nothing, Nothing, AddressOf getDocumentNumberFromRecord, AddressOf getInvoiceFromDtaRecord)
+        End Function
+
+        ''' <summary>
+''' The document number, the Int32 in front of the account reference at byte 4.
+''' </summary>
+Friend Shared Function getDocumentNumberFromRecord(dataFileRow As Byte()) As Object
+    Return Sage50FileLayout.ReadInt32(dataFileRow, 0)
+End Function
+
+        ''' <summary>
+        ''' Reads one record with the parser of the data version; a deleted record gives Nothing.
+        ''' </summary>
+        Friend Shared Function getInvoiceFromDtaRecord(ByVal sageVersion As Integer, dataFileRow As Byte(), ByVal indexKey As Object, ByVal dataFileRecordNumber As Integer, ByVal isDataCacheLoad As Boolean) As SageDataObject
+            Dim result As Invoice = Nothing
+            Try
+                Select Case sageVersion
+                    Case 21 : result = SageRecordParser3.ParseSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 22 : result = RecordParser.ParseSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 23 : result = SageRecordParser4.ParseSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 24 : result = RecordParsers.ParseSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 25 : result = SageRecordParser2.ParseSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 26 : result = SageRecordReader.BuildSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 27 : result = SageRecordMapper.MapSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 28 : result = RecordMapper.ReadSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 29 : result = RecordLoader.LoadSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 30 : result = SageRecordMapper2.ParseSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                    Case 31 : result = RecordParser2.ParseSalesInvoice(CInt(indexKey), dataFileRow, isDataCacheLoad)
+                End Select
+            Catch ex As InvalidRecordException
+                Return Nothing
+            End Try
+            If result IsNot Nothing Then result.RecordNumber = dataFileRecordNumber
+            Return result
+        End Function
+
         Public Overrides Function toCode() As String
             Return CStr(INVOICE_NUMBER)
         End Function

@@ -91,6 +91,31 @@ Module SetupDataFunctions
             End SyncLock
         End Sub
 
+        ''' <summary>
+        ''' The setup record, read through the parser of the data version when none is held yet or
+        ''' when forceReload asks for it again.
+        ''' </summary>
+        Friend Shared Function getSetupData(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean) As SetupData
+            If forceReload OrElse theSetupData Is Nothing Then
+                Select Case SageAccountsSession.GetProductCode()
+                    Case 21 : SageRecordParser3.LoadSetupData()
+                    Case 22 : RecordParser.LoadSetupData()
+                    Case 23 : SageRecordParser4.LoadSetupData()
+                    Case 24 : RecordParsers.LoadSetupData()
+                    Case 25 : SageRecordParser2.LoadSetupData()
+                    Case 26 : SageRecordReader.LoadSetupData()
+                    Case 27 : SageRecordMapper.ImportSetupData()
+                    Case 28 : RecordMapper.LoadSetupData()
+                    Case 29 : RecordLoader.LoadSetupData()
+                    Case 30 : SageRecordMapper2.LoadSetupData()
+                    Case 31 : RecordParser2.LoadSetupData()
+                End Select
+            End If
+            SyncLock setupDataLock
+                Return theSetupData
+            End SyncLock
+        End Function
+
         Public Overrides Function toCode() As String
             Return NAME
         End Function

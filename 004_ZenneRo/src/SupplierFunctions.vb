@@ -132,6 +132,64 @@ Module SupplierFunctions
         Public Property RecordNumber As Integer
         Friend Property fullyLoaded As Boolean
 
+        Friend Shared Property DATA_FILE_NAME As String = "PURCHASE"
+        Friend Shared Property DATA_FILE_TYPE As Integer = Sage50FileLayout.Sage50AccountsDtaFile.PURCHASE
+
+        Private Shared supplierCodesLock As New Object
+        Private Shared supplierCodes As List(Of SupplierCode) = Nothing
+
+        ''' <summary>
+        ''' The records of the data file, read once and kept; forceReload reads the file again.
+        ''' </summary>
+        Friend Shared Function getSupplierCodes(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean, ByVal restrict As Boolean, ByVal includeInactive As Boolean, ByVal onlyWithEmail As Boolean, ByVal allowedList As List(Of String), ByVal dataRestrictionRules As Object) As List(Of SupplierCode)
+            SyncLock supplierCodesLock
+                If forceReload OrElse supplierCodes Is Nothing Then
+                    supplierCodes = LoadAllBatches(AddressOf loadBatchFromSageFile).Cast(Of SupplierCode).ToList()
+                End If
+                Return supplierCodes
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Up to 999 records from the given record number on. The account reference is read from the record.
+        ''' </summary>
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Return LoadBatch(nextRecordNumberToLoad, Nothing, 0, DATA_FILE_NAME, DATA_FILE_TYPE, Nothing, Nothing, AddressOf getAccountRefFromRecord, AddressOf getSupplierCodeFromDtaRecord)
+        End Function
+
+        ''' <summary>
+''' The account reference, the first 8 bytes of an account record as in the customer file.
+''' </summary>
+Friend Shared Function getAccountRefFromRecord(dataFileRow As Byte()) As Object
+    Return Sage50FileLayout.ReadCp1252String(dataFileRow, 0, 8).Trim
+End Function
+
+        ''' <summary>
+        ''' Reads one record with the parser of the data version; a deleted record gives Nothing.
+        ''' </summary>
+        Friend Shared Function getSupplierCodeFromDtaRecord(ByVal sageVersion As Integer, dataFileRow As Byte(), ByVal indexKey As Object, ByVal dataFileRecordNumber As Integer, ByVal isDataCacheLoad As Boolean) As SageDataObject
+            Dim result As SupplierCode = Nothing
+            Try
+                Select Case sageVersion
+                    Case 21 : result = SageRecordParser3.ParseSupplier(dataFileRow, CStr(indexKey))
+                    Case 22 : result = RecordParser.ParseSupplier(dataFileRow, CStr(indexKey))
+                    Case 23 : result = SageRecordParser4.ParseSupplierCode(dataFileRow, CStr(indexKey))
+                    Case 24 : result = RecordParsers.ParseSupplierCode(dataFileRow, CStr(indexKey))
+                    Case 25 : result = SageRecordParser2.ParseSupplier(dataFileRow, CStr(indexKey))
+                    Case 26 : result = SageRecordReader.BuildSupplier(dataFileRow, CStr(indexKey))
+                    Case 27 : result = SageRecordMapper.MapSupplier(dataFileRow, CStr(indexKey))
+                    Case 28 : result = RecordMapper.ReadSupplier(dataFileRow, CStr(indexKey))
+                    Case 29 : result = RecordLoader.LoadSupplier(dataFileRow, CStr(indexKey))
+                    Case 30 : result = SageRecordMapper2.ParseSupplier(dataFileRow, CStr(indexKey))
+                    Case 31 : result = RecordParser2.ParseSupplier(dataFileRow, CStr(indexKey))
+                End Select
+            Catch ex As InvalidRecordException
+                Return Nothing
+            End Try
+            If result IsNot Nothing Then result.RecordNumber = dataFileRecordNumber
+            Return result
+        End Function
+
         Public Overrides Function toCode() As String
             Return ACCOUNT_REF
         End Function

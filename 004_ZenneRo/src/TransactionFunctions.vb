@@ -23,7 +23,12 @@ Module TransactionFunctions
         sdoJC = 16
         sdoVP = 17
         sdoVR = 18
+        ' Project cost credits and debits: SplitData matches project-transaction group 19 with
+        ' journal credits and group 20 with journal debits.
+        sdoCC = 19
+        sdoCD = 20
     End Enum
+
 
     ''' <summary>
     ''' The short code of a transaction type (SI, BP, ...) and its description.
@@ -39,3 +44,19 @@ Module TransactionFunctions
     End Class
 
 End Module
+
+''' <summary>
+''' Stock movement types, stored as 1 to 10 in a stock transaction's TYPE byte.
+''' </summary>
+Public Enum SageDataAccessMode
+    sdoAI = 1
+    sdoAO = 2
+    sdoGI = 3
+    sdoGO = 4
+    sdoMI = 5
+    sdoMO = 6
+    sdoGR = 7
+    sdoDI = 8
+    sdoDO = 9
+    sdoWO = 10
+End Enum
