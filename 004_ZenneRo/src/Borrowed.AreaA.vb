@@ -850,3 +850,74 @@ Friend Module DatabaseHelpers
         Next
     End Sub
 End Module
+
+Friend Class ComponentException
+    Inherits RecordFile
+    Protected Sub New()
+    End Sub
+    Protected Sub New(ByVal label As String, ByVal elementSizeBytes As Integer)
+        MyBase.New(RecordFile.GetDataDirectory() & label, elementSizeBytes)
+    End Sub
+End Class
+
+Partial Module Globals
+    Friend Busy As Boolean = False
+    Friend UserSession As Object = Nothing
+End Module
+
+Partial Module JsonSettings
+    Friend cac As String
+    Public executingFolder As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).Substring(6)
+End Module
+
+Friend NotInheritable Class FileHelpers
+    Friend Shared Function UniqueFilePath(ByVal folderPath As String, ByVal fileName As String, ByVal extension As String, ByVal cnt As Integer) As String
+        Dim cleanName As String = SanitizeFileName(fileName)
+        Dim newFileName As String = folderPath & "\" & cleanName & extension
+        ' The folder is created before the existence check so that the returned path can be
+        ' written to straight away.
+        SystemHelpers.EnsureDirectory(folderPath)
+        While IO.File.Exists(newFileName)
+            ' cnt is raised before use, so passing 0 makes the first alternative name use 1. The
+            ' extension must include its dot.
+            cnt += 1
+            newFileName = folderPath & "\" & cleanName & "(" & cnt & extension
+        End While
+        Return newFileName
+    End Function
+    Friend Shared Sub WriteBytesToFile(ByRef b As Byte(), ByVal fileName As String)
+        ' File.Create overwrites an existing file; a Nothing array leaves an empty file.
+        Using fs As IO.FileStream = IO.File.Create(fileName)
+            If b IsNot Nothing Then
+                fs.Write(b, 0, b.Length)
+            End If
+        End Using
+    End Sub
+    Friend Shared Function SanitizeFileName(ByVal fileName As String) As String
+        Dim invalidChars As Char() = IO.Path.GetInvalidFileNameChars()
+        Dim replace As String = fileName
+        For Each c As Char In invalidChars
+            replace = replace.Replace(CStr(c), String.Empty)
+        Next c
+        Return replace
+    End Function
+End Class
+
+Partial Class DatabaseBase
+    ' SageDataCache2 overrides these two; area A's DatabaseBase does not declare them yet.
+    Protected Overridable Sub CreateSchema()
+    End Sub
+    Protected Overridable Sub OnSchemaLoaded()
+    End Sub
+    Friend Sub New()
+    End Sub
+    Friend Sub New(ByVal pDatabaseName As String, ByVal pIsMySqlDatabase As Boolean)
+    End Sub
+    Friend Shared Function CreateMySqlParameter(ByRef pValue As Object) As MySql.Data.MySqlClient.MySqlParameter
+        Throw New NotImplementedException()
+    End Function
+    Friend SchemaVersion As String
+    Protected Function ColumnExists(ByVal tableName As String, ByVal columnName As String) As Boolean
+        Throw New NotImplementedException()
+    End Function
+End Class

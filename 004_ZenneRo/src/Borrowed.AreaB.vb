@@ -27,42 +27,6 @@ Friend Module DataLoadFunctions
     End Enum
 End Module
 
-' skeleton of RecordsetReader.vb
-Friend NotInheritable Class RecordsetReader
-    Private connection As Object
-    Private recordset As Object
-    Private tableName As String
-    Private filterFields As List(Of String)
-    Private filterClauses As List(Of String)
-    Private selectColumns As List(Of String)
-    Friend Sub New(tableName As String)
-End Sub
-    Friend Sub AddSelectColumn(column As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Sub AddFilter(field As String, clause As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Sub BuildAndExecute()
-Throw New NotSupportedException()
-End Sub
-    Friend Sub OpenConnection()
-Throw New NotSupportedException()
-End Sub
-    Friend Function IsAtEnd() As Boolean
-Throw New NotSupportedException()
-End Function
-    Friend Function GetFieldValue(fieldName As String) As Object
-Throw New NotSupportedException()
-End Function
-    Friend Sub AdvanceRecord()
-Throw New NotSupportedException()
-End Sub
-    Friend Sub CloseAll()
-Throw New NotSupportedException()
-End Sub
-End Class
-
 ' skeleton of DataCacheRefresher.vb
 Friend NotInheritable Class DataCacheRefresher
     Private Shared cachedTables As List(Of String)
@@ -192,47 +156,3 @@ End Function
     Public Delegate Function ConditionCheck() As Boolean
 End Class
 
-' skeleton of SageDataCache.vb
-Friend NotInheritable Class SageDataCache(Of thisObject As Class)
-    Private Shared lastActions As Dictionary(Of String, Date)
-    Friend Shared Function Fetch(pObjectType As String) As thisObject
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function Query(pObjectType As String, pExport As Boolean) As List(Of SageDataObject)
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function QueryRows(pObjectType As String) As List(Of SageDataObject)
-Throw New NotSupportedException()
-End Function
-    Friend Shared Function Deserialize(pObjectType As String, pExportedObjects As List(Of SageDataObject)) As thisObject
-Throw New NotSupportedException()
-End Function
-    Private Shared Function dupCheck(pObjectType As String, pLastDate As Date) As Boolean
-Throw New NotSupportedException()
-End Function
-End Class
-
-' skeleton of CacheFileManager.cms.vb
-Friend NotInheritable Class CacheFileManager
-    Protected FileBytes As Byte()
-    Protected FileName As String
-    Protected FileDirectory As String
-    Protected FilePath As String
-    Protected IsPrepared As Boolean
-    Protected Sub New()
-End Sub
-    Protected Friend Sub New(ByVal Data As Byte())
-End Sub
-    Friend Function GetFilePath() As String
-Throw New NotSupportedException()
-End Function
-    Friend Sub SetFileLocation(ByVal FileName As String, ByVal OutputDirectory As String)
-Throw New NotSupportedException()
-End Sub
-    Friend Sub Prepare()
-Throw New NotSupportedException()
-End Sub
-    Friend Shared Sub RunToolAndReplace(ByVal Source As String, ByVal Option1 As Integer, ByVal SourceFile As String, ByVal OutputFile As String, ByVal Option2 As Boolean)
-Throw New NotSupportedException()
-End Sub
-End Class

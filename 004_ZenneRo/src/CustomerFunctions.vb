@@ -365,14 +365,42 @@ Module CustomerFunctions
             Throw New RecoverableException("The accounts package did not accept the changes to customer " & ACCOUNT_REF & ".")
         End Sub
 
+        Friend Shared Property DATA_FILE_NAME As String = "SALES"
+
+        Friend Shared Property DATA_FILE_TYPE As Integer = Sage50FileLayout.Sage50AccountsDtaFile.SALES
+
         ''' <summary>
-        ''' One batch holding every customer of the data file.
+        ''' Up to 999 customers from the given record number on. Each record carries its own
+        ''' account reference.
         ''' </summary>
         Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
-            Dim batch As New SageDataBatch
-            batch.SetRows(readCustomersFromDataFile().ConvertAll(Function(c) New SageDataObjectWithHash(c, 0UI)))
-            batch.SetHasMoreData(False)
-            Return batch
+            Return LoadBatch(nextRecordNumberToLoad, Nothing, 0, DATA_FILE_NAME, DATA_FILE_TYPE, Nothing, Nothing, Nothing, AddressOf getCustomerFromDtaRecord)
+        End Function
+
+        ''' <summary>
+        ''' Reads one record with the parser of the data version; a deleted record gives Nothing.
+        ''' </summary>
+        Friend Shared Function getCustomerFromDtaRecord(ByVal sageVersion As Integer, dataFileRow As Byte(), ByVal indexKey As Object, ByVal dataFileRecordNumber As Integer, ByVal isDataCacheLoad As Boolean) As SageDataObject
+            Dim result As Customer = Nothing
+            Try
+                Select Case sageVersion
+                    Case 21 : result = SageRecordParser3.ParseCustomer(dataFileRow)
+                    Case 22 : result = RecordParser.ParseCustomer(dataFileRow)
+                    Case 23 : result = SageRecordParser4.ParseCustomer(dataFileRow)
+                    Case 24 : result = RecordParsers.ParseCustomer(dataFileRow)
+                    Case 25 : result = SageRecordParser2.ParseCustomer(dataFileRow)
+                    Case 26 : result = SageRecordReader.BuildCustomer(dataFileRow)
+                    Case 27 : result = SageRecordMapper.MapCustomer(dataFileRow)
+                    Case 28 : result = RecordMapper.ReadCustomer(dataFileRow)
+                    Case 29 : result = RecordLoader.LoadCustomer(dataFileRow)
+                    Case 30 : result = SageRecordMapper2.ParseCustomer(dataFileRow)
+                    Case 31 : result = RecordParser2.ParseCustomer(dataFileRow)
+                End Select
+            Catch ex As InvalidRecordException
+                Return Nothing
+            End Try
+            If result IsNot Nothing Then result.RecordNumber = dataFileRecordNumber
+            Return result
         End Function
 
         Private Shared Sub loadCustomers()

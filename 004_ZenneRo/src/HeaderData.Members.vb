@@ -48,9 +48,6 @@ Partial Class HeaderData
     Friend Shared Function ensureTransactionImportsBalance(headers As List(Of HeaderData)) As List(Of String)
         Throw New NotSupportedException()
     End Function
-    Friend Shared Function getHeaders(connectionMode As Constants.ConnectionMode, forceReload As Boolean) As List(Of HeaderData)
-        Throw New NotSupportedException()
-    End Function
     Friend Shared Function getHeaderDataByRecordNumber(recordNumber As Integer, forceReload As Boolean) As HeaderData
         Throw New NotSupportedException()
     End Function

@@ -28,3 +28,11 @@ Partial Module PurchaseOrderFunctions
     End Class
 
 End Module
+
+Partial Module PurchaseOrderFunctions
+    Partial Class PurchaseOrder
+        Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
+            Throw New NotSupportedException()
+        End Function
+    End Class
+End Module
