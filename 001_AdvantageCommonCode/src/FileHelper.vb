@@ -30,8 +30,6 @@ Public Module FileHelper
                 files = files.OrderByDescending(Function(e)
                                                     Return New FileInfo(e).CreationTime
                                                 End Function).ToList()
-            Case SortType.MODIFIED_TIME
-                files = files.OrderBy(Function(e) New FileInfo(e).LastWriteTime).ToList()
             Case SortType.TextAscending
                 ' Default string comparison of the full paths, so within one folder this orders by
                 ' file name.
@@ -110,7 +108,6 @@ Public Module FileHelper
         TextDescending
         ParsedDateAscending
         ParsedDateDescending
-        MODIFIED_TIME
         DateCreated = DateAscending
     End Enum
 

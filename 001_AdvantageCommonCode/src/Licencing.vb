@@ -136,9 +136,6 @@ Public Module Licencing
         PurchaseOrderProcessing = PURCHASE_ORDER_CONTROL
         spreadsheetImport = IMPORT_TRANSACTIONS
         category_based_discounting = CATEGORY_DISCOUNT
-        DRALANIX_OUTBOUND_PROCESSING_EXECUTION = DRALANIX_INTEGRATION
-        ESSENTIAL_DAYBOOK_FILES_IMPORTING = PH_HULL_DAYBOOK_IMPORT_PROCESS
-        IxnorexInterface = IXNOREX_HERALD_SAGE_INTEGRATION
         ' Operations of the service and hub programs that have no number above
         POC_Decision_Digest = 139
         PURCHASE_ORDERS_EXPRESS_PREMIUM = 140
@@ -147,7 +144,6 @@ Public Module Licencing
         UNIFIED_ACCESS = 143
         UNIFIED_ACCESS_SERVICES = 144
         SupportTicket = 145
-        ExportContacts = 146
         RemoteAdmin = 147
         Settings = 148
     End Enum

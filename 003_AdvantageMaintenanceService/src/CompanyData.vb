@@ -56,7 +56,6 @@ End Module
 
 Namespace Constants
     Friend Enum lineNumberConstants
-        withoutLineNumbers = 0
         withLineNumbers = 1
     End Enum
 End Namespace

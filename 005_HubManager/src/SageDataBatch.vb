@@ -17,17 +17,9 @@ Friend NotInheritable Class SageDataBatch
         _sdos = value
     End Sub
 
-    Friend Function getHasMore() As Boolean
-        Return _hasMore
-    End Function
-
     Friend Sub setHasMore(value As Boolean)
         _hasMore = value
     End Sub
-
-    Friend Function getSourceListIndex() As Integer
-        Return _sourceListIndex
-    End Function
 
     Friend Sub setSourceListIndex(value As Integer)
         _sourceListIndex = value

@@ -12,10 +12,6 @@ Friend NotInheritable Class SageDataObjectWithHash
         _hash = hash
     End Sub
 
-    Friend Function getSdo() As SageDataObject
-        Return _sdo
-    End Function
-
     Friend Function getHash() As UInteger
         Return _hash
     End Function

@@ -1,9 +1,8 @@
 ''' <summary>
-''' Where RecordFile.AppendRecord and WriteRecord put a record: file and loaded records, file only,
-''' or loaded records only.
+''' Where RecordFile.AppendRecord and WriteRecord put a record: file and loaded records, or file
+''' only.
 ''' </summary>
 Friend Enum WriteMode
     UPDT_INSERT
     UPDT_INSERT_OR_AMMEND
-    UPDT_MEMORY_ONLY
 End Enum

@@ -60,15 +60,6 @@ Public Class RuleTests
         Assert.Contains("Net", refused.Message)
     End Sub
 
-    <Fact> Public Sub FilesAreListedByExtensionInModifiedOrder()
-        For Each name As String In {"b.csv", "a.csv", "c.txt"}
-            File.WriteAllText(Path.Combine(folder, name), name)
-        Next
-        File.SetLastWriteTime(Path.Combine(folder, "a.csv"), Date.Now.AddHours(1))
-        Dim files As List(Of String) = FileHelper.getFiles(folder, FileHelper.SortType.MODIFIED_TIME, New List(Of String) From {".csv"}, New List(Of String) From {FileHelper.FileExtensions.CSV})
-        Assert.Equal({"b.csv", "a.csv"}, files.Select(Function(f) Path.GetFileName(f)).ToArray())
-    End Sub
-
     <Fact> Public Sub DelayedFileWatchCallsBackAfterTheDelay()
         Dim changed As New Threading.ManualResetEventSlim()
         Dim watched As String = Path.Combine(folder, "delayed.txt")
