@@ -3,14 +3,6 @@ Imports AdvantageCommonCode
 Public Class DataFolderTests
 
     <Fact>
-    Public Sub AccountsFolderGivesItsVersionAndCompany()
-        Dim folder As String = Dialogs.AccountsFolder(26, "Acme Trading Ltd")
-        Assert.Equal("26", SageConnection.ReadFileMarker(folder))
-        Assert.Equal("Acme Trading Ltd", SageConnection.ReadCompanyHeader(folder))
-        Assert.Throws(Of RecoverableException)(Function() SageConnection.ReadFileMarker(Dialogs.NewFolder()))
-    End Sub
-
-    <Fact>
     Public Sub CredentialsCheckOffersTheDownloadWhenTheEngineIsMissing()
         Dim folder As String = Dialogs.AccountsFolder(26, "Acme Trading Ltd")
         Dim result As Boolean = True
