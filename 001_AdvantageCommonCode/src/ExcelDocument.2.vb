@@ -182,7 +182,7 @@ Public Enum SpreadsheetImportFields
     AllocationRefs = ALLOCATION_COLUMN
     productCostCode = COST_CODE
     settlementDueDate = DUE_DATE
-    salesOrderJobRef = 122
+    salesOrderJobRef = 124
     PAYMENT_TYPE = 122
     PAYMENT_REF = 123
 End Enum
