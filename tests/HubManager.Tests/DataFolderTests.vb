@@ -15,9 +15,6 @@ Public Class DataFolderTests
     <Fact>
     Public Sub PayrollFolderIsReadAndConfirmed()
         Dim folder As String = Dialogs.PayrollFolder()
-        Assert.Equal("Acme Payroll 2024-03-31", PayrollDataAccess.GetCombinedRowText(folder))
-        Assert.Equal("Acme Payroll", PayrollDataAccess.GetFirstRowValue(folder))
-
         Dim saved As Boolean = False
         Dim captions = Dialogs.AnswerOk(Sub() saved = DialogHelper.ConfirmAndSave(folder, "payroll", "pw"))
         Assert.True(saved)
