@@ -260,28 +260,6 @@ Partial Friend Module WebappMessageProcessing
     End Class
 End Module
 
-Partial Friend Module BackgroundServiceManagement
-    Public Class BackgroundService
-        Public Property id As Integer
-        Public Property serviceName As String
-        Public Property serviceOn As Boolean
-    End Class
-End Module
-
-Friend Class ScheduledTask
-    Friend Source As String
-    Friend Destination As String
-    Friend Target As ModuleNameHelper.ModuleKind
-    Friend Sub New(pCode As String, pEmailTo As String, pEmailType As ModuleNameHelper.ModuleKind)
-        Source = pCode
-        Destination = pEmailTo
-        Target = pEmailType
-    End Sub
-    Friend Function Dispatch(pRunThread As Boolean, pUserId As Integer) As ServiceState
-        Return New ServiceState
-    End Function
-End Class
-
 Partial Friend Module JsonSettings
     Friend commonCodeLibrary As AdvantageCommonCode.AdvantageCommonCodeLibrary = Nothing
     Friend CurrentUser As Object = Nothing
@@ -293,15 +271,6 @@ Partial Friend Module WebappMessageProcessing
         Throw New NotSupportedException()
     End Function
     Friend Sub EnqueueAttachmentDownloads(order As Object, companyNumber As Integer)
-        Throw New NotSupportedException()
-    End Sub
-End Module
-
-Partial Friend Module BackgroundServiceManagement
-    Friend Sub EnableService(ParamArray args() As Object)
-        Throw New NotSupportedException()
-    End Sub
-    Friend Sub DisableService(ParamArray args() As Object)
         Throw New NotSupportedException()
     End Sub
 End Module
@@ -320,52 +289,6 @@ Partial Friend Module WebappMessageProcessing
     Partial Public Class PurchaseOrderApprovalMessage
         Public Property awaitingAuthorisationInGroupId As Integer
     End Class
-End Module
-
-' skeleton of DataHelpers.vb
-Public Module DataHelpers
-    Public Function DeepClone(Of T)(ByVal source As T) As T
-Throw New NotSupportedException()
-End Function
-    Friend Function RoundToCents(ByVal value As Decimal) As Decimal
-Throw New NotSupportedException()
-End Function
-    Friend Function JoinList(Of T)(ByVal items As List(Of T)) As String
-Throw New NotSupportedException()
-End Function
-    Friend Function JoinWithSeparator(Of T)(ByVal items As List(Of T), ByVal separator As String) As String
-Throw New NotSupportedException()
-End Function
-    Friend Function RoundQuantity(ByVal value As Decimal) As Decimal
-Throw New NotSupportedException()
-End Function
-    Friend Function QuantityFromDouble(ByVal value As Double) As Decimal
-Throw New NotSupportedException()
-End Function
-    Friend Function RoundUnitPrice(ByVal value As Decimal) As Decimal
-Throw New NotSupportedException()
-End Function
-    Friend Function UnitPriceFromDouble(ByVal value As Double) As Decimal
-Throw New NotSupportedException()
-End Function
-    Friend Function FormatQuantity(ByVal value As Decimal) As Decimal
-Throw New NotSupportedException()
-End Function
-    Public Function SplitAtFirstColon(ByVal text As String) As String()
-Throw New NotSupportedException()
-End Function
-    Public Function FormatUnitPrice(ByVal value As Decimal) As Decimal
-Throw New NotSupportedException()
-End Function
-    Friend Function TruncateText(ByVal text As String, ByVal maxLength As Integer) As Object
-Throw New NotSupportedException()
-End Function
-    Friend Function ReadValue(ByVal record As IDataRecord, ByVal index As Integer) As Object
-Throw New NotSupportedException()
-End Function
-    Friend Function CutAtSeparator(ByVal text As String, ByVal separator As String, ByVal dropSeparator As Boolean) As String
-Throw New NotSupportedException()
-End Function
 End Module
 
 ' skeleton of SystemHelpers.vb
@@ -549,13 +472,6 @@ End Class
 End Class
 End Class
 
-' skeleton of LogForwarder.vb
-Friend Module LogForwarder
-    Friend Sub ForwardLog(ByVal level As LogLevel, ByVal moduleKind As ModuleNameHelper.ModuleKind, ByVal message As String, ByVal transactionID As Int32)
-Throw New NotSupportedException()
-End Sub
-End Module
-
 ' skeleton of StartupCoordinator.vb (StartupCoordinator, DocumentCreationRequest, ValidationException, ErrorMessageBuilder)
 Friend NotInheritable Class StartupCoordinator
     Friend Company As ZenneRo.Company
@@ -699,66 +615,6 @@ Throw New NotSupportedException()
 End Function
 End Class
 
-' skeleton of ConsoleProgramFunctions.vb (EmailDispatcher)
-Friend Module EmailDispatcher
-    Private _sendingBatchEmails As Boolean
-    Friend Sub QueueEmail(ByVal orgSubject As String, ByVal orgBody As String, ByVal toAddresses As List(Of String), ByVal toName As String, ByVal orgHTMLBody As String, ByVal orgCCAddresses As List(Of String), ByVal replyToEmail As String, ByVal replyToName As String, ByVal errEmailSubject As String, orgConnID As Integer, fileNames As List(Of String), sendBatchAsIndividualEmails As Boolean)
-Throw New NotSupportedException()
-End Sub
-    Friend Sub StartSending(ByVal orgConnID As Integer)
-Throw New NotSupportedException()
-End Sub
-    Private Sub sendBatchEmailsThread()
-Throw New NotSupportedException()
-End Sub
-    Private Function getItemList(orgConnID As Integer) As List(Of ZenneRo.Email.EmailDispatch)
-Throw New NotSupportedException()
-End Function
-    Private Sub sendBatchCreditorMonthlySummaries(itemId As Integer, orgConnID As Integer)
-Throw New NotSupportedException()
-End Sub
-    Private Sub sendBatchItemFailed(itemId As Integer, orgConnID As Integer)
-Throw New NotSupportedException()
-End Sub
-End Module
-
-' skeleton of ZenneRoRequestResponseMessageClasses.vb (RecordBatch)
-Friend NotInheritable Class RecordBatch
-    Private buyersToCopy As List(Of String)
-    Private shelvesToCopy As List(Of String)
-    Private usersToCopy As List(Of String)
-    Friend Sub New()
-End Sub
-    Friend Function getBuyersToCopy() As List(Of String)
-Throw New NotSupportedException()
-End Function
-    Friend Sub setBuyersToCopy(value As List(Of String))
-Throw New NotSupportedException()
-End Sub
-    Friend Function getShelvesToCopy() As List(Of String)
-Throw New NotSupportedException()
-End Function
-    Friend Sub setShelvesToCopy(value As List(Of String))
-Throw New NotSupportedException()
-End Sub
-    Friend Function getUsersToCopy() As List(Of String)
-Throw New NotSupportedException()
-End Function
-    Friend Sub setUsersToCopy(value As List(Of String))
-Throw New NotSupportedException()
-End Sub
-    Friend Function getListsAsJSONString(buyerOrShelf As LedgerDocumentFunctions.SageDocumentType, ByVal currentSerialisationStrings As Dictionary(Of String, String)) As String
-Throw New NotSupportedException()
-End Function
-End Class
-
-' Area A's BackgroundServiceHolders.vb (not compiling yet) holds the service threads.
-Friend Module BackgroundServiceHolders
-    Friend Sub HoldThread(ByVal context As IndexHolder)
-        Throw New NotSupportedException()
-    End Sub
-End Module
-
 Partial Module JsonSettings
     Friend programDataPath As String = String.Empty
     Friend programDataAltPath As String = String.Empty
@@ -850,15 +706,6 @@ Friend Module DatabaseHelpers
         Next
     End Sub
 End Module
-
-Friend Class ComponentException
-    Inherits RecordFile
-    Protected Sub New()
-    End Sub
-    Protected Sub New(ByVal label As String, ByVal elementSizeBytes As Integer)
-        MyBase.New(RecordFile.GetDataDirectory() & label, elementSizeBytes)
-    End Sub
-End Class
 
 Partial Module Globals
     Friend Busy As Boolean = False

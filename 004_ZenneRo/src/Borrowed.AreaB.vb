@@ -13,20 +13,6 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Serialization
 Imports AdvantageCommonCode
 
-Friend Module DataLoadFunctions
-    Public Class RestrictionRules
-        Public Property fieldName As String
-        Public Property ruleType As RestrictionRuleType
-        Public Property fieldValues As List(Of String) = Nothing
-    End Class
-
-    Public Enum RestrictionRuleType
-        EQUALS = 0
-        NOT_EQUAL_TO = 1
-        CONTAINED_IN = 2
-    End Enum
-End Module
-
 ' skeleton of DataCacheRefresher.vb
 Friend NotInheritable Class DataCacheRefresher
     Private Shared cachedTables As List(Of String)
