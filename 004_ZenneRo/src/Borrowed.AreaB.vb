@@ -97,25 +97,6 @@ Namespace Global.AdvantageCommonCode
 
 End Namespace
 
-' Area A's RecordBatch (ZenneRoRequestResponseMessageClasses.vb) holds these lists as
-' buyersToCopy/shelvesToCopy/usersToCopy; area B calls them under the names below.
-Friend NotInheritable Class RecordBatch
-    Private recordsToAdd As New List(Of String)
-    Private recordsToUpdate As New List(Of String)
-    Private recordsToDelete As New List(Of String)
-
-    Friend Function getRecordsToAdd() As List(Of String)
-        Return recordsToAdd
-    End Function
-
-    Friend Function getRecordsToUpdate() As List(Of String)
-        Return recordsToUpdate
-    End Function
-
-    Friend Function getRecordsToDelete() As List(Of String)
-        Return recordsToDelete
-    End Function
-End Class
 
 ' ---- generated below: copies of area-A members ----
 
@@ -285,38 +266,6 @@ Friend MustInherit Class DatabaseBase
         Throw New NotImplementedException()
     End Function
 End Class
-
-Module ModuleNameHelper
-    Friend Enum ModuleKind
-
-        PURCHASE_ORDER_PROCESSING
-        CUSTOMER_PROCESSING
-        CRM_ACCOUNTS_PRODUCTS_INTEGRATION
-        PROJECT_COSTING
-        BULK_INVOICING
-        SYSTEM
-        PI_INTEGRATION
-        DRALANIX_INTEGRATION
-        DB_SYNC_SALES_LEDGER
-        BULLHORN_INTEGRATION
-        CREDIT_LIMIT_BREACH_NOTIFICATIONS
-        TRANSACTION_IMPORTER
-        WELLATIA_DAYBOOK_IMPORTER
-        BOM_STOCK_QUANTITY_ADJUSTER
-        DATA_CACHE
-
-    End Enum
-End Module
-
-Module BackgroundServiceManagement
-    Public Class BackgroundService
-    End Class
-End Module
-
-Module CreditControllerFunctions
-    Public Class CcCustomer
-    End Class
-End Module
 
 Public Module DataHelpers
     Friend Function CutAtSeparator(ByVal text As String, ByVal separator As String, ByVal dropSeparator As Boolean) As String
