@@ -72,4 +72,23 @@ Public Class AreaBDataFileTests
         Assert.Equal(New String() {"Second", "Third"}, names)
     End Sub
 
+    <Fact>
+    Public Sub WritesGoToTheFileTheListOrBoth()
+        UseProductCode(26)
+        Dim path As String = WriteDataFile(NewDataFolder(),
+                                           CustomerRecord("A1", "First", 1, New Date(2024, 1, 1)),
+                                           CustomerRecord("A2", "Second", 2, New Date(2024, 1, 1)))
+        Dim size As Integer = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.SALES)
+        Dim file As New RecordFile(path, size)
+        file.LoadWithRetry(-1, -1)
+
+        ' FileOnly leaves the loaded list as it was; FileAndMemory changes both.
+        file.WriteRecord(CustomerRecord("A2", "Renamed", 2, New Date(2024, 1, 1)), 2, RecordFile.DataFileWriteMode.FileOnly)
+        file.AppendRecord(CustomerRecord("A3", "Third", 3, New Date(2024, 1, 1)), RecordFile.DataFileWriteMode.FileAndMemory)
+        Assert.Equal(New String() {"First", "Second", "Third"}, file.ReadRecords(-1, -1).Select(Function(r) SageRecordReader.BuildCustomer(r).NAME).ToArray())
+
+        Dim reread As New RecordFile(path, size)
+        Assert.Equal(New String() {"First", "Renamed", "Third"}, reread.LoadWithRetry(-1, -1).Select(Function(r) SageRecordReader.BuildCustomer(r).NAME).ToArray())
+    End Sub
+
 End Class
