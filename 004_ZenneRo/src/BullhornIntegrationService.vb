@@ -60,7 +60,7 @@ Public NotInheritable Class BullhornIntegrationService
         Try
 
             InitializeWcBl()
-            advantageCust = Globals.Database.Fetch(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), advantageCustId)
+            advantageCust = Globals.Database.GetRecord(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), advantageCustId)
 
             If advantageCust Is Nothing Then
                 ' The exception is caught below, so this customer returns False and ends the

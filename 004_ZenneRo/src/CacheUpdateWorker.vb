@@ -555,7 +555,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 ' integer is accepted.
                 Dim documentType As LedgerDocumentFunctions.SageDocumentType = CType(CInt(ms(JsonProperty_SageDocumentType)), LedgerDocumentFunctions.SageDocumentType)
 
-                runCompletedSuccessfully = Globals.Database.Fetch(documentType, dataCacheUpdatedLayers)
+                runCompletedSuccessfully = Globals.Database.ProcessLedgerDocuments(documentType, dataCacheUpdatedLayers)
 
             Case "LedgerDocumentFetchFiltered"
                 Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
@@ -584,7 +584,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
 
                 Dim documentType As LedgerDocumentFunctions.SageDocumentType = CType(CInt(ms(JsonProperty_SageDocumentType)), LedgerDocumentFunctions.SageDocumentType)
 
-                runCompletedSuccessfully = Globals.Database.Fetch(documentType, dataCacheUpdatedLayers, filterIdList)
+                runCompletedSuccessfully = Globals.Database.ProcessLedgerDocumentsWithItems(documentType, dataCacheUpdatedLayers, filterIdList)
 
             Case "DralaNixOrders"
                 Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)

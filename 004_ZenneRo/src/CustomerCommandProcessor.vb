@@ -29,7 +29,7 @@ Module CustomerCommandProcessor
                 ' propagates to the caller instead of being put in the response.
                 EnsureDataLoaded(threadId)
                 Try
-                    response.accountInformation = Globals.Database.Fetch(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), accountRef)
+                    response.accountInformation = Globals.Database.GetRecord(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), accountRef)
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54345389) + accountRef + StringTable.GetString(-54301379), 29002, 29, threadId)
                 Catch ex As ReportGenerationException
                     response.operationSucceeded = False
@@ -59,7 +59,7 @@ Module CustomerCommandProcessor
 
                 Try
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54345269) + accountRef + StringTable.GetString(-54301379), 29032, 29, threadId)
-                    response.accountInformation = Globals.Database.Fetch(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), accountRef)
+                    response.accountInformation = Globals.Database.GetRecord(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), accountRef)
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54345389) + accountRef + StringTable.GetString(-54301379), 29003, 29, threadId)
 
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54345702) + accountRef + StringTable.GetString(-54301379), 29033, 29, threadId)
@@ -77,7 +77,7 @@ Module CustomerCommandProcessor
                         clauses.Add(New WhereClause(StringTable.GetString(-54381093), 0.005, CustomerFunctions.WhereClauseComparisonOperator.GREATER_THAN))
                     End If
 
-                    response.accountActivity = Globals.Database.FetchList(Of HeaderData)(StringTable.GetString(-54384908), clauses,
+                    response.accountActivity = Globals.Database.QueryRecords(Of HeaderData)(StringTable.GetString(-54384908), clauses,
                                                                                                 StringTable.GetString(-54381117), StringTable.GetString(-54311067), Nothing)
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54345624) + accountRef + StringTable.GetString(-54301379), 29034, 29, threadId)
                 Catch ex As ReportGenerationException
@@ -592,7 +592,7 @@ Module CustomerCommandProcessor
 
             Dim pdfFilePath As String = EncodeInvoicePdf(invoice, user, threadId)
 
-            Dim customer As CustomerFunctions.Customer = Globals.Database.Fetch(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), invoice.ACCOUNT_REF)
+            Dim customer As CustomerFunctions.Customer = Globals.Database.GetRecord(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), invoice.ACCOUNT_REF)
 
             ' The contact name is used as the display name, falling back to the customer's first
             ' email address when it is empty.
@@ -747,7 +747,7 @@ Module CustomerCommandProcessor
             salesOrderPdfFileHandler.Prepare()
             Dim pdfFilePath As String = salesOrderPdfFileHandler.GetFilePath()
 
-            Dim customer As CustomerFunctions.Customer = Globals.Database.Fetch(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), salesOrder.ACCOUNT_REF)
+            Dim customer As CustomerFunctions.Customer = Globals.Database.GetRecord(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), salesOrder.ACCOUNT_REF)
 
             Dim customerRecipientString As String = salesOrder.CONTACT_NAME
             If customerRecipientString = String.Empty Then
@@ -844,7 +844,7 @@ Module CustomerCommandProcessor
 
         Dim companySetup As SetupDataFunctions.SetupData = SetupDataFunctions.SetupData.getSetupData(ZenneRo.Constants.ConnectionMode.Standard, False)
 
-        customer = Globals.Database.Fetch(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), document.ACCOUNT_REF)
+        customer = Globals.Database.GetRecord(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), document.ACCOUNT_REF)
         customerName = document.CONTACT_NAME
         If customerName = String.Empty Then
             customerName = StringTable.GetString(-54364924)
@@ -1100,7 +1100,7 @@ Module CustomerCommandProcessor
 
         Dim sendSucceeded As Boolean = True
 
-        customer = Globals.Database.Fetch(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), accountRef)
+        customer = Globals.Database.GetRecord(Of CustomerFunctions.Customer)(StringTable.GetString(-54300867), accountRef)
 
         Dim groupCustomer As CustomerFunctions.Customer = Globals.Gateway.LoadCustomer(accountRef, 0)
         ' Company id 0 uses the setting keys without a suffix. Any other company appends its id.

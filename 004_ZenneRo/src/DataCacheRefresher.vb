@@ -1304,7 +1304,7 @@ Friend NotInheritable Class DataCacheRefresher
     End Function
 
     Friend Shared Sub RegisterTable(ByVal tableName As String, ByVal processBy As Integer)
-        Globals.Database.FetchFiltered(tableName)
+        Globals.Database.RegisterTable(tableName)
 
         Dim sqlText As String = StringTable.GetString(-54043680)
         Dim parameters As New List(Of Object) From {processBy, tableName}

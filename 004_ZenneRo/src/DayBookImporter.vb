@@ -317,13 +317,13 @@ Public NotInheritable Class DayBookImporter
                     ' Index 2 means purchase order. Any other type, including one not in the list
                     ' (-1), is read as a sales invoice.
                     If _documentTypeCodes.IndexOf(documentType) = 2 Then
-                        document = Globals.Database.Fetch(Of PurchaseOrderFunctions.PurchaseOrder)(StringTable.GetString(-54310881), CStr(documentId))
+                        document = Globals.Database.GetRecord(Of PurchaseOrderFunctions.PurchaseOrder)(StringTable.GetString(-54310881), CStr(documentId))
                         If document Is Nothing Then
                             Continue For
                         End If
                         orderNumber = document.SUPP_ORDER_NUMBER
                     Else
-                        document = Globals.Database.Fetch(Of SalesInvoiceFunctions.Invoice)(StringTable.GetString(-54385316), CStr(documentId))
+                        document = Globals.Database.GetRecord(Of SalesInvoiceFunctions.Invoice)(StringTable.GetString(-54385316), CStr(documentId))
                         If document Is Nothing Then
                             Continue For
                         End If

@@ -202,7 +202,7 @@ Public NotInheritable Class DayRecordInvoice
         If (Me.haulage_price <> 0) Then
             Dim theProductCodeToUse As String = Settings.getValue(Haulage_to_Sage_product_code).Trim
             Dim oProduct As ProductCode = _
-                Globals.Database.Fetch(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUse)
+                Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUse)
             If oProduct Is Nothing OrElse oProduct.STOCK_CODE Is Nothing Then
                 Dim m As String = day_record_id & DLM & "Haulage code " & theProductCodeToUse & " is invalid. "
                 _validationErrors.Add(m)
@@ -213,7 +213,7 @@ Public NotInheritable Class DayRecordInvoice
         If (Me.SurchargeDescription IsNot Nothing AndAlso Me.SurchargeDescription <> String.Empty) Then
             Dim theProductCodeToUseForSurcharge As String = Settings.getValue(app47_Surcharge_Applied).Trim
             Dim oProduct As ProductCode = _
-                Globals.Database.Fetch(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForSurcharge)
+                Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForSurcharge)
             If oProduct Is Nothing OrElse oProduct.STOCK_CODE Is Nothing Then
                 Dim m As String = day_record_id & DLM & "Surcharge code " & theProductCodeToUseForSurcharge & " is invalid. "
                 _validationErrors.Add(m)
@@ -352,7 +352,7 @@ Public NotInheritable Class DayRecordInvoice
         If (Me.Customer_Sold <> 0 And Me.Customer_show_zero_value_lines <> 0) Or _
              CBool(CBool(Me.Recipient_Sold <> 0) And Me.Recipient_show_zero_value_lines) Then
 
-            Dim oProduct As ProductCode = Globals.Database.Fetch(Of ProductCode)(ProductCode.indx_STOCK_CODE, Me.Invoice_Product_Code)
+            Dim oProduct As ProductCode = Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, Me.Invoice_Product_Code)
             ' Nothing equals String.Empty here, so a product with no stock code also counts as
             ' invalid.
             If oProduct Is Nothing OrElse oProduct.STOCK_CODE = String.Empty Then
@@ -366,11 +366,11 @@ Public NotInheritable Class DayRecordInvoice
     End Function
 
     Private Shared Function customerExistsInSBO(ByVal c As String) As Boolean
-        Return Globals.Database.Fetch(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, c) IsNot Nothing
+        Return Globals.Database.GetRecord(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, c) IsNot Nothing
     End Function
 
     Private Shared Function supplierExistsInSBO(ByVal c As String) As Boolean
-        Return Globals.Database.Fetch(Of SupplierCode)(SupplierCode.indx_SUPP_CODE, c) IsNot Nothing
+        Return Globals.Database.GetRecord(Of SupplierCode)(SupplierCode.indx_SUPP_CODE, c) IsNot Nothing
     End Function
 
     ''' <summary>
@@ -970,7 +970,7 @@ Public NotInheritable Class DayRecordInvoice
                 'The goods line itself.
                 If theAmountSold > 0 And theQty > 0 Or valueOfZeroRecord Then
                     Dim oProduct As ProductCode = _
-                        Globals.Database.Fetch(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForHaulage)
+                        Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForHaulage)
 
                     If oProduct IsNot Nothing AndAlso oProduct.STOCK_CODE IsNot Nothing Then
                         theAcNomToUseForHaulage = oProduct.NOMINAL_CODE
@@ -1014,7 +1014,7 @@ Public NotInheritable Class DayRecordInvoice
 
                         theProductCodeToUseForHaulage = Settings.getValue(Haulage_to_Sage_product_code).Trim
                         Dim oProduct As ProductCode = _
-                            Globals.Database.Fetch(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForHaulage)
+                            Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForHaulage)
 
                         If oProduct IsNot Nothing AndAlso
                             oProduct.STOCK_CODE IsNot Nothing Then
@@ -1048,7 +1048,7 @@ Public NotInheritable Class DayRecordInvoice
 
                     theProductCodeToUseForHaulage = Settings.getValue(app47_Surcharge_Applied).Trim
                     Dim oProduct As ProductCode = _
-                        Globals.Database.Fetch(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForHaulage)
+                        Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForHaulage)
 
                     If oProduct IsNot Nothing AndAlso
                         oProduct.STOCK_CODE IsNot Nothing Then
@@ -1171,7 +1171,7 @@ Public NotInheritable Class DayRecordInvoice
                 theDocumentSkeleton.Number2 = Me.Customer_Invoice_Account
                 theDocumentSkeleton.Reference2 = Me.Customer_Invoice_Date_Option
                 theDocumentSkeleton.Notes2 = Me.Customer_Invoice_Type.Trim
-                SetPrimaryCustomer(Globals.Database.Fetch(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, theDocumentSkeleton.Number2()))
+                SetPrimaryCustomer(Globals.Database.GetRecord(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, theDocumentSkeleton.Number2()))
                 If Me.GetPrimaryCustomer() IsNot Nothing Then
                     theDocumentSkeleton.LinkedLedgerDocument2().NAME = Me.GetPrimaryCustomer().NAME
                     theDocumentSkeleton.LinkedLedgerDocument2().DEF_TAX_CODE = Me.GetPrimaryCustomer().DEF_TAX_CODE
@@ -1215,7 +1215,7 @@ Public NotInheritable Class DayRecordInvoice
                 theDocumentSkeleton.Number2 = Me.Recipient_Invoice_Account
                 theDocumentSkeleton.Reference2 = Me.Recipient_Invoice_Date_Option
                 theDocumentSkeleton.Notes2 = Me.Recipient_Invoice_Type.Trim
-                SetSecondaryCustomer(Globals.Database.Fetch(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, theDocumentSkeleton.Number2()))
+                SetSecondaryCustomer(Globals.Database.GetRecord(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, theDocumentSkeleton.Number2()))
                 If Me.GetSecondaryCustomer() IsNot Nothing Then
                     theDocumentSkeleton.LinkedLedgerDocument2().NAME = Me.GetSecondaryCustomer().NAME
                     theDocumentSkeleton.LinkedLedgerDocument2().DEF_TAX_CODE = Me.GetSecondaryCustomer().DEF_TAX_CODE
@@ -1250,7 +1250,7 @@ Public NotInheritable Class DayRecordInvoice
                 theDocumentSkeleton.Number2 = Me.Customer_SelfBill_Account
                 theDocumentSkeleton.Reference2 = Me.Customer_Invoice_Date_Option
                 theDocumentSkeleton.Notes2 = Me.Customer_Invoice_Type.Trim
-                Me.SetSupplier(Globals.Database.Fetch(Of SupplierCode)(SupplierCode.indx_SUPP_CODE, theDocumentSkeleton.Number2()))
+                Me.SetSupplier(Globals.Database.GetRecord(Of SupplierCode)(SupplierCode.indx_SUPP_CODE, theDocumentSkeleton.Number2()))
                 If Me.GetSupplier() IsNot Nothing Then
                     theDocumentSkeleton.LinkedLedgerDocument2().NAME = Me.GetSupplier().NAME
                     theDocumentSkeleton.LinkedLedgerDocument2().DEF_TAX_CODE = Me.GetSupplier().DEF_TAX_CODE

@@ -192,7 +192,7 @@ Friend NotInheritable Class DocumentTemplateRenderer
                     ' Any failure here, including a Nothing invoice or no line found, is swallowed
                     ' and leaves the cell empty.
                     Try
-                        Dim firstLine As LineItemFunctions.LineItem = Globals.Database.FindRecord(Of LineItemFunctions.LineItem)(StringTable.GetString(-54385183), StringTable.GetString(-54311138), invoice.INVOICE_NUMBER_FOR_INVOICES)
+                        Dim firstLine As LineItemFunctions.LineItem = Globals.Database.FindFirstRecord(Of LineItemFunctions.LineItem)(StringTable.GetString(-54385183), StringTable.GetString(-54311138), invoice.INVOICE_NUMBER_FOR_INVOICES)
                         If firstLine.lineProduct.isServiceProduct AndAlso firstLine.serviceItemText <> String.Empty Then
                             result.Append(Replace(firstLine.serviceItemText, StringTable.GetString(-54354758), StringTable.GetString(-54104492)))
                         Else
@@ -208,7 +208,7 @@ Friend NotInheritable Class DocumentTemplateRenderer
                     End Try
                 Case StringTable.GetString(-54296671)
                     ' The cell stays empty when no split record matches the header record number.
-                    Dim splitRecord As SplitData = Globals.Database.FindRecord(Of SplitData)(StringTable.GetString(-54385020), StringTable.GetString(-54353093), header.headerRecordNumber)
+                    Dim splitRecord As SplitData = Globals.Database.FindFirstRecord(Of SplitData)(StringTable.GetString(-54385020), StringTable.GetString(-54353093), header.headerRecordNumber)
                     If splitRecord IsNot Nothing Then
                         result.Append(splitRecord.extraRef)
                     End If

@@ -358,7 +358,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
         ' Orders are read from last to first, so rows appear in the CSV in reverse list order.
         For index As Integer = orderIds.Count - 1 To 0 Step -1
             Dim orderId As Integer = orderIds(index)
-            Dim purchaseOrder As PurchaseOrderFunctions.PurchaseOrder = Globals.Database.Fetch(Of PurchaseOrderFunctions.PurchaseOrder)(purchaseOrderKey, CStr(orderId))
+            Dim purchaseOrder As PurchaseOrderFunctions.PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrderFunctions.PurchaseOrder)(purchaseOrderKey, CStr(orderId))
             ' A missing order, or one with no line items, fails the whole batch. The rows already
             ' built are dropped and no file is written.
             If purchaseOrder Is Nothing Then
@@ -367,7 +367,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
             End If
             whereClauses(0).SetFilterValue(orderId)
             whereClauses(1).SetFilterValue(purchaseOrder.FIRST_ITEM)
-            purchaseOrder.lineItems = Globals.Database.FetchFiltered(Of LineItemFunctions.LineItem)(lineItemKey, whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
+            purchaseOrder.lineItems = Globals.Database.QueryRecordsWithPaging(Of LineItemFunctions.LineItem)(lineItemKey, whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
             If Not purchaseOrder.lineItems.hasItems() Then
                 result = False
                 Exit For
@@ -409,7 +409,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
         End If
 
         For Each lineItem As LineItemFunctions.LineItem In purchaseOrder.lineItems
-            Dim productCode As ProductFunctions.ProductCode = Globals.Database.Fetch(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), lineItem.STOCK_CODE)
+            Dim productCode As ProductFunctions.ProductCode = Globals.Database.GetRecord(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), lineItem.STOCK_CODE)
             If productCode Is Nothing Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54305256) & purchaseOrder.ORDER_NUMBER & StringTable.GetString(-54305087) & lineItem.STOCK_CODE & StringTable.GetString(-54305185), 37517, 0, 0)
                 ' Returning here keeps the rows built for earlier lines of this order and drops

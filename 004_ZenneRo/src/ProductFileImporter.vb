@@ -15,7 +15,7 @@ Friend Module ProductFileImporter
                 Dim allFound As Boolean = True
                 For Each row As DataRow In FileHelper.importToDataTable(file).Rows
                     Dim stockCode As String = row("Code").ToString()
-                    If Globals.Database.FetchByField(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode) Is Nothing Then
+                    If Globals.Database.FindFirstRecord(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode) Is Nothing Then
                         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Product code " & stockCode & " in " & file & " is not set up", 37591, 0, 0)
                         allFound = False
                     End If

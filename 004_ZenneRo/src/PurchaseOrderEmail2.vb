@@ -474,7 +474,7 @@ Public NotInheritable Class PurchaseOrderEmail2
         End If
 
         'Second line, supplier account + name
-        Dim supplierAccount As SupplierFunctions.SupplierCode = Globals.Database.Fetch(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), _purchaseOrder.ACCOUNT_REF)
+        Dim supplierAccount As SupplierFunctions.SupplierCode = Globals.Database.GetRecord(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), _purchaseOrder.ACCOUNT_REF)
         Dim supplierName As String = Nothing
         If supplierAccount IsNot Nothing Then supplierName = supplierAccount.NAME
         stringbuilder.Append(StringTable.GetString(-54510611) & encodeHtml(_purchaseOrder.ACCOUNT_REF) & StringTable.GetString(-54265421) & encodeHtml(supplierName) & StringTable.GetString(-54510634))
@@ -566,7 +566,7 @@ Public NotInheritable Class PurchaseOrderEmail2
                 ' Any failure of the nominal lookup, including a missing code, leaves the
                 ' description empty. The cell still shows the code followed by the separator.
                 Try
-                    nominalDescription = Globals.Database.Fetch(Of NominalFunctions.NominalCode)(StringTable.GetString(-54300910), _lineItem.NOMINAL_CODE).NAME
+                    nominalDescription = Globals.Database.GetRecord(Of NominalFunctions.NominalCode)(StringTable.GetString(-54300910), _lineItem.NOMINAL_CODE).NAME
                 Catch ex As Exception
                     nominalDescription = String.Empty
                 End Try
@@ -578,7 +578,7 @@ Public NotInheritable Class PurchaseOrderEmail2
                 ' This uses the same fallback as the nominal lookup: any exception gives an empty
                 ' description.
                 Try
-                    departmentDescription = Globals.Database.Fetch(Of DepartmentFunctions.DepartmentCode)(StringTable.GetString(-54300823), _lineItem.DEPT_NUMBER).NAME
+                    departmentDescription = Globals.Database.GetRecord(Of DepartmentFunctions.DepartmentCode)(StringTable.GetString(-54300823), _lineItem.DEPT_NUMBER).NAME
                 Catch ex As Exception
                     departmentDescription = String.Empty
                 End Try
@@ -593,7 +593,7 @@ Public NotInheritable Class PurchaseOrderEmail2
                 ' shows "?", and other exceptions are not caught here.
                 If Not _lineItem.PROJECT_ID = 0 Then
                     Try
-                        Dim projectResult As ProjectFunctions.Project = Globals.Database.Fetch(Of ProjectFunctions.Project)(StringTable.GetString(-54300763), _lineItem.PROJECT_ID)
+                        Dim projectResult As ProjectFunctions.Project = Globals.Database.GetRecord(Of ProjectFunctions.Project)(StringTable.GetString(-54300763), _lineItem.PROJECT_ID)
 
                         If Not projectResult Is Nothing Then
                             stringbuilder.Append(encodeHtml(CStr(projectResult.Reference)))
@@ -919,7 +919,7 @@ Public NotInheritable Class PurchaseOrderEmail2
     Private Shared Function getSupplierName(_purchaseOrder As PurchaseOrder) As String
         Dim supplierName As String = Nothing
         If _purchaseOrder IsNot Nothing Then
-            Dim supplierAccount As SupplierFunctions.SupplierCode = Globals.Database.Fetch(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), _purchaseOrder.ACCOUNT_REF)
+            Dim supplierAccount As SupplierFunctions.SupplierCode = Globals.Database.GetRecord(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), _purchaseOrder.ACCOUNT_REF)
             If supplierAccount IsNot Nothing Then supplierName = supplierAccount.NAME
         End If
         Return supplierName
@@ -932,7 +932,7 @@ Public NotInheritable Class PurchaseOrderEmail2
     ''' </summary>
     Private Shared Function getPurchaseOrderListCheckHtml() As String
         Dim stringbuilder As New StringBuilder()
-        Dim storedOrders As List(Of PurchaseOrder) = Globals.Database.FetchList(Of PurchaseOrder)(StringTable.GetString(-54310881), Nothing, Nothing, StringTable.GetString(-54311067), Nothing)
+        Dim storedOrders As List(Of PurchaseOrder) = Globals.Database.QueryRecords(Of PurchaseOrder)(StringTable.GetString(-54310881), Nothing, Nothing, StringTable.GetString(-54311067), Nothing)
         Dim storedOrdersByNumber As Dictionary(Of Integer, PurchaseOrder) = storedOrders.ToDictionary(Function(_order As PurchaseOrder) CInt(_order.ORDER_NUMBER))
 
         Dim purchaseOrderList As New PurchaseOrderList()
@@ -993,7 +993,7 @@ Public NotInheritable Class PurchaseOrderEmail2
             ' GREATER_THAN_OR_EQUAL_TO, before the line items are fetched.
             whereClauses(0).SetFilterValue(storedOrder.ORDER_NUMBER)
             whereClauses(1).SetFilterValue(storedOrder.FIRST_ITEM)
-            storedOrder.lineItems = Globals.Database.FetchList(Of LineItemFunctions.LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+            storedOrder.lineItems = Globals.Database.QueryRecords(Of LineItemFunctions.LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
 
             If _purchaseOrder.lineItems.Count <> storedOrder.lineItems.Count Then
                 stringbuilder.Append(StringTable.GetString(-54521908) & _purchaseOrder.lineItems.Count & StringTable.GetString(-54521932) & storedOrder.lineItems.Count & StringTable.GetString(-54521945))

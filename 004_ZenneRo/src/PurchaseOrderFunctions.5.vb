@@ -412,7 +412,7 @@ Partial Module PurchaseOrderFunctions
 
                 Dim thisLineItemsProduct As ProductFunctions.ProductCode
 
-                thisLineItemsProduct = Globals.Database.Fetch(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), item.STOCK_CODE)
+                thisLineItemsProduct = Globals.Database.GetRecord(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), item.STOCK_CODE)
 
                 ' Only products with ITEM_TYPE 0 have their on-order quantity raised, and the
                 ' increase equals the line's QTY_ALLOCATED.

@@ -242,7 +242,7 @@ Partial Module PurchaseOrderFunctions
                 ' net +3.
                 For i As Integer = 0 To poPreviousVersion.lineItems.Count - 1
                     Dim previousItem As LineItemFunctions.LineItem = poPreviousVersion.lineItems(i)
-                    Dim previousProduct As ProductFunctions.ProductCode = Globals.Database.Fetch(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), previousItem.STOCK_CODE)
+                    Dim previousProduct As ProductFunctions.ProductCode = Globals.Database.GetRecord(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), previousItem.STOCK_CODE)
                     ' Lines with zero or negative QTY_ALLOCATED, and products whose ITEM_TYPE is
                     ' not 0, are skipped, so they never change the quantity field.
                     If previousProduct.ITEM_TYPE = 0 And previousItem.QTY_ALLOCATED > 0 Then
@@ -256,7 +256,7 @@ Partial Module PurchaseOrderFunctions
                 If CurrentPurchaseOrder IsNot Nothing Then
                     For i As Integer = 0 To CurrentPurchaseOrder.lineItems.Count - 1
                         Dim currentItem As LineItemFunctions.LineItem = CurrentPurchaseOrder.lineItems(i)
-                        Dim currentProduct As ProductFunctions.ProductCode = Globals.Database.Fetch(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), currentItem.STOCK_CODE)
+                        Dim currentProduct As ProductFunctions.ProductCode = Globals.Database.GetRecord(Of ProductFunctions.ProductCode)(StringTable.GetString(-54300749), currentItem.STOCK_CODE)
                         If currentProduct.ITEM_TYPE = 0 And currentItem.QTY_ALLOCATED > 0 Then
                             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54472963) & currentProduct.STOCK_CODE & StringTable.GetString(-54473087) & CStr(currentItem.QTY_ALLOCATED), 52528, 0, 0)
                             ' The current version's allocated quantity is added with a positive

@@ -94,7 +94,7 @@ Public NotInheritable Class PurchaseOrderImporter
         Dim delivery As PoDelivery = New PoDelivery(order.id, userRights.emailAddress, userRights.getName, userRights.getInitials, Now, orderDate)
 
         Dim stockCode As String = row("Code").ToString()
-        Dim product As ProductCode = Globals.Database.FetchByField(Of ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode)
+        Dim product As ProductCode = Globals.Database.FindFirstRecord(Of ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode)
         If product Is Nothing Then
             Throw New RecoverableException(StringTable.GetString(-54310179) & stockCode & StringTable.GetString(-54310619))
         End If
@@ -121,7 +121,7 @@ Public NotInheritable Class PurchaseOrderImporter
     Private Function allSuppliersExsist() As Boolean
         Dim result = True
         For Each customerCode In getUniqueSuppliers()
-            If Globals.Database.Fetch(NameOf(Customer.CUSTOMER_CODE), customerCode) = False Then
+            If Globals.Database.GetRecord(NameOf(Customer.CUSTOMER_CODE), customerCode) = False Then
                 result = False
                 Dim formattedInfo As String = String.Format(("The customer code is not valid"), customerCode)
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, formattedInfo, 37583, 0, 0)
@@ -134,7 +134,7 @@ Public NotInheritable Class PurchaseOrderImporter
     Private Function allProductsExist() As Boolean
         Dim allProductsValid As Boolean = True
         For Each stockCode In getUniqueProducts()
-            If Globals.Database.FetchByField(Of ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode) Is Nothing Then
+            If Globals.Database.FindFirstRecord(Of ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode) Is Nothing Then
                 allProductsValid = False
                 Dim formattedInfo As String = String.Format(("Stock code not found"), stockCode)
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, formattedInfo, 37584, 0, 0)
@@ -148,12 +148,12 @@ Public NotInheritable Class PurchaseOrderImporter
         Dim allDeliverLinesForOrderAndProductExist As Boolean = True
         For Each grouping In getGroupedRowsByOrderNumber()
             Dim orderNumber As Integer = CInt(grouping.First()("Ord"))
-            Dim order As PurchaseOrder = Globals.Database.Fetch(Of PurchaseOrder)(NameOf(Customer.CUSTOMER_CODE), orderNumber.ToString())
+            Dim order As PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrder)(NameOf(Customer.CUSTOMER_CODE), orderNumber.ToString())
             Dim whereClauses As New List(Of WhereClause) From {New WhereClause(StringTable.GetString(-54311138), orderNumber, WhereClauseComparisonOperator.EQUALS)}
-            order.lineItems = Globals.Database.FetchFiltered(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
+            order.lineItems = Globals.Database.QueryRecordsWithPaging(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
             For Each row In grouping
                 Dim stockCode = row("Code").ToString()
-                Dim product As ProductCode = Globals.Database.FetchByField(Of ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode)
+                Dim product As ProductCode = Globals.Database.FindFirstRecord(Of ProductCode)(StringTable.GetString(-54300749), StringTable.GetString(-54310164), stockCode)
                 If product Is Nothing Then
                     ' A FatalException here skips the error-folder move and ends the run through
                     ' the outer Catch.

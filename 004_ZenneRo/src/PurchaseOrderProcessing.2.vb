@@ -37,7 +37,7 @@ Partial Module PurchaseOrderProcessing
                 For budgetMonthCount As Integer = 0 To 11
                     ' The lookup key joins department, account reference, month 1 to 12 and the
                     ' current financial year.
-                    Dim finBudget As FinancialBudgetFunctions.FinancialBudget = Globals.Database.Fetch(Of FinancialBudgetFunctions.FinancialBudget)(StringTable.GetString(-54352369),
+                    Dim finBudget As FinancialBudgetFunctions.FinancialBudget = Globals.Database.GetRecord(Of FinancialBudgetFunctions.FinancialBudget)(StringTable.GetString(-54352369),
                                                                         departmentCount & StringTable.GetString(-54312585) &
                                                                         nomcode.ACCOUNT_REF & StringTable.GetString(-54471677) &
                                                                         budgetMonthCount + 1 &

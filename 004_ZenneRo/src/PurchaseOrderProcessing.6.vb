@@ -126,7 +126,7 @@ Partial Module PurchaseOrderProcessing
 			Return
 		End If
 
-		Dim fileContents As PurchaseOrder = Globals.Database.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		Dim fileContents As PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
 		If fileContents Is Nothing Then
 			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
 		Else
@@ -201,7 +201,7 @@ Partial Module PurchaseOrderProcessing
 		' Unlike ReceiveDelivery, this does not reload the order, check for missing deliveries,
 		' release stock on order or create a GRN; c.deliveries must already hold at least one
 		' delivery.
-		Dim fileContents As PurchaseOrder = Globals.Database.Fetch(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		Dim fileContents As PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
 		If fileContents Is Nothing Then
 			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
 		End If
@@ -279,7 +279,7 @@ Partial Module PurchaseOrderProcessing
 		Dim whereClauses As New List(Of WhereClause)
 		whereClauses.Add(New WhereClause(StringTable.GetString(-54311138), c.ORDER_NUMBER, WhereClauseComparisonOperator.EQUALS))
 
-		Dim soLineItems As List(Of LineItem) = Globals.Database.FetchFiltered(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
+		Dim soLineItems As List(Of LineItem) = Globals.Database.QueryRecordsWithPaging(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
 
 		For Each purchaseOrderlineItem As LineItem In soLineItems
 
@@ -324,7 +324,7 @@ Partial Module PurchaseOrderProcessing
 
 				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492562) & idx & StringTable.GetString(-54492604) & lineItemProduct & StringTable.GetString(-54492499) & c.ORDER_NUMBER, 52799, 0, 0)
 
-				Dim product As ProductCode = Globals.Database.Fetch(Of ProductCode)(StringTable.GetString(-54300749), lineItemProduct)
+				Dim product As ProductCode = Globals.Database.GetRecord(Of ProductCode)(StringTable.GetString(-54300749), lineItemProduct)
 				If product Is Nothing Then
 					Throw New RecoverableException(StringTable.GetString(-54492516) & lineItemProduct & StringTable.GetString(-54492421))
 				Else
@@ -419,7 +419,7 @@ Partial Module PurchaseOrderProcessing
 			If Not ProductCode.isSpecialProduct(product) Then
 
 				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54485145) & lineNumber & StringTable.GetString(-54492604) & product & StringTable.GetString(-54318096), 52804, 0, 0)
-				Dim pc As ProductCode = Globals.Database.Fetch(Of ProductCode)(StringTable.GetString(-54300749), product)
+				Dim pc As ProductCode = Globals.Database.GetRecord(Of ProductCode)(StringTable.GetString(-54300749), product)
 
 				If pc Is Nothing Then
 					Throw New RecoverableException(StringTable.GetString(-54492516) & product & StringTable.GetString(-54485058))

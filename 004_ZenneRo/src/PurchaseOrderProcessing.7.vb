@@ -50,7 +50,7 @@ Partial Module PurchaseOrderProcessing
          Dim pdfFile As String = pdfGenerationResult.GetFilePath()
 
          Dim supp As SupplierFunctions.SupplierCode
-         supp = Globals.Database.Fetch(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), po.ACCOUNT_REF)
+         supp = Globals.Database.GetRecord(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), po.ACCOUNT_REF)
          ' An unknown account gets an empty supplier record, so later field reads do not throw. VB
          ' string comparison treats Nothing as equal to String.Empty, so an empty record
          ' contributes no supplier addresses below.
@@ -233,7 +233,7 @@ Partial Module PurchaseOrderProcessing
       End If
       Dim settings As SetupDataFunctions.SetupData = SetupDataFunctions.SetupData.getSetupData(Constants.ConnectionMode.STANDARD, False)
       Dim supp As SupplierFunctions.SupplierCode
-      supp = Globals.Database.Fetch(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), po.ACCOUNT_REF)
+      supp = Globals.Database.GetRecord(Of SupplierFunctions.SupplierCode)(StringTable.GetString(-54300881), po.ACCOUNT_REF)
       If supp Is Nothing Then
          supp = New SupplierFunctions.SupplierCode
       End If
@@ -422,7 +422,7 @@ Partial Module PurchaseOrderProcessing
       ' swallows every exception.
       Try
          Dim proj As ProjectFunctions.Project
-         proj = Globals.Database.Fetch(Of ProjectFunctions.Project)(StringTable.GetString(-54300763), CStr(po.lineItems.First.PROJECT_ID))
+         proj = Globals.Database.GetRecord(Of ProjectFunctions.Project)(StringTable.GetString(-54300763), CStr(po.lineItems.First.PROJECT_ID))
          projectReference = proj.Reference
          projectName = proj.Name
       Catch
@@ -443,7 +443,7 @@ Partial Module PurchaseOrderProcessing
       ' delivery-project placeholders empty.
       Try
          Dim proj As ProjectFunctions.Project
-         proj = Globals.Database.Fetch(Of ProjectFunctions.Project)(StringTable.GetString(-54300763), CStr(po.PROJECT_ID))
+         proj = Globals.Database.GetRecord(Of ProjectFunctions.Project)(StringTable.GetString(-54300763), CStr(po.PROJECT_ID))
          deliveryAddressProjectReference = proj.Reference
          deliveryAddressProjectName = proj.Name
          deliveryAddressProjectDescription = proj.Description

@@ -114,7 +114,7 @@ Partial Module PurchaseOrderProcessing
 
             If poc.poItemId = -1 Then
                 Try
-                    Dim pi As SplitData = Database.Fetch(Of SplitData)("PIHEADA", poc.recordNumber)
+                    Dim pi As SplitData = Database.GetRecord(Of SplitData)("PIHEADA", poc.recordNumber)
 
                     If pi Is Nothing Then
                         Return False
@@ -142,7 +142,7 @@ Partial Module PurchaseOrderProcessing
                 If lineItem.ITEM_NUMBER = poc.poItemId Then
 
                     Try
-                        Dim pi As SplitData = Database.Fetch(Of SplitData)("PIHEADA", poc.recordNumber)
+                        Dim pi As SplitData = Database.GetRecord(Of SplitData)("PIHEADA", poc.recordNumber)
                         If pi Is Nothing Then
                             Return False
                         End If
@@ -201,7 +201,7 @@ Partial Module PurchaseOrderProcessing
     End Function
     Friend Function LoadPurchaseOrderWithLines(o As PurchaseOrderFunctions.PurchaseOrder) As PurchaseOrderFunctions.PurchaseOrder
 
-        Dim original As PurchaseOrderFunctions.PurchaseOrder = Database.Fetch(Of PurchaseOrderFunctions.PurchaseOrder)(PURCHASE_ORDER_NUMBER_OFFSET, o.ORDER_NUMBER)
+        Dim original As PurchaseOrderFunctions.PurchaseOrder = Database.GetRecord(Of PurchaseOrderFunctions.PurchaseOrder)(PURCHASE_ORDER_NUMBER_OFFSET, o.ORDER_NUMBER)
 
         If original IsNot Nothing Then
 
@@ -209,7 +209,7 @@ Partial Module PurchaseOrderProcessing
 
             lineItemFilters.Add(New WhereClause("DO_NUM_PRTOD4", original.ORDER_NUMBER, CustomerFunctions.WhereClauseComparisonOperator.EQUALS))
             lineItemFilters.Add(New WhereClause("LINE_ITEMS_PRTTRA0", original.FIRST_ITEM, CustomerFunctions.WhereClauseComparisonOperator.GREATER_THAN_OR_EQUAL_TO))
-            original.lineItems = Database.FetchFiltered(Of LineItemFunctions.LineItem)("LINE_ITEMS_PRTTRA0", lineItemFilters, "LINE_ITEMS_UP1", "+RECORD_NUMBER", 0, 0, Nothing).SortLineItems()
+            original.lineItems = Database.QueryRecordsWithPaging(Of LineItemFunctions.LineItem)("LINE_ITEMS_PRTTRA0", lineItemFilters, "LINE_ITEMS_UP1", "+RECORD_NUMBER", 0, 0, Nothing).GetItems()
 
             Dim requiredItems As New List(Of Integer)
             requiredItems.Add(original.FIRST_ITEM)
@@ -269,7 +269,7 @@ Partial Module PurchaseOrderProcessing
             filters.Add(New WhereClause("MAYBEOOD", True, CustomerFunctions.WhereClauseComparisonOperator.EQUALS))
         End If
 
-        Dim projects As List(Of ProjectFunctions.Project) = Database.FetchList(Of ProjectFunctions.Project)("HEADER", filters, "GENERAL", "+RECORD_NUMBER", Nothing)
+        Dim projects As List(Of ProjectFunctions.Project) = Database.QueryRecords(Of ProjectFunctions.Project)("HEADER", filters, "GENERAL", "+RECORD_NUMBER", Nothing)
 
         For Each project As ProjectFunctions.Project In projects
 
@@ -354,7 +354,7 @@ Partial Module PurchaseOrderProcessing
 
         For Each splitId As Integer In changedSplitIds
 
-            Dim split As SplitData = Database.Fetch(Of SplitData)("PIHEADA", splitId)
+            Dim split As SplitData = Database.GetRecord(Of SplitData)("PIHEADA", splitId)
             If split Is Nothing Then
                 'We'll come back to this split when we have it on own database
                 isSuccessful = False
@@ -469,7 +469,7 @@ Partial Module PurchaseOrderProcessing
         Dim existingInvoices As New HashSet(Of PurchaseOrderFunctions.PurchaseOrder)
         For Each id As Integer In queueId
 
-            Dim invoice As LineItemFunctions.LineItem = Database.Fetch(Of LineItemFunctions.LineItem)("LINE_ITEMS_PRTTRA0", id)
+            Dim invoice As LineItemFunctions.LineItem = Database.GetRecord(Of LineItemFunctions.LineItem)("LINE_ITEMS_PRTTRA0", id)
 
             'Need to check for previously invoiced otherwise creates some unexpected consequences.
             If invoice Is Nothing Then

@@ -204,7 +204,7 @@ Partial Module PurchaseOrderProcessing
     Private Function PurchaseOrderExists(orderId As Integer, v As Integer) As Boolean
         Dim result As Boolean = False
 
-        If Globals.Database.Fetch(Of PurchaseOrderFunctions.PurchaseOrder)("ID", orderId) IsNot Nothing Then result = True
+        If Globals.Database.GetRecord(Of PurchaseOrderFunctions.PurchaseOrder)("ID", orderId) IsNot Nothing Then result = True
 
         Return result
     End Function
@@ -304,7 +304,7 @@ Partial Module PurchaseOrderProcessing
             Dim annualBudget As Decimal = 0
             For a As Integer = 0 To 11
                 Dim budgetFilter = CStr(0) & "|" & i.ACCOUNT_REF & "|" & CStr(a + 1) & "|" & CStr(financialYear)
-                Dim budget = Globals.Database.Fetch(Of FinancialBudgetFunctions.FinancialBudget)("BUDGET_FILTER", budgetFilter)
+                Dim budget = Globals.Database.GetRecord(Of FinancialBudgetFunctions.FinancialBudget)("BUDGET_FILTER", budgetFilter)
                 If budget IsNot Nothing Then
                     Dim monthlyBudget As Decimal = budget.Budget
                     If monthlyBudget > 0 Then

@@ -83,7 +83,7 @@ Public NotInheritable Class PurchaseOrderImporter2
             For Each solraTecOrderLine In solraTecOrder
               Dim newPOLineItem As New LineItem(newPurchaseOrder)
 
-              Dim SolraTecProduct As ProductCode = Globals.Database.getObjectById(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER))
+              Dim SolraTecProduct As ProductCode = Globals.Database.FindFirstRecord(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER))
               ' This repeats the earlier check and only fires if the product disappears after the
               ' file was validated.
               If SolraTecProduct Is Nothing Then Throw New FatalException("Product code " & solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER) & " not present in SAH database.")
@@ -128,7 +128,7 @@ Public NotInheritable Class PurchaseOrderImporter2
     Dim newPurchaseOrder As New PurchaseOrder
 
     Dim supplierCode As String = solraTecOrder.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.BUYER_ID).ToString
-    Dim supplier As SupplierCode = Globals.Database.getObjectById(Of SupplierCode)(TableNames.SUPPLIER_CODES, TableColumnNames.SupplierCode.ACCOUNT_REF, supplierCode)
+    Dim supplier As SupplierCode = Globals.Database.FindFirstRecord(Of SupplierCode)(TableNames.SUPPLIER_CODES, TableColumnNames.SupplierCode.ACCOUNT_REF, supplierCode)
     If supplier Is Nothing Then Throw New FatalException("Supplier code " & supplierCode & " not present in SAH database. Processing of SolraTec file aborted.")
 
     newPurchaseOrder.ACCOUNT_REF = supplier.ACCOUNT_REF
@@ -152,7 +152,7 @@ Public NotInheritable Class PurchaseOrderImporter2
     Dim success As Boolean = True
     ' do any suppliers need to be setup?
     For Each SolraTecSupplierCode In getDistinctSupplierCodes()
-      If Globals.Database.getObjectById(Of SupplierCode)(TableNames.SUPPLIER_CODES, TableColumnNames.SupplierCode.ACCOUNT_REF, SolraTecSupplierCode) Is Nothing Then
+      If Globals.Database.FindFirstRecord(Of SupplierCode)(TableNames.SUPPLIER_CODES, TableColumnNames.SupplierCode.ACCOUNT_REF, SolraTecSupplierCode) Is Nothing Then
         success = False
 
         Dim errorMessage As String = String.Format("Supplier code {0} need to be set up. Processing of SolraTec file aborted.", SolraTecSupplierCode)
@@ -168,7 +168,7 @@ Public NotInheritable Class PurchaseOrderImporter2
 
     ' do any Products need to be setup?
     For Each SolraTecProductCode In getDistinctProductCodes()
-      If Globals.Database.getObjectById(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, SolraTecProductCode) Is Nothing Then
+      If Globals.Database.FindFirstRecord(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, SolraTecProductCode) Is Nothing Then
         Dim errorMessage As String = String.Format("Product code {0} need to be set up. The whole SolraTec file will have to be processed again. Processing aborted.", SolraTecProductCode)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, errorMessage, 37565, 0, 0)
         success = False

@@ -107,7 +107,7 @@ Public Class SplitDetails
                     If forceSavingOfBankTransactionsUntilHeaderDataIsLoaded = True Then
                         ' When forced, the header is not consulted at all. The posting goes to
                         ' Database.Fetch and is not returned.
-                        Database.Fetch(newSplitDetails)
+                        Database.SaveSplitDetails(newSplitDetails)
                         Continue For
                     End If
 
@@ -116,10 +116,10 @@ Public Class SplitDetails
                         ' Any exception here sends the posting to the hand-off path instead of
                         ' failing the whole split. This includes hd being Nothing, which throws on
                         ' the next line inside the Try.
-                        Dim hd As HeaderData = Database.Fetch(Of HeaderData)("HEADER_NUMBER", CStr(aSplitData.HEADER_NUMBER))
+                        Dim hd As HeaderData = Database.GetRecord(Of HeaderData)("HEADER_NUMBER", CStr(aSplitData.HEADER_NUMBER))
                         newSplitDetails.NOMINAL_CODE_AS_INTEGER = hd.BANK_CODE_AS_INTEGER
                     Catch
-                        Database.Fetch(newSplitDetails)
+                        Database.SaveSplitDetails(newSplitDetails)
                         Continue For
                     End Try
 

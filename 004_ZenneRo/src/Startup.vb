@@ -32,34 +32,34 @@ Module DataLoadProcessor
         Try
             Select Case drmMessage.command
                 Case "getCustomers"
-                    drpMessage.customers = Globals.Database.FetchList(Of CustomerFunctions.Customer)(agConstants.CUSTOMER_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.customers = Globals.Database.QueryRecords(Of CustomerFunctions.Customer)(agConstants.CUSTOMER_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getSupplierCodes"
-                    drpMessage.supplierCodes = Globals.Database.FetchList(Of SupplierFunctions.SupplierCode)(agConstants.SUPPLIER_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.supplierCodes = Globals.Database.QueryRecords(Of SupplierFunctions.SupplierCode)(agConstants.SUPPLIER_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getNominalCodes"
-                    drpMessage.nominalCodes = Globals.Database.FetchList(Of NominalFunctions.NominalCode)(agConstants.NOMINAL_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.nominalCodes = Globals.Database.QueryRecords(Of NominalFunctions.NominalCode)(agConstants.NOMINAL_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getDepartmentCodes"
-                    drpMessage.departmentCodes = Globals.Database.FetchList(Of DepartmentFunctions.DepartmentCode)(agConstants.DEPARTMENT_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.departmentCodes = Globals.Database.QueryRecords(Of DepartmentFunctions.DepartmentCode)(agConstants.DEPARTMENT_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getProjectCodes"
-                    drpMessage.projectCodes = Globals.Database.FetchList(Of ProjectFunctions.Project)(agConstants.PROJECT_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.projectCodes = Globals.Database.QueryRecords(Of ProjectFunctions.Project)(agConstants.PROJECT_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getCostCodes"
-                    drpMessage.costCodes = Globals.Database.FetchList(Of CostCodeFunctions.CostCode)(agConstants.COST_CODE_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.costCodes = Globals.Database.QueryRecords(Of CostCodeFunctions.CostCode)(agConstants.COST_CODE_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getCharityFunds"
-                    drpMessage.charityFunds = Globals.Database.FetchList(Of CharityFundFunctions.CharityFund)(agConstants.CHARITY_FUND_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.charityFunds = Globals.Database.QueryRecords(Of CharityFundFunctions.CharityFund)(agConstants.CHARITY_FUND_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getSetupData"
                     DataLoadLoadASHStructure(agConstants.ASH_SETUP_DATA_VIEW, intCurrentMessageID)
                     drpMessage.theSetupData = SetupDataFunctions.SetupData.getSetupData(ZenneRo.Constants.ConnectionMode.CurrentME, False)
                 Case "getPriceLists"
-                    drpMessage.priceLists = Globals.Database.FetchList(Of PriceList)(agConstants.SAGE_PRICE_LIST_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.priceLists = Globals.Database.QueryRecords(Of PriceList)(agConstants.SAGE_PRICE_LIST_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                     DataLoadLoadASHStructure(agConstants.SAGE_PRICE_LIST_VIEW, intCurrentMessageID)
                     drpMessage.priceLists = PriceList.getPriceLists(ZenneRo.Constants.ConnectionMode.CurrentME, False)
                 Case "getPrices"
-                    drpMessage.prices = Globals.Database.FetchList(Of Price)(StringTable.GetString(-54352194), Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.prices = Globals.Database.QueryRecords(Of Price)(StringTable.GetString(-54352194), Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getCurrencies"
-                    drpMessage.currencies = Globals.Database.FetchList(Of CurrencyFunctions.Currency)(agConstants.CURRENCY_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.currencies = Globals.Database.QueryRecords(Of CurrencyFunctions.Currency)(agConstants.CURRENCY_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getProducts"
-                    drpMessage.products = Globals.Database.FetchList(Of ProductFunctions.ProductCode)(agConstants.PRODUCT_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.products = Globals.Database.QueryRecords(Of ProductFunctions.ProductCode)(agConstants.PRODUCT_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getStockCategories"
-                    drpMessage.stockCategories = Globals.Database.FetchList(Of ProductFunctions.StockCategory)(StringTable.GetString(-54388754), Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                    drpMessage.stockCategories = Globals.Database.QueryRecords(Of ProductFunctions.StockCategory)(StringTable.GetString(-54388754), Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                 Case "getTaxCodes"
                     DataLoadLoadASHStructure(agConstants.SAGE_TAX_RATE_VIEW, intCurrentMessageID)
                     drpMessage.taxCodes = TaxFunctions.TaxCode.getTaxCodes(ZenneRo.Constants.ConnectionMode.CurrentME, False)
@@ -72,26 +72,26 @@ Module DataLoadProcessor
                     ' five spaces, then the indicator. PadRight never truncates, so longer refs
                     ' are used as given.
                     If drmMessage.accountRef Is Nothing Then
-                        drpMessage.customerAddresses = Globals.Database.FetchList(Of AddressFunctions.SageAddress)(agConstants.CUSTOMER_ADDRESSES_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                        drpMessage.customerAddresses = Globals.Database.QueryRecords(Of AddressFunctions.SageAddress)(agConstants.CUSTOMER_ADDRESSES_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                     Else
                         Dim lstWhereClause As New List(Of WhereClause) From {
                             New WhereClause(StringTable.GetString(-54378178), drmMessage.accountRef.PadRight(8) & agConstants.VARIABLE_INDICATOR, CustomerFunctions.WhereClauseComparisonOperator.LIKE)
                         }
-                        drpMessage.customerAddresses = Globals.Database.FetchList(Of AddressFunctions.SageAddress)(agConstants.CUSTOMER_ADDRESSES_VIEW, lstWhereClause, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                        drpMessage.customerAddresses = Globals.Database.QueryRecords(Of AddressFunctions.SageAddress)(agConstants.CUSTOMER_ADDRESSES_VIEW, lstWhereClause, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                     End If
                 Case "getSupplierAddresses"
                     If drmMessage.accountRef Is Nothing Then
-                        drpMessage.supplierAddresses = Globals.Database.FetchList(Of AddressFunctions.SageAddress)(agConstants.SUPPLIER_ADDRESSES_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                        drpMessage.supplierAddresses = Globals.Database.QueryRecords(Of AddressFunctions.SageAddress)(agConstants.SUPPLIER_ADDRESSES_VIEW, Nothing, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                     Else
                         Dim lstWhereClause As New List(Of WhereClause) From {
                             New WhereClause(StringTable.GetString(-54378178), drmMessage.accountRef.PadRight(8) & agConstants.VARIABLE_INDICATOR, CustomerFunctions.WhereClauseComparisonOperator.LIKE)
                         }
-                        drpMessage.supplierAddresses = Globals.Database.FetchList(Of AddressFunctions.SageAddress)(agConstants.SUPPLIER_ADDRESSES_VIEW, lstWhereClause, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
+                        drpMessage.supplierAddresses = Globals.Database.QueryRecords(Of AddressFunctions.SageAddress)(agConstants.SUPPLIER_ADDRESSES_VIEW, lstWhereClause, StringTable.GetString(-54378178), StringTable.GetString(-54311067), Nothing)
                     End If
                 Case "getInvoices"
                     ' listSize and listOffset page the result. moreDataAvailable tells the client
                     ' whether to ask for the next page.
-                    Dim grpInvoice = Globals.Database.FetchFiltered(Of SalesInvoiceFunctions.Invoice)(StringTable.GetString(-54385316), Nothing, drmMessage.listSortBy, drmMessage.listOrderByDirection, drmMessage.listSize, drmMessage.listOffset, Nothing)
+                    Dim grpInvoice = Globals.Database.QueryRecordsWithPaging(Of SalesInvoiceFunctions.Invoice)(StringTable.GetString(-54385316), Nothing, drmMessage.listSortBy, drmMessage.listOrderByDirection, drmMessage.listSize, drmMessage.listOffset, Nothing)
                     drpMessage.invoices = grpInvoice.GetItems()
                     drpMessage.moreDataAvailable = grpInvoice.GetActive()
                     If drmMessage.includeLineItems Then
@@ -102,11 +102,11 @@ Module DataLoadProcessor
                         }
                         For Each aInvoice In drpMessage.invoices
                             lstWhereClause(0).SetFilterValue(aInvoice.INVOICE_NUMBER)
-                            aInvoice.lineItems = Globals.Database.FetchFiltered(Of LineItemFunctions.LineItem)(StringTable.GetString(-54385183), lstWhereClause, agConstants.FIXED_LINE_ITEM_SORT_ORDER, StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
+                            aInvoice.lineItems = Globals.Database.QueryRecordsWithPaging(Of LineItemFunctions.LineItem)(StringTable.GetString(-54385183), lstWhereClause, agConstants.FIXED_LINE_ITEM_SORT_ORDER, StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
                         Next
                     End If
                 Case "getSalesOrders"
-                    Dim grpSalesOrder = Globals.Database.FetchFiltered(Of SalesOrderFunctions.SalesOrder)(StringTable.GetString(-54352623), Nothing, drmMessage.listSortBy, drmMessage.listOrderByDirection, drmMessage.listSize, drmMessage.listOffset, Nothing)
+                    Dim grpSalesOrder = Globals.Database.QueryRecordsWithPaging(Of SalesOrderFunctions.SalesOrder)(StringTable.GetString(-54352623), Nothing, drmMessage.listSortBy, drmMessage.listOrderByDirection, drmMessage.listSize, drmMessage.listOffset, Nothing)
                     drpMessage.salesOrders = grpSalesOrder.GetItems()
                     drpMessage.moreDataAvailable = grpSalesOrder.GetActive()
                     If drmMessage.includeLineItems Then
@@ -116,7 +116,7 @@ Module DataLoadProcessor
                         }
                         For Each aSalesOrder In drpMessage.salesOrders
                             lstWhereClause(0).SetFilterValue(aSalesOrder.ORDER_NUMBER)
-                            aSalesOrder.lineItems = Globals.Database.FetchFiltered(Of LineItemFunctions.LineItem)(StringTable.GetString(-54352605), lstWhereClause, agConstants.FIXED_LINE_ITEM_SORT_ORDER, StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
+                            aSalesOrder.lineItems = Globals.Database.QueryRecordsWithPaging(Of LineItemFunctions.LineItem)(StringTable.GetString(-54352605), lstWhereClause, agConstants.FIXED_LINE_ITEM_SORT_ORDER, StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
                         Next
                     End If
                 Case "getStockCategoryDiscount"
@@ -147,7 +147,7 @@ Module DataLoadProcessor
                 Case "getCustomersForCustomerCentre"
                     drpMessage.ccCustomers = CreditControllerOperations.GetCcCustomers(drmMessage.includeCustomersWithOutstandingInvoices, drmMessage.includeCustomersWithNoOutstandingInvoices, intCurrentMessageID)
                 Case "getASHQuerySplitData"
-                    drpMessage.aSplitData = Globals.Database.Fetch(Of SplitData)(StringTable.GetString(-54385020), CStr(drmMessage.recordNumber))
+                    drpMessage.aSplitData = Globals.Database.GetRecord(Of SplitData)(StringTable.GetString(-54385020), CStr(drmMessage.recordNumber))
             End Select
         Catch ex As Exception
             drpMessage.operationSucceeded = False
