@@ -280,6 +280,7 @@ Public Module Licencing
             PURCHASE_ORDER_CONTROL_VIEW_ALL_HISTORY = 4
             PARCELRITE_IMPORT_MODE = 5
             AUTO_BACKUP_MOVE_FILES = 6
+            ReceiveNotifications = 7
             POC_SUPPLIER_INVOICES = 8
             POC_GRNI = 10
             PARIM_INVOICE_IMPORTER = 11

@@ -105,7 +105,7 @@ Friend Module BulkInvoicingCommands
     ''' </summary>
     Friend Function LoadBinSites(ByVal serviceId As Integer) As List(Of BinSite)
         Dim sites As List(Of BinSite) = New List(Of BinSite)
-        Dim sitesTbl As DataTable = Globals.PrimaryStore.openTable(StringTable.GetString(-54270492), Nothing, serviceId)
+        Dim sitesTbl As DataTable = Globals.PrimaryStore.ExecuteQuery(StringTable.GetString(-54270492), Nothing, serviceId)
         Dim site As BinSite
         Dim productsJson As String
 
@@ -169,7 +169,7 @@ Friend Module BulkInvoicingCommands
 
         ' Exactly one affected row counts as success. Any other count is only logged and nothing
         ' is thrown, so ExecuteRequest still reports success.
-        If Globals.PrimaryStore.openTable(sql, params, serviceId, False).GetCount() = 1 Then
+        If Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, False).GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "18076: Bulk invoicing site updated successfully.  Id: " & site.id & String.Empty, 57001, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Bulk invoicing site update didn't succeeded. Id: " & site.id & " Manual intervention is probably required.", 57002, 57, serviceId)
@@ -189,7 +189,7 @@ Friend Module BulkInvoicingCommands
 
         params.Add(site.id)
 
-        If Globals.PrimaryStore.openTable(sql, params, serviceId, False).GetCount() = 1 Then
+        If Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, False).GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "31276: Site products updated to make last collection for current month.  Id: " & site.id & String.Empty, 57018, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Site products update didn't work.  Id: " & site.id & " Manual intervention is probably required.", 57019, 57, serviceId)
@@ -221,7 +221,7 @@ Friend Module BulkInvoicingCommands
 
         ' Passes True here, as the other inserts in this module do, and then reads the new id from
         ' GetLimit().
-        Dim openTableResponse As PageState = Globals.PrimaryStore.openTable(sql, params, serviceId, True)
+        Dim openTableResponse As PageState = Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, True)
 
         If openTableResponse.GetCount() = 1 Then
             site.id = openTableResponse.GetLimit()
@@ -338,8 +338,8 @@ Friend Module BulkInvoicingCommands
     Friend Sub RunMaintenanceQueries(ByVal serviceId As Integer)
         Dim sql As String = StringTable.GetString(-54271673)
 
-        Globals.PrimaryStore.openTable(sql, Nothing, serviceId, False)
-        Globals.PrimaryStore.openTable(sql, Nothing, serviceId, False)
+        Globals.PrimaryStore.ExecuteBatch(sql, Nothing, serviceId, False)
+        Globals.PrimaryStore.ExecuteBatch(sql, Nothing, serviceId, False)
     End Sub
 
     ''' <summary>
@@ -347,7 +347,7 @@ Friend Module BulkInvoicingCommands
     ''' </summary>
     Friend Function LoadRoutes(ByVal serviceId As Integer) As List(Of Route)
         Dim routes As List(Of Route) = New List(Of Route)
-        Dim routesTbl As DataTable = Globals.PrimaryStore.openTable(StringTable.GetString(-54271500), Nothing, serviceId)
+        Dim routesTbl As DataTable = Globals.PrimaryStore.ExecuteQuery(StringTable.GetString(-54271500), Nothing, serviceId)
         Dim routeItem As Route
 
         For Each routeRow As DataRow In routesTbl.Rows
@@ -372,7 +372,7 @@ Friend Module BulkInvoicingCommands
         params.Add(collectionRoute.active)
         params.Add(collectionRoute.id)
 
-        If Globals.PrimaryStore.openTable(sql, params, 0, False).GetCount() = 1 Then
+        If Globals.PrimaryStore.ExecuteBatch(sql, params, 0, False).GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54272000) & collectionRoute.id & String.Empty, 57003, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54271900) & collectionRoute.id & " Manual intervention is probably required.", 57004, 57, serviceId)
@@ -391,7 +391,7 @@ Friend Module BulkInvoicingCommands
         params.Add(collectionRoute.name)
         params.Add(collectionRoute.active)
 
-        Dim openTableResponse As PageState = Globals.PrimaryStore.openTable(sql, params, serviceId, True)
+        Dim openTableResponse As PageState = Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, True)
 
         If openTableResponse.GetCount() = 1 Then
             newId = openTableResponse.GetLimit()
@@ -415,7 +415,7 @@ Friend Module BulkInvoicingCommands
         params.Add(year)
         params.Add(month)
 
-        Return Globals.PrimaryStore.openTable(sql, params, serviceId).Rows.Count > 0
+        Return Globals.PrimaryStore.ExecuteQuery(sql, params, serviceId).Rows.Count > 0
     End Function
 
     ''' <summary>
@@ -432,7 +432,7 @@ Friend Module BulkInvoicingCommands
         params.Add(year)
         params.Add(month)
 
-        Dim collectionsTbl As DataTable = Globals.PrimaryStore.openTable(sql, params, serviceId)
+        Dim collectionsTbl As DataTable = Globals.PrimaryStore.ExecuteQuery(sql, params, serviceId)
 
         For Each collectionRow As DataRow In collectionsTbl.Rows
             collection = New BinCollection()
@@ -457,7 +457,7 @@ Friend Module BulkInvoicingCommands
 
         params.Add(collectionId)
 
-        Dim sitesTbl As DataTable = Globals.PrimaryStore.openTable(sql, params, serviceId)
+        Dim sitesTbl As DataTable = Globals.PrimaryStore.ExecuteQuery(sql, params, serviceId)
 
         For Each siteRow As DataRow In sitesTbl.Rows
             site = New CollectionSite()
@@ -492,7 +492,7 @@ Friend Module BulkInvoicingCommands
         params.Add(collection.flatFee)
         params.Add(collection.invoicesCreated)
 
-        Dim openTableResponse As PageState = Globals.PrimaryStore.openTable(sql, params, serviceId, True)
+        Dim openTableResponse As PageState = Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, True)
 
         If openTableResponse.GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Adding an item re scheduled collection - something went wrong.  Manual intervention is required.", 57010, 57, serviceId)
@@ -546,7 +546,7 @@ Friend Module BulkInvoicingCommands
         params.Add(site.AbsentWeight)
         params.Add(site.Status)
 
-        Dim openTableResponse As PageState = Globals.PrimaryStore.openTable(sql, params, serviceId, True)
+        Dim openTableResponse As PageState = Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, True)
 
         If openTableResponse.GetCount() <> 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Adding a site re scheduled collection - something went wrong.  Manual intervention is required.", 57012, 57, serviceId)
@@ -568,7 +568,7 @@ Friend Module BulkInvoicingCommands
 
         params.Add(id)
 
-        response = Globals.PrimaryStore.openTable(sql, params, serviceId, True)
+        response = Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, True)
 
         ' Logs only when at least one row was removed.
         If response.GetCount() > 0 Then

@@ -616,7 +616,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 Else
                     purchaseOrderIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
-                runCompletedSuccessfully = PurchaseOrderProcessing.ProcessPurchaseOrderIds(purchaseOrderIdList)
+                runCompletedSuccessfully = PurchaseOrderProcessing.ApplyExternalInvoices(purchaseOrderIdList)
 
             Case fj_Scheduled_CreateProductInSage
                 Dim ms As ProductCode = JsonConvert.DeserializeObject(Of ProductCode)(jobData.Destination, JsonSettings.DefaultOptions)

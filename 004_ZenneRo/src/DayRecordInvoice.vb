@@ -440,7 +440,7 @@ Public NotInheritable Class DayRecordInvoice
             theParams = New List(Of Object) From {day_record_id, 0, 0, 0, theJson, date_will_be_processed, updated_time_as_now}
         End If
 
-        Globals.Gateway.ExecuteQuery(strSQL, theParams, 0, False)
+        Globals.Gateway.ExecuteBatch(strSQL, theParams, 0, False)
 
     End Sub
 
@@ -617,7 +617,7 @@ Public NotInheritable Class DayRecordInvoice
         If Integer.TryParse(d.theInvoiceSourceId, invoice_Builder_day_record_id) Then
             theMysqlStatement &= " And id = ?"
             theParams.Add(invoice_Builder_day_record_id)
-            Globals.Gateway.ExecuteQuery(theMysqlStatement, theParams, 0, False)
+            Globals.Gateway.ExecuteBatch(theMysqlStatement, theParams, 0, False)
         End If
 
         Me.SaveLedgerEntry(d)
@@ -681,7 +681,7 @@ Public NotInheritable Class DayRecordInvoice
                 invoice_doc,
                 0
             }
-            Globals.Gateway.ExecuteQuery(theSql, theParams, 0, False)
+            Globals.Gateway.ExecuteBatch(theSql, theParams, 0, False)
             Return
         End If
 
@@ -704,7 +704,7 @@ Public NotInheritable Class DayRecordInvoice
             _documentTableNames(d.theInvoiceSubType),
             po_number
         }
-        Globals.Gateway.ExecuteQuery(theSql, theParams, 0, False)
+        Globals.Gateway.ExecuteBatch(theSql, theParams, 0, False)
     End Sub
 
     Friend Shared Sub DeleteLedgerDocument(ByVal c As Integer, ByVal d As LedgerDocument)
@@ -730,9 +730,9 @@ Public NotInheritable Class DayRecordInvoice
         ' This one parameter, the document number, is bound to both statements below.
         theParameters.Add(c)
 
-        Globals.Gateway.ExecuteQuery(theQuery & theParameter, theParameters, 0, False)
+        Globals.Gateway.ExecuteBatch(theQuery & theParameter, theParameters, 0, False)
         theQuery = "UPDATE sage_delivery SET invoice_posted=null WHERE day_record_id = ?"
-        Globals.Gateway.ExecuteQuery(theQuery, theParameters, 0, False)
+        Globals.Gateway.ExecuteBatch(theQuery, theParameters, 0, False)
     End Sub
 
     ''' <summary>

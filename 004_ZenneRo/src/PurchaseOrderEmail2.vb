@@ -146,7 +146,7 @@ Public NotInheritable Class PurchaseOrderEmail2
         Dim authoringUsersWithNumbervalue As List(Of ItemSummary) = getPurchaseOrderTotalsForPurchaseOrderUsers(_purchaseOrder.awaitingAuthorisationInGroup, _sagePoCompanyNumber)
         ' Recipients is a HashSet, so approvers with identical labels collapse into one entry. The
         ' plain list built below is a List and keeps duplicates.
-        For Each currentUser In authoringUsersWithNumbervalue
+        For Each currentUser As ItemSummary In authoringUsersWithNumbervalue
             Dim _userString As String = currentUser.FormatLabel(True)
             _pocMailObject.GetRecipients().Add(_userString)
         Next
@@ -155,7 +155,7 @@ Public NotInheritable Class PurchaseOrderEmail2
         ' plain recipient list.
         If urgentEmail Then _pocMailObject.GetRecipients().Add(_purchaseOrder.raisedByName & StringTable.GetString(-54299025) & _purchaseOrder.raisedByEmailAddress & StringTable.GetString(-54299034))
 
-        For Each currentUser In authoringUsersWithNumbervalue
+        For Each currentUser As ItemSummary In authoringUsersWithNumbervalue
             Dim _plainUserString As String = currentUser.FormatLabel(False)
             _pocMailObject.GetPlainRecipients().Add(_plainUserString)
         Next
@@ -220,7 +220,7 @@ Public NotInheritable Class PurchaseOrderEmail2
 
         'Authorising Users
         Dim authoringUsersWithNumbervalue As List(Of ItemSummary) = getPurchaseOrderTotalsForPurchaseOrderUsers(_purchaseOrder.awaitingAuthorisationInGroup, _sagePoCompanyNumber)
-        For Each currentUser In authoringUsersWithNumbervalue
+        For Each currentUser As ItemSummary In authoringUsersWithNumbervalue
             Dim _userString As String = currentUser.FormatLabel(True)
             _pocMailObject.GetRecipients().Add(_userString)
         Next

@@ -273,11 +273,11 @@ Partial Module PurchaseOrderProcessing
 
         For Each project As ProjectFunctions.Project In projects
 
-            Dim pca As ProjectFunctions.ProjectCostAnalysis = Reporting.Get(project)
+            Dim pca As ProjectFunctions.ProjectCostAnalysis = Reporting.LoadProjectCostAnalysis(project)
 
             If pca Is Nothing Then
-                pca = Database.Fetch(project.ProjectID, departmentFilter)
-                Reporting.Get(project.ProjectID, pca)
+                pca = Database.GetProjectCostAnalysis(project.ProjectID, departmentFilter)
+                Reporting.SaveProjectCostAnalysis(project.ProjectID, pca)
             End If
 
 
@@ -297,7 +297,7 @@ Partial Module PurchaseOrderProcessing
 
         analysisToAddTo.unapproved = New List(Of ProjectFunctions.ProjectFutureCost)
 
-        Dim orders As List(Of PurchaseOrderFunctions.PurchaseOrder) = Reporting.Get(New List(Of Object) From {"MAYBEOOD", ORDER_STATUS_ISSUED}, departmentFilter)
+        Dim orders As List(Of PurchaseOrderFunctions.PurchaseOrder) = Reporting.QueryPurchaseOrders(New List(Of Object) From {"MAYBEOOD", ORDER_STATUS_ISSUED}, departmentFilter)
         For Each orderheader As PurchaseOrderFunctions.PurchaseOrder In orders
 
 
@@ -377,7 +377,7 @@ Partial Module PurchaseOrderProcessing
             Dim project As New ProjectFunctions.Project
             project.ProjectID = projectId
 
-            Dim analysis As ProjectFunctions.ProjectCostAnalysis = Reporting.Get(project)
+            Dim analysis As ProjectFunctions.ProjectCostAnalysis = Reporting.LoadProjectCostAnalysis(project)
 
             If analysis Is Nothing Then
                 projectsRequiringPopulation.Add(projectId)
@@ -410,8 +410,8 @@ Partial Module PurchaseOrderProcessing
 
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Updating PCA for project " & projectId & " (" & c & "/" & analysesNeedingPopulation.Count & "): analysesNeedingPopulation", 52816, 0, 0)
                 Try
-                    Dim p As ProjectFunctions.ProjectCostAnalysis = Database.Fetch(projectId, 0)
-                    Reporting.Get(projectId, p)
+                    Dim p As ProjectFunctions.ProjectCostAnalysis = Database.GetProjectCostAnalysis(projectId, 0)
+                    Reporting.SaveProjectCostAnalysis(projectId, p)
 
                     If p.mayBeOutOfDate Then
                         isSuccessful = False
@@ -431,8 +431,8 @@ Partial Module PurchaseOrderProcessing
 
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Updating PCA for project " & projectId & " (" & c & "/" & cachedAnalyses.Count & "): cachedAnalyses", 52818, 0, 0)
                 Try
-                    Dim p As ProjectFunctions.ProjectCostAnalysis = Database.Fetch(projectId, 0)
-                    Reporting.Set(projectId, p)
+                    Dim p As ProjectFunctions.ProjectCostAnalysis = Database.GetProjectCostAnalysis(projectId, 0)
+                    Reporting.StoreProjectCostAnalysis(projectId, p)
 
                     If p.mayBeOutOfDate Then
                         isSuccessful = False
@@ -448,7 +448,7 @@ Partial Module PurchaseOrderProcessing
         If archivedProjects IsNot Nothing Then
             For Each projectId As Integer In archivedProjects
                 Try
-                    Reporting.Remove(projectId)
+                    Reporting.DeleteById(projectId)
                 Catch ex As Exception
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error in PurchaseOrderProcessing.updateProjectCostAnalysisDetails: error removing progress from ProjectCostAnalysis for project id=" & projectId & ":" & ex.ToString, 52820, 0, 0)
                     Exit For
@@ -483,7 +483,7 @@ Partial Module PurchaseOrderProcessing
             Dim orderNumber As Integer = invoice.INVOICE_NUMBER
             Dim itemNumber As Integer = invoice.ITEM_NUMBER
 
-            Dim po As PurchaseOrderFunctions.PurchaseOrder = Reporting.Get(orderNumber)
+            Dim po As PurchaseOrderFunctions.PurchaseOrder = Reporting.LoadPurchaseOrder(orderNumber)
 
             If po Is Nothing Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Error in PurchaseOrderProcessing.updateInvoiceData: Order Line Item " & itemNumber & " but no PO found for internal ID " & invoice.INVOICE_NUMBER & ": Skipped.", 52838, 0, 0)

@@ -186,7 +186,7 @@ Partial Module PurchaseOrderProcessing
                 End Select
             Case "POC_RESET_PROJECT_DATA_COLLECTION"
                 Settings.setValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), "REQUIRED")
-                Globals.Cache.Flush()
+                Globals.Database.ClearCompanyTables()
                 StartBackgroundRestart()
                 n = True
                 m.message = "Project costs collection is beginning."

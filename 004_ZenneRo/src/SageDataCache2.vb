@@ -818,7 +818,7 @@ Friend NotInheritable Class SageDataCache2
         End If
     End Sub
 
-    Private Sub ClearCompanyTables()
+    Friend Sub ClearCompanyTables()
         ' The prefix is matched in upper case. Each name the query returns goes through the same
         ' statement prefix ResetTable uses, and a final statement then runs with the prefix bound.
         Dim companyPrefix As String = Globals.CurrentCompany.GetName() & StringTable.GetString(-54300513)
