@@ -55,11 +55,11 @@ Friend Module ContextCleanup
             End If
         End SyncLock
         For Each cacheFile In DataCacheRefresher.LoadFilesForTable(tableName)
-            Dim folder As String = DataFolder(cacheFile.getFileType())
-            Dim fileData As SageDataCacheFileData = DataCacheRefresher.LoadFileData(folder, cacheFile.getTableName())
-            Dim lastWrite As Date = File.GetLastWriteTime(folder & cacheFile.getFileName())
+            Dim folder As String = DataFolder(cacheFile.fileType)
+            Dim fileData As SageDataCacheFileData = DataCacheRefresher.LoadFileData(folder, cacheFile.tableName)
+            Dim lastWrite As Date = File.GetLastWriteTime(folder & cacheFile.dataPath)
             fileData.mostRecentRefreshRequestedTimestamp = lastWrite
-            Dim details As New UpdateDataCacheScheduledJobDetails(fileData, lastWrite, DataCacheUpdateType.UPDATE, cacheFile.getFileType())
+            Dim details As New UpdateDataCacheScheduledJobDetails(fileData, lastWrite, DataCacheUpdateType.UPDATE, cacheFile.fileType)
             Dim task As New ScheduledTask(DataCacheUpdateJobName, JsonConvert.SerializeObject(details, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.DATA_CACHE)
             task.Dispatch(True, 0)
         Next
@@ -70,7 +70,7 @@ Friend Module ContextCleanup
     ''' </summary>
     Friend Sub QueueRefresh(sender As Object, e As FileSystemEventArgs)
         For Each cacheFile In DataCacheRefresher.LoadFilesForTable(e.Name)
-            QueueRefresh(cacheFile.getTableName())
+            QueueRefresh(cacheFile.tableName)
         Next
     End Sub
 
@@ -81,10 +81,10 @@ Friend Module ContextCleanup
     Friend Sub QueueRefresh(request As DataCacheRequest, queued As Boolean)
         For Each cacheFile In request.Entries2
             If queued Then
-                QueueRefresh(cacheFile.getTableName())
+                QueueRefresh(cacheFile.tableName)
             Else
-                Dim fileData As SageDataCacheFileData = DataCacheRefresher.LoadFileData(request.Source2, cacheFile.getTableName())
-                UpdateDataCache(fileData, request.StartedAt2, request.UpdateKind2, cacheFile.getFileType())
+                Dim fileData As SageDataCacheFileData = DataCacheRefresher.LoadFileData(request.Source2, cacheFile.tableName)
+                UpdateDataCache(fileData, request.StartedAt2, request.UpdateKind2, cacheFile.fileType)
             End If
         Next
     End Sub

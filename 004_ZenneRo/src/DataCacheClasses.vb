@@ -105,6 +105,10 @@ Public Module DataCacheClasses
         Public Property preset As String = Nothing
         Public Property allFields As Boolean = False
         Public Property allChildren As String = Nothing
+        Public Property accountsEnabled As Boolean = False
+        Public Property accountsFolder As String = Nothing
+        Public Property payrollEnabled As Boolean = False
+        Public Property payrollFolder As String = Nothing
 
     End Class
 
@@ -121,6 +125,9 @@ Public Module DataCacheClasses
         Public Property isRunning As Boolean = False
         Public Property retryCount As Integer = 0
         Public Property loadCompleted As Boolean = False
+        Public Property priorToInitialDataLoad As Boolean = False
+        Public Property keepInMemory As Boolean = False
+        Public Property loadOrder As Integer = 0
 
     End Class
 

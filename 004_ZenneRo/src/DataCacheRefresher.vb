@@ -110,12 +110,12 @@ Friend NotInheritable Class DataCacheRefresher
 
         ' Settings keys carry the current company's suffix, so each company reads its own enable
         ' flags and folders.
-        config.setAccountsEnabled(Settings.getBooleanValue(StringTable.GetString(-54504667) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())))
+        config.accountsEnabled = Settings.getBooleanValue(StringTable.GetString(-54504667) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         ' The folder is used as a plain prefix; every later path is built as folder & file name
         ' with no separator added.
-        config.setAccountsFolder(Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & StringTable.GetString(-54300513))
-        config.setPayrollEnabled(Settings.getBooleanValue(StringTable.GetString(-54049333) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())))
-        config.setPayrollFolder(Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & StringTable.GetString(-54300513))
+        config.accountsFolder = Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & StringTable.GetString(-54300513)
+        config.payrollEnabled = Settings.getBooleanValue(StringTable.GetString(-54049333) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+        config.payrollFolder = Settings.getValue(StringTable.GetString(-54441276) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & StringTable.GetString(-54300513)
 
         ' Uses Globals.Database directly and runs before ContextCleanup.OpenConnection.
         removeOldTables()
@@ -171,11 +171,11 @@ Friend NotInheritable Class DataCacheRefresher
         ' isLoadedThisRun is set only when processCacheFile ran the initial data load in this run,
         ' so a file loaded on an earlier start starts no full run.
         For Each cacheFile In dataCacheFilesConfig
-            If cacheFile.getTableName() = StringTable.GetString(-54384908) Then
-                headersLoaded = cacheFile.isLoadedThisRun()
+            If cacheFile.tableName = StringTable.GetString(-54384908) Then
+                headersLoaded = cacheFile.loadCompleted
             End If
-            If cacheFile.getTableName() = StringTable.GetString(-54300867) Then
-                customersLoaded = cacheFile.isLoadedThisRun()
+            If cacheFile.tableName = StringTable.GetString(-54300867) Then
+                customersLoaded = cacheFile.loadCompleted
             End If
         Next
 
@@ -260,27 +260,27 @@ Friend NotInheritable Class DataCacheRefresher
 
         For Each cacheFile In dataCacheFilesConfig
             folder = Nothing
-            fileType = cacheFile.getFileType()
+            fileType = cacheFile.fileType
             ' A file type other than ACCOUNTS or PAYROLL leaves folder Nothing. & treats that as
             ' an empty string, so the bare file name is resolved against the current directory.
             Select Case fileType
                 Case SageDataCacheFileType.ACCOUNTS
-                    folder = config.getAccountsFolder()
+                    folder = config.accountsFolder
                 Case SageDataCacheFileType.PAYROLL
-                    folder = config.getPayrollFolder()
+                    folder = config.payrollFolder
             End Select
 
             ' A missing file raises no exception here. File.GetLastWriteTime returns 1601-01-01
             ' 00:00 UTC, converted to local time.
-            lastWrite = File.GetLastWriteTime(folder & cacheFile.getFileName())
+            lastWrite = File.GetLastWriteTime(folder & cacheFile.dataPath)
             ' Rows are keyed by table and folder. After the folder setting changes, no row matches
             ' and the stored fields keep the defaults of a new SageDataCacheFileData.
-            fileData = LoadFileData(folder, cacheFile.getTableName())
+            fileData = LoadFileData(folder, cacheFile.tableName)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54049573) & cacheFile.getFileName() & StringTable.GetString(-54049589) & fileData.timestamp.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54049944) & lastWrite.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54318096), 16458, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54049573) & cacheFile.dataPath & StringTable.GetString(-54049589) & fileData.timestamp.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54049944) & lastWrite.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54318096), 16458, 0, 0)
 
             If fileData.timestamp <> lastWrite Then
-                ContextCleanup.QueueRefresh(cacheFile.getTableName())
+                ContextCleanup.QueueRefresh(cacheFile.tableName)
             End If
         Next
     End Sub
@@ -291,15 +291,15 @@ Friend NotInheritable Class DataCacheRefresher
     ''' </summary>
     Private Sub loadCacheFiles(ByRef dataCacheFilesConfig As List(Of CacheFileSettings), config As FilterOptions, priorToLoad As Boolean, loadOrder As Integer)
         For Each cacheFile As CacheFileSettings In dataCacheFilesConfig
-            If cacheFile.isPriorToInitialDataLoad() = priorToLoad AndAlso cacheFile.getLoadOrder() = loadOrder Then
-                Select Case cacheFile.getFileType()
+            If cacheFile.priorToInitialDataLoad = priorToLoad AndAlso cacheFile.loadOrder = loadOrder Then
+                Select Case cacheFile.fileType
                     Case SageDataCacheFileType.ACCOUNTS
-                        If config.isAccountsEnabled() Then
-                            processCacheFile(cacheFile, config.getAccountsFolder())
+                        If config.accountsEnabled Then
+                            processCacheFile(cacheFile, config.accountsFolder)
                         End If
                     Case SageDataCacheFileType.PAYROLL
-                        If config.isPayrollEnabled() Then
-                            processCacheFile(cacheFile, config.getPayrollFolder())
+                        If config.payrollEnabled Then
+                            processCacheFile(cacheFile, config.payrollFolder)
                         End If
                 End Select
             End If
@@ -309,13 +309,13 @@ Friend NotInheritable Class DataCacheRefresher
     Private Function processCacheFile(ByRef cacheFile As CacheFileSettings, folder As String) As Boolean
         Dim loaded As Boolean = False
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54049963) & cacheFile.getFileName() & StringTable.GetString(-54356113) & folder & StringTable.GetString(-54301379), 16401, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54049963) & cacheFile.dataPath & StringTable.GetString(-54356113) & folder & StringTable.GetString(-54301379), 16401, 10, 0)
 
         ' The watcher is registered before the load and stays even if the load fails. A missing
         ' file only logs a warning inside watchTable, and loading still continues.
-        watchTable(folder & cacheFile.getFileName())
+        watchTable(folder & cacheFile.dataPath)
 
-        Dim fileData As SageDataCacheFileData = LoadFileData(folder, cacheFile.getTableName())
+        Dim fileData As SageDataCacheFileData = LoadFileData(folder, cacheFile.tableName)
 
         ' A RecoverableException from this insert is not caught in this method. It ends the whole
         ' startup through Execute's general handler.
@@ -330,7 +330,7 @@ Friend NotInheritable Class DataCacheRefresher
             Try
                 doInitialDataLoad(cacheFile, fileData, folder)
                 loaded = True
-                cacheFile.setLoadedThisRun(True)
+                cacheFile.loadCompleted = True
             Catch ex As RecoverableException
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.WARNING, StringTable.GetString(-54049877) & ex.Message, 0, 0, 0)
             End Try
@@ -339,12 +339,12 @@ Friend NotInheritable Class DataCacheRefresher
         ' Only files that are both kept in memory and flagged prior to the initial data load are
         ' copied into the in-memory lists here. That happens on every start, whether or not an
         ' initial load ran. A failure queues a refresh of the table instead of stopping startup.
-        If cacheFile.isKeepInMemory() And cacheFile.isPriorToInitialDataLoad() Then
+        If cacheFile.keepInMemory And cacheFile.priorToInitialDataLoad Then
             Try
                 refreshInMemoryData(cacheFile)
             Catch ex As Exception
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.WARNING, StringTable.GetString(-54359293) & cacheFile.getTableName() & StringTable.GetString(-54049814) & ex.ToString(), 16456, 0, 0)
-                ContextCleanup.QueueRefresh(cacheFile.getTableName())
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.WARNING, StringTable.GetString(-54359293) & cacheFile.tableName & StringTable.GetString(-54049814) & ex.ToString(), 16456, 0, 0)
+                ContextCleanup.QueueRefresh(cacheFile.tableName)
             End Try
         End If
 
@@ -354,7 +354,7 @@ Friend NotInheritable Class DataCacheRefresher
     Private Shared Sub doInitialDataLoad(cacheFile As CacheFileSettings, fileData As SageDataCacheFileData, folder As String)
         ' The stored timestamp becomes the file's current last-write time, which is what
         ' checkForChangedFiles compares against on the next start.
-        fileData.timestamp = File.GetLastWriteTime(folder & cacheFile.getFileName())
+        fileData.timestamp = File.GetLastWriteTime(folder & cacheFile.dataPath)
         ' updateRunning is saved as True before the refresh is queued and reset only after
         ' QueueRefresh returns. If the second save fails, the row keeps updateRunning True with
         ' initialDataLoadDone still False.
@@ -363,11 +363,11 @@ Friend NotInheritable Class DataCacheRefresher
         SaveFileData(fileData)
 
         Dim request As New DataCacheRequest
-        request.CacheKey2(cacheFile.getFileName())
-        request.Source2(folder)
-        request.Entries2(New List(Of CacheFileSettings) From {cacheFile})
-        request.StartedAt2(fileData.timestamp)
-        request.ExpiresAt2(fileData.timestamp)
+        request.CacheKey2 = cacheFile.dataPath
+        request.Source2 = folder
+        request.Entries2 = New List(Of CacheFileSettings) From {cacheFile}
+        request.StartedAt2 = fileData.timestamp
+        request.ExpiresAt2 = fileData.timestamp
         ContextCleanup.QueueRefresh(request, False)
 
         fileData.updateRunning = False
@@ -376,9 +376,9 @@ Friend NotInheritable Class DataCacheRefresher
     End Sub
 
     Private Shared Sub refreshInMemoryData(cacheFile As CacheFileSettings)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54050259) & cacheFile.getTableName() & StringTable.GetString(-54050285), 16436, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54050259) & cacheFile.tableName & StringTable.GetString(-54050285), 16436, 10, 0)
 
-        Dim tableName As String = cacheFile.getTableName()
+        Dim tableName As String = cacheFile.tableName
 
         ' Each branch leaves early once its list is loaded, so within a process a list is filled
         ' at most once through this method, and later file changes do not reload it here. A
@@ -756,7 +756,7 @@ Friend NotInheritable Class DataCacheRefresher
 
         End Select
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54050186) & cacheFile.getTableName() & StringTable.GetString(-54050285), 16437, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54050186) & cacheFile.tableName & StringTable.GetString(-54050285), 16437, 10, 0)
     End Sub
 
     Friend Shared Sub HandleFileChanged(tableName As String)
@@ -1014,12 +1014,12 @@ Friend NotInheritable Class DataCacheRefresher
 
         For Each row In results.Rows
             cacheFileData = New CacheFileSettings
-            cacheFileData.setTableName(CStr(row(StringTable.GetString(-54358764))))
-            cacheFileData.setFileName(CStr(row(StringTable.GetString(-54050750))))
-            cacheFileData.setFileType(CType(CInt(row(StringTable.GetString(-54050625))), SageDataCacheFileType))
-            cacheFileData.setPriorToInitialDataLoad(CBool(row(StringTable.GetString(-54347645))))
-            cacheFileData.setKeepInMemory(CBool(row(StringTable.GetString(-54050644))))
-            cacheFileData.setLoadOrder(CInt(row(StringTable.GetString(-54348567))))
+            cacheFileData.tableName = CStr(row(StringTable.GetString(-54358764)))
+            cacheFileData.dataPath = CStr(row(StringTable.GetString(-54050750)))
+            cacheFileData.fileType = CType(CInt(row(StringTable.GetString(-54050625))), SageDataCacheFileType)
+            cacheFileData.priorToInitialDataLoad = CBool(row(StringTable.GetString(-54347645)))
+            cacheFileData.keepInMemory = CBool(row(StringTable.GetString(-54050644)))
+            cacheFileData.loadOrder = CInt(row(StringTable.GetString(-54348567)))
             cacheConfig.Add(cacheFileData)
         Next
 
@@ -1041,12 +1041,12 @@ Friend NotInheritable Class DataCacheRefresher
         If results.Rows.Count = 1 Then
             row = results.Rows(0)
             cacheFileData = New CacheFileSettings
-            cacheFileData.setTableName(CStr(row(StringTable.GetString(-54358764))))
-            cacheFileData.setFileName(CStr(row(StringTable.GetString(-54050750))))
-            cacheFileData.setFileType(CType(CInt(row(StringTable.GetString(-54050625))), SageDataCacheFileType))
-            cacheFileData.setPriorToInitialDataLoad(CBool(row(StringTable.GetString(-54347645))))
-            cacheFileData.setKeepInMemory(CBool(row(StringTable.GetString(-54050644))))
-            cacheFileData.setLoadOrder(CInt(row(StringTable.GetString(-54348567))))
+            cacheFileData.tableName = CStr(row(StringTable.GetString(-54358764)))
+            cacheFileData.dataPath = CStr(row(StringTable.GetString(-54050750)))
+            cacheFileData.fileType = CType(CInt(row(StringTable.GetString(-54050625))), SageDataCacheFileType)
+            cacheFileData.priorToInitialDataLoad = CBool(row(StringTable.GetString(-54347645)))
+            cacheFileData.keepInMemory = CBool(row(StringTable.GetString(-54050644)))
+            cacheFileData.loadOrder = CInt(row(StringTable.GetString(-54348567)))
         End If
 
         Return cacheFileData
@@ -1294,9 +1294,9 @@ Friend NotInheritable Class DataCacheRefresher
 
         For Each row In results.Rows
             cacheFile = New CacheFileSettings
-            cacheFile.setTableName(CStr(row(StringTable.GetString(-54358764))))
-            cacheFile.setFileName(CStr(row(StringTable.GetString(-54050750))))
-            cacheFile.setFileType(CType(CInt(row(StringTable.GetString(-54050625))), SageDataCacheFileType))
+            cacheFile.tableName = CStr(row(StringTable.GetString(-54358764)))
+            cacheFile.dataPath = CStr(row(StringTable.GetString(-54050750)))
+            cacheFile.fileType = CType(CInt(row(StringTable.GetString(-54050625))), SageDataCacheFileType)
             cacheFiles.Add(cacheFile)
         Next
 
@@ -1401,16 +1401,16 @@ Friend NotInheritable Class DataCacheRefresher
                                 Dim invoiceSyncTask As New ScheduledTask(StringTable.GetString(-54319029), records.BuildPayload(LedgerDocumentFunctions.SageDocumentType.INVOICE, Nothing), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING)
                                 invoiceSyncTask.Dispatch(False, 0)
                             End If
-                            ' And, unlike AndAlso, evaluates records.GetRecords() for every module
+                            ' And, unlike AndAlso, evaluates records.getRecordsToAdd() for every module
                             ' name listed for this table, so records must not be Nothing when this
                             ' table is notified.
-                            If moduleName = StringTable.GetString(-54405446) And records.GetRecords().Count > 0 Then
+                            If moduleName = StringTable.GetString(-54405446) And records.getRecordsToAdd().Count > 0 Then
                                 Dim daybookTask As New ScheduledTask(StringTable.GetString(-54319157), records.BuildPayload(LedgerDocumentFunctions.SageDocumentType.INVOICE, Nothing), ModuleNameHelper.ModuleKind.WELLATIA_DAYBOOK_IMPORTER)
                                 daybookTask.Dispatch(False, 0)
                             End If
 
                         Case StringTable.GetString(-54311163)
-                            If moduleName = StringTable.GetString(-54405474) AndAlso records.GetRecords().Count > 0 Then
+                            If moduleName = StringTable.GetString(-54405474) AndAlso records.getRecordsToAdd().Count > 0 Then
                                 Dim dralanixTask As New ScheduledTask(StringTable.GetString(-54318962), records.BuildPayload(LedgerDocumentFunctions.SageDocumentType.None, Nothing), ModuleNameHelper.ModuleKind.DRALANIX_INTEGRATION)
                                 dralanixTask.Dispatch(False, 0)
                             End If
@@ -1424,9 +1424,9 @@ Friend NotInheritable Class DataCacheRefresher
                                 Dim orderSyncTask As New ScheduledTask(StringTable.GetString(-54319029), records.BuildPayload(LedgerDocumentFunctions.SageDocumentType.PURCHASE_ORDER, Nothing), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
                                 orderSyncTask.Dispatch(False, 0)
                             End If
-                            ' And evaluates records.GetRecords() for every module name listed for
+                            ' And evaluates records.getRecordsToAdd() for every module name listed for
                             ' this table, not only the matching one.
-                            If moduleName = StringTable.GetString(-54405446) And records.GetRecords().Count > 0 Then
+                            If moduleName = StringTable.GetString(-54405446) And records.getRecordsToAdd().Count > 0 Then
                                 Dim daybookOrderTask As New ScheduledTask(StringTable.GetString(-54319157), records.BuildPayload(LedgerDocumentFunctions.SageDocumentType.PURCHASE_ORDER, Nothing), ModuleNameHelper.ModuleKind.WELLATIA_DAYBOOK_IMPORTER)
                                 daybookOrderTask.Dispatch(False, 0)
                             End If

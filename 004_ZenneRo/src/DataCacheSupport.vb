@@ -72,7 +72,7 @@ Friend NotInheritable Class SageDataCacheUpdater
         As SageDataBatch
         Dim data As SagePayrollData
 
-        data = ha.bfj(True)
+        data = SagePayrollControl.getSagePayrollData(True)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "SageDataCacheFileWriter.getSageData() [received data]", 16446, 10, 0)
 
         Dim sdb As New SageDataBatch

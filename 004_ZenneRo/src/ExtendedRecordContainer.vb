@@ -54,6 +54,21 @@ Public Module ExtendedRecordContainer
         Friend Overrides Function getRecordNumber() As Integer
             Return CInt(GetRecordPosition())
         End Function
+
+        Friend Sub SetRecordPosition(value As UInteger)
+            m_recordPosition = value
+        End Sub
+
+        Friend Function GetRecordPosition() As UInteger
+            Return m_recordPosition
+        End Function
+
+        ''' <summary>
+        ''' The record is known by its place in its data file.
+        ''' </summary>
+        Friend Function GetKey() As UInteger
+            Return m_recordPosition
+        End Function
     End Class
 
     Friend NotInheritable Class StringListHolder
@@ -65,6 +80,15 @@ Public Module ExtendedRecordContainer
         ''' </summary>
         Friend Sub New(ByVal items As List(Of String))
             m_items = items
+        End Sub
+
+        ''' <summary>
+        ''' Each entry names a cache table, which is queued to be read again from its data file.
+        ''' </summary>
+        Friend Sub Process()
+            For Each tableName As String In m_items
+                DataCacheRefresher.HandleFileChanged(tableName)
+            Next
         End Sub
     End Class
 

@@ -47,6 +47,21 @@ Module GoodsNoteFunctions
             End SyncLock
         End Function
 
+        Friend Shared Function isGoodsNoteListLoaded() As Boolean
+            Return goodsNotes IsNot Nothing
+        End Function
+
+        ''' <summary>
+        ''' The notes read back from the data cache; Nothing keeps the list held.
+        ''' </summary>
+        Friend Shared Sub setGoodsNotes(newGoodsNotes As List(Of GoodsReceivedNote))
+            If newGoodsNotes IsNot Nothing Then
+                SyncLock goodsNotesLock
+                    goodsNotes = newGoodsNotes
+                End SyncLock
+            End If
+        End Sub
+
         ''' <summary>
         ''' Up to 999 records from the given record number on. The parsers build the reference from the record.
         ''' </summary>

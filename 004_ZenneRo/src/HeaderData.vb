@@ -85,6 +85,32 @@ Public Class HeaderData
         End SyncLock
     End Function
 
+    Friend Shared Function isHeaderListLoaded() As Boolean
+        Return headers IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' The headers read back from the data cache; Nothing keeps the list held.
+    ''' </summary>
+    Friend Shared Sub setHeaderData(newHeaders As List(Of HeaderData))
+        If newHeaders IsNot Nothing Then
+            SyncLock headersLock
+                headers = newHeaders
+            End SyncLock
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The transactions of a request, with their splits, as 004's own headers.
+    ''' </summary>
+    Friend Shared Function fromTransportHeaderDataList(transportHeaders As List(Of TransportClasses.HeaderData)) As List(Of HeaderData)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of HeaderData))(Newtonsoft.Json.JsonConvert.SerializeObject(transportHeaders))
+    End Function
+
+    Friend Function linkPurchaseInvoicesToPurchaseOrders() As Boolean
+        Return PurchaseOrderProcessing.LinkSplitsToPurchaseOrders(Me)
+    End Function
+
     ''' <summary>
     ''' Up to 999 records from the given record number on. The account reference is read from the record.
     ''' </summary>

@@ -133,21 +133,21 @@ Friend NotInheritable Class RecordBatch
         setUsersToCopy(New List(Of String))
     End Sub
 
-    Friend Function getBuyersToCopy() As List(Of String)
+    Friend Function getRecordsToAdd() As List(Of String)
         Return buyersToCopy
     End Function
     Friend Sub setBuyersToCopy(value As List(Of String))
         buyersToCopy = value
     End Sub
 
-    Friend Function getShelvesToCopy() As List(Of String)
+    Friend Function getRecordsToUpdate() As List(Of String)
         Return shelvesToCopy
     End Function
     Friend Sub setShelvesToCopy(value As List(Of String))
         shelvesToCopy = value
     End Sub
 
-    Friend Function getUsersToCopy() As List(Of String)
+    Friend Function getRecordsToDelete() As List(Of String)
         Return usersToCopy
     End Function
     Friend Sub setUsersToCopy(value As List(Of String))
@@ -160,7 +160,7 @@ Friend NotInheritable Class RecordBatch
     ''' is serialised on its own and nested as a string: an empty buyer list gives
     ''' "BuyersToCopy":"[]", not an array.
     ''' </summary>
-    Friend Function getListsAsJSONString(buyerOrShelf As LedgerDocumentFunctions.SageDocumentType, ByVal currentSerialisationStrings As Dictionary(Of String, String)) As String
+    Friend Function BuildPayload(buyerOrShelf As LedgerDocumentFunctions.SageDocumentType, ByVal currentSerialisationStrings As Dictionary(Of String, String)) As String
         Dim ssReturnList As Dictionary(Of String, String) = Nothing
         If currentSerialisationStrings IsNot Nothing Then
             ssReturnList = currentSerialisationStrings
@@ -171,9 +171,9 @@ Friend NotInheritable Class RecordBatch
         ' DocumentType is left out for None. Otherwise it is stored as the enum's integer written
         ' as text.
         If buyerOrShelf <> LedgerDocumentFunctions.SageDocumentType.None Then ssReturnList.Add("DocumentType", CStr(CInt(buyerOrShelf)))
-        ssReturnList.Add("BuyersToCopy", Newtonsoft.Json.JsonConvert.SerializeObject(getBuyersToCopy))
-        ssReturnList.Add("ShelvesToCopy", Newtonsoft.Json.JsonConvert.SerializeObject(getShelvesToCopy))
-        ssReturnList.Add("UsersToCopy", Newtonsoft.Json.JsonConvert.SerializeObject(getUsersToCopy))
+        ssReturnList.Add("BuyersToCopy", Newtonsoft.Json.JsonConvert.SerializeObject(getRecordsToAdd))
+        ssReturnList.Add("ShelvesToCopy", Newtonsoft.Json.JsonConvert.SerializeObject(getRecordsToUpdate))
+        ssReturnList.Add("UsersToCopy", Newtonsoft.Json.JsonConvert.SerializeObject(getRecordsToDelete))
 
         Return Newtonsoft.Json.JsonConvert.SerializeObject(ssReturnList)
     End Function
