@@ -7,7 +7,7 @@ Public Class AreaBDataFileTests
     ''' One customer record of the version-26 layout: reference, name, balance (at the version's
     ''' base offset), the last-invoice day number and the e-mail address.
     ''' </summary>
-    Private Shared Function CustomerRecord(accountRef As String, name As String, balance As Double, lastInvoice As Date) As Byte()
+    Friend Shared Function CustomerRecord(accountRef As String, name As String, balance As Double, lastInvoice As Date) As Byte()
         Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.SALES) - 1) As Byte
         Sage50FileLayout.WriteFixedString(record, accountRef, 0, 8)
         Sage50FileLayout.WriteFixedString(record, name, 9, 60)
