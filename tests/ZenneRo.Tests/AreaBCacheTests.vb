@@ -63,11 +63,15 @@ Public Class AreaBCacheTests
         GetType(SageDataCache2).GetField("updateValueCache", Any).SetValue(store, New Dictionary(Of String, Dictionary(Of String, UInteger)) From {{"CUSTOMER", New Dictionary(Of String, UInteger)}})
         Globals.Database = CType(store, SageDataCache2)
 
-        Dim fileData As New DataCacheClasses.SageDataCacheFileData With {.table = "CUSTOMER", .data = New SageDataCacheUpdater2().getSageData("CUSTOMER", 1).GetRows()}
-        Dim writer As New DataCacheWriter("CUSTOMER", DataCacheUpdateType.UPDATE)
-        Assert.Throws(Of TypeInitializationException)(Sub() writer.SyncFileData(fileData))
-        Assert.Equal(New String() {"ACME01", "BETA02"}, writer.ExposeRecordBatch().getRecordsToAdd().ToArray())
-        Assert.Empty(writer.ExposeRecordBatch().getRecordsToUpdate())
+        Try
+            Dim fileData As New DataCacheClasses.SageDataCacheFileData With {.table = "CUSTOMER", .data = New SageDataCacheUpdater2().getSageData("CUSTOMER", 1).GetRows()}
+            Dim writer As New DataCacheWriter("CUSTOMER", DataCacheUpdateType.UPDATE)
+            Assert.Throws(Of TypeInitializationException)(Sub() writer.SyncFileData(fileData))
+            Assert.Equal(New String() {"ACME01", "BETA02"}, writer.ExposeRecordBatch().getRecordsToAdd().ToArray())
+            Assert.Empty(writer.ExposeRecordBatch().getRecordsToUpdate())
+        Finally
+            Globals.Database = Nothing
+        End Try
     End Sub
 
     ''' <summary>
