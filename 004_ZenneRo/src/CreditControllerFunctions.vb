@@ -149,6 +149,36 @@ Friend Module CreditControllerFunctions
         End Function
     End Class
 
+    ''' <summary>
+    ''' A credit-control request (message type 6, sub-type 2). command names the operation; the
+    ''' other fields carry what that operation takes and stay at their defaults otherwise.
+    ''' </summary>
+    <Serializable>
+    Public Class DebtChaserRequestMessage
+        Inherits ServerJsonManipulation.BasicRequestMessage
+
+        Public reminderPattern As ReminderPattern = Nothing
+        Public ccCustomer As CcCustomer = Nothing
+        Public accountRefs As List(Of String) = Nothing
+        Public agencyCodes As List(Of String) = Nothing
+        Public includeAll As Boolean = False
+
+        Public Sub New()
+            MyBase.New()
+            messageType = AdvantageCommonCode.ServerCommunication.MessageTypes.DEBT_CHASER
+        End Sub
+    End Class
+
+    ''' <summary>The answer to a DebtChaserRequestMessage: only the list its command reads is filled.</summary>
+    <Serializable>
+    Public Class DebtChaserResponseMessage
+        Public Property reminderPatterns As List(Of ReminderPattern) = Nothing
+        Public Property emailTemplates As List(Of DcEmailTemplate) = Nothing
+        Public Property agencies As List(Of CcAgency) = Nothing
+        Public operationSucceeded As Boolean = False
+        Public errorMessage As String = Nothing
+    End Class
+
 End Module
 
 ''' <summary>
