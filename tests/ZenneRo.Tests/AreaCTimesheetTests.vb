@@ -32,7 +32,7 @@ Public Class AreaCTimesheetTests
                 End Using
             Next
         End Using
-        Globals.Gateway = New SchemaUpgradeScript(db)
+        Globals.Gateway = AreaDSettings.OpenStore(Of SchemaUpgradeScript)(db)
 
         Dim batches = TimesheetCosting.BuildCostingData()
 

@@ -25,4 +25,19 @@ Friend Module AreaDSettings
         Next
         GetType(Licencing.Licence).GetField("theLicence", Any).SetValue(Nothing, New Licencing.Licence())
     End Sub
+
+    ''' <summary>
+    ''' A store opened on an SQLite file behind its hidden connection string: the store object as
+    ''' its constructor leaves it after a successful open, without running the hidden schema SQL.
+    ''' </summary>
+    Friend Function OpenStore(Of T As DatabaseBase)(dbFile As String) As T
+        Dim store As T = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(T)), T)
+        Dim conn As New System.Data.SQLite.SQLiteConnection("Data Source=" & dbFile)
+        conn.Open()
+        GetType(DatabaseBase).GetField("threadLock", Any).SetValue(store, New Object)
+        GetType(DatabaseBase).GetField("SqliteConnection", Any).SetValue(store, conn)
+        ' The stores log as they work; the service sets the log in its constructor.
+        If JsonSettings.GetEventLog() Is Nothing Then JsonSettings.setEventLog(New EventLog())
+        Return store
+    End Function
 End Module
