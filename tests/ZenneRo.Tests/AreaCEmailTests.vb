@@ -4,6 +4,10 @@ Imports System.IO
 
 Public Class AreaCEmailTests
 
+    Public Sub New()
+        AreaDSettings.UseEventLog()
+    End Sub
+
     ''' <summary>A one-message SMTP listener on loopback: answers the dialogue and keeps what came after DATA.</summary>
     Private NotInheritable Class LoopbackSmtp
         Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)

@@ -3,6 +3,10 @@ Imports System.Text
 <Collection("ZenneRo settings")>
 Public Class AreaCPdfTests
 
+    Public Sub New()
+        AreaDSettings.UseEventLog()
+    End Sub
+
     ' Job: HTML is rendered to a PDF document on company 0, A4, with the footer file's text and
     ' landscape taken from PdfSettings.
     <Fact>

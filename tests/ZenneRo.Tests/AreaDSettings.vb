@@ -24,6 +24,14 @@ Friend Module AreaDSettings
             Settings.addParameter(kv.Key, kv.Key, kv.Value, "", Settings.ParameterType.STR, False, False, Settings.SettingsSection.GLOBALS, False, Nothing)
         Next
         GetType(Licencing.Licence).GetField("theLicence", Any).SetValue(Nothing, New Licencing.Licence())
+        UseEventLog()
+    End Sub
+
+    ''' <summary>
+    ''' The program's code logs as it works; the service sets its event log in its constructor.
+    ''' </summary>
+    Friend Sub UseEventLog()
+        If JsonSettings.GetEventLog() Is Nothing Then JsonSettings.setEventLog(New EventLog("Application", ".", "ZenneRo.Tests"))
     End Sub
 
     ''' <summary>
@@ -36,8 +44,7 @@ Friend Module AreaDSettings
         conn.Open()
         GetType(DatabaseBase).GetField("threadLock", Any).SetValue(store, New Object)
         GetType(DatabaseBase).GetField("SqliteConnection", Any).SetValue(store, conn)
-        ' The stores log as they work; the service sets the log in its constructor.
-        If JsonSettings.GetEventLog() Is Nothing Then JsonSettings.setEventLog(New EventLog())
+        UseEventLog()
         Return store
     End Function
 End Module
