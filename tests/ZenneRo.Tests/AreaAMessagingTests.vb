@@ -63,9 +63,11 @@ Public Class AreaAMessagingTests
     ''' <summary>
     ''' A type-1 licence handshake sent as Handshake sends it reaches ProcessRequest and its
     ''' ResponseMessage comes back to ServerCommunication on channel 1. The host and port are read
-    ''' from settings under hidden keys, so the client is connected to the port directly, as
-    ''' connectToSpecificIPOnPort leaves it; Handshake's own command is hidden (853001222), so the
-    ''' request carries the server's plain command for the licence handshake.
+    ''' from settings under hidden keys and the library that creates the client takes a hidden
+    ''' password, so the client is made and connected to the port directly, as
+    ''' connectToSpecificIPOnPort leaves it. Handshake itself stops at its log file's hidden
+    ''' setting and sends a hidden command (853001222), so the request is sent as Handshake sends
+    ''' it, with the server's plain command for the licence handshake.
     ''' </summary>
     <Fact>
     Public Sub HandshakeRequestIsAnsweredByProcessRequest()
