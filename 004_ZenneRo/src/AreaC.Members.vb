@@ -189,16 +189,6 @@ Friend Module Lookups
     End Class
 End Module
 
-Partial Public Module RecordExceptions
-    ''' <summary>A data record that cannot be read as the object asked for.</summary>
-    Friend NotInheritable Class InvalidRecordException
-        Inherits System.Exception
-        Public Sub New(ByVal message As String)
-            MyBase.New(message)
-        End Sub
-    End Class
-End Module
-
 ''' <summary>Progress of a long import, written to the event log as a percentage and a step.</summary>
 Friend Module ProgressReporter
     Friend Sub ReportProgress(percent As Integer, message As String)

@@ -1,16 +1,5 @@
-' Members of Constants (Constants.vb) that other areas' files call and its own
-' area has not written yet; bodies that need that area's code throw NotSupportedException.
-
-Imports System.IO
-Imports System.Text
-Imports System.Reflection
-Imports System.ServiceProcess
-Imports Microsoft.Win32
-Imports System.Threading
-Imports SQLighter
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Serialization
-Imports AdvantageCommonCode
+' Members of Constants (Constants.vb) that other files call and
+' no file holds.
 
 Partial Module Constants
     Friend NotInheritable Class SettingsKeys

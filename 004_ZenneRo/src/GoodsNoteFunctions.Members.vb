@@ -1,17 +1,5 @@
-' Members of GoodsNoteFunctions (GoodsNoteFunctions.vb) that other areas' files call and its own
-' area has not written yet; bodies that need that area's code throw NotSupportedException.
-
-Imports System.IO
-Imports System.Text
-Imports System.Reflection
-Imports System.ServiceProcess
-Imports Microsoft.Win32
-Imports System.Threading
-Imports SQLighter
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Serialization
-Imports AdvantageCommonCode
-Imports ZenneRo.GoodsNoteFunctions
+' Members of GoodsNoteFunctions (GoodsNoteFunctions.vb) that other files call and
+' no file holds; the bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
 
 Partial Module GoodsNoteFunctions
     Partial Class GoodsReceivedNote

@@ -1,16 +1,5 @@
-' Members of HeaderData (HeaderData.vb) that other areas' files call and its own
-' area has not written yet; bodies that need that area's code throw NotSupportedException.
-
-Imports System.IO
-Imports System.Text
-Imports System.Reflection
-Imports System.ServiceProcess
-Imports Microsoft.Win32
-Imports System.Threading
-Imports SQLighter
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Serialization
-Imports AdvantageCommonCode
+' Members of HeaderData (HeaderData.vb) that other files call and
+' no file holds; the bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
 
 Partial Class HeaderData
     Public Enum RequiredInformationCheck
@@ -39,8 +28,13 @@ Partial Class HeaderData
     Friend Function getTaxAmount() As Decimal
         Return TAX_AMOUNT
     End Function
+    ''' <summary>
+    ''' The stored type number of a short type code (SI, BP, JD...), the reverse of sdoIntegerToType;
+    ''' 0 for a code that names no type.
+    ''' </summary>
     Friend Shared Function getSdoIntegerForTypeString(typeString As String) As Integer
-        Throw New NotSupportedException()
+        If Not [Enum].IsDefined(GetType(TransactionFunctions.TransactionTypes), "sdo" & typeString) Then Return 0
+        Return CInt([Enum].Parse(GetType(TransactionFunctions.TransactionTypes), "sdo" & typeString))
     End Function
     Friend Shared Function disallowedTransactionType(typeString As String) As Boolean
         Throw New NotSupportedException()
@@ -48,8 +42,13 @@ Partial Class HeaderData
     Friend Shared Function ensureTransactionImportsBalance(headers As List(Of HeaderData)) As List(Of String)
         Throw New NotSupportedException()
     End Function
+    ''' <summary>
+    ''' The header at a record number of the data file; forceReload reads the file again first.
+    ''' </summary>
     Friend Shared Function getHeaderDataByRecordNumber(recordNumber As Integer, forceReload As Boolean) As HeaderData
-        Throw New NotSupportedException()
+        Dim header As HeaderData = getHeaders(Nothing, forceReload).FirstOrDefault(Function(h) h.RecordNumber = recordNumber)
+        If header Is Nothing Then Throw New RecordExceptions.RecordFormatException("No transaction header at record " & recordNumber & ".")
+        Return header
     End Function
     Friend Function checkAllRequiredInformationIsPresent(check As RequiredInformationCheck) As List(Of String)
         Throw New NotSupportedException()
@@ -57,8 +56,21 @@ Partial Class HeaderData
     Friend Function verifyAccountsExist() As List(Of String)
         Throw New NotSupportedException()
     End Function
+    ''' <summary>
+    ''' The journal that reverses this one: a copy with debit and credit swapped, dated the reversal
+    ''' date, its reference and the splits' extra references prefixed.
+    ''' </summary>
     Friend Function reverseJournal(refPrefix As String, extraRefPrefix As String) As HeaderData
-        Throw New NotSupportedException()
+        Dim reversed As HeaderData = DataHelpers.DeepClone(Me)
+        reversed.typeAsSdoInteger = If(typeAsSdoInteger = TransactionFunctions.TransactionTypes.sdoJD, TransactionFunctions.TransactionTypes.sdoJC, TransactionFunctions.TransactionTypes.sdoJD)
+        reversed.type = sdoIntegerToType(reversed.typeAsSdoInteger).type
+        reversed.DATE = reversalDate
+        reversed.doReversal = False
+        reversed.ref = refPrefix & ref
+        For Each split As SplitData In reversed.splits
+            split.extraRef = extraRefPrefix & split.extraRef
+        Next
+        Return reversed
     End Function
     Friend Sub createSingleTransactionPostOnceLoggedOn()
         Throw New NotSupportedException()
@@ -69,7 +81,9 @@ Partial Class HeaderData
     Friend Sub New()
     End Sub
     Friend Sub New(type As Integer, ref As String)
-        Me.type = type
+        typeAsSdoInteger = type
+        Me.type = sdoIntegerToType(type).type
+        Me.ref = ref
     End Sub
     Friend Sub createJournalInSage()
         Throw New NotSupportedException()

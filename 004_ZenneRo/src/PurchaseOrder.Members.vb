@@ -140,13 +140,16 @@ Partial Module PurchaseOrderFunctions
             Return dataObject
         End Function
 
-        ''' <summary>Writes the delivered and invoiced quantities of the lines and the posted code to the order record.</summary>
+        ''' <summary>
+        ''' Writes the posted code to the order record and returns the record number of the order's
+        ''' first line, where its line chain starts (0 when the write fails).
+        ''' </summary>
         Friend Function updateStatusForPurchaseOrder(isDelivery As Boolean) As Integer
             ensurePostedCodeIsCorrect()
             Dim dataObject As Object = openOrderRecord()
             dataObject.Fields.Item("POSTED_CODE").Value = POSTED_CODE
             If Not dataObject.Update() Then Return 0
-            Return 1
+            Return FIRST_ITEM
         End Function
 
         ''' <summary>Records a delivery as a goods received note in the accounts and returns its number and lines.</summary>
@@ -170,25 +173,14 @@ Partial Module PurchaseOrderFunctions
             Return keys
         End Function
 
-        ''' <summary>Takes the order's delivered quantities back to zero in the accounts.</summary>
+        ''' <summary>The scheduled job of a cancellation: its reversing delivery is applied in the accounts.</summary>
         Friend Sub cancelDeliveriesInSage()
-            markAllDeliveriesCancelled()
-            If lineItems IsNot Nothing Then
-                For Each line As LineItemFunctions.LineItem In lineItems
-                    line.QTY_DELIVERED = 0
-                Next
-            End If
-            updateStatusForPurchaseOrder(True)
+            PurchaseOrderProcessing.ApplyDeliveryUpdate(Me, 0)
         End Sub
 
-        ''' <summary>Writes the order's latest delivery to the accounts as a goods received note.</summary>
+        ''' <summary>The scheduled job of a delivery: recorded in the accounts with its goods received note.</summary>
         Friend Sub recordDeliveryInSage()
-            If deliveries Is Nothing OrElse deliveries.Count = 0 Then Return
-            Dim delivery As PoDelivery = deliveries.Last()
-            Dim keys As OrderKeys = createGrnForDelivery(delivery)
-            delivery.grnNumber = keys.getGrnNumber()
-            delivery.grnRecordNumbers = keys.getAllGrnIds()
-            updateStatusForPurchaseOrder(True)
+            PurchaseOrderProcessing.ReceiveDelivery(Me, 0)
         End Sub
 
         ''' <summary>Deletes the order record from the accounts.</summary>

@@ -1,17 +1,5 @@
-' Members of PurchaseOrderFunctions (PurchaseOrderFunctions.6.vb) that other areas' files call and its own
-' area has not written yet; bodies that need that area's code throw NotSupportedException.
-
-Imports System.IO
-Imports System.Text
-Imports System.Reflection
-Imports System.ServiceProcess
-Imports Microsoft.Win32
-Imports System.Threading
-Imports SQLighter
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Serialization
-Imports AdvantageCommonCode
-Imports ZenneRo.PurchaseOrderFunctions
+' Members of PurchaseOrderFunctions (PurchaseOrderFunctions.6.vb) that other files call and
+' no file holds.
 
 Partial Module PurchaseOrderFunctions
     Public Class PurchaseOrderEmail
@@ -31,8 +19,13 @@ End Module
 
 Partial Module PurchaseOrderFunctions
     Partial Class PurchaseOrder
+        ''' <summary>
+        ''' Up to 999 orders from the given index record on: the index gives each order's number and
+        ''' its record in the data file.
+        ''' </summary>
         Friend Shared Function loadBatchFromSageFile(nextRecordNumberToLoad As Integer) As SageDataBatch
-            Throw New NotSupportedException()
+            Return LoadBatch(nextRecordNumberToLoad, INDEX_FILE_NAME, INDEX_FILE_TYPE, DATA_FILE_NAME, DATA_FILE_TYPE,
+                             AddressOf getOrderNumberFromIndex, AddressOf extractPurchaseOrderRecordNumberFromIndex, Nothing, AddressOf getPurchaseOrderFromDtaRecord)
         End Function
     End Class
 End Module

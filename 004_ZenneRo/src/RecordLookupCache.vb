@@ -1,17 +1,6 @@
 ' The record lookup that RecordExceptions.EmptyPlaceholder names: no file of the first commit holds it,
 ' and only its callers' member names are known; the lookups throw NotSupportedException.
 
-Imports System.IO
-Imports System.Text
-Imports System.Reflection
-Imports System.ServiceProcess
-Imports Microsoft.Win32
-Imports System.Threading
-Imports SQLighter
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Serialization
-Imports AdvantageCommonCode
-
 ''' <summary>Record lookups by table and key, and the accounting session's close.</summary>
 Friend NotInheritable Class RecordLookupCache
     Friend Function FindRecord(tableName As String, key As String) As Object

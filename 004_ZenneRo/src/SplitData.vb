@@ -560,7 +560,7 @@ Public Class SplitData
         ' with net 100 and tax 20 gives signedNetAmt -100 and signedGrossAmt -120, while a credit
         ' note with the same amounts gives +100 and +120.
         Dim signToUse As Short = 0
-        If TransactionFunctions.TransactionTypeHelper.isCreditDocument(CType(typeAsSdoInteger, TransactionFunctions.TransactionTypes)) Then
+        If creditTransactionTypes.Contains(CType(typeAsSdoInteger, TransactionFunctions.TransactionTypes)) Then
             signToUse = 1
         Else
             signToUse = -1

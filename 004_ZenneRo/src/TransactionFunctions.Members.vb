@@ -1,24 +1,7 @@
-' Members of TransactionFunctions (TransactionFunctions.vb) that other areas' files call and its own
-' area has not written yet; bodies that need that area's code throw NotSupportedException.
-
-Imports System.IO
-Imports System.Text
-Imports System.Reflection
-Imports System.ServiceProcess
-Imports Microsoft.Win32
-Imports System.Threading
-Imports SQLighter
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Serialization
-Imports AdvantageCommonCode
-Imports ZenneRo.TransactionFunctions
+' Members of TransactionFunctions (TransactionFunctions.vb) that other files call and
+' no file holds; the bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
 
 Partial Module TransactionFunctions
-    Friend NotInheritable Class TransactionTypeHelper
-        Friend Shared Function isCreditDocument(t As TransactionTypes) As Boolean
-            Throw New NotSupportedException()
-        End Function
-    End Class
     Friend NotInheritable Class Constants
         Friend Shared docTypesThatDoNotUseVatCodes As New List(Of String)
     End Class
