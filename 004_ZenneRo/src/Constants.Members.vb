@@ -1,5 +1,4 @@
-' Members of Constants (Constants.vb) that other files call and
-' no file holds.
+' Members of Constants (Constants.vb) that other files call and no file holds.
 
 Partial Module Constants
     Friend NotInheritable Class SettingsKeys

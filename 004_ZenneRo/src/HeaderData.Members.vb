@@ -1,5 +1,5 @@
-' Members of HeaderData (HeaderData.vb) that other files call and
-' no file holds; the bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
+' Members of HeaderData (HeaderData.vb) that other files call and no file holds; the
+' bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
 
 Partial Class HeaderData
     Public Enum RequiredInformationCheck

@@ -1,5 +1,4 @@
-' Members of Sage50FileLayout (Sage50FileLayout.vb) that other files call and
-' no file holds.
+' Members of Sage50FileLayout (Sage50FileLayout.vb) that other files call and no file holds.
 
 Partial Module Sage50FileLayout
     Friend Enum Sage50BankDataFile

@@ -1,5 +1,5 @@
-' Members of TransactionFunctions (TransactionFunctions.vb) that other files call and
-' no file holds; the bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
+' Members of TransactionFunctions (TransactionFunctions.vb) that other files call and no file holds; the
+' bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
 
 Partial Module TransactionFunctions
     Friend NotInheritable Class Constants
