@@ -27,17 +27,6 @@ Partial Module PurchaseOrderProcessing
         End Select
     End Function
 
-    ''' <summary>Tells the web app that the splits were posted, through the control web request job.</summary>
-    Friend Sub RemovePostedSplits(splits As List(Of NewSplit))
-        Dim x As New PurchaseOrderControlWebRequest
-        x.messageType = "Splits Posted"
-        x.licenceId = AdvantageCommonCode.Licencing.Licence.getLicence.id
-        x.companyId = CurrentCompany.GetId()
-        x.newSplits = splits
-        Dim w As New ScheduledTask(ACCOUNTANCY_DESTINATION.CONTROL_WEB_REQUEST, JsonConvert.SerializeObject(x, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
-        w.Dispatch(False, 0)
-    End Sub
-
 End Module
 
 ''' <summary>Rights given to a user who has none stored yet.</summary>

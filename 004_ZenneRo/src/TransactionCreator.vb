@@ -92,7 +92,7 @@ Imports Act.Framework
             ' Splits go out in one call after every header is posted.
             If newSplitList.Count > 0 Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "telling pocWebapp to remove splits", 27045, 0, 0)
-                PurchaseOrderProcessing.RemovePostedSplits(newSplitList)
+                PurchaseOrderProcessing.ApplyExternalInvoices(newSplitList)
             End If
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "telling pocWebapp to mark orders posted", 27046, 0, 0)
