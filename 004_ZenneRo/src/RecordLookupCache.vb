@@ -1,5 +1,6 @@
 ' The record lookup that RecordExceptions.EmptyPlaceholder names: no file of the first commit holds it,
-' and only its callers' member names are known; the lookups throw NotSupportedException.
+' and only its callers' member names are known; the lookups throw NotSupportedException, and the close
+' is refused as recoverable, as its caller expects a failed close to be.
 
 ''' <summary>Record lookups by table and key, and the accounting session's close.</summary>
 Friend NotInheritable Class RecordLookupCache
@@ -9,7 +10,7 @@ Friend NotInheritable Class RecordLookupCache
     Friend Sub Reset()
     End Sub
     Friend Sub CloseAccountingSoftware()
-        Throw New NotSupportedException()
+        Throw New AdvantageCommonCode.RecoverableException("The accounting program to close is not named in this code.")
     End Sub
 End Class
 
