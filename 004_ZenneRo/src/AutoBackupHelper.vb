@@ -90,9 +90,9 @@ Module AutoBackupHelper
             Catch ex As FileNotFoundException
                 Throw
             End Try
-            BackgroundServiceManagement.EnableService("autobackup", True, logid)
+            BackgroundServiceManagement.EnableService(StringTable.GetString(-54309572), True, logid)
         Else
-            BackgroundServiceManagement.DisableService("autobackup", True, userId, logid)
+            BackgroundServiceManagement.DisableService(StringTable.GetString(-54309572), True, userId, logid)
         End If
     End Sub
 
