@@ -40,11 +40,11 @@ Partial Friend NotInheritable Class CacheUpdateWorker
     Private Const fj_Scheduled_UpdateProductInSage As String = "UpdateProductInSage"
     Private Const fj_Scheduled_UpdateOrCreateProductInSage As String = "UpdateOrCreateProductInSage"
 
-    ' Keys of the id lists in a job's JSON payload.
-    Private Const JsonProperty_objectIdHolder As String = "objectIds"
-    Private Const JsonProperty_documentGroupIdHolder As String = "documentGroupIds"
-    Private Const JsonProperty_userAssociateIdHolder As String = "userAssociateIds"
-    Private Const JsonProperty_SageDocumentType As String = "documentType"
+    ' Keys of the id lists in a job's JSON payload, as RecordBatch.BuildPayload writes them.
+    Private Const JsonProperty_objectIdHolder As String = "BuyersToCopy"
+    Private Const JsonProperty_documentGroupIdHolder As String = "ShelvesToCopy"
+    Private Const JsonProperty_userAssociateIdHolder As String = "UsersToCopy"
+    Private Const JsonProperty_SageDocumentType As String = "DocumentType"
 #End Region
 
     ''' <summary>

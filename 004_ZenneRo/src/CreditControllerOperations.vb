@@ -191,10 +191,10 @@ Partial Friend Module CreditControllerOperations
                 UpdateCcCustomerRecord(request.ccCustomer, companyId)
                 ProcessCcCustomer(request.ccCustomer)
             Case "CustomerRemindersByAccount"
-                Dim parameters As New Dictionary(Of String, String) From {{"objectIds", JsonConvert.SerializeObject(request.accountRefs)}, {"includeAll", CStr(request.includeAll)}}
+                Dim parameters As New Dictionary(Of String, String) From {{"BuyersToCopy", JsonConvert.SerializeObject(request.accountRefs)}, {"includeAll", CStr(request.includeAll)}}
                 response.operationSucceeded = New ScheduledTask("CustomerRemindersByAccount", JsonConvert.SerializeObject(parameters), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING).Dispatch(True, companyId).GetEnabled()
             Case "AgencyLinks"
-                Dim parameters As New Dictionary(Of String, String) From {{"documentGroupIds", JsonConvert.SerializeObject(request.agencyCodes)}}
+                Dim parameters As New Dictionary(Of String, String) From {{"ShelvesToCopy", JsonConvert.SerializeObject(request.agencyCodes)}}
                 response.operationSucceeded = New ScheduledTask("AgencyLinks", JsonConvert.SerializeObject(parameters), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING).Dispatch(True, companyId).GetEnabled()
         End Select
         Return response
