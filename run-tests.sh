@@ -12,11 +12,11 @@ for proj in tests/*Tests/*.vbproj; do
   dir=$(dirname "$proj")
   dotnet build "$proj" -nologo -v q -clp:NoSummary >/dev/null || { echo "build failed: $proj"; status=1; failed=$((failed+1)); continue; }
   [ -f "$dir/before-tests.sh" ] && { bash "$dir/before-tests.sh" || { status=1; failed=$((failed+1)); continue; }; }
-  out=$(xvfb-run -a mono "$runner" "$dir/bin/Debug/$name.dll" 2>&1); rc=$?
-  # A run that ends with no summary crashed in native code (libgdiplus under load): run it once more.
+  out=$(timeout 600 xvfb-run -a mono "$runner" "$dir/bin/Debug/$name.dll" 2>&1); rc=$?
+  # A run that ends with no summary crashed in native code (libgdiplus under load) or hung: run it once more.
   if ! echo "$out" | grep -qE "^\s+$name\s+Total:"; then
     echo "$out" | tail -5; echo "$name: no summary, running it again"
-    out=$(xvfb-run -a mono "$runner" "$dir/bin/Debug/$name.dll" 2>&1); rc=$?
+    out=$(timeout 600 xvfb-run -a mono "$runner" "$dir/bin/Debug/$name.dll" 2>&1); rc=$?
   fi
   [ -f "$dir/after-tests.sh" ] && bash "$dir/after-tests.sh"
   echo "$out"
