@@ -6,6 +6,11 @@ Imports System.IO
 <Collection("ZenneRo settings")>
 Public Class AreaAStartTests
 
+    Private Shared Function Logged() As List(Of EventLogEntry)
+        If Not EventLog.Exists("AreaAStart") Then Return New List(Of EventLogEntry)
+        Return New EventLog("AreaAStart").Entries.Cast(Of EventLogEntry)().ToList()
+    End Function
+
     ''' <summary>
     ''' The thread's first step, SettingsBootstrap, opens the settings store with a hidden pass
     ''' phrase that the store refuses, and the licence behind it is read with a hidden cipher key,
@@ -14,11 +19,6 @@ Public Class AreaAStartTests
     ''' own catch (51008), nothing behind the licence check starts (stores 51002, workers 51005,
     ''' listener 51006, mail 51007), its Shutdown stops nothing, and the process goes on.
     ''' </summary>
-    Private Shared Function Logged() As List(Of EventLogEntry)
-        If Not EventLog.Exists("AreaAStart") Then Return New List(Of EventLogEntry)
-        Return New EventLog("AreaAStart").Entries.Cast(Of EventLogEntry)().ToList()
-    End Function
-
     <Fact>
     Public Sub UnlicensedCompanyStartEndsWithNothingStarted()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "areaA-start-" & Guid.NewGuid().ToString("N"))
