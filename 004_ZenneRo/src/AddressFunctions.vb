@@ -363,14 +363,14 @@ Module AddressFunctions
                     datafileObject = Sage50FileLayout.Sage50AccountsDtaFile.PURDA
             End Select
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEFAULT, StringTable.GetString(-54304002) & sageDta & StringTable.GetString(-54301379), 23000, 23, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54304002) & sageDta & StringTable.GetString(-54301379), 23000, 23, 0)
 
 
             ' This reads all raw records of the data file. The list index of each record becomes
             ' its record number below.
             Dim addressLines As List(Of Byte()) = RecordFile.OpenRecords(sageDta, datafileObject, -1, -1)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEFAULT, StringTable.GetString(-54304035) & sageDta & StringTable.GetString(-54301379), 23001, 23, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54304035) & sageDta & StringTable.GetString(-54301379), 23001, 23, 0)
 
 
             For index = 0 To addressLines.Count - 1
@@ -385,7 +385,7 @@ Module AddressFunctions
 
             setAddresses(addressTypeToLoad, addressList, True)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEFAULT, StringTable.GetString(-54304455) & sageDta & StringTable.GetString(-54301379), 23002, 23, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54304455) & sageDta & StringTable.GetString(-54301379), 23002, 23, 0)
 
         End Sub
 

@@ -161,7 +161,7 @@ Public NotInheritable Class HubService
 
     Protected Overrides Sub OnStart(ByVal args() As String)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "service " & ServiceConnection.ServiceName & " On start ", 40002, 40, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "service " & ServiceConnection.ServiceName & " On start ", 40002, 40, 0)
 
         ' Hooked before Initialize so that a crash on another thread during start is still logged.
         ' The handler only logs; the runtime still ends the process after it runs.
@@ -170,7 +170,7 @@ Public NotInheritable Class HubService
         Try
 
             CompanyServiceLoader.Initialize()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "service " & ServiceConnection.ServiceName & " started ", 40003, 40, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "service " & ServiceConnection.ServiceName & " started ", 40003, 40, 0)
 
         Catch ex As Exception
             Dim sEnd As String = (ex.GetType.ToString & " : " & ex.Message & ex.StackTrace)
@@ -188,12 +188,12 @@ Public NotInheritable Class HubService
 
     Protected Overrides Sub OnStop()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, " service " & ServiceConnection.ServiceName & " On stop ", 40005, 40, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, " service " & ServiceConnection.ServiceName & " On stop ", 40005, 40, 0)
         Try
 
             CompanyServiceLoader.Shutdown()
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "service " & ServiceConnection.ServiceName & " stopped ", 40006, 40, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "service " & ServiceConnection.ServiceName & " stopped ", 40006, 40, 0)
 
         Catch ex As Exception
             Dim sb As New Text.StringBuilder
@@ -317,12 +317,12 @@ Module ServerMessaging
 
     Private Sub StartListener()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "start listener on port " & listenPort, 1110, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "start listener on port " & listenPort, 1110, 0, 0)
 
         listener = New RepeatingTimer(AddressOf HandleRequest, 9000000UI)
         listener.StartListener(listenPort)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "listener started", 1111, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "listener started", 1111, 0, 0)
 
     End Sub
 
@@ -334,7 +334,7 @@ Module ServerMessaging
         ' must stay within 0 to 255, and 255 is kept for errors.
         If nCurrent > 0 And nCurrent < 252 Then
             'called when all packets are received and a message is ready to process
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "msg " & port & " " & nCurrent & " " & nLen & " : " & msg, 1112, 0, nLen)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "msg " & port & " " & nCurrent & " " & nLen & " : " & msg, 1112, 0, nLen)
             Dim response As ProcessResult = ProcessRequest(nCurrent, msg, nLen, port)
             If response.ReadyToSend Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "resp " & port & " " & response._statusCode & " " & nLen, 1113, 0, nLen)

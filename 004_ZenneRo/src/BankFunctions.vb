@@ -166,7 +166,7 @@ Public Module BankFunctions
 
             ' only try again if we are in sdk mode
             If connectionMode = Constants.ConnectionMode.sdk AndAlso Not bankCodeListContainsAccountRef(accountRefToFind) Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Bank code " & accountRefToFind & " not found in bank codes list. Loading bank codes again before rechecking...", 37538, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Bank code " & accountRefToFind & " not found in bank codes list. Loading bank codes again before rechecking...", 37538, 0, 0)
                 ' Waits 2 seconds and reloads once, so a bank added on another thread can appear.
                 ' If it is still missing, the search below throws.
                 Threading.Thread.Sleep(2000)
@@ -223,7 +223,7 @@ Public Module BankFunctions
 
         Private Shared Sub loadBanksByDirectFileAccess(sageVersion As Integer)
             Dim newBankCodes As List(Of BankCode) = New List(Of BankCode)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Loading bank data from dta files", 37532, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Loading bank data from dta files", 37532, 37, 0)
 
             Dim accountRef As String
             Dim bank As BankCode
@@ -234,10 +234,10 @@ Public Module BankFunctions
 
             ' get index values - stored on the "BNKINDEX" file
             bankDataFileRowsInIndexOrder = RecordFile.OpenRecords(Sage50FileNames.ACCOUNTS_BNKINDEX_DTA, Sage50FileLayout.Sage50AccountsDtaFile.BNKINDEX, -1, -1)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Get bank bytes from index file", 37533, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Get bank bytes from index file", 37533, 37, 0)
 
             bankDataFileRowsInDtaOrder = RecordFile.OpenRecords(Sage50FileNames.ACCOUNTS_BANK_DTA, Sage50FileLayout.Sage50AccountsDtaFile.BANK, -1, -1)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Get bank bytes from bank data file", 37534, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Get bank bytes from bank data file", 37534, 37, 0)
 
             ' self doing a lookup as the a dta file index link stores the record number of the bank record in the BNKINDEX record.
             ' bank dta record index is zero based, but the BNKINDEX link is 1-based. So subtract 1 from the index
@@ -295,7 +295,7 @@ Public Module BankFunctions
             Next
 
             setBankCodes(newBankCodes)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Loaded banks", 37536, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Loaded banks", 37536, 37, 0)
         End Sub
 
         Friend Shared Function loadBankRecordByAccountRef(connectionMode As Constants.ConnectionMode, accountRef As String) As BankCode

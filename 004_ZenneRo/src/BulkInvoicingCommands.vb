@@ -20,15 +20,15 @@ Friend Module BulkInvoicingCommands
         Dim response As BulkInvoicingResponseMessage = New BulkInvoicingResponseMessage()
 
         response.operationSucceeded = True
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "18075: bulk invoicing message processing started; invoice module operation: " + message.command, 57000, 57, serviceId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "18075: bulk invoicing message processing started; invoice module operation: " + message.command, 57000, 57, serviceId)
 
         If Not bulkInvoicingLicenseWarningWritten Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "28343: Customer has Bulk Invoicing functionality enabled.", 57015, 57, serviceId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "28343: Customer has Bulk Invoicing functionality enabled.", 57015, 57, serviceId)
             DataCacheRefresher.LoadProcessTables(ModuleNameHelper.ModuleKind.BULK_INVOICING)
             bulkInvoicingLicenseWarningWritten = True
         End If
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "28862: Set progress percent = 0", 57016, 57, serviceId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "28862: Set progress percent = 0", 57016, 57, serviceId)
         ' This runs before the Try block, so an exception here reaches the caller instead of being
         ' reported in the response.
         BackgroundServiceManagement.EnableService(StringTable.GetString(-54315481), True, serviceId)
@@ -170,7 +170,7 @@ Friend Module BulkInvoicingCommands
         ' Exactly one affected row counts as success. Any other count is only logged and nothing
         ' is thrown, so ExecuteRequest still reports success.
         If Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, False).GetCount() = 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "18076: Bulk invoicing site updated successfully.  Id: " & site.id & String.Empty, 57001, 57, serviceId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "18076: Bulk invoicing site updated successfully.  Id: " & site.id & String.Empty, 57001, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Bulk invoicing site update didn't succeeded. Id: " & site.id & " Manual intervention is probably required.", 57002, 57, serviceId)
         End If
@@ -190,7 +190,7 @@ Friend Module BulkInvoicingCommands
         params.Add(site.id)
 
         If Globals.PrimaryStore.ExecuteBatch(sql, params, serviceId, False).GetCount() = 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "31276: Site products updated to make last collection for current month.  Id: " & site.id & String.Empty, 57018, 57, serviceId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "31276: Site products updated to make last collection for current month.  Id: " & site.id & String.Empty, 57018, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Site products update didn't work.  Id: " & site.id & " Manual intervention is probably required.", 57019, 57, serviceId)
         End If
@@ -225,7 +225,7 @@ Friend Module BulkInvoicingCommands
 
         If openTableResponse.GetCount() = 1 Then
             site.id = openTableResponse.GetLimit()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "18077: Customer site service inserted successfully.  Id: " & site.id & String.Empty, 57005, 57, serviceId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "18077: Customer site service inserted successfully.  Id: " & site.id & String.Empty, 57005, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Customer site insert didn't worked.  Manual intervention is probably required.", 57006, 57, serviceId)
         End If
@@ -373,7 +373,7 @@ Friend Module BulkInvoicingCommands
         params.Add(collectionRoute.id)
 
         If Globals.PrimaryStore.ExecuteBatch(sql, params, 0, False).GetCount() = 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54272000) & collectionRoute.id & String.Empty, 57003, 57, serviceId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54272000) & collectionRoute.id & String.Empty, 57003, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54271900) & collectionRoute.id & " Manual intervention is probably required.", 57004, 57, serviceId)
         End If
@@ -396,7 +396,7 @@ Friend Module BulkInvoicingCommands
         If openTableResponse.GetCount() = 1 Then
             newId = openTableResponse.GetLimit()
             collectionRoute.id = newId
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54271751) & collectionRoute.id & String.Empty, 57007, 57, serviceId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54271751) & collectionRoute.id & String.Empty, 57007, 57, serviceId)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54271780), 57008, 57, serviceId)
         End If
@@ -572,7 +572,7 @@ Friend Module BulkInvoicingCommands
 
         ' Logs only when at least one row was removed.
         If response.GetCount() > 0 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54265180) & response.GetCount() & StringTable.GetString(-54265195), 57013, 57, serviceId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54265180) & response.GetCount() & StringTable.GetString(-54265195), 57013, 57, serviceId)
         End If
 
     End Sub

@@ -70,7 +70,7 @@ Module CharityFundFunctions
                     charityFundsLookup = charityFunds.ToDictionary(Function(c) c.FUNDID)
                 Catch ex As Exception
                     charityFundsLookup = New Dictionary(Of Integer, CharityFund)
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.ErrorWithAlertAndStop, "Duplicate Id found in charity Fund list." & ex.Message, 46005, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Duplicate Id found in charity Fund list." & ex.Message, 46005, 0, 0)
                 End Try
                 If dummyCharityFund Is Nothing Then dummyCharityFund = New CharityFund
                 charityFundsLoaded = True
@@ -144,12 +144,12 @@ Module CharityFundFunctions
 
             Dim sageFunds As New List(Of CharityFund)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Loading all charity funds from FUNDIDX_ID and FUND", 46000, 46, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading all charity funds from FUNDIDX_ID and FUND", 46000, 46, 0)
             Dim indexFileData As List(Of Byte()) = RecordFile.OpenRecords("FUNDIDX_ID", Sage50FileLayout.Sage50AccountsDtaFile.FUNDIDX, -1, -1)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Loaded rows from FUNDIDX_ID", 46001, 46, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loaded rows from FUNDIDX_ID", 46001, 46, 0)
             Dim dataFileData As List(Of Byte()) = RecordFile.OpenRecords("FUND", Sage50FileLayout.Sage50AccountsDtaFile.FUND, -1, -1)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Loaded rows from FUND", 46002, 46, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loaded rows from FUND", 46002, 46, 0)
             Dim charityFundIndexItem As Byte() = Nothing
             Dim charityFundDataFileRecordNumber As Integer
             Dim id As Integer
@@ -170,7 +170,7 @@ Module CharityFundFunctions
                 End If
             Next
             setCharityFunds(sageFunds)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Loading all charity funds completed. 0 charity Funds matching fund in data files", 46004, 46, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading all charity funds completed. 0 charity Funds matching fund in data files", 46004, 46, 0)
         End Sub
 
         ''' <summary>
@@ -326,7 +326,7 @@ Module CharityFundFunctions
                 ' balance is overwritten.
                 records = dtaFile.ReadRecords(fund.recordNumber, 1)
                 If records.Count <> 1 Then
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "No fund data record found for fund (" & fund.FUNDID & ")", 46007, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "No fund data record found for fund (" & fund.FUNDID & ")", 46007, 0, 0)
                     Continue For
                 End If
 

@@ -203,11 +203,11 @@ Module ChartOfAccountsFunctions
                 recordCount += 1
             Next
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "setting chart list...", 37534, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "setting chart list...", 37534, 37, 0)
 
             setCharts(charts)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "done", 37536, 37, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "done", 37536, 37, 0)
 
 
         End Sub
@@ -229,7 +229,7 @@ Module ChartOfAccountsFunctions
                     ' still kept, chartDictionary stays Nothing, and the error is only logged.
                     chartDictionary = charts.ToDictionary(Function(c) c.CHART_NAME)
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "setCharts", 37537, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "setCharts", 37537, 0, 0)
                 End Try
             End SyncLock
 

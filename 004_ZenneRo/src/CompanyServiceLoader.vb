@@ -17,7 +17,7 @@ Module CompanyServiceLoader
 
     Friend Sub Initialize()
         'Send Debug Event - Code Name Event Id 5000
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Starting Base Code", 5000, 5, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Starting Base Code", 5000, 5, 0)
 
         ' Thread.Name can be set only once and a second set throws, so an existing name is logged
         ' and kept. vbNullString also matches an empty name.
@@ -49,7 +49,7 @@ Module CompanyServiceLoader
         LoadCompanyServices()
 
         'Send Debug Event - Code Name Event Id 5001
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Base Code Successful", 5001, 5, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Base Code Successful", 5001, 5, 0)
     End Sub
 
 
@@ -95,12 +95,12 @@ Module CompanyServiceLoader
 
         Try
             'Send Debug Event - Starting Sub Program Event Id 5005
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Silent, "Loading Company app Domain for: " & c.GetId(), 5005, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Loading Company app Domain for: " & c.GetId(), 5005, 0, 0)
             ' Every domain shares this domain's base directory and probing path, so it resolves
             ' the same assemblies. Id 3 gives the name "Company 3".
             Dim companyDomain As AppDomain = AppDomain.CreateDomain("Company " & c.GetId(), AppDomain.CurrentDomain.Evidence, AppDomain.CurrentDomain.BaseDirectory, AppDomain.CurrentDomain.RelativeSearchPath, False)
             'Send Debug Event - Starting Sub Program Event Id 5006
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Silent, "Loading Company Program for: " & c.GetId(), 5006, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Loading Company Program for: " & c.GetId(), 5006, 0, 0)
             Dim service = CType(companyDomain.CreateInstanceAndUnwrap(GetType(CompanyService).Assembly.FullName, GetType(CompanyService).FullName), CompanyService)
 
             ' Both directions of the link are set before RunForCompany, so a company starts
@@ -110,14 +110,14 @@ Module CompanyServiceLoader
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Company0 not loaded!: ", 5007, 0, 0)
                     Return Nothing
                 End If
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Silent, "Running Process 1: " & c.GetId(), 5008, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Running Process 1: " & c.GetId(), 5008, 0, 0)
                 service.SetActiveInstance(previousCompany)
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Silent, "Finishing Process 1: " & c.GetId(), 5009, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Finishing Process 1: " & c.GetId(), 5009, 0, 0)
                 previousCompany.RegisterInstance(service)
             End If
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Silent, "Running Process 2: " & c.GetId(), 5010, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Running Process 2: " & c.GetId(), 5010, 0, 0)
             service.RunForCompany(c)
             Return service
 
@@ -171,14 +171,14 @@ Module CompanyServiceLoader
 
     Friend Sub Shutdown()
         'Send Debug Event - Finishing Sub Program Event Id 5002
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Starting Stopping Program", 5002, 5, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Starting Stopping Program", 5002, 5, 0)
         ' CompanyServices is Nothing until LoadCompanyServices has run.
         For Each C In CompanyServices
             C.Shutdown()
         Next
 
         'Send Debug Event - Finished Stopping Program Event Id 5003
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Stopped Program", 5003, 5, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Stopped Program", 5003, 5, 0)
     End Sub
 
     Public NotInheritable Class ServiceSlot

@@ -30,13 +30,13 @@ Friend Module EmailDispatcher
     ''' </summary>
     Friend Sub StartSending(ByVal orgConnID As Integer)
         If Not _sendingBatchEmails Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, SystemHelpers.BuildTimestampLabel() & StringTable.GetString(-54407880), 34511, 0, orgConnID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, SystemHelpers.BuildTimestampLabel() & StringTable.GetString(-54407880), 34511, 0, orgConnID)
             _sendingBatchEmails = True
             Dim thread As New System.Threading.Thread(AddressOf sendBatchEmailsThread)
             thread.Name = StringTable.GetString(-54407923)
             thread.Start()
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54407818), 34515, 0, orgConnID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54407818), 34515, 0, orgConnID)
         End If
     End Sub
     ''' <summary>
@@ -48,7 +48,7 @@ Friend Module EmailDispatcher
         Dim orgConnID As Integer = 0
         Dim batchItem As ZenneRo.Email.EmailDispatch
         Dim sentItems As Integer = 0
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEV, StringTable.GetString(-54407777), 34508, 0, orgConnID)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54407777), 34508, 0, orgConnID)
         Try
             Dim batchItemList As List(Of ZenneRo.Email.EmailDispatch) = Nothing
             Do
@@ -59,7 +59,7 @@ Friend Module EmailDispatcher
                     If batchItem.getItemType() = StringTable.GetString(-54373649) Then
                         sendBatchCreditorMonthlySummaries(batchItem.getKeyID(), orgConnID)
                     Else
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54407688) & batchItem.getKeyID(), 34509, 0, orgConnID)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54407688) & batchItem.getKeyID(), 34509, 0, orgConnID)
                         Dim success As Boolean = False
                         ' A send that throws is logged and treated like a False result, so the
                         ' item is marked failed and the batch carries on.
@@ -67,8 +67,8 @@ Friend Module EmailDispatcher
                             success = batchItem.sendEmail(orgConnID, False)
                         Catch ex As Exception
                             Dim errDesc As String = StringTable.GetString(-54407714) & batchItem.getKeyID() & StringTable.GetString(-54408147)
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ALERT, errDesc, 34517, 0, 0)
-                            LogForwarder.ForwardLog(EventLogWriter.LogLevel.ALERT, ModuleNameHelper.ModuleKind.SYSTEM, errDesc,
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, errDesc, 34517, 0, 0)
+                            LogForwarder.ForwardLog(EventLogWriter.LogLevel.Critical, ModuleNameHelper.ModuleKind.SYSTEM, errDesc,
                                 0)
                         End Try
                         If success Then
@@ -79,14 +79,14 @@ Friend Module EmailDispatcher
                             Threading.Thread.Sleep(2000)
                         Else
                             sendBatchItemFailed(batchItem.getKeyID(), orgConnID)
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ALERT, StringTable.GetString(-54408172), 34512, 0, orgConnID)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, StringTable.GetString(-54408172), 34512, 0, orgConnID)
                         End If
                     End If
                 Next
             Loop While batchItemList.Count <> 0
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEV, StringTable.GetString(-54408018) & sentItems & StringTable.GetString(-54408042), 34510, 0, orgConnID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54408018) & sentItems & StringTable.GetString(-54408042), 34510, 0, orgConnID)
         Catch ex As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ALERT, StringTable.GetString(-54407942) & ex.ToString & StringTable.GetString(-54298159), 34514, 0, orgConnID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, StringTable.GetString(-54407942) & ex.ToString & StringTable.GetString(-54298159), 34514, 0, orgConnID)
         End Try
         ' Runs after a normal exit and after a caught error, so a later StartSending can always
         ' start a new worker.
@@ -185,7 +185,7 @@ Friend Module EmailDispatcher
     ''' sendBatchEmailsThread.
     ''' </summary>
     Private Sub sendBatchCreditorMonthlySummaries(itemId As Integer, orgConnID As Integer)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54408473) & itemId, 34513, 0, orgConnID)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54408473) & itemId, 34513, 0, orgConnID)
         Dim params As Generic.List(Of Object) = New List(Of Object) From {
                      itemId
                 }
@@ -195,7 +195,7 @@ Friend Module EmailDispatcher
     ''' Called when sendEmail returns False or throws.
     ''' </summary>
     Private Sub sendBatchItemFailed(itemId As Integer, orgConnID As Integer)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54408948) & itemId & StringTable.GetString(-54408871), 34516, 0, orgConnID)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54408948) & itemId & StringTable.GetString(-54408871), 34516, 0, orgConnID)
         Dim params As Generic.List(Of Object) = New List(Of Object) From {
                      itemId
                 }

@@ -115,7 +115,7 @@ Module CurrencyFunctions
                         ' The first currency with a given code is kept. Later ones are logged and
                         ' left out, so ToDictionary below gets unique keys.
                         If currencyList.Contains(newCurrency, New CurrencyCodeComparer()) Then
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Severe, "Duplicate Currency - " & newCurrency.CODE & " ignored", 38004, 38, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Duplicate Currency - " & newCurrency.CODE & " ignored", 38004, 38, 0)
                         Else
                             currencyList.Add(newCurrency)
                         End If
@@ -229,7 +229,7 @@ Module CurrencyFunctions
                 thisCurrency.id = thisCurrency.RecordNumber - 1
                 If thisCurrency.CODE <> String.Empty Then
                     If currencies.Contains(thisCurrency, New CurrencyCodeComparer()) Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Severe, "Duplicate Currency - " & thisCurrency.CODE & " ignored", 38003, 38, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Duplicate Currency - " & thisCurrency.CODE & " ignored", 38003, 38, 0)
                     Else
                         currencies.Add(thisCurrency)
                     End If

@@ -1070,7 +1070,7 @@ Module CustomerCommandProcessor
     ''' rest are not checked. An empty list returns True.
     ''' </summary>
     Friend Function SendReminderEmails(contactRefs As List(Of String), accountRefs As List(Of String), otherRefs As List(Of String)) As Boolean
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54351088), 29040, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54351088), 29040, 0, 0)
 
         Dim allSent As Boolean = True
         For Each accountRef As String In accountRefs
@@ -1078,7 +1078,7 @@ Module CustomerCommandProcessor
             If Not allSent Then Exit For
         Next
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54351019), 29041, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54351019), 29041, 0, 0)
         Return allSent
     End Function
 
@@ -1087,7 +1087,7 @@ Module CustomerCommandProcessor
     ''' a warning was sent.
     ''' </summary>
     Private Function CheckCustomerCreditLimit(accountRef As String) As Boolean
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54350954) + accountRef, 29043, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54350954) + accountRef, 29043, 0, 0)
 
         Dim thresholds As List(Of Decimal)
         Dim customer As CustomerFunctions.Customer
@@ -1175,7 +1175,7 @@ Module CustomerCommandProcessor
     ''' address is blank.
     ''' </summary>
     Private Sub SendCreditLimitWarning(customer As CustomerFunctions.Customer, accountRef As String, customerBalance As Decimal, customerCreditLimit As Decimal, customerPercentage As Decimal, groupBalance As Decimal, groupCreditLimit As Decimal, groupPercentage As Decimal, analysisCode As String, threadId As Integer)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54351182) + accountRef, 29044, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54351182) + accountRef, 29044, 0, 0)
 
         Dim messageBuilder As System.Text.StringBuilder
         Dim settingSuffix As String

@@ -136,7 +136,7 @@ Public NotInheritable Class DataAccess
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             ' Failures are only logged, so callers get no sign that the command failed.
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "exception in no non query: " & ex.ToString(), 0, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "exception in no non query: " & ex.ToString(), 0, 0, 0)
 
         End Try
     End Sub

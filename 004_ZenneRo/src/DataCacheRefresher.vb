@@ -50,7 +50,7 @@ Friend NotInheritable Class DataCacheRefresher
     End Function
 
     Friend Sub Execute()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54049746), 16010, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54049746), 16010, 10, 0)
 
         Try
             waitForInitialisationComplete()
@@ -73,16 +73,16 @@ Friend NotInheritable Class DataCacheRefresher
         Catch exThread As ThreadAbortException
 
             ' The abort is raised again at the end of this Catch, after the Finally has run.
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54049672), 16011, 10, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54049672), 16011, 10, 0)
         Catch ex As Exception
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54049719) & ex.Message & ex.StackTrace, 16012, 10, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54049719) & ex.Message & ex.StackTrace, 16012, 10, 0)
         Finally
             ' Reached even when startup failed before ContextCleanup.OpenConnection, for example
             ' while reading the settings or removing old tables.
             ContextCleanup.CloseConnection()
             stopWatchingTables()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54049659), 16034, 10, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54049659), 16034, 10, 0)
         End Try
     End Sub
 
@@ -277,7 +277,7 @@ Friend NotInheritable Class DataCacheRefresher
             ' and the stored fields keep the defaults of a new SageDataCacheFileData.
             fileData = LoadFileData(folder, cacheFile.tableName)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54049573) & cacheFile.dataPath & StringTable.GetString(-54049589) & fileData.timestamp.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54049944) & lastWrite.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54318096), 16458, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54049573) & cacheFile.dataPath & StringTable.GetString(-54049589) & fileData.timestamp.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54049944) & lastWrite.ToString(StringTable.GetString(-54050048)) & StringTable.GetString(-54318096), 16458, 0, 0)
 
             If fileData.timestamp <> lastWrite Then
                 ContextCleanup.QueueRefresh(cacheFile.tableName)
@@ -309,7 +309,7 @@ Friend NotInheritable Class DataCacheRefresher
     Private Function processCacheFile(ByRef cacheFile As CacheFileSettings, folder As String) As Boolean
         Dim loaded As Boolean = False
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54049963) & cacheFile.dataPath & StringTable.GetString(-54356113) & folder & StringTable.GetString(-54301379), 16401, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54049963) & cacheFile.dataPath & StringTable.GetString(-54356113) & folder & StringTable.GetString(-54301379), 16401, 10, 0)
 
         ' The watcher is registered before the load and stays even if the load fails. A missing
         ' file only logs a warning inside watchTable, and loading still continues.
@@ -376,7 +376,7 @@ Friend NotInheritable Class DataCacheRefresher
     End Sub
 
     Private Shared Sub refreshInMemoryData(cacheFile As CacheFileSettings)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54050259) & cacheFile.tableName & StringTable.GetString(-54050285), 16436, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54050259) & cacheFile.tableName & StringTable.GetString(-54050285), 16436, 10, 0)
 
         Dim tableName As String = cacheFile.tableName
 
@@ -756,7 +756,7 @@ Friend NotInheritable Class DataCacheRefresher
 
         End Select
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54050186) & cacheFile.tableName & StringTable.GetString(-54050285), 16437, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54050186) & cacheFile.tableName & StringTable.GetString(-54050285), 16437, 10, 0)
     End Sub
 
     Friend Shared Sub HandleFileChanged(tableName As String)
@@ -768,7 +768,7 @@ Friend NotInheritable Class DataCacheRefresher
     ''' register nothing. A table listed for several kinds is registered again on each call.
     ''' </summary>
     Friend Shared Sub LoadProcessTables(processKind As ModuleNameHelper.ModuleKind)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54050230) & processKind.ToString(), 16429, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54050230) & processKind.ToString(), 16429, 10, 0)
 
         Select Case processKind
             Case ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING
@@ -974,7 +974,7 @@ Friend NotInheritable Class DataCacheRefresher
             fileWatchers.Add(filePath, watcher)
 
         Catch ex As ArgumentException
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54050442) & fileName & StringTable.GetString(-54050087) & folderPath & StringTable.GetString(-54311731) & ex.Message, 16015, 10, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54050442) & fileName & StringTable.GetString(-54050087) & folderPath & StringTable.GetString(-54311731) & ex.Message, 16015, 10, 0)
 
         End Try
     End Sub
@@ -984,7 +984,7 @@ Friend NotInheritable Class DataCacheRefresher
     ''' the same path creates a fresh watcher.
     ''' </summary>
     Private Sub stopWatchingTables()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54312029), 16404, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54312029), 16404, 10, 0)
 
         For Each watcher In fileWatchers.Values
             watcher.EnableRaisingEvents = False
@@ -996,7 +996,7 @@ Friend NotInheritable Class DataCacheRefresher
 
     Private Sub removeOldTables()
         Globals.Database.ExecuteBatch(StringTable.GetString(-54050476), Nothing, 0, False)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54050411), 16424, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54050411), 16424, 10, 0)
     End Sub
 
     ''' <summary>
@@ -1010,7 +1010,7 @@ Friend NotInheritable Class DataCacheRefresher
         Dim cacheConfig As New List(Of CacheFileSettings)
         Dim results As DataTable = Globals.Database.ExecuteQuery(StringTable.GetString(-54050341), Nothing, 0)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54305726) & CStr(results.Rows.Count) & StringTable.GetString(-54050718), 1101, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & CStr(results.Rows.Count) & StringTable.GetString(-54050718), 1101, 10, 0)
 
         For Each row In results.Rows
             cacheFileData = New CacheFileSettings
@@ -1063,7 +1063,7 @@ Friend NotInheritable Class DataCacheRefresher
         Dim results As DataTable = Globals.Database.ExecuteQuery(sqlText, parameters, 0)
 
         If results.Rows.Count <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54042802) & key & StringTable.GetString(-54301379), 16431, 10, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54042802) & key & StringTable.GetString(-54301379), 16431, 10, 0)
         Else
             result = CBool(results.Rows(0)(StringTable.GetString(-54050644)))
         End If
@@ -1084,7 +1084,7 @@ Friend NotInheritable Class DataCacheRefresher
         Dim results As DataTable = Globals.Database.ExecuteQuery(sqlText, parameters, 0)
 
         If results.Rows.Count <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54042802) & key & StringTable.GetString(-54301379), 16432, 10, logContext)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54042802) & key & StringTable.GetString(-54301379), 16432, 10, logContext)
         Else
             Try
                 listEntries = JsonConvert.DeserializeObject(Of List(Of String))(CStr(results.Rows(0)(StringTable.GetString(-54042687))), JsonSettings.DefaultOptions)
@@ -1114,12 +1114,12 @@ Friend NotInheritable Class DataCacheRefresher
             If Not listEntries.Contains(entry) Then
                 listEntries.Add(entry)
             End If
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54315120) & entry & StringTable.GetString(-54043083) & key & StringTable.GetString(-54301379), 16433, 10, logContext)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54315120) & entry & StringTable.GetString(-54043083) & key & StringTable.GetString(-54301379), 16433, 10, logContext)
         Else
             If listEntries.Contains(entry) Then
                 listEntries.Remove(entry)
             End If
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54315120) & entry & StringTable.GetString(-54043113) & key & StringTable.GetString(-54301379), 16434, 10, logContext)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54315120) & entry & StringTable.GetString(-54043113) & key & StringTable.GetString(-54301379), 16434, 10, logContext)
         End If
 
         Dim sqlText As String = StringTable.GetString(-54043027)
@@ -1196,7 +1196,7 @@ Friend NotInheritable Class DataCacheRefresher
         ' Any count other than 1 throws RecoverableException, even when the statement ran without
         ' error.
         If result.GetCount() <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54043233) & fileData.table & StringTable.GetString(-54322193) & fileData.sageDataPath & StringTable.GetString(-54298159), 16013, 10, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54043233) & fileData.table & StringTable.GetString(-54322193) & fileData.sageDataPath & StringTable.GetString(-54298159), 16013, 10, 0)
             Throw New RecoverableException()
         End If
     End Sub
@@ -1253,7 +1253,7 @@ Friend NotInheritable Class DataCacheRefresher
 
             fileData.existsInDatabase = True
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54043407) & tablename & StringTable.GetString(-54050087) & sageDataPath, 1103, 10, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54043407) & tablename & StringTable.GetString(-54050087) & sageDataPath, 1103, 10, 0)
             fileData.existsInDatabase = False
         End If
 
@@ -1311,7 +1311,7 @@ Friend NotInheritable Class DataCacheRefresher
 
         ' A count other than 1 is logged and otherwise ignored; no exception reaches the caller.
         If Globals.Database.ExecuteBatch(sqlText, parameters, 0, False).GetCount() <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54044113) & tableName & StringTable.GetString(-54044038), 0, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54044113) & tableName & StringTable.GetString(-54044038), 0, 0, 0)
         End If
     End Sub
 
@@ -1324,13 +1324,13 @@ Friend NotInheritable Class DataCacheRefresher
         SyncLock companyDatabaseLock
             'This prevents two different objects from trying to refresh at the same time from the same Sage company.
             If companyDataCacheInProgress(tableName) Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54044063) & tableName & StringTable.GetString(-54044093), 16448, 0, sageDataType)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54044063) & tableName & StringTable.GetString(-54044093), 16448, 0, sageDataType)
             End If
             Try
                 addCompanyDataCacheInProgress(tableName)
                 notifyModules(tableName, records, sageDataType)
             Catch ex As Exception
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54044063) & tableName & StringTable.GetString(-54044023) & ex.ToString(), 16449, 0, sageDataType)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54044063) & tableName & StringTable.GetString(-54044023) & ex.ToString(), 16449, 0, sageDataType)
             Finally
                 ' List.Remove drops a single occurrence. On a re-entrant call the inner Finally
                 ' removes only the copy it added, and the outer call's copy stays until its own
@@ -1372,7 +1372,7 @@ Friend NotInheritable Class DataCacheRefresher
         ' Branches below compare against the same module names that startLicensedModuleProcessing
         ' passes to SetFlag for the same table. A name with no matching branch starts nothing.
         For Each moduleName In moduleNames
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54043948) & moduleName & StringTable.GetString(-54044361) & tableName & StringTable.GetString(-54301379), 16447, 0, sageDataType)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54043948) & moduleName & StringTable.GetString(-54044361) & tableName & StringTable.GetString(-54301379), 16447, 0, sageDataType)
 
             Select Case moduleName
                 Case StringTable.GetString(-54518765)
@@ -1507,10 +1507,10 @@ Friend NotInheritable Class DataCacheRefresher
         Dim maxAttempts As Integer = 1000
 
         While Not IsInitialLoadComplete()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54044218) & description & StringTable.GetString(-54044662), 16440, 16, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54044218) & description & StringTable.GetString(-54044662), 16440, 16, 0)
 
             If attempts >= maxAttempts Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, timeoutMessage, 16442, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], timeoutMessage, 16442, 0, 0)
                 Throw New RecoverableException()
             End If
 

@@ -23,7 +23,7 @@ Friend NotInheritable Class SageDataCacheUpdater
             proceed = True
 
             Try
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "SageDataCacheFileWriter.saveDataSection() [starting]", 16445, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "SageDataCacheFileWriter.saveDataSection() [starting]", 16445, 10, 0)
 
                 ' The three settings are stored per company: each key is a fixed name plus the
                 ' current company's suffix.
@@ -43,7 +43,7 @@ Friend NotInheritable Class SageDataCacheUpdater
             Catch tae As Threading.ThreadAbortException
                 ' .NET Framework raises ThreadAbortException again when this block ends, so this
                 ' only logs it. Finally still runs.
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "SageDataCacheFileWriter.saveDataSection() exiting due to thread abort request", 16452, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "SageDataCacheFileWriter.saveDataSection() exiting due to thread abort request", 16452, 10, 0)
 
             Catch x As Exception
                 ' Any other exception is logged and swallowed, so the caller counts the attempt as
@@ -53,7 +53,7 @@ Friend NotInheritable Class SageDataCacheUpdater
             Finally
                 ' This runs even when StartComSession threw.
                 PayrollDataGateway.EndComSession()
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "SageDataCacheFileWriter.saveDataSection() exiting at " & Now.ToString("yyyy-MM-dd HH:mm:ss"), 16454, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "SageDataCacheFileWriter.saveDataSection() exiting at " & Now.ToString("yyyy-MM-dd HH:mm:ss"), 16454, 10, 0)
                 If proceed Then
                     mut.ReleaseMutex()
                 End If
@@ -73,7 +73,7 @@ Friend NotInheritable Class SageDataCacheUpdater
         Dim data As SagePayrollData
 
         data = SagePayrollControl.getSagePayrollData(True)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "SageDataCacheFileWriter.getSageData() [received data]", 16446, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "SageDataCacheFileWriter.getSageData() [received data]", 16446, 10, 0)
 
         Dim sdb As New SageDataBatch
         sdb.SetRows(New List(Of SageDataObjectWithHash) From {
@@ -132,7 +132,7 @@ Friend MustInherit Class DataCacheUpdaterBase
                                        ByVal fileType As SageDataCacheFileType) As Boolean
         Dim attempt As Integer
         Dim succeeded As Boolean = False
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54356990) & fileData.table & StringTable.GetString(-54356902) & Now.ToString("yyyy-MM-dd HH:mm:ss"), 1104, 10, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54356990) & fileData.table & StringTable.GetString(-54356902) & Now.ToString("yyyy-MM-dd HH:mm:ss"), 1104, 10, 0)
         attempt = 0
 
         ' ShortTimeoutSeconds is used as the attempt count, and each retry sleeps
@@ -165,18 +165,18 @@ Friend MustInherit Class DataCacheUpdaterBase
                     DataCacheRefresher.SaveFileData(fileData)
                     Throw
                 End If
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54357144) & rex.Message & StringTable.GetString(-54357162) & SageAccountsSession.MediumTimeoutSeconds & StringTable.GetString(-54336831), 16406, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54357144) & rex.Message & StringTable.GetString(-54357162) & SageAccountsSession.MediumTimeoutSeconds & StringTable.GetString(-54336831), 16406, 10, 0)
                 ' Other recoverable errors use up one attempt and wait before retrying.
                 attempt += 1
                 Thread.Sleep(SageAccountsSession.MediumTimeoutSeconds * 1000)
 
             Catch fex As AdvantageCommonCode.FatalException
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54357072) & fex.Message & StringTable.GetString(-54357162) & SageAccountsSession.MediumTimeoutSeconds & StringTable.GetString(-54336831), 16407, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54357072) & fex.Message & StringTable.GetString(-54357162) & SageAccountsSession.MediumTimeoutSeconds & StringTable.GetString(-54336831), 16407, 10, 0)
                 attempt += 1
                 Thread.Sleep(SageAccountsSession.MediumTimeoutSeconds * 1000)
 
             Catch sqe As System.Data.SQLite.SQLiteException
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54357096) & sqe.Message & StringTable.GetString(-54357162) & SageAccountsSession.MediumTimeoutSeconds & StringTable.GetString(-54336831), 16460, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54357096) & sqe.Message & StringTable.GetString(-54357162) & SageAccountsSession.MediumTimeoutSeconds & StringTable.GetString(-54336831), 16460, 10, 0)
                 attempt += 1
                 Thread.Sleep(SageAccountsSession.MediumTimeoutSeconds * 1000)
 

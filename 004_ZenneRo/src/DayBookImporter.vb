@@ -33,19 +33,19 @@ Public NotInheritable Class DayBookImporter
         Dim targetFile As String = _sourcePath
 
         If Not IO.File.Exists(targetFile) Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "File " & targetFile & " does not exist. skipping.", 17515, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "File " & targetFile & " does not exist. skipping.", 17515, 0, 0)
             Exit Sub
         End If
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54430320) & targetFile & StringTable.GetString(-54430215), 17500, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54430320) & targetFile & StringTable.GetString(-54430215), 17500, 0, 0)
 
         Dim ws As AdvantageCommonCode.ExcelWorksheet = LoadWorksheet(targetFile)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54430320) & targetFile & StringTable.GetString(-54430241), 17501, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54430320) & targetFile & StringTable.GetString(-54430241), 17501, 0, 0)
 
         Me.ProcessWorksheetRows(ws, targetFile, DaybookImportWatcher.GetArchiveFolder(), DaybookImportWatcher.GetErrorFolder())
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "DaybookImportExcel.importDaybookImportExcelFile(" & targetFile & ") moving fully processed file.", 17502, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "DaybookImportExcel.importDaybookImportExcelFile(" & targetFile & ") moving fully processed file.", 17502, 0, 0)
         DaybookImportWatcher.MoveToProcessed(targetFile)
 
     End Sub
@@ -91,7 +91,7 @@ Public NotInheritable Class DayBookImporter
                                     ByVal errorFolder As String)
 
         If wa Is Nothing OrElse wa.spreadsheetRows Is Nothing Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54430537), 17503, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54430537), 17503, 0, 0)
 
         Else
             If wa.spreadsheetRows.Count > 1 Then
@@ -115,10 +115,10 @@ Public NotInheritable Class DayBookImporter
 
                 Next
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "DaybookImportExcel.deserializeToTable saving accepted data.", 17506, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "DaybookImportExcel.deserializeToTable saving accepted data.", 17506, 0, 0)
                 saveAcceptedDataFiles(target, errorFolder)
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "DaybookImportExcel.deserializeToTable updating summary file.", 17507, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "DaybookImportExcel.deserializeToTable updating summary file.", 17507, 0, 0)
                 saveValidatedDaybookRows(extendedTargetName)
 
             End If
@@ -161,7 +161,7 @@ Public NotInheritable Class DayBookImporter
     ''' on are record ids. At least two parts are needed before the length check.
     ''' </summary>
     Friend Shared Sub ExportDetailLines(ByVal details As String)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54430881) & details & StringTable.GetString(-54301379), 17513, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54430881) & details & StringTable.GetString(-54301379), 17513, 0, 0)
 
         Dim parts As String() = Split(details, StringTable.GetString(-54370969))
         Dim fileNamePart As String = _exportDirectory & StringTable.GetString(-54301985) & Date.Now.ToString(StringTable.GetString(-54430905))
@@ -233,7 +233,7 @@ Public NotInheritable Class DayBookImporter
     Private Sub saveAcceptedDataFiles(ByVal sourceFile As String,
                                       ByVal destinationFolder As String)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54431339), 17514, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54431339), 17514, 0, 0)
 
         sourceFile = IO.Path.GetFileName(sourceFile)
         sourceFile = IO.Path.ChangeExtension(sourceFile, Nothing)
@@ -263,7 +263,7 @@ Public NotInheritable Class DayBookImporter
 
     Private Shared Sub sendFailsmailIfEnabledFail(ByVal attachmentFile As String)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54431269), 17515, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54431269), 17515, 0, 0)
 
         If AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54431689)) And IO.File.Exists(attachmentFile) Then
             Dim body As New System.Text.StringBuilder(StringTable.GetString(-54431727))
@@ -279,7 +279,7 @@ Public NotInheritable Class DayBookImporter
                     EmailDispatcher.QueueEmail(StringTable.GetString(-54431577), recipient, New List(Of String) From {recipient},
                                                String.Empty, String.Empty, New List(Of String),
                                                StringTable.GetString(-54431577), body.ToString(), String.Empty, 0, attachments, False)
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54431614) & recipient, 37608, 2, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54431614) & recipient, 37608, 2, 0)
                 Catch x As Exception
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54384531) & recipient & StringTable.GetString(-54384576) & x.ToString(), 37609, 2, 0)
                     AdvantageCommonCode.Settings.updateSettings(Nothing)

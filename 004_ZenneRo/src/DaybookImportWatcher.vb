@@ -41,7 +41,7 @@ Public NotInheritable Class DaybookImportWatcher
             ' Runs after an abort as well, so the watchers are always disabled and disposed.
             ContextCleanup.CloseConnection()
             RemoveWatchers()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54515849), 37604US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54515849), 37604US, 0S, 0)
         End Try
     End Sub
 
@@ -66,7 +66,7 @@ Public NotInheritable Class DaybookImportWatcher
     End Sub
 
     Private Sub RemoveWatchers()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54312029), 37607US, 0S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54312029), 37607US, 0S, 0)
         For Each watcher As System.IO.FileSystemWatcher In watchers
             watcher.EnableRaisingEvents = False
             watcher.Dispose()

@@ -128,9 +128,9 @@ Module DepartmentFunctions
         Friend Shared Sub loadDepartmentsByDirectFileAccess(sageVersion As Integer, includeBlankDepartmentNames As Boolean)
             Dim newDepartmentList As New List(Of DepartmentCode)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39000, 39, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading Department Codes by Direct File Access", 39000, 39, 0)
             Dim DepartmentRecords As List(Of Byte()) = RecordFile.OpenRecords(Constants.sf.DiskDB, Sage50FileLayout.Sage50AccountsDtaFile.DEPARTM, -1, -1)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39001, 39, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading Department Codes by Direct File Access", 39001, 39, 0)
             For i As Integer = 1 To DepartmentRecords.Count
                 Dim deptRecord As Byte() = DepartmentRecords(i - 1)
                 Dim currentCode As DepartmentCode = Nothing
@@ -166,7 +166,7 @@ Module DepartmentFunctions
                 End If
             Next
             setDepartmentCodes(newDepartmentList)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Detail, "Loading Department Codes by Direct File Access", 39002, 39, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading Department Codes by Direct File Access", 39002, 39, 0)
         End Sub
 
         ''' <summary>

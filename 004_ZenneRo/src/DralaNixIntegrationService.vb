@@ -58,7 +58,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
         Finally
             ContextCleanup.CloseConnection()
             stopMonitoring()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Always, "DralaNixIo - stopping the outbound service.", 37503, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "DralaNixIo - stopping the outbound service.", 37503, 0, 0)
         End Try
     End Sub
 
@@ -105,7 +105,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
     End Sub
 
     Private Sub stopMonitoring()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Always, "DralaNixIo - stopping directory monitoring", 37505, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "DralaNixIo - stopping directory monitoring", 37505, 0, 0)
         For Each watcher In fileSystemWatchers
             watcher.EnableRaisingEvents = False
             watcher.Dispose()

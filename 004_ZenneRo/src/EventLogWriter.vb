@@ -1,53 +1,16 @@
 Partial Friend Module EventLogWriter
 
     ''' <summary>
-    ''' One scale for every caller; WriteLog writes a level at or above
-    ''' JsonSettings.ApplicationLogThreshold. The other names are the callers' spellings of these six.
+    ''' One scale for every caller, the same as 003's; WriteLog writes a level at or above
+    ''' JsonSettings.ApplicationLogThreshold.
     ''' </summary>
     Friend Enum LogLevel
         Verbose = 0
-        Trace = 0
-        Debug = 0
-        _DEBUG = 0
-        DEV_DEBUG = 0
-        DEV = 0
-        FWE_DEBUG = 0
-        VBS_ = 0
-        READ = 0
-        Detail = 0
-        LOG_DETAILED = 0
         Information = 1
-        Info = 1
-        INF_ = 1
-        _INFO = 1
-        FWE_INFO = 1
-        Informational = 1
-        [Default] = 1
-        Level2 = 1
         Warning = 2
-        _WARNING = 2
-        WRN_ = 2
-        LOG_WARNING = 2
-        FWE_WARNING = 2
-        Abnormal = 2
-        Level3 = 2
         [Error] = 3
-        ERR = 3
-        ERR_ = 3
-        _ERROR = 3
-        FWE_ERROR = 3
-        Errors = 3
-        ERRORINFO = 3
-        ERR_RECOVERABLE = 3
-        Exception = 3
         Critical = 4
-        Fatal = 4
-        Severe = 4
-        ALERT = 4
-        ErrorWithAlertAndStop = 4
-        Always = 4
         None = 5
-        Silent = 5
     End Enum
 
     ''' <summary>
@@ -61,19 +24,19 @@ Partial Friend Module EventLogWriter
             Case LogLevel.VERBOSE
                 Return StringTable.GetString(-54051582)
 
-            Case LogLevel.INFO
+            Case LogLevel.Information
                 Return StringTable.GetString(-54051470)
 
             Case LogLevel.WARNING
                 Return StringTable.GetString(-54051486)
 
-            Case LogLevel.ERR
+            Case LogLevel.[Error]
                 Return StringTable.GetString(-54051502)
 
-            Case LogLevel.FATAL
+            Case LogLevel.Critical
                 Return StringTable.GetString(-54051518)
 
-            Case LogLevel.DEV_DEBUG
+            Case LogLevel.Verbose
                 Return String.Empty
 
             Case Else
@@ -92,15 +55,15 @@ Partial Friend Module EventLogWriter
         Select Case level
             Case LogLevel.VERBOSE
                 Return StringTable.GetString(-54051422)
-            Case LogLevel.INFO
+            Case LogLevel.Information
                 Return StringTable.GetString(-54051426)
             Case LogLevel.WARNING
                 Return StringTable.GetString(-54051445)
-            Case LogLevel.ERR
+            Case LogLevel.[Error]
                 Return StringTable.GetString(-54051335)
-            Case LogLevel.FATAL
+            Case LogLevel.Critical
                 Return StringTable.GetString(-54051339)
-            Case LogLevel.DEV_DEBUG
+            Case LogLevel.Verbose
                 Return String.Empty
             Case Else
                 Return String.Empty
@@ -119,15 +82,15 @@ Partial Friend Module EventLogWriter
         Select Case level
             Case LogLevel.VERBOSE
                 Return System.Diagnostics.EventLogEntryType.Information
-            Case LogLevel.INFO
+            Case LogLevel.Information
                 Return System.Diagnostics.EventLogEntryType.Information
             Case LogLevel.WARNING
                 Return System.Diagnostics.EventLogEntryType.Warning
-            Case LogLevel.ERR
+            Case LogLevel.[Error]
                 Return System.Diagnostics.EventLogEntryType.Error
-            Case LogLevel.FATAL
+            Case LogLevel.Critical
                 Return System.Diagnostics.EventLogEntryType.Error
-            Case LogLevel.DEV_DEBUG
+            Case LogLevel.Verbose
                 Return System.Diagnostics.EventLogEntryType.Information
             Case Else
                 Return System.Diagnostics.EventLogEntryType.Information
@@ -180,7 +143,7 @@ Partial Friend Module EventLogWriter
 
             ' Only ERR raises a ticket, not FATAL. By this point message holds only the final
             ' section, so a split message sends just its last part.
-            If level = LogLevel.ERR Then
+            If level = LogLevel.[Error] Then
                 Notifications.RaiseSupportTicket(StringTable.GetString(-54427089), transactionID, eventId, message)
             End If
 

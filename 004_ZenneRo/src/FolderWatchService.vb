@@ -59,7 +59,7 @@ Friend NotInheritable Class FolderWatchService
 
         Else
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "ZenneRo has been configured to enable the Importing function.", 37601, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "ZenneRo has been configured to enable the Importing function.", 37601, 0, 0)
 
         End If
 
@@ -75,7 +75,7 @@ Friend NotInheritable Class FolderWatchService
 
         Catch ex2 As ThreadAbortException
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Importing process received a thread abort request, most likely termination of Importing because the service is shutting down", 37602, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Importing process received a thread abort request, most likely termination of Importing because the service is shutting down", 37602, 0, 0)
 
         Catch ex As Exception
 
@@ -109,7 +109,7 @@ Friend NotInheritable Class FolderWatchService
 
     Private Sub watchImportDirectory(ByVal directory As String, ByRef import_service_file_handler_method As FileSystemEventHandler, ByRef directory_file_renamed_method As RenamedEventHandler)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Directory to be watched:  " & directory, 37605, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Directory to be watched:  " & directory, 37605, 0, 0)
 
         Try
 

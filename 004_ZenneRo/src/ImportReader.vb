@@ -177,7 +177,7 @@ Friend Module ImportReader
             Try
                 ProjectTransaction.SetUnitId(TransactionFunctions.deq(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304525)))))
             Catch ex As FatalException
-                EventLogWriter.WriteLog(LogLevel.ERR, ex.Message, 0, 0, 0)
+                EventLogWriter.WriteLog(LogLevel.[Error], ex.Message, 0, 0, 0)
             End Try
 
             ' CInt rounds a fractional value to the nearest integer, with halves to even.
@@ -194,7 +194,7 @@ Friend Module ImportReader
             ' The check runs after the line has been added, so lines with group 0 are still
             ' returned. Each one is logged at ERR and raises its own ticket.
             If ProjectTransaction.GetTransactionGroup() = 0 Then
-                EventLogWriter.WriteLog(LogLevel.ERR, StringTable.GetString(-54421197) & ProjectTransaction.TransactionID, 0, 0, 0)
+                EventLogWriter.WriteLog(LogLevel.[Error], StringTable.GetString(-54421197) & ProjectTransaction.TransactionID, 0, 0, 0)
             End If
 #End Region
 

@@ -76,7 +76,7 @@ Public NotInheritable Class IxnorexOrderExporter
 
     Friend Sub Run()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Running very specific Ixnorex process", 62700, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Running very specific Ixnorex process", 62700, 0, 0)
 
         StartupCoordinator.SetThreadContext(threadContext)
 
@@ -87,7 +87,7 @@ Public NotInheritable Class IxnorexOrderExporter
             runJobs()
 
         Catch ex2 As Threading.ThreadAbortException
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Caught thread abort on background service thread, exiting gracefully", 62701, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Caught thread abort on background service thread, exiting gracefully", 62701, 0, 0)
             Return
 
         Catch ex As Exception
@@ -95,7 +95,7 @@ Public NotInheritable Class IxnorexOrderExporter
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error in ixnorex process: " & ex.Message & ex.StackTrace, 62702, 0, 0)
 
         Finally
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Exiting Ixnorex processing", 62703, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Exiting Ixnorex processing", 62703, 0, 0)
 
         End Try
 
@@ -132,7 +132,7 @@ Public NotInheritable Class IxnorexOrderExporter
     End Sub
 
     Private Sub sendLiveToSage()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Running Ixnorex Job - Live on new thread.", 62705, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Running Ixnorex Job - Live on new thread.", 62705, 0, 0)
 
         ' If the open fails, the job returns before the second Try, so CloseConnection is
         ' never called on a connection that did not open.
@@ -182,7 +182,7 @@ Public NotInheritable Class IxnorexOrderExporter
     End Sub
 
     Private Sub sendDailyOrdersToSage()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54021839), 62709, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54021839), 62709, 0, 0)
 
         ' The open/close pattern is the same as in sendLiveToSage: a failed open returns
         ' without reaching the Finally that closes.
@@ -388,7 +388,7 @@ Public NotInheritable Class IxnorexOrderExporter
         Try
             RetryingRunner.ExecuteGuarded(New RetryingRunner.WorkItem(AddressOf cust.createSalesRecord), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING, "New Customer", StringTable.GetString(-54337788) & cust.ACCOUNT_REF & StringTable.GetString(-54320286), StringTable.GetString(-54337788) & cust.ACCOUNT_REF & StringTable.GetString(-54320198), 0, StartupCoordinator.GetThreadContext(), True)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Sage Customer record with an account ref of: " & cust.ACCOUNT_REF & StringTable.GetString(-54301379), 18104, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Sage Customer record with an account ref of: " & cust.ACCOUNT_REF & StringTable.GetString(-54301379), 18104, 0, 0)
 
             'ensure the customer code just created is added to the customer list for use in record processing
             cust.ensureCustomerIsInList()
@@ -453,7 +453,7 @@ Public NotInheritable Class IxnorexOrderExporter
         Try
             RetryingRunner.ExecuteGuarded(New RetryingRunner.WorkItem(AddressOf hd.createJournalInSage), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING, "Making journal", "Making Journal", "Journal created successfully", 0, StartupCoordinator.GetThreadContext(), True)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "journal successfully created in Sage with a Guid of: " & hd.type & StringTable.GetString(-54030834), 18501, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "journal successfully created in Sage with a Guid of: " & hd.type & StringTable.GetString(-54030834), 18501, 0, 0)
 
             invoiceOK = True
 
@@ -833,7 +833,7 @@ Public NotInheritable Class IxnorexOrderExporter
 
         Else
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Loading customer code list", 18106, 29, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading customer code list", 18106, 29, 0)
 
             Dim tries As Integer = 0
             Do
@@ -851,7 +851,7 @@ Public NotInheritable Class IxnorexOrderExporter
                     customerListLoaded = True
 
                 ElseIf tries = 20 Then
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Failed to load customer list to update sales record", 18107, 29, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Failed to load customer list to update sales record", 18107, 29, 0)
                     customerListLoaded = False
                 End If
 
@@ -996,7 +996,7 @@ Public NotInheritable Class IxnorexOrderExporter
                 ' the log shows, because minutes above 59 carry into Hours.
                 Dim waitTime As New TimeSpan(0, 0, AdvantageCommonCode.Settings.getNumericValue(StringTable.GetString(-54004693)), SystemHelpers.NextRandom(0, 59), SystemHelpers.NextRandom(0, 999))
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54031769) & CStr(waitTime.Hours) & StringTable.GetString(-54302082) & CStr(waitTime.Minutes) & StringTable.GetString(-54302100) & CStr(waitTime.Seconds) & StringTable.GetString(-54302116), 62704, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54031769) & CStr(waitTime.Hours) & StringTable.GetString(-54302082) & CStr(waitTime.Minutes) & StringTable.GetString(-54302100) & CStr(waitTime.Seconds) & StringTable.GetString(-54302116), 62704, 0, 0)
 
                 Threading.Thread.Sleep(waitTime)
             Loop
@@ -1018,7 +1018,7 @@ Public NotInheritable Class IxnorexOrderExporter
 
         Dim customerUpdated As Boolean = False
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54337629) & cusToBeUpdated.ACCOUNT_REF & StringTable.GetString(-54301379), 18109, 29, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54337629) & cusToBeUpdated.ACCOUNT_REF & StringTable.GetString(-54301379), 18109, 29, 0)
 
         ' Callers usually reach this point after the same check. Repeating it means the update
         ' is never attempted for a ref that is missing from the list.
@@ -1028,7 +1028,7 @@ Public NotInheritable Class IxnorexOrderExporter
             Try
                 RetryingRunner.ExecuteGuarded(New RetryingRunner.WorkItem(Sub() cusToBeUpdated.updateSalesRecord(False)), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING, StringTable.GetString(-54337590), StringTable.GetString(-54337788) & cusToBeUpdated.ACCOUNT_REF & StringTable.GetString(-54313286), StringTable.GetString(-54337788) & cusToBeUpdated.ACCOUNT_REF & StringTable.GetString(-54337995), 0, StartupCoordinator.GetThreadContext(), True)
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54337942) & cusToBeUpdated.ACCOUNT_REF & StringTable.GetString(-54301379), 18111, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54337942) & cusToBeUpdated.ACCOUNT_REF & StringTable.GetString(-54301379), 18111, 0, 0)
 
                 customerUpdated = True
 

@@ -1062,7 +1062,7 @@ Module LedgerDocumentFunctions
         ''' and correct the value on the affected line.
         ''' </summary>
         Private Sub checkRoundingErrors()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "About to check any rounding errors", 22007, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "About to check any rounding errors", 22007, 0, 0)
 
             ' Firstly now scan totals to see if any diffrences crept in. Note
             ' it currently overides exact amounts due to foreign exchange.

@@ -273,7 +273,7 @@ Public Class Price
                     pricesLookup = prices.ToDictionary(Function(c) c.reference)
                 Catch ex As Exception
                     pricesLookup = New Dictionary(Of String, Price)
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.LOG_WARNING, "Unable to create Prices Dictionary object (pricesLookup). " & ex.Message, 45005, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Unable to create Prices Dictionary object (pricesLookup). " & ex.Message, 45005, 0, 0)
                 End Try
                 pricesLoaded = True
             End SyncLock
@@ -306,7 +306,7 @@ Public Class Price
                     newPriceList.Add(newPriceItem)
                 End If
             Catch ex As Exception
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.LOG_WARNING, "Error while loading SDO Record for full price list. " & ex.ToString, 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Error while loading SDO Record for full price list. " & ex.ToString, 0, 0, 0)
             End Try
 
         Loop Until Not priceRecord.EOF
@@ -327,7 +327,7 @@ Public Class Price
                 Me.loadFullDataFromSdoRecord(priceRecord)
             Catch ex As InvalidRecordException
             Catch ex As Exception
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.LOG_WARNING, "Error while loading SDO Record for full price list. " & ex.ToString, 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Error while loading SDO Record for full price list. " & ex.ToString, 0, 0, 0)
             End Try
         Else
             ' A reference that is not found stops the report with this exception.
@@ -362,15 +362,15 @@ Public Class Price
         ' This local list shadows the shared field. The cache changes only through setPrices.
         Dim prices As New List(Of Price)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.LOG_DETAILED, "OK", 45000, 45, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "OK", 45000, 45, 0)
 
         Dim fullPriceIndex As List(Of Byte()) = RecordFile.OpenRecords("\" & "ahpxp", Sage50FileLayout.Sage50AccountsDtaFile.PRICEIDX, -1, -1)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.LOG_DETAILED, "OK", 45001, 45, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "OK", 45001, 45, 0)
 
         Dim fullPriceList As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54349671), Sage50FileLayout.Sage50AccountsDtaFile.PRICE, -1, -1)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.LOG_DETAILED, "OK", 45002, 45, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "OK", 45002, 45, 0)
 
         For Each priceIdxRecord In fullPriceIndex
 
@@ -414,7 +414,7 @@ Public Class Price
 
         setPrices(prices, True)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.LOG_DETAILED, "OK", 45004, 45, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "OK", 45004, 45, 0)
 
     End Sub
 

@@ -925,7 +925,7 @@ Module ProductFunctions
                                          thisColumnUpdate.newValue().PadRight(30),
                                          stockCodeAtOffset,
                                          30)
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, G043_StockCodeUpdateOriginalNew & n.ToString & X034_ComputedRecord & thisFileInfoStockCodeString.Trim & V160_ToNewStockCode & thisColumnUpdate.newValue().Trim & X035_Found, 0, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, G043_StockCodeUpdateOriginalNew & n.ToString & X034_ComputedRecord & thisFileInfoStockCodeString.Trim & V160_ToNewStockCode & thisColumnUpdate.newValue().Trim & X035_Found, 0, 0, 0)
                         commitAfterNumberOfRecords = True
                     End If
                     ' Component codes sit in 50 slots of 31 bytes starting at this offset, 30
@@ -942,7 +942,7 @@ Module ProductFunctions
                                              thisColumnUpdate.newValue().PadRight(30),
                                              discountTableStockCodeStringAtOffset + (j * 31),
                                              30)
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, G042_StockCodeAssembleComponentOriginal & thisFileInfoStockCodeString.Trim & StringTable.GetString(-54524961) & (j + 1).ToString & StringTable.GetString(-54524988) & assy.Trim & V160_ToNewStockCode & thisColumnUpdate.newValue().Trim & X035_Found, 0, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, G042_StockCodeAssembleComponentOriginal & thisFileInfoStockCodeString.Trim & StringTable.GetString(-54524961) & (j + 1).ToString & StringTable.GetString(-54524988) & assy.Trim & V160_ToNewStockCode & thisColumnUpdate.newValue().Trim & X035_Found, 0, 0, 0)
                             commitAfterNumberOfRecords = True
                             j = 50
                         End If
@@ -982,7 +982,7 @@ Module ProductFunctions
             ' taken and the product list is loaded if needed.
             Dim stockCodeCreated As String = productName.removeCharacters(vbTab).ToUpper
             Dim stockCode As String = stockCodeCreated.Substring(0, Math.Min(30, stockCodeCreated.Length))
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, V136_TryingStock + stockCode + X035_Found, 29520, 29, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, V136_TryingStock + stockCode + X035_Found, 29520, 29, 0)
 
             For i As Integer = 0 To 999 ' 1000 feels unlikely, even a lot of similarly-named products is still unlikely to need more than, say, 5 iterations
                 If Not productListContainsProductCode(stockCode) Then Exit For
@@ -991,7 +991,7 @@ Module ProductFunctions
                 ' and i = 42 gives 28 characters plus "42". A short base keeps its full
                 ' length, so "WIDGET" is tried as "WIDGET0", then "WIDGET1", and so on.
                 stockCode = stockCodeCreated.Substring(0, Math.Min(30 - i.ToString.Length, stockCodeCreated.Length)) + i.ToString
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, V136_TryingStock + stockCode + X035_Found, 29522, 29, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, V136_TryingStock + stockCode + X035_Found, 29522, 29, 0)
             Next
 
             ' The last candidate, with suffix 999, is generated in the final pass and only
@@ -1183,7 +1183,7 @@ Module ProductFunctions
                 If component.componentCode = String.Empty Then
                     Exit For
                 End If
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, L467_AboutToAssembleFromComponent + component.componentCode, 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, L467_AboutToAssembleFromComponent + component.componentCode, 0, 0, 0)
                 componentQty = component.quantity * CDec(quantityToAssemble)
                 Dim componentProduct As ProductCode = getProductInfoFromList(component.componentCode)
                 ' The check uses free stock, which is in-stock less allocated. Only a
@@ -1202,7 +1202,7 @@ Module ProductFunctions
                         Dim quantityRequired As Integer = CInt(componentQty - (componentProduct.QTY_IN_STOCK - componentProduct.QTY_ALLOCATED))
                         Dim parentNarrative As String = StringTable.GetString(-54525891) & CStr(quantityRequired) & StringTable.GetString(-54525913) & componentProduct.STOCK_CODE
                         assemblyNarrative.Append(parentNarrative + vbCrLf)
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, parentNarrative, 0, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, parentNarrative, 0, 0, 0)
                         ' The child assembly must run before the deduction below. It adds the
                         ' built quantity to componentProduct.QTY_IN_STOCK, and the deduction
                         ' then takes off the full requirement.
@@ -1215,7 +1215,7 @@ Module ProductFunctions
                 StockUpdateFunctions.WriteStockUpdate(componentProduct, componentQty, reference, narrative, transferDate, StockMovementType.assembleUsedTo, componentProduct.LAST_PURCHASE_PRICE, 0, 0)
             Next component
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, L457_AboutToAssembleToRawComponent + STOCK_CODE, 0, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, L457_AboutToAssembleToRawComponent + STOCK_CODE, 0, 0, 0)
 
             ' The finished product's movement is written after all the component movements,
             ' and then its in-memory stock rises by the assembled quantity.

@@ -140,7 +140,7 @@ Module ProjectFunctions
                         projectsDictionary = projects.ToDictionary(Function(c) c.Value.ProjectID, Function(c) c.Value)
                     Catch ex As Exception
                         projectsDictionary = New Dictionary(Of Integer, Project)
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "E41003: Dictionary relating to list of projects is unreliable: " & ex.Message, 41003, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "E41003: Dictionary relating to list of projects is unreliable: " & ex.Message, 41003, 0, 0)
                     End Try
 
                     ' StatusPostings True lets the dummy pass the postings filter in
@@ -610,11 +610,11 @@ Module ProjectFunctions
 
                 ' A failed update or a missing project is logged, not thrown.
                 If Not dtbProjects.Update() Then
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Committed Costs not adjusted", 41006, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Committed Costs not adjusted", 41006, 0, 0)
                     Return
                 End If
             Else
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project " & projectId & " not found in Sage", 41007, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Project " & projectId & " not found in Sage", 41007, 0, 0)
             End If
         End Sub
         Friend Shared Sub setProjectCommittedCost(projectId As Integer, netAmount As Decimal)
@@ -625,10 +625,10 @@ Module ProjectFunctions
             If dtbProjects.Seek(projectId) Then
                 dtbProjects.COMMITTED_COST = netAmount
                 If Not dtbProjects.Update() Then
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project not set to committed cost passed", 41008, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Project not set to committed cost passed", 41008, 0, 0)
                 End If
             Else
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project " & projectId & " not found in Sage", 41009, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Project " & projectId & " not found in Sage", 41009, 0, 0)
             End If
 
             ' The COM handle is released after either outcome.
@@ -715,7 +715,7 @@ Module ProjectFunctions
                         Next
 
                     Else
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Project not found: " & Reference & ".", 0, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Project not found: " & Reference & ".", 0, 0, 0)
 
                     End If
 
@@ -726,7 +726,7 @@ Module ProjectFunctions
                         SystemHelpers.ReleaseComObject(customer)
                         SystemHelpers.ReleaseComObject(nominal)
                     Catch ex As Exception
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "E41019: Project transaction objects could not be removed." & ex.ToString, 41019, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "E41019: Project transaction objects could not be removed." & ex.ToString, 41019, 0, 0)
                     End Try
 
                     Try
@@ -734,7 +734,7 @@ Module ProjectFunctions
                         SystemHelpers.ReleaseComObject(projectTransactions)
                         SystemHelpers.ReleaseComObject(projectTransactionData)
                     Catch ex As Exception
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "E41020: Project transaction datafile could not be removed." & ex.ToString, 41020, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "E41020: Project transaction datafile could not be removed." & ex.ToString, 41020, 0, 0)
                     End Try
 
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Load successful", 41018, 0, 0)
@@ -798,7 +798,7 @@ Module ProjectFunctions
                 End If
 
             Catch ex As Exception
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Fatal, "Error when adjusting cost.  Stage 2 for project ID: " & projectId & " failed. Transaction cost could not be corrected: " & ex.ToString, 41012, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "Error when adjusting cost.  Stage 2 for project ID: " & projectId & " failed. Transaction cost could not be corrected: " & ex.ToString, 41012, 0, 0)
             End Try
 
 

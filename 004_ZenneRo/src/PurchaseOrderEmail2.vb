@@ -864,7 +864,7 @@ Public NotInheritable Class PurchaseOrderEmail2
     ''' </summary>
     Private Shared Function getPurchaseOrderTotalsForPurchaseOrderUsers(_userGroupId As Integer,
                                         _sagePoCompanyNumber As Integer) As List(Of ItemSummary)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54512839) & _userGroupId, 251, 2, _sagePoCompanyNumber)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54512839) & _userGroupId, 251, 2, _sagePoCompanyNumber)
 
         Dim purchaseOrderUsers As New List(Of ItemSummary)
 
@@ -874,7 +874,7 @@ Public NotInheritable Class PurchaseOrderEmail2
 
         Dim userList As DataTable = Globals.Reporting.ExecuteQuery(sql, _params, _sagePoCompanyNumber)
 
-        Dim resultLevel As EventLogWriter.LogLevel = EventLogWriter.LogLevel.Debug
+        Dim resultLevel As EventLogWriter.LogLevel = EventLogWriter.LogLevel.Verbose
         ' When no rows come back, this is logged at Critical twice: once in the count message and
         ' once as event 23978. The caller then gets an empty list, and the email has no approver
         ' recipients.

@@ -76,7 +76,7 @@ Partial Module PurchaseOrderFunctions
             Catch ex As InvalidRecordException
 
                 '' Logging
-                EventLogWriter.WriteLog(LogLevel.Errors, StringTable.GetString(-54476283), 52509, 2, Me.sessionId)
+                EventLogWriter.WriteLog(LogLevel.[Error], StringTable.GetString(-54476283), 52509, 2, Me.sessionId)
 
                 saveOk = False
 
@@ -268,7 +268,7 @@ Partial Module PurchaseOrderFunctions
 
             Else
                 '' Writing back the purchase order failed with some type of error
-                EventLogWriter.WriteLog(LogLevel.Errors, StringTable.GetString(-54476335), 52513, 2, Me.sessionId)
+                EventLogWriter.WriteLog(LogLevel.[Error], StringTable.GetString(-54476335), 52513, 2, Me.sessionId)
 
                 Try
                     ' A recoverable error while logging out is ignored so the method still
@@ -327,7 +327,7 @@ Partial Module PurchaseOrderFunctions
             Try
                 checkProjectCommittedBucketValuesForProjectsOnThisPoInner()
             Catch ex As Exception
-                EventLogWriter.WriteLog(LogLevel.Errors, StringTable.GetString(-54476645) & ex.ToString, 0, 0, 0)
+                EventLogWriter.WriteLog(LogLevel.[Error], StringTable.GetString(-54476645) & ex.ToString, 0, 0, 0)
                 Throw
             End Try
         End Sub
@@ -419,7 +419,7 @@ Partial Module PurchaseOrderFunctions
                 If CDbl(thisLineItemsProduct.ITEM_TYPE) = 0 Then
 
                     ' Increase the On Order Columns by the allocated quantity
-                    EventLogWriter.WriteLog(LogLevel.Debug, StringTable.GetString(-54476597) & thisLineItemsProduct.STOCK_CODE & StringTable.GetString(-54468828) & item.QTY_ALLOCATED, 52540, 0, 0)
+                    EventLogWriter.WriteLog(LogLevel.Verbose, StringTable.GetString(-54476597) & thisLineItemsProduct.STOCK_CODE & StringTable.GetString(-54468828) & item.QTY_ALLOCATED, 52540, 0, 0)
 
                     thisLineItemsProduct.updateQuantityField(StringTable.GetString(-54524334), item.QTY_ALLOCATED)
                 End If

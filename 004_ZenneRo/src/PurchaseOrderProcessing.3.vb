@@ -153,7 +153,7 @@ Partial Module PurchaseOrderProcessing
         End If
 
         Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieved " & response.Rows.Count & " PO's, type: " & pType.ToLower & ", status: " & pWhoQueriedForPOs & ".", 52731, 2, pAdvantageClientId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Retrieved " & response.Rows.Count & " PO's, type: " & pType.ToLower & ", status: " & pWhoQueriedForPOs & ".", 52731, 2, pAdvantageClientId)
 
         Dim rowCount As Integer = 0
         For Each row As DataRow In response.Rows
@@ -186,7 +186,7 @@ Partial Module PurchaseOrderProcessing
                 'Adds extra bits and bobs from SQL record (not stored in JSON)
                 returnValue.poList.Add(po)
             Catch ex As Exception
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level3, "Could not retrieve PO from JSON : " & row("po_json_data") & " : " & ex.ToString, 52732, 2, pAdvantageClientId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Could not retrieve PO from JSON : " & row("po_json_data") & " : " & ex.ToString, 52732, 2, pAdvantageClientId)
             End Try
 
         Next
@@ -208,7 +208,7 @@ Partial Module PurchaseOrderProcessing
 
     Friend Function GetPurchaseOrderById(ByVal pPurchaseOrderId As Integer, ByVal pAdvantageClientId As Integer) As PurchaseOrder
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieving PO with id = " & pPurchaseOrderId, 52733, 2, pAdvantageClientId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Retrieving PO with id = " & pPurchaseOrderId, 52733, 2, pAdvantageClientId)
         Dim returnValue As PurchaseOrder = Nothing
 
         Dim query As String = "Select po_json_data, id, raised_by_name, raised_by_email, po_status, awaiting_authorisation_in_group_id FROM records WHERE id = ?;"
@@ -228,7 +228,7 @@ Partial Module PurchaseOrderProcessing
 
     Friend Function GetPurchaseOrderByReference(ByVal pPOIdentifier As String, ByVal pAdvantageClientId As Integer) As PurchaseOrder
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieving PO with identifier = " & pPOIdentifier, 52840, 2, pAdvantageClientId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Retrieving PO with identifier = " & pPOIdentifier, 52840, 2, pAdvantageClientId)
         Dim returnValue As PurchaseOrder = Nothing
 
         ' A blank identifier returns Nothing without querying.
@@ -290,7 +290,7 @@ Partial Module PurchaseOrderProcessing
     ''' column conversions go to the caller, and a missing row returns Nothing without logging.
     ''' </summary>
     Friend Function LoadPurchaseOrderRecord(ByVal pPurchaseOrderId As Integer, ByVal pAdvantageClientId As Integer) As PurchaseOrder
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieving PO with id = " & pPurchaseOrderId, 52735, 2, pAdvantageClientId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Retrieving PO with id = " & pPurchaseOrderId, 52735, 2, pAdvantageClientId)
         Dim returnValue As PurchaseOrder = Nothing
 
         Dim query As String = "Select po_json_data, id, raised_by_name, raised_by_email, po_status, awaiting_authorisation_in_group_id FROM records WHERE id = ?;"
@@ -319,7 +319,7 @@ Partial Module PurchaseOrderProcessing
         parameters.Add(pUserEmail.ToLower)
         Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieved " & response.Rows.Count & " PO's memorised, email: " & pUserEmail.ToLower, 52736, 2, pAdvantageClientId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Retrieved " & response.Rows.Count & " PO's memorised, email: " & pUserEmail.ToLower, 52736, 2, pAdvantageClientId)
 
         For Each row As DataRow In response.Rows
             ' There is no per-row error handling, so one unreadable template fails the whole call.
@@ -345,11 +345,11 @@ Partial Module PurchaseOrderProcessing
         parameters.Add(pPurchaseOrder.memorisedName)
         Dim response As PageState = Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, True)
         If response.GetCount() = 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Created new PO and returning it", 52737, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Created new PO and returning it", 52737, 2, pAdvantageClientId)
             returnValue._succeeded = True
             returnValue._code = response.GetLimit()
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Error saving PO", 52738, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Error saving PO", 52738, 2, pAdvantageClientId)
         End If
 
         Return returnValue
@@ -364,12 +364,12 @@ Partial Module PurchaseOrderProcessing
         parameters.Add(jsonData)
         parameters.Add(pPurchaseOrder.memorisedName)
         If Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Created new PO and NOT returning it", 52739, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Created new PO and NOT returning it", 52739, 2, pAdvantageClientId)
             ' The live operation is recorded only when exactly one row was inserted.
             PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordLiveOperation(AdvantageCommonCode.OperationDescriptions.BIL_TRANSACTION_PROCESS_INVOICES, "PurchaseOrders", Nothing, OperationId.PURCHASE_ORDERS_EXPRESS_PREMIUM)
             returnValue = True
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Error saving PO", 52740, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Error saving PO", 52740, 2, pAdvantageClientId)
         End If
 
         Return returnValue
@@ -382,10 +382,10 @@ Partial Module PurchaseOrderProcessing
         parameters.Add(pPurchaseOrder.id)
         ' Success requires exactly one deleted row. A missing id returns False.
         If Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Updated PO", 52741, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Updated PO", 52741, 2, pAdvantageClientId)
             returnValue = True
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Error updating PO with id = " & pPurchaseOrder.id, 52742, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Error updating PO with id = " & pPurchaseOrder.id, 52742, 2, pAdvantageClientId)
         End If
 
         Return returnValue
@@ -459,7 +459,7 @@ Partial Module PurchaseOrderProcessing
         Dim parameters As New List(Of Object)
         parameters.Add(pMyId)
         Dim response As DataTable = Globals.Reporting.ExecuteQuery(query, parameters, pAdvantageClientId)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "Retrieved " & response.Rows.Count & " authorisation groups", 52743, 2, pAdvantageClientId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Retrieved " & response.Rows.Count & " authorisation groups", 52743, 2, pAdvantageClientId)
         For Each row As DataRow In response.Rows
             Dim pag As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup)(row("json_data"), JsonSettings.DefaultOptions)
             ' The id comes from the authorisation_groups row, not from the JSON.
@@ -570,7 +570,7 @@ Partial Module PurchaseOrderProcessing
         parameters.Add(Now)
         parameters.Add(pPurchaseOrder.id)
         If Globals.Reporting.ExecuteBatch(query, parameters, pAdvantageClientId, False).GetCount() = 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "PO history updated", 52744, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "PO history updated", 52744, 2, pAdvantageClientId)
             Select Case pAction
                 Case "Cancelled"
                     returnValue = SendPurchaseOrderEmail(pPurchaseOrder, PurchaseOrderEmailType.CANCEL_EMAIL, pAdvantageClientId, Nothing, Nothing)
@@ -598,7 +598,7 @@ Partial Module PurchaseOrderProcessing
 
             PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordLiveOperation(AdvantageCommonCode.OperationDescriptions.PO_MANAGMENT_METRICS, "PurchaseOrders", Nothing, OperationId.PURCHASE_ORDERS_EXPRESS_PREMIUM)
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Level2, "PO history fail to update", 52745, 2, pAdvantageClientId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "PO history fail to update", 52745, 2, pAdvantageClientId)
 
         End If
 

@@ -263,7 +263,7 @@ Partial Module PurchaseOrderProcessing
         Dim newPurchaseWarnings As List(Of String)
 
         Try
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54478482), 52746, 2, userAccount)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54478482), 52746, 2, userAccount)
             newPurchaseWarnings = CheckBudgetLimits(po, userAccount, False)
 
             result = CompletePurchaseOrderSave(po, userAccount)
@@ -303,7 +303,7 @@ Partial Module PurchaseOrderProcessing
                 Dim previousPo As PurchaseOrderFunctions.PurchaseOrder = LoadPurchaseOrderRecord(CInt(po.ORDER_NUMBER), userAccount)
                 If previousPo IsNot Nothing Then
                     auditText = StringTable.GetString(-54478807)
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54478809) & po.ORDER_NUMBER, 52748, 2, userAccount)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54478809) & po.ORDER_NUMBER, 52748, 2, userAccount)
                     po.id = previousPo.id
                     po.poVersion = previousPo.poVersion + 1
                     po.copyAuthorisationsDeliveriesAndDocumentsFromPreviousVersionOfPo(previousPo)
@@ -369,7 +369,7 @@ Partial Module PurchaseOrderProcessing
             UpdatePurchaseOrder(po, Nothing, userAccount)
 
             Try
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54478736), 52749, 2, userAccount)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54478736), 52749, 2, userAccount)
                 Dim workflowState As ServiceState = StartPurchaseOrderWorkflow(po, True, userAccount)
                 result._succeeded = workflowState.GetEnabled()
                 result._message = StringTable.GetString(-54478763)
@@ -392,7 +392,7 @@ Partial Module PurchaseOrderProcessing
             End If
 
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54479093), 52751, 2, userAccount)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54479093), 52751, 2, userAccount)
 
             result._succeeded = True
             result._message = StringTable.GetString(-54479003)
@@ -455,7 +455,7 @@ Partial Module PurchaseOrderProcessing
                 ' The approver's own group limit decides full approval; an equal value is enough.
                 NotifyControlWebLinks(po, True)
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54479183), 52752, 2, userAccount)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54479183), 52752, 2, userAccount)
                 'approve the purchase order fully
                 po.poStatus = StringTable.GetString(-54474359)
                 If Not settings.allowNotes1And2ToBeUsable Then
@@ -499,7 +499,7 @@ Partial Module PurchaseOrderProcessing
                     StringTable.GetString(-54478238)
                 )
             Else
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54479865), 52755, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54479865), 52755, 0, 0)
                 Throw New ValidationException(StringTable.GetString(-54479682))
             End If
 
@@ -515,19 +515,19 @@ Partial Module PurchaseOrderProcessing
                 po.addStatusAuditLine(poAuth2)
             End If
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54479627), 52756, 2, userAccount)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54479627), 52756, 2, userAccount)
             'update the po in sql
 
             result._succeeded = UpdatePurchaseOrder(po, poAuth.userEmailAddress, userAccount)
 
             If result._succeeded Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54479661), 52757, 2, userAccount)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54479661), 52757, 2, userAccount)
                 result = CompletePurchaseOrderSave(po, userAccount)
                 ' Approval is undone when completion fails, so an order is not left approved
                 ' without its workflow and email. The check reads the caller's object, not the
                 ' copy reloaded inside CompletePurchaseOrderSave.
                 If Not result._succeeded And po.poStatus = StringTable.GetString(-54474359) Then
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54480079), 52758, 2, userAccount)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54480079), 52758, 2, userAccount)
                     po.poStatus = StringTable.GetString(-54306612)
                     'carry out another save
                     If Not settings.allowNotes1And2ToBeUsable Then
@@ -539,7 +539,7 @@ Partial Module PurchaseOrderProcessing
 
         Else
             'no rights to authorise this order
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54480124), 52759, 2, userAccount)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54480124), 52759, 2, userAccount)
             Throw New ValidationException(StringTable.GetString(-54480044))
         End If
 
@@ -563,7 +563,7 @@ Partial Module PurchaseOrderProcessing
     Friend Sub UpdateBudgetCommitments(purchaseOrder As PurchaseOrderFunctions.PurchaseOrder, deduction As Integer, userAccount As Integer)
         Dim budget As PurchaseOrderFunctions.PocBudget = Newtonsoft.Json.JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PocBudget)(ResolveAccountReference(StringTable.GetString(-54470340), userAccount), JsonSettings.DefaultOptions)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54480348) & CStr(purchaseOrder.id), 52760, 2, userAccount)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54480348) & CStr(purchaseOrder.id), 52760, 2, userAccount)
         For Each line As LineItemFunctions.LineItem In purchaseOrder.lineItems
             Dim budgetDetail As PurchaseOrderFunctions.PocBudgetDetail = Nothing
             Try
@@ -581,7 +581,7 @@ Partial Module PurchaseOrderProcessing
                 budgetDetail.FinancialYears(period.glYear) = New PurchaseOrderFunctions.BudgetValues(True)
             End If
             Dim amountDeducted As Decimal = line.BASE_NET * deduction
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54480205) & CStr(amountDeducted), 52762, 2, userAccount)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54480205) & CStr(amountDeducted), 52762, 2, userAccount)
             budgetDetail.FinancialYears(period.glYear).MonthlyActuals(period.periodNumber) += amountDeducted
             budgetDetail.FinancialYears(period.glYear).YearActuals += amountDeducted
         Next
@@ -649,7 +649,7 @@ Partial Module PurchaseOrderProcessing
             ' periodNumber is zero-based here, which is why the messages add 1.
             Dim period As TaxFunctions.ReservedTaxFields = SetupDataFunctions.SetupData.getPeriodFromDate(budgetDate)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54480237) & line.NOMINAL_CODE & StringTable.GetString(-54480160) & period.periodNumber + 1 & StringTable.GetString(-54480174) & period.glYear & "", 52764, 2, userAccount)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54480237) & line.NOMINAL_CODE & StringTable.GetString(-54480160) & period.periodNumber + 1 & StringTable.GetString(-54480174) & period.glYear & "", 52764, 2, userAccount)
 
             'check if glYear exists. If not, create it
             If Not budgetDetail.FinancialYears.ContainsKey(period.glYear) Then

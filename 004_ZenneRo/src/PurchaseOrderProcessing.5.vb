@@ -20,14 +20,14 @@ Partial Module PurchaseOrderProcessing
 
         ' GetName gives Nothing for a value that is not defined in the enum, so the log shows only
         ' the prefix. Such a value then matches no case below.
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "Purchase Order Email of Type: " & System.Enum.GetName(GetType(PurchaseOrderFunctions.PurchaseOrderEmailType), emailType), 52767US, 0S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Purchase Order Email of Type: " & System.Enum.GetName(GetType(PurchaseOrderFunctions.PurchaseOrderEmailType), emailType), 52767US, 0S, 0)
 
         '   JIRA PUR-1045 stop emails for customers that don't want or cannot save POC deliveries
         Dim pocSettings As PurchaseOrderFunctions.PocSystemSettings = GetSystemSettings()
         ' Returns True without building or queueing anything, so callers see a disabled send the
         ' same as a successful one.
         If pocSettings.disableEmailNotifications Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "sendPoEmail: emails disabled by customer setting", 52768US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "sendPoEmail: emails disabled by customer setting", 52768US, 2S, sessionId)
             Return True
         End If
 
@@ -224,7 +224,7 @@ Partial Module PurchaseOrderProcessing
                                        attachments,
                                        False)
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "sendPoEmail: emails sent OK to " & emailRecipientsString & StringResolver.GetString(-54384263) & emailSubject, 52772US, 2S, sessionId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "sendPoEmail: emails sent OK to " & emailRecipientsString & StringResolver.GetString(-54384263) & emailSubject, 52772US, 2S, sessionId)
 
             Catch ex As Exception
 
@@ -390,7 +390,7 @@ Partial Module PurchaseOrderProcessing
         If success = False Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "processApproveWebMessage: failed to approve PO for " & approverEmail & ", errorMessage: " & output, 52777US, 0S, 0)
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, "processApproveWebMessage: " & output, 52778US, 0S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "processApproveWebMessage: " & output, 52778US, 0S, 0)
         End If
 
     End Sub
@@ -423,7 +423,7 @@ Partial Module PurchaseOrderProcessing
     ''' </summary>
     Private Function LoadPurchaseOrderUsers(ByVal poId As Integer, sessionId As Integer) As List(Of PurchaseOrderFunctions.ItemSummary)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getApprovalsForPo for " & CStr(poId), 52780US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "getApprovalsForPo for " & CStr(poId), 52780US, 2S, sessionId)
 
         Dim approvals As New List(Of PurchaseOrderFunctions.ItemSummary)()
 
@@ -438,7 +438,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim dt As DataTable = Globals.Reporting.ExecuteQuery(getLatestPurchaseOrderApprovals, queryParameters, sessionId)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "getApprovalsForPo: Count of dt.Rows: " & CStr(dt.Rows.Count) & " for PO " & CStr(poId), 52781US, 2S, sessionId)
 
         For Each approvalRow As DataRow In dt.Rows
 
@@ -491,7 +491,7 @@ Partial Module PurchaseOrderProcessing
                                         ByVal sessionId As Integer) As ServiceState
 
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringResolver.GetString(-54490307), 52783US, 2S, sessionId)
 
         If Not LicenceLookup.IsModuleLicensed(New Operation(23, StringResolver.GetString(-54494851))) Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "sendPurchaseOrderToLegacy: Not licensed to save a Purchase Order", 52784US, 2S, sessionId)
@@ -554,7 +554,7 @@ Partial Module PurchaseOrderProcessing
             Return poMessage
         End Try
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getPurchaseOrderDataForWebApp: ", 52787US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "getPurchaseOrderDataForWebApp: ", 52787US, 2S, sessionId)
 
         poMessage.supplierCodes = SupplierFunctions.SupplierCode.getSupplierCodes(Constants.ConnectionMode.Normal, False, False, True, False, Nothing, Nothing)
         poMessage.customers = CustomerFunctions.Customer.getCustomers(Constants.ConnectionMode.Normal, False, False, Constants.LoadingMode.Normal, Nothing)
@@ -576,7 +576,7 @@ Partial Module PurchaseOrderProcessing
         poMessage.supplierAddresses = AddressFunctions.SageAddress.getAddresses(Constants.ConnectionMode.Normal, AddressFunctions.SageAddressTypes.SUPPLIER, False, Nothing)
         poMessage.currencies = CurrencyFunctions.Currency.getCurrencies(Constants.ConnectionMode.Normal, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "getPurchaseOrderDataForWebApp output generated: ", 52788US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "getPurchaseOrderDataForWebApp output generated: ", 52788US, 2S, sessionId)
 
         poMessage.operationSucceeded = True
 
@@ -592,7 +592,7 @@ Partial Module PurchaseOrderProcessing
     ''' </summary>
     Friend Sub EnsureReferenceDataLoaded(ByVal sessionId As Integer)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Starting bind of all sage lists.", 52789US, 2S, sessionId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Starting bind of all sage lists.", 52789US, 2S, sessionId)
 
         Try
 
@@ -785,7 +785,7 @@ Partial Module PurchaseOrderProcessing
 
             End If
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Ending bind of all sage lists - " & Now.ToString("yyyy-MM-dd-HH.mm.ss"), 52790US, 2S, sessionId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Ending bind of all sage lists - " & Now.ToString("yyyy-MM-dd-HH.mm.ss"), 52790US, 2S, sessionId)
 
         Catch ex As FatalException
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Fatal Exception loading lists: " & ex.Message, 52791US, 2S, sessionId)

@@ -42,13 +42,13 @@ Partial Module PurchaseOrderProcessing
 
       Dim settings As PocSystemSettings = GetSystemSettings()
 
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54490936) & CStr(settings.enableDeliveryManagement) & StringTable.GetString(-54298159), 52843, 0, 0)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54490936) & CStr(settings.enableDeliveryManagement) & StringTable.GetString(-54298159), 52843, 0, 0)
       ' Notifications are sent only with delivery management enabled, and which one depends on
       ' whether the order is now complete.
       If settings.enableDeliveryManagement Then
 
         If c.orderComplete Then
-          EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491265) & CStr(settings.sendEmailNotificationsForFinalDeliveries) & StringTable.GetString(-54298159), 52844, 0, 0)
+          EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491265) & CStr(settings.sendEmailNotificationsForFinalDeliveries) & StringTable.GetString(-54298159), 52844, 0, 0)
           If settings.sendEmailNotificationsForFinalDeliveries Then
             If Not SendPurchaseOrderEmail(c, PurchaseOrderEmailType.PO_MARKED_COMPLETE_EMAIL, n, Nothing, Nothing) Then
               ' An email failure is appended to the message but does not turn the outcome into a
@@ -57,7 +57,7 @@ Partial Module PurchaseOrderProcessing
             End If
           End If
         Else
-          EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491163) & CStr(settings.sendEmailNotificationsForPartialDeliveries) & StringTable.GetString(-54298159), 52845, 0, 0)
+          EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491163) & CStr(settings.sendEmailNotificationsForPartialDeliveries) & StringTable.GetString(-54298159), 52845, 0, 0)
           If settings.sendEmailNotificationsForPartialDeliveries Then
             If Not SendPurchaseOrderEmail(c, PurchaseOrderEmailType.PARTIAL_DELIVERY_RECEIVED_EMAIL, n, Nothing, Nothing) Then
               result._message &= StringTable.GetString(-54491241)
@@ -70,7 +70,7 @@ Partial Module PurchaseOrderProcessing
 			result._succeeded = True
 		Catch ex As Exception
 			result._message = StringTable.GetString(-54491535) & ex.Message
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, result._message & StringTable.GetString(-54354758) & ex.StackTrace, 52792, 0, 0)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], result._message & StringTable.GetString(-54354758) & ex.StackTrace, 52792, 0, 0)
 			result._succeeded = False
 		End Try
 
@@ -104,7 +104,7 @@ Partial Module PurchaseOrderProcessing
 			result._succeeded = True
 		Catch ex As Exception
 			result._message = StringTable.GetString(-54491535) & ex.Message
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, result._message & StringTable.GetString(-54354758) & ex.StackTrace, 52793, 0, 0)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], result._message & StringTable.GetString(-54354758) & ex.StackTrace, 52793, 0, 0)
 			result._succeeded = False
 		End Try
 
@@ -122,7 +122,7 @@ Partial Module PurchaseOrderProcessing
 
 		' An order with no deliveries is logged and left untouched rather than raising an error.
 		If c.deliveries Is Nothing Then
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54491450), 52841, 0, 0)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54491450), 52841, 0, 0)
 			Return
 		End If
 
@@ -137,7 +137,7 @@ Partial Module PurchaseOrderProcessing
 			End If
 		End If
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52794, 0, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52794, 0, 0)
 
 		' First - update the purchase order fully delivered and received status - 
 		Dim rv As Integer = 0
@@ -149,10 +149,10 @@ Partial Module PurchaseOrderProcessing
 
 		' Update the fully delivered and received statuses for the purchase order line items
 		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(c, rv)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52795, 0, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52795, 0, 0)
 
 		If c.stockOnOrderUpdateRequired Then
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492042), 52796, 0, 0)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492042), 52796, 0, 0)
 			ReleaseStockOnOrder(c, d)
 		End If
 
@@ -172,13 +172,13 @@ Partial Module PurchaseOrderProcessing
 		' reused. Only a missing delivery or a GRN number of 0 creates a new one, which keeps a
 		' repeated run from producing a second GRN.
 		If fileDelivery Is Nothing OrElse fileDelivery.grnNumber = 0 Then
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491930), 52797, 0, 0)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491930), 52797, 0, 0)
 			Try
 				grnCreationResult = c.createGrnForDelivery(deliveryToUpdate)
 				deliveryToUpdate.grnNumber = grnCreationResult.getGrnNumber()
 				deliveryToUpdate.grnRecordNumbers = grnCreationResult.getAllGrnIds()
 			Catch e As Exception
-				EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54492372) & e.ToString, 52798, 0, 0)
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54492372) & e.ToString, 52798, 0, 0)
 			End Try
 			UpdatePurchaseOrder(poToUpdate, Nothing, d)
 		End If
@@ -206,7 +206,7 @@ Partial Module PurchaseOrderProcessing
 			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
 		End If
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54492298), 52827, 0, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54492298), 52827, 0, 0)
 
 		' First - update the purchase order fully delivered and received status - 
 		Dim rv As Integer = 0
@@ -218,7 +218,7 @@ Partial Module PurchaseOrderProcessing
 
 		' Update the fully delivered and received statuses for the purchase order line items
 		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(c, rv)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52828, 0, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52828, 0, 0)
 
 		Dim poToUpdate As PurchaseOrder = GetPurchaseOrderById(c.id, d)
 
@@ -247,10 +247,10 @@ Partial Module PurchaseOrderProcessing
 				' the second pass through. Delete related grn
 				For Each g As Integer In d.grnRecordNumbers
 					Try
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492334) & g, 52833, 0, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492334) & g, 52833, 0, 0)
 						GoodsNoteFunctions.GoodsReceivedNote.deleteRecordByRecordNumber(g)
 					Catch e As Exception
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel._WARNING, StringTable.GetString(-54492245) & g & StringTable.GetString(-54305581) & e.ToString, 52832, 0, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54492245) & g & StringTable.GetString(-54305581) & e.ToString, 52832, 0, 0)
 					End Try
 				Next
 
@@ -322,7 +322,7 @@ Partial Module PurchaseOrderProcessing
 
 			If Not ProductCode.isSpecialProduct(lineItemProduct) Then
 
-				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492562) & idx & StringTable.GetString(-54492604) & lineItemProduct & StringTable.GetString(-54492499) & c.ORDER_NUMBER, 52799, 0, 0)
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492562) & idx & StringTable.GetString(-54492604) & lineItemProduct & StringTable.GetString(-54492499) & c.ORDER_NUMBER, 52799, 0, 0)
 
 				Dim product As ProductCode = Globals.Database.GetRecord(Of ProductCode)(StringTable.GetString(-54300749), lineItemProduct)
 				If product Is Nothing Then
@@ -336,7 +336,7 @@ Partial Module PurchaseOrderProcessing
 							product.updateQuantityField(StringTable.GetString(-54524334), c.lineItems(idx).QTY_ORDER)
 						End If
 					Catch ex As Exception
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54492472) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54492917) & (idx + 1) & StringTable.GetString(-54492922) & c.lineItems(idx).STOCK_CODE & StringTable.GetString(-54492820) & ex.Message, 52800, 0, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54492472) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54492917) & (idx + 1) & StringTable.GetString(-54492922) & c.lineItems(idx).STOCK_CODE & StringTable.GetString(-54492820) & ex.Message, 52800, 0, 0)
 					End Try
 				End If
 			End If
@@ -369,7 +369,7 @@ Partial Module PurchaseOrderProcessing
 
 			' This code section may relate to editing a purchase order on the back of a received delivery
 			If c.lines(idx).unitPriceChanged Then
-				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492855) & c.lines(idx).newUnitPrice & StringTable.GetString(-54492745) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54298159), 52826, 0, 0)
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492855) & c.lines(idx).newUnitPrice & StringTable.GetString(-54492745) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54298159), 52826, 0, 0)
 				d.lineItems(lineNumber).changeInUnitPrice(c.lines(idx).newUnitPrice)
 				productLineChanged = True
 			End If
@@ -377,7 +377,7 @@ Partial Module PurchaseOrderProcessing
 			Dim delta As Decimal = c.lines(idx).qty
 			Dim quantityToTakeOffOrder As Decimal = c.lines(idx).qtyToTakeOffOrder
 
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54492679) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54492726) & delta & StringTable.GetString(-54298159), 52801, 0, 0)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492679) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54492726) & delta & StringTable.GetString(-54298159), 52801, 0, 0)
 
 			' lineNumber indexes both the order's line items and the record number chain, so it
 			' must be in range for both.
@@ -404,10 +404,10 @@ Partial Module PurchaseOrderProcessing
 					Try
 						d.lineItems(lineNumber).updateQuantities(LedgerDocumentFunctions.SageDocumentType.PURCHASE_ORDER, productLineChanged, True)
 					Catch e As Exception
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54493040) & d.id & StringTable.GetString(-54473103) & d.ORDER_NUMBER & StringTable.GetString(-54492917) & lineNumber & StringTable.GetString(-54305581) & e.Message, 52802, 0, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54493040) & d.id & StringTable.GetString(-54473103) & d.ORDER_NUMBER & StringTable.GetString(-54492917) & lineNumber & StringTable.GetString(-54305581) & e.Message, 52802, 0, 0)
 					End Try
 				Else
-					EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54492949) & lineNumber, 52803, 0, 0)
+					EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54492949) & lineNumber, 52803, 0, 0)
 				End If
 			Catch e As Exception
 				Throw New RecoverableException(StringTable.GetString(-54485200) & lineNumber & StringTable.GetString(-54485130) & d.id & StringTable.GetString(-54473103) & d.ORDER_NUMBER & StringTable.GetString(-54384576) & e.ToString)
@@ -418,7 +418,7 @@ Partial Module PurchaseOrderProcessing
 
 			If Not ProductCode.isSpecialProduct(product) Then
 
-				EventLogWriter.WriteLog(EventLogWriter.LogLevel._DEBUG, StringTable.GetString(-54485145) & lineNumber & StringTable.GetString(-54492604) & product & StringTable.GetString(-54318096), 52804, 0, 0)
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54485145) & lineNumber & StringTable.GetString(-54492604) & product & StringTable.GetString(-54318096), 52804, 0, 0)
 				Dim pc As ProductCode = Globals.Database.GetRecord(Of ProductCode)(StringTable.GetString(-54300749), product)
 
 				If pc Is Nothing Then
@@ -426,7 +426,7 @@ Partial Module PurchaseOrderProcessing
 				End If
 
 				If CDbl(pc.ITEM_TYPE) = 0 Then
-					EventLogWriter.WriteLog(EventLogWriter.LogLevel._WARNING, StringTable.GetString(-54485120) & pc.STOCK_CODE & StringTable.GetString(-54468828) & (-quantityToTakeOffOrder), 52834, 0, 0)
+					EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54485120) & pc.STOCK_CODE & StringTable.GetString(-54468828) & (-quantityToTakeOffOrder), 52834, 0, 0)
 
 					' The stock-on-order reduction uses qtyToTakeOffOrder, independent of the
 					' received quantity delta.
@@ -525,11 +525,11 @@ Partial Module PurchaseOrderProcessing
 				' Only non-default template changes are pushed to the background service.
 				PurchaseOrderControlWebIntegration.BackgroundServiceBinding.SendUpdate(StringTable.GetString(-54464736), StringTable.GetString(-54321340), Nothing, Licencing.OperationId.PURCHASE_ORDER_PROCESSING)
 			End If
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._INFO, StringTable.GetString(-54485303) & c.id, 52805, 27, m)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54485303) & c.id, 52805, 27, m)
 			Return result
 
 		End If
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel._WARNING, StringTable.GetString(-54485735) & c.id, 52806, 27, m)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54485735) & c.id, 52806, 27, m)
 		Return result
 
 	End Function
@@ -661,7 +661,7 @@ Partial Module PurchaseOrderProcessing
 
 
 		Catch e As Exception
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel._ERROR, StringTable.GetString(-54486348) & e.ToString, 52807, 0, n)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54486348) & e.ToString, 52807, 0, n)
 			result._succeeded = False
 		End Try
 

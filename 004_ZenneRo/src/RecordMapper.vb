@@ -1377,14 +1377,14 @@ Friend Module RecordMapper
         '----------------------------------------------------------------------------------------------------------------------
         '   Open SETUP.DTA
         '----------------------------------------------------------------------------------------------------------------------
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Informational, StringTable.GetString(-54102038), 27000US, 27S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102038), 27000US, 27S, 0)
         ' Only the first SETUP record is used.
         Dim records As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54349602), Sage50FileLayout.Sage50AccountsDtaFile.SETUP, -1, -1)
 
         '----------------------------------------------------------------------------------------------------------------------
         '   select the relevant record in SETUP.DTA and collect all the fields that we're interested in
         '----------------------------------------------------------------------------------------------------------------------
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Informational, StringTable.GetString(-54102072), 27001US, 27S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102072), 27001US, 27S, 0)
         ' There is no count check here. An empty list throws ArgumentOutOfRangeException, and a
         ' Nothing list throws NullReferenceException, before setSetupData runs.
         Dim setupBuf As Byte() = records(0)
@@ -1476,7 +1476,7 @@ Friend Module RecordMapper
         ' previous setup data in place.
         SetupDataFunctions.SetupData.setSetupData(setupData)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Informational, StringTable.GetString(-54102521), 27002US, 27S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102521), 27002US, 27S, 0)
 
     End Sub
 
@@ -1773,16 +1773,16 @@ Friend Module RecordMapper
         '-------------------------------------------------------------------------------------------------------------------------
         '    Open ACCOUNT.DTA and process all the records (there should only be 1 record in ACCOUNT.DTA)
         '-------------------------------------------------------------------------------------------------------------------------
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Informational, StringTable.GetString(-54102433), 25000US, 25S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102433), 25000US, 25S, 0)
         Dim ll As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54347828), Sage50FileLayout.Sage50AccountsDtaFile.ACCOUNT, -1, -1)
         ' The code requires exactly one ACCOUNT record. With none, several or a Nothing list, it
         ' logs and throws RecoverableException before any control data or tax codes are published.
         If (ll Is Nothing OrElse ll.Count <> 1) Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Abnormal, StringTable.GetString(-54102337), 25006US, 25S, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54102337), 25006US, 25S, 0)
             Throw New AdvantageCommonCode.RecoverableException()
         End If
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Informational, StringTable.GetString(-54102382), 25001US, 25S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102382), 25001US, 25S, 0)
         Dim buf As [Byte]() = ll(0)
 
         ' Control data is published before the tax-code loop runs. If the loop throws, the new
@@ -1844,7 +1844,7 @@ Friend Module RecordMapper
         ' Codes are published only after all 100 entries are read, so callers never see a partly
         ' built list.
         TaxFunctions.TaxCode.setTaxCodes(taxCollector)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Informational, StringTable.GetString(-54102285), 25002US, 25S, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102285), 25002US, 25S, 0)
 
     End Sub
 

@@ -68,13 +68,13 @@ Friend NotInheritable Class RecordsetReader
         userName = SageAccountsSession.ReadProductSettingsKey()
         Dim password As String = SageAccountsSession.ReadLegacySettingsKey()
         connStr = StringTable.GetString(-54421175) & productCode & StringTable.GetString(-54421068) & dataPath
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54421085), 0, 0, 0)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54421022) & connStr, 0, 0, 0)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54421042) & userName, 0, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54421085), 0, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54421022) & connStr, 0, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54421042) & userName, 0, 0, 0)
         Try
             connection.Open(connStr, userName, password)
         Catch ex As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ALERT, StringTable.GetString(-54421453) & ex.ToString(), 0, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, StringTable.GetString(-54421453) & ex.ToString(), 0, 0, 0)
             Throw
         End Try
     End Sub

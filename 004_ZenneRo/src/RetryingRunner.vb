@@ -45,13 +45,13 @@ Friend NotInheritable Class RetryingRunner
             End If
             Return Result
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54307629) & taskName & StringTable.GetString(-54440622), 30018, 30, companyId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54307629) & taskName & StringTable.GetString(-54440622), 30018, 30, companyId)
             Try
                 ' This is a per-company session mutex. The same key is used by RunLoop, so inline
                 ' and background runs for one company never hold a session at the same time.
                 Using SessionMutex As Mutex = MutexFactory.AcquireMutex(2, companyId, False)
                     Try
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54308078) & taskName & StringTable.GetString(-54440622), 30000, 30, companyId)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54308078) & taskName & StringTable.GetString(-54440622), 30000, 30, companyId)
                         SageAccountsSession.ConnectSession(ZenneRo.Constants.ConnectionMode.Automated, True, 2, companyId, False, False)
                         ' If this throws, the catch blocks below hand the work to a background
                         ' retry. A partly completed work item can therefore start again from the
@@ -163,11 +163,11 @@ Friend NotInheritable Class RetryingRunner
 
         ' ShortTimeoutSeconds is used here as the maximum number of counted attempts.
         Do While Attempts < SageAccountsSession.ShortTimeoutSeconds
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54307629) & mName & StringTable.GetString(-54441085), 30006, 30, mCompanyId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54307629) & mName & StringTable.GetString(-54441085), 30006, 30, mCompanyId)
             Try
                 Using SessionMutex As Mutex = MutexFactory.AcquireMutex(2, mCompanyId, False)
                     Try
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54308078) & mName & StringTable.GetString(-54441085), 30007, 30, mCompanyId)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54308078) & mName & StringTable.GetString(-54441085), 30007, 30, mCompanyId)
                         SageAccountsSession.ConnectSession(ZenneRo.Constants.ConnectionMode.Automated, True, 2, mCompanyId, False, False)
                         mWorkItem.Invoke()
                         Succeeded = True
@@ -238,7 +238,7 @@ Friend NotInheritable Class RetryingRunner
                                            ByVal context As IndexHolder) As ServiceState
 
         Dim Result As New ServiceState
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54307629) & taskName & StringTable.GetString(-54440622), 30019, 30, companyId)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54307629) & taskName & StringTable.GetString(-54440622), 30019, 30, companyId)
         Dim MutexObtained As Boolean = False
 
         ' SingleInstanceLock is keyed without companyId, so every locked run in the process is
@@ -254,9 +254,9 @@ Friend NotInheritable Class RetryingRunner
             Dim Password As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Try
                 PayrollDataGateway.StartComSession(DataPath, UserName, Password)
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441648), 30036, 30, companyId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54441648), 30036, 30, companyId)
                 work.Invoke()
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441552), 30037, 30, companyId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54441552), 30037, 30, companyId)
                 Result.SetEnabled(True)
             Catch ex As RecoverableException
                 ' Propagates to the caller without deferring to a retry. The Finally still ends
@@ -279,7 +279,7 @@ Friend NotInheritable Class RetryingRunner
                 ' Runs even when StartComSession itself threw. EndComSession is therefore called
                 ' without a matching successful start.
                 PayrollDataGateway.EndComSession()
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441914) & Now.ToString(StringTable.GetString(-54302570)), 30022, 30, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54441914) & Now.ToString(StringTable.GetString(-54302570)), 30022, 30, 0)
                 If MutexObtained Then
                     LockMutex.ReleaseMutex()
                 End If
@@ -334,7 +334,7 @@ Friend NotInheritable Class RetryingRunner
         ' This loop is bounded by PayrollDataGateway.MaxAttempts and waits TimeoutSeconds between
         ' counted failures.
         Do While Attempts < PayrollDataGateway.MaxAttempts
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54307629) & mName & StringTable.GetString(-54441085), 30028, 30, mCompanyId)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54307629) & mName & StringTable.GetString(-54441085), 30028, 30, mCompanyId)
             Try
                 Dim MutexObtained As Boolean = False
                 ' Only FatalException is caught around this block. Any other exception thrown
@@ -345,11 +345,11 @@ Friend NotInheritable Class RetryingRunner
                     Dim UserName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
                     Dim Password As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
                     Try
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441825) & mName & StringTable.GetString(-54441085), 30029, 30, mCompanyId)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54441825) & mName & StringTable.GetString(-54441085), 30029, 30, mCompanyId)
                         PayrollDataGateway.StartComSession(DataPath, UserName, Password)
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441648), 30038, 30, mCompanyId)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54441648), 30038, 30, mCompanyId)
                         mWorkItem.Invoke()
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441648), 30039, 30, mCompanyId)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54441648), 30039, 30, mCompanyId)
                         Succeeded = True
                         Globals.Gateway.LogMessage(EventLogWriter.LogLevel.Information, mModuleKind, mSuccessMessage, mCompanyId)
                         ' Exit Do runs the Finally first, so the COM session ends and the lock is
@@ -366,7 +366,7 @@ Friend NotInheritable Class RetryingRunner
                         ' The COM session is ended and the lock released on every attempt. A retry
                         ' therefore opens a fresh session after sleeping.
                         PayrollDataGateway.EndComSession()
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54441914) & Now.ToString(StringTable.GetString(-54302570)), 30034, 30, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54441914) & Now.ToString(StringTable.GetString(-54302570)), 30034, 30, 0)
                         If MutexObtained Then
                             LockMutex.ReleaseMutex()
                         End If

@@ -265,15 +265,15 @@ Public NotInheritable Class SageAccountsSession
 		Else
 			dbPath = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54327060))
 		End If
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54041087), 5, referenceNumber, referenceSubNumber)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54040999) & dbPath, 6, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54041087), 5, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54040999) & dbPath, 6, referenceNumber, referenceSubNumber)
 		setAccountsDB(dbPath, wasExclusive)
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54041011) & CStr(GetProductCode()), 7, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54041011) & CStr(GetProductCode()), 7, referenceNumber, referenceSubNumber)
 
 		'If the desired accounting instance is not a licensed integration, throw a recoverable exception.
 		If IsCompanyCheckEnabled() Then
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54040916), 17031, referenceNumber, referenceSubNumber)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54040916), 17031, referenceNumber, referenceSubNumber)
 			' SetAllowedCompanyIds must be called before the company check is enabled, because the
 			' list starts as Nothing. Example: product code 26 passes only if the list contains
 			' 26.
@@ -333,12 +333,12 @@ Public NotInheritable Class SageAccountsSession
 					' instance and both the exception type and its message match exactly.
 					If settingsFromAccountingDBInstance AndAlso (ex.GetType().ToString() = StringTable.GetString(-54041564) And ex.Message = StringTable.GetString(-54041482)) Then
 						'Clear the stale login record and try to connect again
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54041527) & username & StringTable.GetString(-54041411), 17019, referenceNumber, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54041527) & username & StringTable.GetString(-54041411), 17019, referenceNumber, 0)
 						setLockFile(dbPath, username, referenceNumber)
 						Continue Do
 					End If
 					If ex.GetType().ToString() = StringTable.GetString(-54041564) And (ex.Message = StringTable.GetString(-54041361) Or ex.Message = StringTable.GetString(-54041802)) Then
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54041738), 17020, referenceNumber, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54041738), 17020, referenceNumber, 0)
 						Throw New AdvantageCommonCode.SageAccountsExclusiveModeException()
 					End If
 					EventLogWriter.WriteLog(EventLogWriter.LogLevel.WARNING, StringTable.GetString(-54041714) & ex.GetType().ToString() & StringTable.GetString(-54265416) & ex.Message & StringTable.GetString(-54041621), 17004, referenceNumber, referenceSubNumber)
@@ -375,7 +375,7 @@ Public NotInheritable Class SageAccountsSession
 
 				Throw New AdvantageCommonCode.RecoverableException(StringTable.GetString(-54042217))
 			End If
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54042140) & GetSettingsKeyName(), 9, referenceNumber, referenceSubNumber)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54042140) & GetSettingsKeyName(), 9, referenceNumber, referenceSubNumber)
 		End If
 	End Sub
 
@@ -391,27 +391,27 @@ Public NotInheritable Class SageAccountsSession
 		ApplyActiveSettingsKey(username)
 
 		'The password is not logged
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54042163) & dbPath & StringTable.GetString(-54042581) & username & StringTable.GetString(-54478321), 8, referenceNumber, referenceSubNumber)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.DEBUG, StringTable.GetString(-54042585), 17027, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54042163) & dbPath & StringTable.GetString(-54042581) & username & StringTable.GetString(-54478321), 8, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54042585), 17027, referenceNumber, referenceSubNumber)
 		GetHandle(wasExclusive, True)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54042610) & username & StringTable.GetString(-54042530) & dbPath, 17001, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54042610) & username & StringTable.GetString(-54042530) & dbPath, 17001, referenceNumber, referenceSubNumber)
 
 		' The value the engine's login call returns becomes the login flag for this workspace.
 		' checkShareFlags below calls GetHandle with recreate False, so it has to run after this
 		' line or it throws InvalidRecordException.
 		_instance.setLockFileExists(wasExclusive, CBool(CallByName(GetHandle(wasExclusive, True), StringTable.GetString(-54042553), CallType.Get, dbPath, username, password, prefixedName)))
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54042448) & _instance.sageLockFileIsExcluded(wasExclusive).ToString() & StringTable.GetString(-54042493), 17002, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54042448) & _instance.sageLockFileIsExcluded(wasExclusive).ToString() & StringTable.GetString(-54042493), 17002, referenceNumber, referenceSubNumber)
 		checkBlockedModes(_accountingSoftware)
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54042395), 17003, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54042395), 17003, referenceNumber, referenceSubNumber)
 		Try
 			checkShareFlags(wasExclusive)
 		Catch ex As Exception
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERROR, StringTable.GetString(-54034635) & ex.ToString(), 17029, referenceNumber, referenceSubNumber)
 			Throw New AdvantageCommonCode.RecoverableException(StringTable.GetString(-54034674))
 		End Try
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54034513), 17032, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54034513), 17032, referenceNumber, referenceSubNumber)
 	End Sub
 
 	''' <summary>
@@ -428,11 +428,11 @@ Public NotInheritable Class SageAccountsSession
 	End Sub
 
 	Private Shared Sub setLogon(ByVal settingsSecure As Boolean, ByVal referenceNumber As Short, ByVal referenceSubNumber As Integer, ByVal wasExclusive As Boolean)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54034550), 17005, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54034550), 17005, referenceNumber, referenceSubNumber)
 		' Registration is checked before any workspace is created, so a failed check leaves the
 		' existing handles untouched.
 		_instance.checkRegistration(settingsSecure, referenceNumber, referenceSubNumber)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54034458), 17006, referenceNumber, referenceSubNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54034458), 17006, referenceNumber, referenceSubNumber)
 
 		If _instance.workspaces Is Nothing Then
 			_instance.workspaces = CallByName(_instance.accountingSoftwareInterface, StringTable.GetString(-54034482), CallType.Get)
@@ -664,7 +664,7 @@ Public NotInheritable Class SageAccountsSession
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.WARNING, StringTable.GetString(-54036451) & name & StringTable.GetString(-54036355) & ex.Message, 17015, referenceNumber, 0)
 			Throw New AdvantageCommonCode.SageAccountsExclusiveModeException()
 		End Try
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54036384), 17016, referenceNumber, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54036384), 17016, referenceNumber, 0)
 
 		'Scroll through each record; if we reach the name
 		For counter = 0 To recs.Count - 1
@@ -681,7 +681,7 @@ Public NotInheritable Class SageAccountsSession
 						fileObject.DeleteRecord(CLng(counter + 1))
 					End If
 
-					EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54036294) & name, 17017, referenceNumber, 0)
+					EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54036294) & name, 17017, referenceNumber, 0)
 					' Only the first record with a matching name is removed.
 					Exit For
 				End If
@@ -711,7 +711,7 @@ Public NotInheritable Class SageAccountsSession
 			Throw New AdvantageCommonCode.SageAccountsExclusiveModeException()
 		End Try
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54036260), 17025, referenceNumber, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54036260), 17025, referenceNumber, 0)
 
 		For counter = 0 To recs.Count - 1
 			Try
@@ -719,7 +719,7 @@ Public NotInheritable Class SageAccountsSession
 				' exception thrown here is caught by the Catch below, which logs 17026 and throws
 				' a new SageAccountsExclusiveModeException.
 				If isLockFileDeleted(CShort(recs(counter)(Sage50FileLayout.GetRecordSizeByKind(Sage50FileLayout.RecordKind.STATUS_CODE)))) Then
-					EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54036706), 17027, referenceNumber, 0)
+					EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54036706), 17027, referenceNumber, 0)
 					Throw New AdvantageCommonCode.SageAccountsExclusiveModeException()
 				End If
 			Catch ex As Exception
@@ -727,7 +727,7 @@ Public NotInheritable Class SageAccountsSession
 				Throw New AdvantageCommonCode.SageAccountsExclusiveModeException()
 			End Try
 		Next
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.INFO, StringTable.GetString(-54036659), 17028, referenceNumber, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54036659), 17028, referenceNumber, 0)
 	End Sub
 
 	Private Shared Function isLockFileDeleted(ByVal recordNumber As Short) As Boolean

@@ -239,9 +239,9 @@ Friend NotInheritable Class SageDataCache2
 #Region "Structure"
 
     Protected Overrides Sub CreateSchema()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54325467), 53300, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54325467), 53300, 0, 0)
         MyBase.ExecuteBatch(StringTable.GetString(-54325384), Nothing, 0, False)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54325316), 53301, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54325316), 53301, 0, 0)
         Dim sql As String = StringTable.GetString(-54325357) & CStr(DATABASE_VERSION) & StringTable.GetString(-54325462)
         MyBase.ExecuteBatch(sql, Nothing, 0, False)
         ' The table map must exist before the upgrade steps, which add and update entries in it.
@@ -361,9 +361,9 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Private Sub CreateTableMap()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54346415), 53302, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54346415), 53302, 0, 0)
         MyBase.ExecuteBatch(StringTable.GetString(-54346315), Nothing, 0, False)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54346737), 53303, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54346737), 53303, 0, 0)
         MyBase.ExecuteBatch(StringTable.GetString(-54346644), Nothing, 0, False)
 
         RegisterTable(StringTable.GetString(-54300836))
@@ -396,7 +396,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Private Sub UpgradeTo34()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54346986), 53309, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54346986), 53309, 0, 0)
         RegisterTable(StringTable.GetString(-54385316))
         RegisterTable(StringTable.GetString(-54385183))
         RegisterTable(StringTable.GetString(-54352623))
@@ -404,7 +404,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Private Sub UpgradeTo38()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54346903), 53310, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54346903), 53310, 0, 0)
         CreateBaseTables()
     End Sub
 
@@ -426,7 +426,7 @@ Friend NotInheritable Class SageDataCache2
         ' All new values are collected before any update runs. A record id returned twice makes
         ' values.Add throw before anything is written.
         Dim table As DataTable = Me.ExecuteQuery(StringTable.GetString(-54346861), Nothing, 0)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54305726) & CStr(table.Rows.Count) & StringTable.GetString(-54347217), 53435, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & CStr(table.Rows.Count) & StringTable.GetString(-54347217), 53435, 0, 0)
         Dim recordId As Object
 
         For Each row As DataRow In table.Rows
@@ -436,7 +436,7 @@ Friend NotInheritable Class SageDataCache2
             value = value.Replace(StringTable.GetString(-54347173), StringTable.GetString(-54347150))
             value = value.Replace(StringTable.GetString(-54347200), StringTable.GetString(-54347150))
             recordId = row(StringTable.GetString(-54309517))
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, CStr(StringTable.GetString(-54347095) & recordId), 53436, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, CStr(StringTable.GetString(-54347095) & recordId), 53436, 0, 0)
             values.Add(CInt(recordId), value)
         Next
 
@@ -452,7 +452,7 @@ Friend NotInheritable Class SageDataCache2
         Dim value As String
         Dim values As New Dictionary(Of Integer, String)
         Dim table As DataTable = Me.ExecuteQuery(StringTable.GetString(-54347034), Nothing, 0)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54305726) & CStr(table.Rows.Count) & StringTable.GetString(-54347414), 53437, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & CStr(table.Rows.Count) & StringTable.GetString(-54347414), 53437, 0, 0)
         Dim recordId As Object
 
         For Each row As DataRow In table.Rows
@@ -463,7 +463,7 @@ Friend NotInheritable Class SageDataCache2
             value = value.Replace(StringTable.GetString(-54347173), StringTable.GetString(-54347251))
             value = value.Replace(StringTable.GetString(-54347200), StringTable.GetString(-54347251))
             recordId = row(StringTable.GetString(-54309517))
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, CStr(StringTable.GetString(-54347428) & recordId), 53438, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, CStr(StringTable.GetString(-54347428) & recordId), 53438, 0, 0)
             values.Add(CInt(recordId), value)
         Next
 
@@ -474,7 +474,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo51()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54347371), 53316, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54347371), 53316, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54327103), StringTable.GetString(-54327173), 0)
         Me.AddTableMapEntry(StringTable.GetString(-54310881), StringTable.GetString(-54347273), 0)
         Me.AddTableMapEntry(StringTable.GetString(-54311163), StringTable.GetString(-54347303), 0)
@@ -488,7 +488,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo52()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54347317), 53317, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54347317), 53317, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54352224), StringTable.GetString(-54347731), 0)
         CreateTablesV52()
     End Sub
@@ -532,7 +532,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo55()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54347876), 53318, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54347876), 53318, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54276960), StringTable.GetString(-54277569), 0)
         CreateTablesV55()
     End Sub
@@ -544,7 +544,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo56()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54347778), 53319, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54347778), 53319, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54351921), StringTable.GetString(-54347824), 0)
         Me.AddTableMapEntry(StringTable.GetString(-54352324), StringTable.GetString(-54347828), 0)
         CreateTablesV56()
@@ -557,7 +557,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo57()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348226), 53320, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348226), 53320, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54352267), StringTable.GetString(-54348272), 0)
         Me.AddTableMapEntry(StringTable.GetString(-54296107), StringTable.GetString(-54296479), 0)
         CreateTablesV57()
@@ -570,17 +570,17 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo59()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348285), 53322, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348285), 53322, 0, 0)
         UpdateTableMapEntry(StringTable.GetString(-54351921), StringTable.GetString(-54277569), 0)
     End Sub
 
     Friend Sub UpgradeTo60()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348197), 53324, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348197), 53324, 0, 0)
         MyBase.ExecuteBatch(StringTable.GetString(-54348109), Nothing, 0, False)
     End Sub
 
     Friend Sub UpgradeTo62()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348083), 53325, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348083), 53325, 0, 0)
         ' Passes this instance while the schema is still loading, so LinkCustomerContacts works on
         ' a cache whose later load steps, from RecreateAllTables onward, have not run yet.
         Globals.UserSession.LinkCustomerContacts(Me)
@@ -624,7 +624,7 @@ Friend NotInheritable Class SageDataCache2
 #Region "Structure"
 
     Friend Sub UpgradeTo70()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348759), 53331, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348759), 53331, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54352639), StringTable.GetString(-54348789), 0)
         CreateTablesV70()
     End Sub
@@ -636,7 +636,7 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo71()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348676), 53332, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348676), 53332, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54352141), StringTable.GetString(-54348706), 0)
         CreateTablesV71()
     End Sub
@@ -648,27 +648,27 @@ Friend NotInheritable Class SageDataCache2
     End Sub
 
     Friend Sub UpgradeTo72()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348736), 53333, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348736), 53333, 0, 0)
         Me.AddTableMapEntry(StringTable.GetString(-54352236), StringTable.GetString(-54348638), 0)
         CreateTablesV72()
     End Sub
 
     Friend Sub UpgradeTo85()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348649), 53338, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348649), 53338, 0, 0)
         If Not Me.ColumnExists(StringTable.GetString(-54347620), StringTable.GetString(-54348567)) Then
             MyBase.ExecuteBatch(StringTable.GetString(-54348570), Nothing, 0, False)
         End If
     End Sub
 
     Friend Sub UpgradeTo89()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54349034), 53340, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54349034), 53340, 0, 0)
         ' Empties the table and writes the reset timestamp for it; UpgradeTo90 does the same for
         ' another table.
         ResetTable(StringTable.GetString(-54300763))
     End Sub
 
     Friend Sub UpgradeTo90()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54348960), 53341, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54348960), 53341, 0, 0)
         ResetTable(StringTable.GetString(-54300881))
     End Sub
 
@@ -822,7 +822,7 @@ Friend NotInheritable Class SageDataCache2
         ' The prefix is matched in upper case. Each name the query returns goes through the same
         ' statement prefix ResetTable uses, and a final statement then runs with the prefix bound.
         Dim companyPrefix As String = Globals.CurrentCompany.GetName() & StringTable.GetString(-54300513)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54358361) & companyPrefix & StringTable.GetString(-54325462), 53307, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54358361) & companyPrefix & StringTable.GetString(-54325462), 53307, 0, 0)
         Dim table As DataTable = Me.ExecuteQuery(StringTable.GetString(-54358319), New List(Of Object) From {companyPrefix.ToUpper()}, 0)
         Dim sql As String
         Dim parameters As List(Of Object)
@@ -1415,7 +1415,7 @@ Friend NotInheritable Class SageDataCache2
                 lineItems = Me.QueryRecordsWithPaging(Of LineItem)(lineTable, whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
 
                 If Not lineItems.hasItems() Then
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54359902) & headerTable & StringTable.GetString(-54301985) & CStr(recordNumber) & StringTable.GetString(-54360288), 53328, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54359902) & headerTable & StringTable.GetString(-54301985) & CStr(recordNumber) & StringTable.GetString(-54360288), 53328, 0, 0)
 
                     If entityCallFailCount Is Nothing Then
                         entityCallFailCount = New Dictionary(Of String, Dictionary(Of Integer, Short))
@@ -1438,7 +1438,7 @@ Friend NotInheritable Class SageDataCache2
                         Exit For
                     End If
 
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54360203) & headerTable & StringTable.GetString(-54301985) & CStr(recordNumber) & StringTable.GetString(-54360132), 53339, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54360203) & headerTable & StringTable.GetString(-54301985) & CStr(recordNumber) & StringTable.GetString(-54360132), 53339, 0, 0)
                 End If
 
                 'Follow the chain of line items from the first item

@@ -43,7 +43,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
             Finally
                 ' The session is released before the mutex, and only when it was connected live.
                 If Me._copyFromSageLiveDatabaseDone Then SageAccountsSession.ReleaseSession(True, True, False)
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54038158) & dataFile.table & StringTable.GetString(-54356902) & Now.ToString(StringTable.GetString(-54302570)), 1105, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54038158) & dataFile.table & StringTable.GetString(-54356902) & Now.ToString(StringTable.GetString(-54302570)), 1105, 10, 0)
                 If wasMutexReleased Then dbMutex.ReleaseMutex()
             End Try
         End Using
@@ -64,7 +64,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
             End If
         Catch ex As RecoverableException
             If ex.Message = StringTable.GetString(-54357208) Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54038195), 259, 10, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54038195), 259, 10, 0)
             End If
             Throw
         Catch ex As Exception

@@ -1648,9 +1648,9 @@ Module SageRecordMapper2
         ' place.
         Dim answer As New SetupDataFunctions.SetupData
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.TRACE, "Reading SETUP.DA_ from disk", 27000, 27, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Reading SETUP.DA_ from disk", 27000, 27, 0)
         Dim bytes As List(Of Byte()) = RecordFile.OpenRecords("SETUP.DA_", Sage50FileLayout.Sage50AccountsDtaFile.SETUP, -1, -1)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.TRACE, "Parsing SETUP.DA_", 27001, 27, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Parsing SETUP.DA_", 27001, 27, 0)
 
         ' we know that there is only one record in the SETUP table, so don't loop to read data!
         ' the very first byte tells us the version.
@@ -1756,7 +1756,7 @@ Module SageRecordMapper2
         SetupDataFunctions.SetupData.setSetupData(answer)
 
         ' This is logged only when parsing and publishing have both completed.
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.TRACE, "SETUP.DA_ processed", 27002, 27, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "SETUP.DA_ processed", 27002, 27, 0)
 
     End Sub
 
@@ -2075,7 +2075,7 @@ Module SageRecordMapper2
         ' this is a list of <see cref="TaxFunctions.TaxCode"/>
         Dim answer As New List(Of TaxFunctions.TaxCode)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.TRACE, "Reading ACCOUNT.DA_ from disk", 25000, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Reading ACCOUNT.DA_ from disk", 25000, 25, 0)
         ' The file must come back as exactly one record. Nothing or any other count is logged and
         ' raised as RecoverableException before control data or tax codes are touched, so earlier
         ' values stay in place.
@@ -2083,14 +2083,14 @@ Module SageRecordMapper2
 
         ' let's do a check on the bytes to make sure that this is, in fact, the file that we want.
         If bytes Is Nothing OrElse bytes.Count <> 1 Then ' we know that the file contains a single record
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_RECOVERABLE, "The read from ACCOUNT.DA_ did not return valid data from disk", 25006, 25, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "The read from ACCOUNT.DA_ did not return valid data from disk", 25006, 25, 0)
             Throw New AdvantageCommonCode.RecoverableException
         End If
 
         ' The control numbers set below are 4-byte integers packed from offset 0 to 71 in file
         ' order, not in the order they are listed. Tax code 0's rate starts soon after, at 92.
         ' LAST_GRN sits past the whole tax code table, at 28708.
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.TRACE, "Parsing ACCOUNT.DA_", 25001, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Parsing ACCOUNT.DA_", 25001, 25, 0)
 
         ' we have just one record so:
         Dim data As Byte() = bytes(0)
@@ -2154,7 +2154,7 @@ Module SageRecordMapper2
         ' finally populate the tax codes.
         TaxFunctions.TaxCode.setTaxCodes(answer)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.TRACE, "ACCOUNT.DA_ processed", 25002, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "ACCOUNT.DA_ processed", 25002, 25, 0)
 
     End Sub
 

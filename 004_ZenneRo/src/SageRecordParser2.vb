@@ -1213,9 +1213,9 @@ Friend Module SageRecordParser2
         Dim s As New SetupData
         ' Events 26000, 26001 and 26002 mark opening the file, having its records, and installing
         ' the result. The last event logged shows how far a failed load got.
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54102038), 26000, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102038), 26000, 26, 0)
         Dim setupRecords As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54349602), Sage50FileLayout.Sage50AccountsDtaFile.SETUP, -1, -1)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54102072), 26001, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102072), 26001, 26, 0)
         ' Only the first setup record is used. An empty list throws here rather than logging a
         ' warning as LoadTaxCodes does, and a null result throws as well.
         Dim b() As Byte = setupRecords.Item(0)
@@ -1276,7 +1276,7 @@ Friend Module SageRecordParser2
         ' installs a half-filled setup.
         SetupData.setSetupData(s)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54102521), 26002, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102521), 26002, 26, 0)
     End Sub
 
     Friend Function ParseSplit(ByVal data() As Byte) As SplitData
@@ -1504,7 +1504,7 @@ Friend Module SageRecordParser2
         Dim tl As New List(Of TaxCode)
         ' Events 25000, 25001 and 25002 mark the same stages for the tax and control data, and
         ' 25006 marks an unexpected record count.
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54102433), 25000, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102433), 25000, 25, 0)
         Dim sageDtaFileData As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54347828), Sage50FileLayout.Sage50AccountsDtaFile.ACCOUNT, -1, -1)
         ' Exactly one record is expected. No records, several, or a null result logs a warning
         ' (event 25006) and throws RecoverableException before any shared data is replaced.
@@ -1512,7 +1512,7 @@ Friend Module SageRecordParser2
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54102337), 25006, 25, 0)
             Throw New AdvantageCommonCode.RecoverableException
         End If
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54102382), 25001, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102382), 25001, 25, 0)
         Dim b() As Byte = sageDtaFileData.Item(0)
         ' Control data comes from the same record and is installed before the tax loop runs, so it
         ' is replaced even if that loop throws.
@@ -1537,7 +1537,7 @@ Friend Module SageRecordParser2
         ' installs a partial list.
         TaxCode.setTaxCodes(tl)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54102285), 25002, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54102285), 25002, 25, 0)
     End Sub
 
     'function for extracting generic record fields from a byte array

@@ -1266,10 +1266,10 @@ Module SageRecordParser4
     Friend Sub LoadSetupData()
         Dim newSetupData As New SetupDataFunctions.SetupData
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.READ, "Reading setup data", 26000, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Reading setup data", 26000, 26, 0)
         Dim setupDataFileContent As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54349602), Sage50FileLayout.Sage50AccountsDtaFile.SETUP, -1, -1)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.READ, "Creating setup data", 26001, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Creating setup data", 26001, 26, 0)
 
         ' Only the first setup record is used. An empty list makes the index throw
         ' ArgumentOutOfRangeException before any field is set.
@@ -1333,7 +1333,7 @@ Module SageRecordParser4
         ' leaves the previous setup data in place.
         SetupDataFunctions.SetupData.setSetupData(newSetupData)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.READ, "Completed reading setup data", 26002, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Completed reading setup data", 26002, 26, 0)
     End Sub
 
     ''' <summary>
@@ -1582,15 +1582,15 @@ Module SageRecordParser4
     Friend Sub LoadTaxCodes()
         Dim resultSet As New List(Of TaxFunctions.TaxCode)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.READ, "Reading control data", 25000, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Reading control data", 25000, 25, 0)
         Dim controlDataFileContent As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54347828), Sage50FileLayout.Sage50AccountsDtaFile.ACCOUNT, -1, -1)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.READ, "Creating control data", 25001, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Creating control data", 25001, 25, 0)
 
         ' The file must yield exactly one record. Nothing, an empty list or several records are
         ' logged as event 25006 and raised as RecoverableException before any byte is read.
         If controlDataFileContent Is Nothing OrElse controlDataFileContent.Count <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERRORINFO, "Error retrieving control data", 25006, 25, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Error retrieving control data", 25006, 25, 0)
             Throw New AdvantageCommonCode.RecoverableException
         End If
 
@@ -1645,7 +1645,7 @@ Module SageRecordParser4
         ' already been replaced, so the two can briefly come from different reads.
         TaxFunctions.TaxCode.setTaxCodes(resultSet)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.READ, "Completed reading control data", 25002, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Completed reading control data", 25002, 25, 0)
     End Sub
 
 End Module

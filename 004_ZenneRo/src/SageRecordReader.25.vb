@@ -11,9 +11,9 @@ Partial Module SageRecordReader
 
         Dim _setupData As New SetupDataFunctions.SetupData
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54102038), 26000, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54102038), 26000, 26, 0)
         Dim SETsection As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54349602), Sage50FileLayout.Sage50AccountsDtaFile.SETUP, -1, -1)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54102072), 26001, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54102072), 26001, 26, 0)
 
         ' Only the first record of the setup section is used. An empty list makes this index
         ' throw.
@@ -82,7 +82,7 @@ Partial Module SageRecordReader
         ' filled object.
         SetupDataFunctions.SetupData.setSetupData(_setupData)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54102521), 26002, 26, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54102521), 26002, 26, 0)
 
     End Sub
 

@@ -10,7 +10,7 @@ Partial Module SageRecordReader
 
         Dim TaxCodes As New List(Of TaxFunctions.TaxCode)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54102433), 25000, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54102433), 25000, 25, 0)
         Dim ACCsection As List(Of Byte()) = RecordFile.OpenRecords(StringTable.GetString(-54347828), Sage50FileLayout.Sage50AccountsDtaFile.ACCOUNT, -1, -1)
 
         ' Anything other than exactly one record is logged as a warning and raised as
@@ -20,7 +20,7 @@ Partial Module SageRecordReader
             Throw New AdvantageCommonCode.RecoverableException
         End If
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54102382), 25001, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54102382), 25001, 25, 0)
 
         Dim acrecord As Byte() = ACCsection(0)
 
@@ -71,7 +71,7 @@ Partial Module SageRecordReader
 
         TaxFunctions.TaxCode.setTaxCodes(TaxCodes)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54102285), 25002, 25, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54102285), 25002, 25, 0)
 
     End Sub
 

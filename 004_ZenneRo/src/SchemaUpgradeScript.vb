@@ -19,9 +19,9 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
     ''' then every upgrade step.
     ''' </summary>
     Protected Overrides Sub CreateSchema()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54325467), 53100, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54325467), 53100, 0, 0)
         ExecuteBatch(StringTable.GetString(-54325384), Nothing, 0, False)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54325316), 53101, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54325316), 53101, 0, 0)
         ' The 91 spliced in here is the same value that SchemaVersion is set to at the end of this
         ' method.
         Dim sql As String = StringTable.GetString(-54325357) & CStr(91) & StringTable.GetString(-54325462)
@@ -174,14 +174,14 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_2 Changes"
 
     Private Sub AddBackgroundServicesTable()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54274181), 53102, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54274181), 53102, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54274223), Nothing, 0, False)
 
     End Sub
 
     Private Sub SchemaUpdate1_0_1_2()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54274089), 53113, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54274089), 53113, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54274513), Nothing, 0, False)
 
@@ -193,10 +193,10 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
 #Region "Schema 1_0_1_5 Changes"
     Private Sub SchemaUpdate1_0_1_5()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54274395), 53116, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54274395), 53116, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54274425), Nothing, 0, False)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54274742), 53117, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54274742), 53117, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54274656), Nothing, 0, False)
     End Sub
@@ -206,7 +206,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_6 Changes"
 
     Private Sub SchemaUpdate1_0_1_6()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275033), 53118, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275033), 53118, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315601), False))
 
@@ -217,7 +217,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_14 Changes"
 
     Private Sub SchemaUpdate1_0_1_14()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275057), 53126, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275057), 53126, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54274953), Nothing, 0, False)
 
@@ -228,7 +228,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_15 Changes"
 
     Private Sub SchemaUpdate1_0_1_15()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54274872), 53127, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54274872), 53127, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315626), False))
 
@@ -239,7 +239,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_16 Changes"
 
     Private Sub SchemaUpdate1_0_1_16()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275277), 53128, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275277), 53128, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315522), False))
 
@@ -251,7 +251,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_18 Changes"
 
     Private Sub SchemaUpdate1_0_1_18()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275302), 53131, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275302), 53131, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54309572), False))
 
@@ -267,11 +267,11 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_22 Changes"
 
     Private Sub SchemaUpdate1_0_1_22()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275216), 53135, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275216), 53135, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54275244), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275460), 53136, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275460), 53136, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54275497), Nothing, 0, False)
 
@@ -281,12 +281,12 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_26 Changes"
 
     Private Sub SchemaUpdate1_0_1_26()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275342), 53138, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275342), 53138, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315520), False))
 
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275363), 53139, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275363), 53139, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54275777), Nothing, 0, False)
 
@@ -297,10 +297,10 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_27 Changes"
 
     Private Sub SchemaUpdate1_0_1_27()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54276044), 53140, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54276044), 53140, 0, 0)
 
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54276067), 53141, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54276067), 53141, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54275981), Nothing, 0, False)
 
@@ -311,7 +311,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_29 Changes"
 
     Private Sub SchemaUpdate1_0_1_29()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54275845), 53142, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54275845), 53142, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54275874), Nothing, 0, False)
 
@@ -324,7 +324,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_31()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54284515), 53143, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54284515), 53143, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315558), False))
 
@@ -336,9 +336,9 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_32()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54284540), 53144, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54284540), 53144, 0, 0)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54284435), 53145, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54284435), 53145, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54284472), Nothing, 0, False)
 
@@ -350,12 +350,12 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_33()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54284324), 53146, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54284324), 53146, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315464), True))
 
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54284345), 53147, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54284345), 53147, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54284776), Nothing, 0, False)
 
@@ -367,7 +367,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_35 Changes"
 
     Private Sub SchemaUpdate1_0_1_35()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285008), 53148, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285008), 53148, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54285033), Nothing, 0, False)
 
@@ -379,7 +379,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_36 Changes"
 
     Private Sub SchemaUpdate1_0_1_36()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54284989), 53148, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54284989), 53148, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54284890), Nothing, 0, False)
 
@@ -392,11 +392,11 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_40()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54284845), 53149, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54284845), 53149, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54285266), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285119), 53150, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285119), 53150, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54285549), Nothing, 0, False)
 
@@ -408,7 +408,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_41()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285408), 53151, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285408), 53151, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315979), False))
 
@@ -420,7 +420,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_42()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285429), 53152, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285429), 53152, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54316024), False))
 
@@ -432,14 +432,14 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_43()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285326), 53153, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285326), 53153, 0, 0)
 
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285349), 53154, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285349), 53154, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54285761), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285752), 53155, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285752), 53155, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54285661), Nothing, 0, False)
 
@@ -451,7 +451,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_58()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285618), 53156, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285618), 53156, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315423), False))
 
@@ -463,7 +463,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_66()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54286039), 53157, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54286039), 53157, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54286069), Nothing, 0, False)
 
@@ -476,7 +476,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_67()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54286247), 53158, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54286247), 53158, 0, 0)
 
         ' The ColumnExists checks let this step run on a database that already has these columns.
         ' It is also called from the guard below 74, so it can run twice in one upgrade. Any error
@@ -495,7 +495,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
             Catch
             End Try
         End If
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54285119), 53159, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54285119), 53159, 0, 0)
 
         ' These two batches have no existence check and run every time this step is called.
         ExecuteBatch(StringTable.GetString(-54286481), Nothing, 0, False)
@@ -511,14 +511,14 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_69()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54286817), 53160, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54286817), 53160, 0, 0)
 
 
         ExecuteBatch(StringTable.GetString(-54286743), Nothing, 0, False)
 
         ExecuteBatch(StringTable.GetString(-54286625), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54287004), 53161, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54287004), 53161, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54286918), Nothing, 0, False)
 
@@ -634,7 +634,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_75 Changes"
 
     Private Sub SchemaUpdate1_0_1_75()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54287621), 53162, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54287621), 53162, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315452), False))
 
@@ -645,16 +645,16 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_76 Changes"
 
     Private Sub SchemaUpdate1_0_1_76()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54287673), 53164, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54287673), 53164, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54288101), Nothing, 0, False)
 
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54287925), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54287925), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54288338), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280400), 53163, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280400), 53163, 0, 0)
 
         AddBackgroundService(New BackgroundServiceManagement.BackgroundService(StringTable.GetString(-54315353), False))
 
@@ -671,11 +671,11 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
         ExecuteBatch(StringTable.GetString(-54280365), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280276), 53164, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280276), 53164, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54288101), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54287925), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54287925), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54288338), Nothing, 0, False)
 
@@ -690,11 +690,11 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
     ''' times. Step 81 repeats step 79 except for its third batch.
     ''' </summary>
     Private Sub SchemaUpdate1_0_1_78()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280319), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280319), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280235), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280658), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280658), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280590), Nothing, 0, False)
 
@@ -705,19 +705,19 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_79 Changes"
 
     Private Sub SchemaUpdate1_0_1_79()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280319), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280319), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280235), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280893), 53166, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280893), 53166, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280811), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280658), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280658), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280724), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280276), 53168, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280276), 53168, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280995), Nothing, 0, False)
 
@@ -728,19 +728,19 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_81 Changes"
 
     Private Sub SchemaUpdate1_0_1_81()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280319), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280319), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280235), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280893), 53166, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280893), 53166, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280811), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280658), 53165, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280658), 53165, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54281341), Nothing, 0, False)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54280276), 53168, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54280276), 53168, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54280995), Nothing, 0, False)
 
@@ -751,7 +751,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 #Region "Schema 1_0_1_84 Changes"
 
     Private Sub SchemaUpdate1_0_1_84()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54281500), 53163, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54281500), 53163, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54281960), Nothing, 0, False)
 
@@ -765,7 +765,7 @@ Partial Friend NotInheritable Class SchemaUpgradeScript
 
     Private Sub SchemaUpdate1_0_1_91()
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Trace, StringTable.GetString(-54281750), 53164, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54281750), 53164, 0, 0)
 
         ExecuteBatch(StringTable.GetString(-54281788), Nothing, 0, False)
 

@@ -87,7 +87,7 @@ Friend NotInheritable Class ServerSyncJob
             ' A RecoverableException stops this report kind without being logged.
             Return False
         Catch ex As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Err,
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error],
                                     StringTable.GetString(-54356592) & ex.ToString,
                                     59114, 0, 0)
             Return False
@@ -116,7 +116,7 @@ Friend NotInheritable Class ServerSyncJob
 
         ' Empty output is logged but still posted below.
         If String.IsNullOrEmpty(l_ukData) Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Err,
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error],
                                     StringTable.GetString(-54356531) & p_productId & StringTable.GetString(-54356967) & p_ukRows.Count & StringTable.GetString(-54318096),
                                     59115, 0, 0)
         End If

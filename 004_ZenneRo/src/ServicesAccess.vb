@@ -82,7 +82,7 @@ Friend NotInheritable Class BatchIndex
             ' part never runs.
             If processdate = scheduletime Then
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54514469) & scheduletime.ToString(StringTable.GetString(-54383628)), 60000US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54514469) & scheduletime.ToString(StringTable.GetString(-54383628)), 60000US, 0S, 0)
 
                 Dim execsets As Dictionary(Of String, TimesheetSummary) = assignment.Value
 
@@ -115,7 +115,7 @@ Friend NotInheritable Class BatchIndex
 
                 Next
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Info, StringTable.GetString(-54514712) & scheduletime.ToString(StringTable.GetString(-54383628)), 60002US, 0S, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54514712) & scheduletime.ToString(StringTable.GetString(-54383628)), 60002US, 0S, 0)
 
             End If
 

@@ -22,11 +22,11 @@ Module DataLoadProcessor
         ' Created here because DataLoadLoadASHStructure reads the set without a null check.
         If blnDataLoadDataObjectsLoaded Is Nothing Then blnDataLoadDataObjectsLoaded = New HashSet(Of String)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, StringTable.GetString(-54270288), 58001, 58, intCurrentMessageID)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54270288), 58001, 58, intCurrentMessageID)
 
         ' This runs outside the Try, so a failure here reaches the caller instead of the response.
         BackgroundServiceManagement.EnableService(StringTable.GetString(-54315481), True, intCurrentMessageID)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Data load request, " & drmMessage.command, 58000, 58, intCurrentMessageID)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Data load request, " & drmMessage.command, 58000, 58, intCurrentMessageID)
 
         Dim lstDataRestrictionRules As DataLoadFunctions.RestrictionRules = drmMessage.dataRestrictionRules
         Try
@@ -164,7 +164,7 @@ Module DataLoadProcessor
     ''' </summary>
     Private Sub DataLoadLoadASHStructure(ByVal strDataEntity As String, ByVal intCurrentSecondaryMessageID As Integer)
         If Not blnDataLoadDataObjectsLoaded.Contains(strDataEntity) Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Loading " & strDataEntity & " data via data adapter.", 58002, 58, intCurrentSecondaryMessageID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading " & strDataEntity & " data via data adapter.", 58002, 58, intCurrentSecondaryMessageID)
             DataCacheRefresher.RegisterTable(strDataEntity, 1)
             ' The entity is added only after RegisterTable returns, so a registration that throws
             ' is retried on the next request.
@@ -197,7 +197,7 @@ Module DataLoadProcessor
         Dim drpMessage As New DataLoadFunctions.DataSaveResponseMessage()
         drpMessage.operationSucceeded = True
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Data save request recieved, " & drmMessage.command, 58003, 58, intCurrentMessageID)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Data save request recieved, " & drmMessage.command, 58003, 58, intCurrentMessageID)
 
         Try
             Select Case drmMessage.command
@@ -232,7 +232,7 @@ Module JsonSettings
 #Region "Advantage SQL licence constants"
     Friend currentLicence As Licence = Nothing
     Friend currentUser As User = Nothing
-    Friend bailout As EventLogWriter.LogLevel = EventLogWriter.LogLevel.Debug
+    Friend bailout As EventLogWriter.LogLevel = EventLogWriter.LogLevel.Verbose
     Friend fullDebug As Boolean = False
 #End Region
 
@@ -277,7 +277,7 @@ Friend NotInheritable Class SingleInstanceLock
             ' The company suffix gives each company its own mutex, so instances for different
             ' companies do not block each other.
             strExecutingAssemblyGuid &= CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Executing GUID: " & strExecutingAssemblyGuid, 56000, 56, intCurrentMessageID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Executing GUID: " & strExecutingAssemblyGuid, 56000, 56, intCurrentMessageID)
         End If
         Return strExecutingAssemblyGuid
     End Function
@@ -287,7 +287,7 @@ Friend NotInheritable Class SingleInstanceLock
     ''' must keep a reference for as long as the lock should be held.
     ''' </summary>
     Friend Shared Function openMutex(intCurrentMessageID As Integer) As Threading.Mutex
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Mutex processing...", 56001, 56, intCurrentMessageID)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Mutex processing...", 56001, 56, intCurrentMessageID)
         Dim customLogMutex As Threading.Mutex
         Dim appGuid As String = getExecutingAssemblyGuid(intCurrentMessageID)
         If appGuid = String.Empty Then
@@ -296,26 +296,26 @@ Friend NotInheritable Class SingleInstanceLock
             ' The Global\ prefix makes the name shared across all sessions, so a service and a
             ' desktop session see the same mutex.
             Dim customLogMutexName As String = "Global\SageBatchProcessLog-" & appGuid
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Logger Mutex Name: " & customLogMutexName, 56002, 56, intCurrentMessageID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Logger Mutex Name: " & customLogMutexName, 56002, 56, intCurrentMessageID)
             customLogMutex = Nothing
             Try
                 ' Not initially owned. If another process already created the name, the existing
                 ' mutex is opened and ownership is taken by WaitOne below.
                 customLogMutex = New Threading.Mutex(False, customLogMutexName)
             Catch ex As IO.IOException
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "Error creating Mutex: " & ex.ToString, 56003, 56, intCurrentMessageID)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Error creating Mutex: " & ex.ToString, 56003, 56, intCurrentMessageID)
                 Throw New AdvantageCommonCode.FatalException("Error creating Mutex")
             End Try
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Custom log mutex created.", 56004, 56, intCurrentMessageID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Custom log mutex created.", 56004, 56, intCurrentMessageID)
             Try
                 ' Waits 5000 ms, the same 5 seconds quoted in the message.
                 If customLogMutex.WaitOne(5000, False) = False Then
                     Throw New AdvantageCommonCode.FatalException("Another instance of the common logging code is running. This is process was given " & 5 & " to complete, and terminated.")
                 End If
             Catch ex As Threading.AbandonedMutexException
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "Error acquiering the Mutex ownership: " & ex.Message & ex.StackTrace, 0, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Error acquiering the Mutex ownership: " & ex.Message & ex.StackTrace, 0, 0, 0)
             End Try
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Custom logging Mutex acquired.", 56005, 56, intCurrentMessageID)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Custom logging Mutex acquired.", 56005, 56, intCurrentMessageID)
             GC.Collect()
         End If
         Return customLogMutex

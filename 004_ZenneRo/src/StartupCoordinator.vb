@@ -132,7 +132,7 @@ Friend NotInheritable Class StartupCoordinator
         Try
             db.database.createTable(Of T)(False)
         Catch ex As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR, StringTable.GetString(-54434703) & key & StringTable.GetString(-54312632) & ex.ToString(), 19998, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54434703) & key & StringTable.GetString(-54312632) & ex.ToString(), 19998, 0, 0)
         End Try
     End Sub
 

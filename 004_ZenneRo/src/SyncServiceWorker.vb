@@ -27,16 +27,16 @@ Public NotInheritable Class SyncServiceWorker
     ''' abort, not as a failure. The end entry is written in every case.
     ''' </summary>
     Friend Sub RunService()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, "Synchronization started", 62530, 19, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Synchronization started", 62530, 19, 0)
         StartupCoordinator.SetThreadContext(_indexHolder)
         Try
             run()
         Catch ex As System.Threading.ThreadAbortException
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, "Synchronization aborted", 62531, 19, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Synchronization aborted", 62531, 19, 0)
         Catch cre As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, "Synchronization failed. " & cre.Message & cre.StackTrace, 62532, 19, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Synchronization failed. " & cre.Message & cre.StackTrace, 62532, 19, 0)
         Finally
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.VBS_, "Synchronization process ended.", 62533, 19, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Synchronization process ended.", 62533, 19, 0)
         End Try
     End Sub
 
@@ -68,7 +68,7 @@ Public NotInheritable Class SyncServiceWorker
             ' minutes, 12 s and 400 ms logs as 1 hours, 30 minutes and 12 seconds. Whole days are
             ' not logged.
             Dim interval As TimeSpan = New TimeSpan(0, 0, Settings.getNumericValue(StringTable.GetString(-54328714)), SystemHelpers.NextRandom(0, 59), SystemHelpers.NextRandom(0, 999))
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, "Next progress will start in " & interval.Hours & " hours, " & interval.Minutes & " minutes and " & interval.Seconds & " seconds.", 62534, 19, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Next progress will start in " & interval.Hours & " hours, " & interval.Minutes & " minutes and " & interval.Seconds & " seconds.", 62534, 19, 0)
             Thread.Sleep(interval)
         End While
     End Sub
@@ -78,7 +78,7 @@ Public NotInheritable Class SyncServiceWorker
     ''' pass are newer than the saved last sync time.
     ''' </summary>
     Private Sub processFull()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, "Determine full progress", 62535, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Determine full progress", 62535, 0, 0)
         Dim dateCurrentlyStartedProgress As Date = Now
         Dim dal As New DataAccess
         Try
@@ -86,7 +86,7 @@ Public NotInheritable Class SyncServiceWorker
             ' full one.
             dal.OpenConnection()
         Catch ex As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, "full progress failed: " & ex.Message, 62541, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "full progress failed: " & ex.Message, 62541, 0, 0)
             Exit Sub
         End Try
 
@@ -98,9 +98,9 @@ Public NotInheritable Class SyncServiceWorker
             Settings.setValue(StringTable.GetString(-54328339), StringTable.GetString(-54302385))
             Settings.setValue(StringTable.GetString(-54328967), dateCurrentlyStartedProgress)
             Settings.saveSettings()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, "Determine add progress", 62536, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Determine add progress", 62536, 0, 0)
         Catch e As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, StringTable.GetString(-54328897) & e.ToString, 62537, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54328897) & e.ToString, 62537, 0, 0)
         Finally
             dal.CloseConnection()
         End Try
@@ -123,13 +123,13 @@ Public NotInheritable Class SyncServiceWorker
     ''' failed pass leaves the previous last sync time in place.
     ''' </summary>
     Private Sub processNext()
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54329147), 62538, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54329147), 62538, 0, 0)
         Dim dal As New DataAccess
         Dim dateCurrentlyStartedProgress As Date
         Try
             dal.OpenConnection()
         Catch ex As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, "full progress failed: " & ex.Message, 62541, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "full progress failed: " & ex.Message, 62541, 0, 0)
             Exit Sub
         End Try
         dateCurrentlyStartedProgress = Now
@@ -137,7 +137,7 @@ Public NotInheritable Class SyncServiceWorker
         ' stop the pass.
         Try
             Dim lastSync As Date = Settings.getDateValue(StringTable.GetString(-54328967))
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54321397) & lastSync.ToString(StringTable.GetString(-54302570)), 62539, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54321397) & lastSync.ToString(StringTable.GetString(-54302570)), 62539, 0, 0)
             Dim minutesSinceLastSync As Integer = CInt(DateDiff(DateInterval.Minute, lastSync, dateCurrentlyStartedProgress))
         Catch ex As Exception
         End Try
@@ -146,7 +146,7 @@ Public NotInheritable Class SyncServiceWorker
             Settings.setValue(StringTable.GetString(-54328967), dateCurrentlyStartedProgress)
             Settings.saveSettings()
         Catch ex As Exception
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, StringTable.GetString(-54328897) & ex.ToString, 62540, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54328897) & ex.ToString, 62540, 0, 0)
         Finally
             dal.CloseConnection()
         End Try
@@ -191,7 +191,7 @@ Public NotInheritable Class SyncServiceWorker
     ''' </summary>
     Private Sub synchronizeCompanies(ByRef dal As DataAccess)
         Dim records As List(Of TransferObject) = dal.ReadTransferObjects(StringTable.GetString(-54321795), StringTable.GetString(-54321827), Nothing)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.VBS_, StringTable.GetString(-54305726) & records.Count & StringTable.GetString(-54321925), 62548, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & records.Count & StringTable.GetString(-54321925), 62548, 0, 0)
         Dim newCompanies As List(Of TransferObject)
         Dim changedCompanies As List(Of TransferObject)
         Dim insertParameters As List(Of KeyValuePair(Of String, Object))
@@ -206,11 +206,11 @@ Public NotInheritable Class SyncServiceWorker
                         ' A company missing its id, name, email, password or membership number is
                         ' only logged. Nothing is uploaded or stored for it.
                         If String.IsNullOrEmpty(newCompany.COMPANYID.ToString) Or String.IsNullOrEmpty(newCompany.NAME) Or String.IsNullOrEmpty(newCompany.CompanyEmail) Or String.IsNullOrEmpty(newCompany.PASSWORD) Or String.IsNullOrEmpty(newCompany.MEMBERSHIP_NO) Then
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.WRN_, StringTable.GetString(-54321973) & newCompany.COMPANYID.ToString & StringTable.GetString(-54322387), 62555, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54321973) & newCompany.COMPANYID.ToString & StringTable.GetString(-54322387), 62555, 0, 0)
                         Else
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54322309) & record.RecordId.ToString & StringTable.GetString(-54322341) & newCompany.EDITDATE & StringTable.GetString(-54322245), 62550, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54322309) & record.RecordId.ToString & StringTable.GetString(-54322341) & newCompany.EDITDATE & StringTable.GetString(-54322245), 62550, 0, 0)
                             uploadRecords(StringTable.GetString(-54322257), StringTable.GetString(-54321906), newCompanies)
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54322273) & record.RecordId.ToString & StringTable.GetString(-54322193) & newCompany.EDITDATE.ToString & StringTable.GetString(-54298159), 62546, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54322273) & record.RecordId.ToString & StringTable.GetString(-54322193) & newCompany.EDITDATE.ToString & StringTable.GetString(-54298159), 62546, 0, 0)
                             insertParameters = New List(Of KeyValuePair(Of String, Object)) From {
                                 New KeyValuePair(Of String, Object)(StringTable.GetString(-54322202), newCompany.COMPANYID.ToString),
                                 New KeyValuePair(Of String, Object)(StringTable.GetString(-54322218), newCompany.EDITDATE)
@@ -219,7 +219,7 @@ Public NotInheritable Class SyncServiceWorker
                         End If
                     Next
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, StringTable.GetString(-54322602) & record.RecordId.ToString & StringTable.GetString(-54322524) & ex.ToString, 62544, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54322602) & record.RecordId.ToString & StringTable.GetString(-54322524) & ex.ToString, 62544, 0, 0)
                 End Try
             Else
                 ' This call is outside any Try. A read failure for a changed record therefore
@@ -227,19 +227,19 @@ Public NotInheritable Class SyncServiceWorker
                 changedCompanies = getCompanies(dal, record.RecordId.ToString)
                 For Each company As ActCompanyTO In changedCompanies
                     If String.IsNullOrEmpty(company.COMPANYID.ToString) Or String.IsNullOrEmpty(company.NAME) Or String.IsNullOrEmpty(company.CompanyEmail) Or String.IsNullOrEmpty(company.PASSWORD) Or String.IsNullOrEmpty(company.MEMBERSHIP_NO) Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.WRN_, StringTable.GetString(-54321973) & company.COMPANYID.ToString & StringTable.GetString(-54322387), 62555, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54321973) & company.COMPANYID.ToString & StringTable.GetString(-54322387), 62555, 0, 0)
                     ElseIf company.EDITDATE <> record.CreatedAt Or record.StatusCode = 1 Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54322435) & record.RecordId.ToString & StringTable.GetString(-54322341) & company.EDITDATE & StringTable.GetString(-54322467) & record.CreatedAt & StringTable.GetString(-54298159), 62549, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54322435) & record.RecordId.ToString & StringTable.GetString(-54322341) & company.EDITDATE & StringTable.GetString(-54322467) & record.CreatedAt & StringTable.GetString(-54298159), 62549, 0, 0)
                         Try
                             uploadRecords(StringTable.GetString(-54322257), StringTable.GetString(-54321340), changedCompanies)
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54322482) & record.RecordId.ToString & StringTable.GetString(-54322193) & company.EDITDATE.ToString & StringTable.GetString(-54298159), 62547, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54322482) & record.RecordId.ToString & StringTable.GetString(-54322193) & company.EDITDATE.ToString & StringTable.GetString(-54298159), 62547, 0, 0)
                             updateParameters = New List(Of KeyValuePair(Of String, Object)) From {
                                 New KeyValuePair(Of String, Object)(StringTable.GetString(-54322218), company.EDITDATE),
                                 New KeyValuePair(Of String, Object)(StringTable.GetString(-54322202), company.COMPANYID.ToString)
                             }
                             dal.ExecuteNonQueryLogged(StringTable.GetString(-54322913), updateParameters)
                         Catch ex As Exception
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, StringTable.GetString(-54322602) & record.RecordId.ToString & StringTable.GetString(-54322761) & ex.ToString, 62545, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54322602) & record.RecordId.ToString & StringTable.GetString(-54322761) & ex.ToString, 62545, 0, 0)
                         End Try
                     End If
                 Next
@@ -255,13 +255,13 @@ Public NotInheritable Class SyncServiceWorker
     Private Sub synchronizeDeletedCompanies(ByRef dal As DataAccess)
         Dim deletedCompanies As List(Of TransferObject)
         Dim records As List(Of TransferObject) = dal.ReadTransferObjects(StringTable.GetString(-54322806), StringTable.GetString(-54322702), Nothing)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.VBS_, StringTable.GetString(-54305726) & records.Count & StringTable.GetString(-54323412), 62552, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & records.Count & StringTable.GetString(-54323412), 62552, 0, 0)
         deletedCompanies = New List(Of TransferObject)
         For Each record As TransferRecord In records
             Dim company As New ActCompanyTO
             company.COMPANYID = record.RecordId
             deletedCompanies.Add(company)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54323452) & record.RecordId.ToString, 62553, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54323452) & record.RecordId.ToString, 62553, 0, 0)
         Next
         If Settings.getBooleanValue(StringTable.GetString(-54323366)) AndAlso deletedCompanies.Count > 0 Then
             For Each deletedCompany As ActCompanyTO In deletedCompanies
@@ -311,7 +311,7 @@ Public NotInheritable Class SyncServiceWorker
     ''' runs no clearing statement. With no rows, nothing is uploaded or cleared.
     ''' </summary>
     Private Sub synchronizeTable(ByRef dal As DataAccess, ByVal tableName As String, ByVal operation As String, ByVal columns As String)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54300560) & operation & StringTable.GetString(-54268129) & tableName, 62551, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54300560) & operation & StringTable.GetString(-54268129) & tableName, 62551, 0, 0)
         Dim index As Integer
         Dim whereClause As String = String.Empty
         Dim records As List(Of TransferObject)
@@ -332,7 +332,7 @@ Public NotInheritable Class SyncServiceWorker
                 ' For example, 2,350 rows give batches starting at 0, 1000 and 2000, holding 1000,
                 ' 1000 and 350 rows. Math.Min keeps the last batch inside the list.
                 For index = 0 To records.Count - 1 Step 1000
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.INF_, StringTable.GetString(-54268009) & tableName & StringTable.GetString(-54268026) & index, 62554, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54268009) & tableName & StringTable.GetString(-54268026) & index, 62554, 0, 0)
                     Dim batch As New List(Of TransferObject)
                     For itemIndex = index To Math.Min(index + 1000 - 1, records.Count - 1)
                         batch.Add(records(itemIndex))
@@ -348,7 +348,7 @@ Public NotInheritable Class SyncServiceWorker
                         dal.ExecuteNonQueryLogged(StringTable.GetString(-54268351) & tableName, Nothing)
                 End Select
             Catch ex As Exception
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.WRN_, StringTable.GetString(-54268238) & tableName & StringTable.GetString(-54268285) & ex.ToString, 62542, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54268238) & tableName & StringTable.GetString(-54268285) & ex.ToString, 62542, 0, 0)
             End Try
         End If
     End Sub
@@ -398,7 +398,7 @@ Public NotInheritable Class SyncServiceWorker
             End Using
         Catch ex As Exception
             Dim message As String = ex.ToString
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.ERR_, StringTable.GetString(-54268497) & message, 62543, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54268497) & message, 62543, 0, 0)
         End Try
     End Sub
 

@@ -172,7 +172,7 @@ Module TimesheetCosting
     ''' <param name="ItemID">the item to dequeue.</param>
     Friend Sub ExecuteWithLog(ByVal ItemID As Integer)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Debug, "Timesheet dequeued: " & ItemID, 65507, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Timesheet dequeued: " & ItemID, 65507, 0, 0)
 
         ' Removes a single queue row by its ID.
         Globals.Gateway.ExecuteBatch(DELETE_QUEUE_ITEM, New List(Of Object) From {ItemID}, 0, False)

@@ -44,7 +44,7 @@ Module WebappMessageProcessing
             ' Otherwise the call returns quietly without throwing, and nothing is sent.
             If (BackgroundServiceManagement.IsServiceRunning(StringTable.GetString(-54315522)) Or
                 BackgroundServiceManagement.IsServiceRunning(StringTable.GetString(-54315481))) = False Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "Not uploading document: only standalone licenses can upload documents", 21019, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Not uploading document: only standalone licenses can upload documents", 21019, 0, 0)
                 Exit Sub
             End If
 
@@ -87,7 +87,7 @@ Module WebappMessageProcessing
                                 Throw New AdvantageCommonCode.SiteBusyException
                             End If
 
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, "Error uploading document.  Website_key: " & sReturnData, 21022, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Error uploading document.  Website_key: " & sReturnData, 21022, 0, 0)
 
                             Throw New RecoverableException("Error uploading document.  Website_key: " & sReturnData)
                         End If
@@ -102,7 +102,7 @@ Module WebappMessageProcessing
 
             Catch ex As Exception
                 Dim msg As String = ex.ToString
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, "Failure to upload document " & websiteKey & ": " & msg, 21000, 21, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Failure to upload document " & websiteKey & ": " & msg, 21000, 21, 0)
 
                 ' Every failure here leaves as a plain RecoverableException after logging,
                 ' including the SiteBusyException raised for "file_exists" and any WebException.
@@ -172,7 +172,7 @@ Module WebappMessageProcessing
                         Dim sReturnData As String = System.Text.Encoding.UTF8.GetString(bResponse)
 
                         If sReturnData <> "file_uploaded_" & details.tableName Then
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, "Error uploading document.  Website_key: " & sReturnData, 21022, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Error uploading document.  Website_key: " & sReturnData, 21022, 0, 0)
 
                             Throw New RecoverableException("Error uploading document.  Website_key: " & sReturnData)
                         End If
@@ -191,7 +191,7 @@ Module WebappMessageProcessing
                 Dim msg As String = ex.ToString
 
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Failure to upload document " & details.tableName & ": " & msg & " update_type = " & details.updateType & " with base64txt " & base64txt & " so requeueing", 21020, 21, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Failure to upload document " & details.tableName & ": " & msg & " update_type = " & details.updateType & " with base64txt " & base64txt & " so requeueing", 21020, 21, 0)
             End Try
         End If
 
@@ -214,7 +214,7 @@ Module WebappMessageProcessing
                 Return compressedDataArray
             End Using
         Catch ex As InvalidOperationException
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, ex.Message & ex.StackTrace & " base64encodedStr " & SystemHelpers.DecodeUtf8(bytes), 1116, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], ex.Message & ex.StackTrace & " base64encodedStr " & SystemHelpers.DecodeUtf8(bytes), 1116, 0, 0)
         End Try
         ' Nothing is returned only after an InvalidOperationException. Other exceptions pass to
         ' the caller.
@@ -236,10 +236,10 @@ Module WebappMessageProcessing
         ' FetchWebappMessages returns an empty list when the request fails. Nothing only arrives
         ' when the reply body deserialises to JSON null.
         If messages Is Nothing Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, "Get messages failed", 21023, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Get messages failed", 21023, 0, 0)
             Exit Sub
         Else
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "getWebappMessages: " & messages.Count & " messages found to process", 21002, 21, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "getWebappMessages: " & messages.Count & " messages found to process", 21002, 21, 0)
 
         End If
 
@@ -254,7 +254,7 @@ Module WebappMessageProcessing
         'now process and acknowledge
         processMessages(messages)
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "Messages acknowledged", 21043, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Messages acknowledged", 21043, 0, 0)
 
         'now check for new messages, we do this to help us stay in synch with other users actions
         CheckForNewMessages(operationId)
@@ -308,7 +308,7 @@ Module WebappMessageProcessing
 
         Catch ex As Exception
             Dim msg As String = ex.ToString
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, "Get messages failed with exception: " & msg, 21001, 21, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Get messages failed with exception: " & msg, 21001, 21, 0)
         End Try
 
         Return messages
@@ -331,7 +331,7 @@ Module WebappMessageProcessing
         ' A failed insert is only logged. The message is still processed, but its localId will not
         ' point at a valid row.
         If inserted.GetCount() <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "processSingleMessage: Failed to insert message", 21003, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "processSingleMessage: Failed to insert message", 21003, 0, 0)
         End If
 
         message.localId = inserted.GetLimit()
@@ -340,7 +340,7 @@ Module WebappMessageProcessing
 
     Private Sub CheckForNewMessages(operationId As OperationId)
         Dim operationName As String = System.Enum.GetName(GetType(OperationId), operationId)
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "checkForNewMessages: " & operationName, 21044, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "checkForNewMessages: " & operationName, 21044, 0, 0)
 
         processMessages(GetUnprocessedMessages(operationId, 0))
 
@@ -393,7 +393,7 @@ Module WebappMessageProcessing
             If processedMessageIds.Contains(m.id) = False Then
                 processedMessageIds.Add(m.id)
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "processSingleMessage: processing message id=" & m.id, 21005, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "processSingleMessage: processing message id=" & m.id, 21005, 0, 0)
                 ' Both sides of And are always evaluated, so getLicence and GetCompanyId are
                 ' called for every new message. Messages for another licence or company stay at
                 ' status 0 and are never acknowledged.
@@ -421,10 +421,10 @@ Module WebappMessageProcessing
                         'tell the webapp the message has been read
                         AcknowledgeMessage(m)
                     Else
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, "processSingleMessage: not acknowledging receipt of this message", 21007, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "processSingleMessage: not acknowledging receipt of this message", 21007, 0, 0)
                     End If
                 Else
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "processSingleMessage: Message for different licence, so skipping", 21006, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "processSingleMessage: Message for different licence, so skipping", 21006, 0, 0)
                 End If
             End If
         Next
@@ -451,7 +451,7 @@ Module WebappMessageProcessing
         ' The row is matched on localId, so a message whose insert failed updates nothing and is
         ' logged here.
         If Globals.Gateway.ExecuteBatch(sql, values, 0, False).GetCount() <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "SetMessageStatus: Failed to update message " & CStr(message.localId), 21008, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "SetMessageStatus: Failed to update message " & CStr(message.localId), 21008, 0, 0)
         End If
     End Sub
 
@@ -526,7 +526,7 @@ Module WebappMessageProcessing
 
         Catch ex As Exception
             Dim msg As String = ex.ToString
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Update Receipt Status of messages failed with exception: " & msg, 21009, 21, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Update Receipt Status of messages failed with exception: " & msg, 21009, 21, 0)
 
         End Try
     End Sub
@@ -576,7 +576,7 @@ Module WebappMessageProcessing
 
         Catch ex As Exception
             Dim msg As String = ex.Message
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54112952) & msg, 21029, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54112952) & msg, 21029, 0, 0)
         End Try
 
         Return uploadSuccessful
@@ -713,7 +713,7 @@ Module WebappMessageProcessing
         Dim returnvalue As New AdvantageCommonCode.TransportClasses.SaveFileInformation()
 
         If Not IsContainedRelativePath(attachedDocument.filename) OrElse Not IsContainedRelativePath(attachedDocument.hubStoreSubFolder) Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Attached document name or folder is not a relative path within the document store: " & attachedDocument.filename & " for webkey " & attachedDocument.websiteKey, 21035, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Attached document name or folder is not a relative path within the document store: " & attachedDocument.filename & " for webkey " & attachedDocument.websiteKey, 21035, 0, 0)
             Return returnvalue
         End If
 
@@ -729,7 +729,7 @@ Module WebappMessageProcessing
         fullFilePath = FileHelpers.UniqueFilePath(rootPath, fileName, fileExtension, -1)
 
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_DEBUG, "File received from webapp: " & attachedDocument.filename & " and wil save locally as " & fullFilePath & " for webkey " & attachedDocument.websiteKey, 21036, 61, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "File received from webapp: " & attachedDocument.filename & " and wil save locally as " & fullFilePath & " for webkey " & attachedDocument.websiteKey, 21036, 61, 0)
 
         returnvalue.filename = IO.Path.GetFileName(fullFilePath)
 
@@ -752,7 +752,7 @@ Module WebappMessageProcessing
 
         Catch ex As Exception
             Dim msg As String = ex.Message
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Failure to retrieve file from receiver of improperly formatted file: " & msg, 21035, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Failure to retrieve file from receiver of improperly formatted file: " & msg, 21035, 0, 0)
         End Try
 
         Return returnvalue
@@ -769,7 +769,7 @@ Module WebappMessageProcessing
     ''' </summary>
     Private Function processPurchaseOrderMessages(ByVal message As WebappMessage) As Boolean
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "processPurchaseOrderMessages: Action - " & message.action & " message - " & message.message, 21010, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "processPurchaseOrderMessages: Action - " & message.action & " message - " & message.message, 21010, 0, 0)
 
         Dim success As Boolean = False
 
@@ -779,7 +779,7 @@ Module WebappMessageProcessing
                     PurchaseOrderProcessing.ProcessApprovalMessage(JsonConvert.DeserializeObject(Of PurchaseOrderApprovalMessage)(message.message, JsonSettings.DefaultOptions))
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Approval Completed Message " & ex.ToString, 21013, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Approval Completed Message " & ex.ToString, 21013, 0, 0)
                 End Try
 
             Case "purchase_order_rejection_completed"
@@ -787,7 +787,7 @@ Module WebappMessageProcessing
                     PurchaseOrderProcessing.ProcessApprovalRights(JsonConvert.DeserializeObject(Of PurchaseOrderApprovalMessage)(message.message, JsonSettings.DefaultOptions))
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Rejection Completed Message " & ex.ToString, 21014, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Rejection Completed Message " & ex.ToString, 21014, 0, 0)
                 End Try
 
             Case "purchase_order_approval_action"
@@ -807,7 +807,7 @@ Module WebappMessageProcessing
                         Try
                             PurchaseOrderProcessing.AuthorisePurchaseOrder(po, rejectionEmailAddress, 0)
                         Catch ex As ValidationException
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, "Exception during processing Approve PO via email.  send notification that PO cannot be approved via email: " & ex.Message, 21039, 0, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Exception during processing Approve PO via email.  send notification that PO cannot be approved via email: " & ex.Message, 21039, 0, 0)
                             'send notification that PO cannot be approved via email
                             Dim user As New PurchaseOrderFunctions.PurchaseOrderUserRights
                             user.emailAddress = rejectionEmailAddress
@@ -829,7 +829,7 @@ Module WebappMessageProcessing
                     ' still acknowledged.
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Approval Action Message " & ex.ToString, 21024, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Approval Action Message " & ex.ToString, 21024, 0, 0)
                 End Try
 
 
@@ -849,7 +849,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Rejection Action Message " & ex.ToString, 21025, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Rejection Action Message " & ex.ToString, 21025, 0, 0)
                 End Try
 
             Case "purchase_order_reject_auth"
@@ -865,20 +865,20 @@ Module WebappMessageProcessing
 
 
                     If po Is Nothing Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Purchase Order Rejected from reject auth email but PO not found.  PO Id = " & approvalMessage.poId & StringTable.GetString(-54113822), 21042, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Purchase Order Rejected from reject auth email but PO not found.  PO Id = " & approvalMessage.poId & StringTable.GetString(-54113822), 21042, 0, 0)
                     ElseIf PurchaseOrderFunctions.AwaitingAuthorisationStatuses.ShortColumnNames.Contains(po.poStatus) And po.poVersion = approvalMessage.poVersion And po.awaitingAuthorisationInGroup = approvalMessage.awaitingAuthorisationInGroupId Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "Purchase Order Rejected from reject auth email.  PO Id = " & po.id & "rejected via html", 21040, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Purchase Order Rejected from reject auth email.  PO Id = " & po.id & "rejected via html", 21040, 0, 0)
                         PurchaseOrderProcessing.ChangePurchaseOrderStatus(po, rejectionEmailAddress, userRights, "html", 0)
 
                     ElseIf PurchaseOrderFunctions.AwaitingAuthorisationStatuses.FullColumnNames.Contains(po.poStatus) Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "Purchase Order Rejected from reject auth email.  PO Id = " & po.id & "rejected via webapp", 21041, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Purchase Order Rejected from reject auth email.  PO Id = " & po.id & "rejected via webapp", 21041, 0, 0)
                         PurchaseOrderProcessing.UpdatePurchaseOrder(po, rejectionEmailAddress, userRights, 0)
                     End If
 
                     ' A missing order is logged and the message is still acknowledged.
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Rejection Action Message " & ex.ToString, 21026, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Rejection Action Message " & ex.ToString, 21026, 0, 0)
                 End Try
 
             Case StringTable.GetString(-54113130)
@@ -893,15 +893,15 @@ Module WebappMessageProcessing
                     Dim po As PurchaseOrderFunctions.PurchaseOrder = PurchaseOrderProcessing.GetPurchaseOrderById(approvalMessage.poId, 0)
 
                     If po Is Nothing Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54114072) & approvalMessage.poId & StringTable.GetString(-54113822), 21062, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54114072) & approvalMessage.poId & StringTable.GetString(-54113822), 21062, 0, 0)
                     Else
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, StringTable.GetString(-54114519) & po.id, 21063, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54114519) & po.id, 21063, 0, 0)
                         PurchaseOrderProcessing.UncancelPurchaseOrder(po, uncancelEmailAddress, userRights, 0)
                     End If
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54114560) & ex.ToString, 21064, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54114560) & ex.ToString, 21064, 0, 0)
                 End Try
 
             Case StringTable.GetString(-54113025)
@@ -919,7 +919,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54114489) & ex.ToString, 21027, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54114489) & ex.ToString, 21027, 0, 0)
                 End Try
 
             Case "purchase_order_set"
@@ -956,7 +956,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing PO Add/Update Message " & ex.ToString, 21028, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing PO Add/Update Message " & ex.ToString, 21028, 0, 0)
                 End Try
 
 
@@ -976,15 +976,15 @@ Module WebappMessageProcessing
                     ' Both outcomes are acknowledged. A failed cancellation is only logged and
                     ' forwarded.
                     If result._succeeded Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, result._message, 21047, 0, 0)
-                        LogForwarder.ForwardLog(EventLogWriter.LogLevel.FWE_INFO, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, result._message, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, result._message, 21047, 0, 0)
+                        LogForwarder.ForwardLog(EventLogWriter.LogLevel.Information, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, result._message, 0)
                     Else
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, result._message, 21049, 0, 0)
-                        LogForwarder.ForwardLog(EventLogWriter.LogLevel.FWE_WARNING, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, result._message, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, result._message, 21049, 0, 0)
+                        LogForwarder.ForwardLog(EventLogWriter.LogLevel.Warning, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, result._message, 0)
                     End If
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing mark district authorisation complete Message " & ex.ToString, 21048, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing mark district authorisation complete Message " & ex.ToString, 21048, 0, 0)
                 End Try
 
 
@@ -996,7 +996,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing PO Deleted Message " & ex.ToString, 21030, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing PO Deleted Message " & ex.ToString, 21030, 0, 0)
                 End Try
 
             Case "purchase_orders_set"
@@ -1007,7 +1007,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing POs Added/Updated Message " & ex.ToString, 21031, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing POs Added/Updated Message " & ex.ToString, 21031, 0, 0)
                 End Try
 
 
@@ -1019,7 +1019,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing auth group Added/Updated Message " & ex.ToString, 21032, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing auth group Added/Updated Message " & ex.ToString, 21032, 0, 0)
                 End Try
 
             Case "auth_group_deleted_immediate_resend"
@@ -1038,7 +1038,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing auth group deleted Message " & ex.ToString, 21033, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing auth group deleted Message " & ex.ToString, 21033, 0, 0)
                 End Try
 
             Case "auth_group_deleted"
@@ -1047,12 +1047,12 @@ Module WebappMessageProcessing
                     Dim result As ServerMessaging.Outcome = PurchaseOrderProcessing.DeleteAuthorisationGroup(pag, 0)
 
                     If Not result._succeeded Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Error updating Deleted Auth Group: " & result._message & " likely already deleted", 0, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Error updating Deleted Auth Group: " & result._message & " likely already deleted", 0, 0, 0)
                     End If
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing auth group deleted Message " & ex.ToString, 21034, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing auth group deleted Message " & ex.ToString, 21034, 0, 0)
                 End Try
 
             Case "user_rights_deleted"
@@ -1060,23 +1060,23 @@ Module WebappMessageProcessing
                     ' A False result is logged and the message is still acknowledged. The same
                     ' rule applies to user_rights_added_updated.
                     If Not PurchaseOrderProcessing.DeleteUserRights(JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderUserRights)(message.message, JsonSettings.DefaultOptions), 0) Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Error deleting user: " & message.message, 21055, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Error deleting user: " & message.message, 21055, 0, 0)
                     End If
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54115260) & ex.ToString, 21052, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54115260) & ex.ToString, 21052, 0, 0)
                 End Try
 
             Case "user_rights_added_updated"
                 Try
                     If Not PurchaseOrderProcessing.CreateUserRights(JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderUserRights)(message.message, JsonSettings.DefaultOptions), Nothing, 0) Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Error updating user: " & message.message, 21056, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Error updating user: " & message.message, 21056, 0, 0)
                     End If
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54115260) & ex.ToString, 21053, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54115260) & ex.ToString, 21053, 0, 0)
                 End Try
 
             Case "new_po_web_attached_document"
@@ -1123,7 +1123,7 @@ Module WebappMessageProcessing
                     ' always acknowledged.
                     PurchaseOrderProcessing.RemoveWebAttachedDocument(approvalMessage)
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Document To Del WKey: " & approvalMessage.documentToDeleteWebsiteKey & "  PoId: " & approvalMessage.poId & "  did not exist to delete so ignore error. error: " & ex.ToString, 21054, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Document To Del WKey: " & approvalMessage.documentToDeleteWebsiteKey & "  PoId: " & approvalMessage.poId & "  did not exist to delete so ignore error. error: " & ex.ToString, 21054, 0, 0)
                 End Try
                 success = True
 
@@ -1145,8 +1145,8 @@ Module WebappMessageProcessing
                         Dim result As ServerMessaging.Outcome = PurchaseOrderProcessing.DeliverPurchaseOrder(po, deliveryReceipt, userRights, 0)
 
                         If result._succeeded = False Then
-                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, result._message, 21038, 0, 0)
-                            LogForwarder.ForwardLog(EventLogWriter.LogLevel.FWE_WARNING, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, result._message, 0)
+                            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, result._message, 21038, 0, 0)
+                            LogForwarder.ForwardLog(EventLogWriter.LogLevel.Warning, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, result._message, 0)
                             'send an email to support notifying them there has been a failure to save a delivery
                             PurchaseOrderProcessing.SendPurchaseOrderEmail(po, PurchaseOrderFunctions.PurchaseOrderEmailType.DELIVERY_NOT_SAVED, 0, Nothing, Nothing)
                         End If
@@ -1154,7 +1154,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing delivery saved Message " & ex.ToString, 21037, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing delivery saved Message " & ex.ToString, 21037, 0, 0)
                 End Try
 
             Case "pdfemailrequest"
@@ -1187,14 +1187,14 @@ Module WebappMessageProcessing
                         response = PurchaseOrderProcessing.SendPurchaseOrderEmail(po, poUserRights, CreditControllerFunctions.EmailTarget.SUPPLIER, docType, pdfEmailRequest.includeAttachments, 0)
                     End If
                     If response._succeeded = False Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_WARNING, response._message, 21038, 0, 0)
-                        LogForwarder.ForwardLog(EventLogWriter.LogLevel.FWE_WARNING, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, response._message, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, response._message, 21038, 0, 0)
+                        LogForwarder.ForwardLog(EventLogWriter.LogLevel.Warning, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, response._message, 0)
                         'send an email to support notifying them there has been a failure to send the pdf
                         PurchaseOrderProcessing.SendPurchaseOrderEmail(po, PurchaseOrderFunctions.PurchaseOrderEmailType.PDF_NOT_SENT, 0, Nothing, Nothing)
                     End If
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing PDF Email request " & ex.ToString, 21057, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing PDF Email request " & ex.ToString, 21057, 0, 0)
                 End Try
 
             Case "pocvoucherdocumenttransaction"
@@ -1222,7 +1222,7 @@ Module WebappMessageProcessing
                     End If
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54115372) & ex.ToString, 21045, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54115372) & ex.ToString, 21045, 0, 0)
                 End Try
 
             Case "purchase_order_approve_auth"
@@ -1236,7 +1236,7 @@ Module WebappMessageProcessing
                     PurchaseOrderProcessing.InsertOrUpdateRecord(approvalMessage.objectName, approvalMessage.objectValue, approvalMessage.userEmailAddress, 0)
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing purchase settings control update Message " & ex.ToString, 21058, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing purchase settings control update Message " & ex.ToString, 21058, 0, 0)
                 End Try
 
             Case "purchase_order_email_update"
@@ -1268,7 +1268,7 @@ Module WebappMessageProcessing
                     PurchaseOrderProcessing.SaveEmailTemplate(template, True, 0)
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing purchase settings control update Message " & ex.ToString, 21058, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing purchase settings control update Message " & ex.ToString, 21058, 0, 0)
                 End Try
 
             Case "purchase_order_admin_edit"
@@ -1283,15 +1283,15 @@ Module WebappMessageProcessing
                     Dim po As PurchaseOrderFunctions.PurchaseOrder = PurchaseOrderProcessing.GetPurchaseOrderById(approvalMessage.poId, 0)
 
                     If po Is Nothing Then
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Purchase Order edit requested from webapp admin but PO not found.  PO Id = " & approvalMessage.poId & StringTable.GetString(-54113822), 21059, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Purchase Order edit requested from webapp admin but PO not found.  PO Id = " & approvalMessage.poId & StringTable.GetString(-54113822), 21059, 0, 0)
                     Else
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, "Purchase Order Edit Requested from reject auth email.  PO Id = " & po.id, 21060, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Purchase Order Edit Requested from reject auth email.  PO Id = " & po.id, 21060, 0, 0)
                         PurchaseOrderProcessing.ChangePurchaseOrderStatus(po, editEmailAddress, userRights, StringTable.GetString(-54475861), 0)
                     End If
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Rejection Action Message " & ex.ToString, 21061, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Rejection Action Message " & ex.ToString, 21061, 0, 0)
                 End Try
 
 
@@ -1331,14 +1331,14 @@ Module WebappMessageProcessing
         Catch ex As Exception
             response = New T
             response.operationSucceeded = False
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Problem retrieving support ticket response " & ex.ToString & ". Result: " & response.errorMessage, 21046, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Problem retrieving support ticket response " & ex.ToString & ". Result: " & response.errorMessage, 21046, 0, 0)
         End Try
         Return response
     End Function
 
 
     Private Function processProjectCostingMessages(ByVal message As WebappMessage) As Boolean
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, StringTable.GetString(-54116092) & message.message, 21050, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54116092) & message.message, 21050, 0, 0)
 
         Dim success As Boolean = False
         Select Case message.action
@@ -1349,7 +1349,7 @@ Module WebappMessageProcessing
                     CreateTransaction(transaction)
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54115372) & ex.ToString, 21011, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54115372) & ex.ToString, 21011, 0, 0)
                 End Try
             Case "create_timesheet"
 
@@ -1361,7 +1361,7 @@ Module WebappMessageProcessing
 
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Create Timesheet Message " & ex.ToString, 21012, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Create Timesheet Message " & ex.ToString, 21012, 0, 0)
                 End Try
 
             Case "setting_changed"
@@ -1370,7 +1370,7 @@ Module WebappMessageProcessing
                     ApplySettingChange(settingChanged)
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, StringTable.GetString(-54115372) & ex.ToString, 21011, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54115372) & ex.ToString, 21011, 0, 0)
                 End Try
 
 
@@ -1445,7 +1445,7 @@ Module WebappMessageProcessing
     End Sub
 
     Private Function processContactsMessages(message As WebappMessage) As Boolean
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_INFO, StringTable.GetString(-54116092) & message.message, 21015, 0, 0)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54116092) & message.message, 21015, 0, 0)
         Dim success As Boolean = False
         Select Case message.action
             Case "ticket_action"
@@ -1454,7 +1454,7 @@ Module WebappMessageProcessing
                     CompanySyncWorker.CreateContact(createContactMessage)
                     success = True
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "Exception during processing Create Contact Message " & ex.ToString, 21016, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception during processing Create Contact Message " & ex.ToString, 21016, 0, 0)
                 End Try
         End Select
 
@@ -1513,7 +1513,7 @@ Module WebappMessageProcessing
         Dim response As New LicenceResponseMessage
         response.operationSucceeded = True
 
-        EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_DEBUG, "processApplicationWebRequestFromHub: new command " & webRequest.command, 21017, 21, armJobNumber)
+        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "processApplicationWebRequestFromHub: new command " & webRequest.command, 21017, 21, armJobNumber)
 
         Try
 
@@ -1688,7 +1688,7 @@ Module WebappMessageProcessing
         Dim values As List(Of Object) = New List(Of Object) From {licenceId, licenceString, userstring}
 
         If Globals.Gateway.ExecuteBatch(sql, values, 0, True).GetCount() <> 1 Then
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.FWE_ERROR, "New licence wasn't inserted", 21018, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "New licence wasn't inserted", 21018, 0, 0)
         End If
 
     End Sub

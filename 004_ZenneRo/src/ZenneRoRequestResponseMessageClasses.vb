@@ -81,7 +81,7 @@ Friend NotInheritable Class SlotAvailability
                         Continue For
                     End If
                 Catch ex As Exception
-                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Exception, "Exception accessing contexts: " & ex.Message & StringTable.GetString(-54298159), 52500, 52, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Exception accessing contexts: " & ex.Message & StringTable.GetString(-54298159), 52500, 52, 0)
                 End Try
                 ' Use the contains function on the keys property of the connectedSageContexts as it is marginally faster.
                 If Not connectedSageContexts.Keys.Contains(scSageContext.GetProcessId) Then
