@@ -23,10 +23,6 @@ Friend NotInheritable Class Company
         _id = value
     End Sub
 
-    Friend Function GetCompanyId() As Integer
-        Return GetId()
-    End Function
-
     Friend Function GetTcpPort() As Integer
         Return _tcpPort
     End Function

@@ -394,7 +394,7 @@ Module WebappMessageProcessing
                 processedMessageIds.Add(m.id)
 
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "processSingleMessage: processing message id=" & m.id, 21005, 0, 0)
-                ' Both sides of And are always evaluated, so getLicence and GetCompanyId are
+                ' Both sides of And are always evaluated, so getLicence and GetId are
                 ' called for every new message. Messages for another licence or company stay at
                 ' status 0 and are never acknowledged.
                 If m.licenceId = Licence.getLicence.id And m.companyId = Globals.CurrentCompany.GetId() Then
