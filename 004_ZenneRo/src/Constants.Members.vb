@@ -6,7 +6,8 @@ Partial Module Constants
     End Class
     Friend NotInheritable Class Sage50
         Friend NotInheritable Class SettingsKeys
-            Friend Const advDataFolder As String = "advDataFolder"
+            ' Company 0's accounts data folder: the key RecordFile.GetDataDirectory reads, with no suffix.
+            Friend Shared ReadOnly advDataFolder As String = StringTable.GetString(-54343222)
         End Class
     End Class
     Friend NotInheritable Class sf
