@@ -147,7 +147,7 @@ Public NotInheritable Class BackupScheduler
         ' skip files already present.
         backupFolder = sourceFolder & StringResolver.ResolveString(-722366783) & Now.ToString(StringResolver.ResolveString(-722257500))
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722366798) & backupFolder, 102, 0, 0)
-        DirectoryHelper.eby(backupFolder)
+        DirectoryHelper.EnsureDirectory(backupFolder)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722366820) & backupFolder, 112, 0, 0)
         If Not File.Exists(backupFolder & StringResolver.ResolveString(-722366887)) Then
             CopyFile(AppPaths.bhb, StringResolver.ResolveString(-722366900), backupFolder)

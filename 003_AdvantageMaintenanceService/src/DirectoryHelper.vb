@@ -24,12 +24,8 @@ Friend Module DirectoryHelper
     ''' <summary>
     ''' Creates the backup folder, and any missing parent, if it is not there yet.
     ''' </summary>
-    Friend Sub eby(folder As String)
-        Directory.CreateDirectory(folder)
-    End Sub
-
     Friend Sub EnsureDirectory(folder As String)
-        eby(folder)
+        Directory.CreateDirectory(folder)
     End Sub
 
 End Module

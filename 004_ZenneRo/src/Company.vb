@@ -47,10 +47,6 @@ Friend NotInheritable Class Company
         _dataPath = value
     End Sub
 
-    Friend Function GetDataFolderPath() As String
-        Return GetDataPath()
-    End Function
-
     Friend Function GetDataPathPayroll() As String
         Return _dataPathPayroll
     End Function

@@ -407,7 +407,7 @@ Module LedgerDocumentFunctions
         End Function
 
         Friend Function getSupplier() As SupplierFunctions.SupplierCode
-            Return If(ACCOUNT_REF IsNot Nothing AndAlso ACCOUNT_REF <> String.Empty AndAlso getAccountType() = Constants.AccountType.sdoSupplier, SupplierFunctions.SupplierCode.getSupplierByAccountRef(ACCOUNT_REF), Nothing)
+            Return If(ACCOUNT_REF IsNot Nothing AndAlso ACCOUNT_REF <> String.Empty AndAlso getAccountType() = Constants.AccountType.sdoSupplier, SupplierFunctions.SupplierCode.findByAccountRef(ACCOUNT_REF), Nothing)
         End Function
 
         ''' <summary>
@@ -540,7 +540,7 @@ Module LedgerDocumentFunctions
 
             'Fall back to the supplier's default nominal code, then to the purchase ledger default.
             If deliveryLineItem.NOMINAL_CODE = String.Empty Then
-                Dim theSupplier As SupplierFunctions.SupplierCode = SupplierFunctions.SupplierCode.getSupplierByAccountRef(ACCOUNT_REF)
+                Dim theSupplier As SupplierFunctions.SupplierCode = SupplierFunctions.SupplierCode.findByAccountRef(ACCOUNT_REF)
                 deliveryLineItem.NOMINAL_CODE = theSupplier.DEF_NOM_CODE
 
                 If deliveryLineItem.NOMINAL_CODE = String.Empty Then

@@ -291,7 +291,7 @@ Module LedgerRecordReader
         accountRecord.StockCode = Sage50FileLayout.ReadCp1252String(dataIn, 655, 60).Trim
         accountRecord.JobReference = Sage50FileLayout.ReadCp1252String(dataIn, 716, 60).Trim
         accountRecord.TakenBy = Sage50FileLayout.ReadCp1252String(dataIn, 777, 60).Trim
-        accountRecord.SetVatNumber(Sage50FileLayout.ReadInt32(dataIn, 1476))
+        accountRecord.SetRecordNumber(Sage50FileLayout.ReadInt32(dataIn, 1476))
         Return accountRecord
     End Function
 #End Region

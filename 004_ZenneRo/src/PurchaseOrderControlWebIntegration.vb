@@ -58,10 +58,6 @@ Friend Module PurchaseOrderControlWebIntegration
             SendTableUpdate(New WebappMessageProcessing.WebTableUpdateJobDetails With {.tableName = tableName, .updateType = updateType, .userEmailAddress = CStr(userEmailAddress)})
         End Sub
 
-        Friend Shared Sub SendUpdate(updateType As String, tableName As String, userEmailAddress As Object, operation As AdvantageCommonCode.Licencing.OperationId)
-            RecordLiveOperation(updateType, tableName, userEmailAddress, operation)
-        End Sub
-
         ''' <summary>
         ''' Reads the table's rows from the data cache and sends them as gzip-compressed, base64
         ''' encoded JSON. A table that cannot be read is logged and not sent.

@@ -240,7 +240,7 @@ Partial Module PurchaseOrderFunctions
                 Dim supplierName As String = Nothing
                 ' If the supplier cannot be found, the name field is written empty.
                 Try
-                    supplierName = SupplierCode.getSupplierByAccountRef(Me.ACCOUNT_REF).NAME
+                    supplierName = SupplierCode.findByAccountRef(Me.ACCOUNT_REF).NAME
                 Catch
                 End Try
 

@@ -523,7 +523,7 @@ Partial Module PurchaseOrderProcessing
 		If Globals.Reporting.ExecuteBatch(sql, args, 0, False).GetCount() = 1 Then
 			If Not d Then
 				' Only non-default template changes are pushed to the background service.
-				PurchaseOrderControlWebIntegration.BackgroundServiceBinding.SendUpdate(StringTable.GetString(-54464736), StringTable.GetString(-54321340), Nothing, Licencing.OperationId.PURCHASE_ORDER_PROCESSING)
+				PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordLiveOperation(StringTable.GetString(-54464736), StringTable.GetString(-54321340), Nothing, Licencing.OperationId.PURCHASE_ORDER_PROCESSING)
 			End If
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54485303) & c.id, 52805, 27, m)
 			Return result

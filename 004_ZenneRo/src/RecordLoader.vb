@@ -1427,7 +1427,7 @@ Friend Module RecordLoader
             .StockCode = Sage50FileLayout.ReadCp1252String(data, 655, 60).Trim
             .JobReference = Sage50FileLayout.ReadCp1252String(data, 716, 60).Trim
             .TakenBy = Sage50FileLayout.ReadCp1252String(data, 777, 60).Trim
-            .SetRecordId(Sage50FileLayout.ReadInt32(data, 1476))
+            .SetRecordNumber(Sage50FileLayout.ReadInt32(data, 1476))
         End With
 
         Return record

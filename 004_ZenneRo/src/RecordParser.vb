@@ -1158,7 +1158,7 @@ Module RecordParser
         result.JobReference = Sage50FileLayout.ReadCp1252String(data, 716, 60).Trim
         result.TakenBy = Sage50FileLayout.ReadCp1252String(data, 777, 60).Trim
         ' The contact id is passed through SetContactId rather than assigned as a field.
-        result.SetContactId(Sage50FileLayout.ReadInt32(data, 1476))
+        result.SetRecordNumber(Sage50FileLayout.ReadInt32(data, 1476))
 
         Return result
     End Function

@@ -1044,7 +1044,7 @@ Module RecordParser2
         record.JobReference = Sage50FileLayout.ReadCp1252String(data, 716, 60).Trim
         record.TakenBy = Sage50FileLayout.ReadCp1252String(data, 777, 60).Trim
 
-        record.byn(Sage50FileLayout.ReadInt32(data, 1476))
+        record.SetRecordNumber(Sage50FileLayout.ReadInt32(data, 1476))
 
         Return record
     End Function

@@ -1081,7 +1081,7 @@ Friend Module RecordParsers
         contact.StockCode = Sage50FileLayout.ReadCp1252String(data, 655, 60).Trim()
         contact.JobReference = Sage50FileLayout.ReadCp1252String(data, 716, 60).Trim()
         contact.TakenBy = Sage50FileLayout.ReadCp1252String(data, 777, 60).Trim()
-        contact.RecordId = Sage50FileLayout.ReadInt32(data, 1476)
+        contact.SetRecordNumber(Sage50FileLayout.ReadInt32(data, 1476))
         Return contact
     End Function
 

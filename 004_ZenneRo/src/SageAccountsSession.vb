@@ -261,7 +261,7 @@ Public NotInheritable Class SageAccountsSession
 
 			dbPath = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54343222) & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
 		ElseIf _accountingSoftware = ZenneRo.Constants.ConnectionMode.MINDEE Or _accountingSoftware = ZenneRo.Constants.ConnectionMode.INTUIT_QBO Then
-			dbPath = Globals.CurrentCompany.GetDataFolderPath()
+			dbPath = Globals.CurrentCompany.GetDataPath()
 		Else
 			dbPath = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54327060))
 		End If

@@ -1522,7 +1522,7 @@ Module SageRecordMapper2
         answer.JobReference = Sage50FileLayout.ReadCp1252String(data, 716, 60).Trim()
         answer.TakenBy = Sage50FileLayout.ReadCp1252String(data, 777, 60).Trim()
         ' The record index is the 4-byte integer at 1476.
-        answer.SetRecordIndex(Sage50FileLayout.ReadInt32(data, 1476))
+        answer.SetRecordNumber(Sage50FileLayout.ReadInt32(data, 1476))
 
         Return answer
 

@@ -310,7 +310,7 @@ Friend Module SageRecordParser
         record.StockCode = Sage50FileLayout.ReadCp1252String(data, 655, 60).Trim
         record.JobReference = Sage50FileLayout.ReadCp1252String(data, 716, 60).Trim
         record.TakenBy = Sage50FileLayout.ReadCp1252String(data, 777, 60).Trim
-        record.SetUnitFactor(Sage50FileLayout.ReadInt32(data, 1476))
+        record.SetRecordNumber(Sage50FileLayout.ReadInt32(data, 1476))
 
         Return record
 

@@ -1046,7 +1046,7 @@ Friend Module SageRecordParser3
         contact.StockCode = Sage50FileLayout.ReadCp1252String(buffer, 655, 60).Trim
         contact.JobReference = Sage50FileLayout.ReadCp1252String(buffer, 716, 60).Trim
         contact.TakenBy = Sage50FileLayout.ReadCp1252String(buffer, 777, 60).Trim
-        contact.SetLicenseNumber(Sage50FileLayout.ReadInt32(buffer, 1476))
+        contact.SetRecordNumber(Sage50FileLayout.ReadInt32(buffer, 1476))
 
         Return contact
     End Function

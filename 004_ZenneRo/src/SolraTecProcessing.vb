@@ -255,8 +255,7 @@ Module ImportHelpers
       RowCount = 0
     End Sub
 
-    ' The record's own address in its data file (the 4-byte value the parsers read at 1476). The
-    ' parsers of each version set it under their own name.
+    ' The record's own address in its data file (the 4-byte value the parsers read at 1476).
     Private recordAddress As Integer
 
     Friend Sub SetCurrentRow(row As Integer)
@@ -266,43 +265,6 @@ Module ImportHelpers
     Friend Sub SetRecordNumber(value As Integer)
       recordAddress = value
     End Sub
-
-    Friend Sub SetRecordId(value As Integer)
-      SetRecordNumber(value)
-    End Sub
-
-    Friend Sub SetRecordIndex(value As Integer)
-      SetRecordNumber(value)
-    End Sub
-
-    Friend Sub SetContactId(value As Integer)
-      SetRecordNumber(value)
-    End Sub
-
-    Friend Sub SetUnitFactor(value As Integer)
-      SetRecordNumber(value)
-    End Sub
-
-    Friend Sub SetLicenseNumber(value As Integer)
-      SetRecordNumber(value)
-    End Sub
-
-    Friend Sub SetVatNumber(value As Integer)
-      SetRecordNumber(value)
-    End Sub
-
-    Friend Sub byn(value As Integer)
-      SetRecordNumber(value)
-    End Sub
-
-    Friend Property RecordId As Integer
-      Get
-        Return recordAddress
-      End Get
-      Set(value As Integer)
-        SetRecordNumber(value)
-      End Set
-    End Property
 
     Friend Function GetInvRecurAddress() As Integer
       Return recordAddress

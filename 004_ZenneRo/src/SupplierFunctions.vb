@@ -202,10 +202,6 @@ Module SupplierFunctions
             End SyncLock
         End Function
 
-        Friend Shared Function getSupplierByAccountRef(accountRef As String) As SupplierCode
-            Return findByAccountRef(accountRef)
-        End Function
-
         ''' <summary>
         ''' The supplier's record number in the data file, 0 when there is no such supplier.
         ''' </summary>

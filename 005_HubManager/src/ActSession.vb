@@ -26,16 +26,16 @@ Public NotInheritable Class ActSession
         ' Each key is a resource name plus the company suffix, so every company keeps its own
         ' credentials and company code.
         Dim useDatabaseCredentials As Boolean = Settings.getBooleanValue(ResourceStrings.GetString(-96006796) _
-                                                                           & CompanySettings.BuildSettingsSuffix(AppState.me.ps()))
+                                                                           & CompanySettings.BuildSettingsSuffix(AppState.Instance.GetCompanyId()))
 
         Dim databaseUsername As String = Settings.getValue(ResourceStrings.GetString(-96006807) _
-                                                             & CompanySettings.BuildSettingsSuffix(AppState.me.ps()))
+                                                             & CompanySettings.BuildSettingsSuffix(AppState.Instance.GetCompanyId()))
 
         Dim databasePassword As String = Settings.getValue(ResourceStrings.GetString(-96006817) _
-                                                             & CompanySettings.BuildSettingsSuffix(AppState.me.ps()))
+                                                             & CompanySettings.BuildSettingsSuffix(AppState.Instance.GetCompanyId()))
 
         Dim companyCode As String = Settings.getValue(ResourceStrings.GetString(-96006835) _
-                                                        & CompanySettings.BuildSettingsSuffix(AppState.me.ps()))
+                                                        & CompanySettings.BuildSettingsSuffix(AppState.Instance.GetCompanyId()))
 
         ' The information log includes the username and company code but not the password. When
         ' database credentials are switched off, a warning is logged and no logon is attempted.

@@ -8,7 +8,6 @@ Imports Newtonsoft.Json
 Friend NotInheritable Class AppState
 
     Friend Shared ReadOnly Instance As New AppState
-    Friend Shared ReadOnly [me] As AppState = Instance
 
     Friend Shared CurrentCompany As Company = Nothing
     Friend Shared MdiForm As AdvantageCommonCodeLibrary = Nothing
@@ -46,12 +45,5 @@ Friend NotInheritable Class AppState
         Return CurrentCompany.GetCompanyId()
     End Function
 
-    Friend Function GetEntityHandle() As Integer
-        Return GetCompanyId()
-    End Function
-
-    Friend Function ps() As Integer
-        Return GetCompanyId()
-    End Function
 
 End Class

@@ -20,15 +20,11 @@ Partial Friend Module Email
             messageParts = New List(Of List(Of String)) From {If(toAddressList, New List(Of String)), If(attachments, New List(Of String)), If(embeddedItems, New List(Of String))}
         End Sub
 
-        Friend Function Send(ByVal sendMode As Integer, ByVal synchronous As Boolean) As Boolean
-            Return rd(sendMode, synchronous)
-        End Function
-
         ''' <summary>
         ''' Sends the message now when synchronous, else on a thread of its own, and then returns
         ''' True at once. A failed send leaves status at -1.
         ''' </summary>
-        Friend Function rd(ByVal sendMode As Integer, ByVal synchronous As Boolean) As Boolean
+        Friend Function Send(ByVal sendMode As Integer, ByVal synchronous As Boolean) As Boolean
             If synchronous Then Return TrySend()
             sendThread = New Thread(Sub() TrySend()) With {.IsBackground = True}
             sendThread.Start()

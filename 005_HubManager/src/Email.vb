@@ -1102,7 +1102,7 @@ Friend Module Email
         ' (-95973415). Last are retryCount (-95973429) and retryDelay (-95973468). Every
         ' setting is read again on each call to this method.
         Dim job As EmailSendJob = New EmailSendJob(subject, toAddress, toAddressList, displaySubject, displayAddress, attachments, embeddedItems, fromEmailAddress, fromName, html, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002458)), sourceApp, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002465)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-96002512)), AdvantageCommonCode.Settings.getBooleanValue(ResourceStrings.GetString(-96002497)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002549)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002307)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-95973415)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973429)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973468)), extraItems, extraFlag)
-        Return job.rd(sendMode, waitForSend)
+        Return job.Send(sendMode, waitForSend)
     End Function
 
     Friend NotInheritable Partial Class EmailSendJob

@@ -757,10 +757,10 @@ via_brute_force:
         Try
             ' An entity handle of -1 selects the global data path setting. Otherwise the setting
             ' name carries the entity's suffix.
-            If (AppState.Instance.GetEntityHandle() = -1) Then
+            If (AppState.Instance.GetCompanyId() = -1) Then
                 path = Settings.getValue(ResourceStrings.GetString(-96074322))
             Else
-                path = Settings.getValue(ResourceStrings.GetString(-96074639) & CompanySettings.BuildSettingsSuffix(AppState.Instance.GetEntityHandle()))
+                path = Settings.getValue(ResourceStrings.GetString(-96074639) & CompanySettings.BuildSettingsSuffix(AppState.Instance.GetCompanyId()))
             End If
 
         Catch ex As FatalException
