@@ -95,15 +95,9 @@ Partial Module ReportHeadings
         Friend Function anu() As Boolean
             Return _anu
         End Function
-        Friend Sub SetAnu(value As Boolean)
-            _anu = value
-        End Sub
         Friend Function dpv() As Integer
             Return _dpv
         End Function
-        Friend Sub SetDpv(value As Integer)
-            _dpv = value
-        End Sub
     End Class
 End Module
 

@@ -13,9 +13,6 @@ Friend NotInheritable Class EmployeeMapping
     Friend Sub setRateRef(ByVal value As String)
         _rateRef = value
     End Sub
-    Friend Function getRateAmount() As Decimal
-        Return _rateAmount
-    End Function
     Friend Sub setRateAmount(ByVal value As Decimal)
         _rateAmount = value
     End Sub
