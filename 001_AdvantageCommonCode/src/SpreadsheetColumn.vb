@@ -1,11 +1,11 @@
 ''' <summary>
-''' One column an import expects: its type, the settings parameter that may override its heading,
-''' the default heading and whether it is mandatory. ExcelWorksheet.matchColumnsToHeadings fills in
+''' One column an import expects: its type, the default heading, the settings parameter that may
+''' override that heading and whether it is mandatory. ExcelWorksheet.matchColumnsToHeadings fills in
 ''' where it was found.
 ''' </summary>
 <Serializable()> Public Class SpreadsheetColumn
 
-    Public Sub New(columnType As SpreadsheetImportFields, settingsParameterName As String, defaultHeading As String, isMandatory As Boolean)
+    Public Sub New(columnType As SpreadsheetImportFields, defaultHeading As String, settingsParameterName As String, isMandatory As Boolean)
         Me.columnType = columnType
         Me.settingsParameterName = settingsParameterName
         Me.defaultHeading = defaultHeading

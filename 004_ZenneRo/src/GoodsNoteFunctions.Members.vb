@@ -1,5 +1,7 @@
-' Members of GoodsNoteFunctions (GoodsNoteFunctions.vb) that other files call and no file holds; the
-' bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
+' Members of GoodsNoteFunctions (GoodsNoteFunctions.vb) that other files call and no file holds.
+' GoodsReceivedNote.deleteRecordByRecordNumber still throws NotSupportedException: no line of the
+' first commit deletes a record through the accounting session, and none names the engine object
+' that holds the goods-received notes, so there is nothing to write it from.
 
 Partial Module GoodsNoteFunctions
     Partial Class GoodsReceivedNote

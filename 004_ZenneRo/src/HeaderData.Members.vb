@@ -1,5 +1,9 @@
-' Members of HeaderData (HeaderData.vb) that other files call and no file holds; the
-' bodies whose logic neither the callers nor the files beside them show throw NotSupportedException.
+' Members of HeaderData (HeaderData.vb) that other files call and no file holds.
+' createSingleTransactionPostOnceLoggedOn and createJournalInSage still throw NotSupportedException: no
+' line of the first commit posts a transaction header with its splits, or a journal, to the accounting
+' engine. It names no posting object and no header fields for one (SplitData.update only rewrites a
+' split record that already exists), and nothing shows where a posted split's recordNumber or splitId
+' would come from.
 
 Partial Class HeaderData
     Public Enum RequiredInformationCheck
@@ -36,11 +40,31 @@ Partial Class HeaderData
         If Not [Enum].IsDefined(GetType(TransactionFunctions.TransactionTypes), "sdo" & typeString) Then Return 0
         Return CInt([Enum].Parse(GetType(TransactionFunctions.TransactionTypes), "sdo" & typeString))
     End Function
+    ''' <summary>
+    ''' True for a known type that the import can't post: getAccountInformation and
+    ''' SplitDetails.getPostingsForTransactionType handle the customer, supplier, bank and journal
+    ''' types only. An unknown code is not one of these; the caller reports it on its own.
+    ''' </summary>
     Friend Shared Function disallowedTransactionType(typeString As String) As Boolean
-        Throw New NotSupportedException()
+        Dim typeNumber As Integer = getSdoIntegerForTypeString(typeString)
+        Return typeNumber > 0 AndAlso Not (SplitData.customerTransactionTypes.Contains(typeNumber) OrElse SplitData.supplierTransactionTypes.Contains(typeNumber) OrElse
+                                           SplitData.bankTransactionTypes.Contains(typeNumber) OrElse typeNumber = TransactionFunctions.TransactionTypes.sdoJD OrElse
+                                           typeNumber = TransactionFunctions.TransactionTypes.sdoJC)
     End Function
+    ''' <summary>
+    ''' One error line when the journal debits (JD) and credits (JC) of the batch, net and tax in
+    ''' the home currency, don't come to the same total; else an empty list.
+    ''' </summary>
     Friend Shared Function ensureTransactionImportsBalance(headers As List(Of HeaderData)) As List(Of String)
-        Throw New NotSupportedException()
+        Dim debits As Decimal = 0
+        Dim credits As Decimal = 0
+        For Each header As HeaderData In headers
+            Dim total As Decimal = header.splits.Sum(Function(s) s.netAmount + s.taxAmount)
+            If header.typeAsSdoInteger = TransactionFunctions.TransactionTypes.sdoJD Then debits += total
+            If header.typeAsSdoInteger = TransactionFunctions.TransactionTypes.sdoJC Then credits += total
+        Next
+        If debits = credits Then Return New List(Of String)
+        Return New List(Of String) From {"Journal debits (" & FormatNumber(debits, 2) & ") and credits (" & FormatNumber(credits, 2) & ") do not balance."}
     End Function
     ''' <summary>
     ''' The header at a record number of the data file; forceReload reads the file again first.
@@ -50,11 +74,47 @@ Partial Class HeaderData
         If header Is Nothing Then Throw New RecordExceptions.RecordFormatException("No transaction header at record " & recordNumber & ".")
         Return header
     End Function
+    ''' <summary>
+    ''' An error line for each required field left blank: the account of a customer, supplier or
+    ''' bank type, a nominal code on every split, and the date.
+    ''' </summary>
     Friend Function checkAllRequiredInformationIsPresent(check As RequiredInformationCheck) As List(Of String)
-        Throw New NotSupportedException()
+        Dim errorLines As New List(Of String)
+        If String.IsNullOrEmpty(ACCOUNT_REF) AndAlso accountTableName() IsNot Nothing Then
+            errorLines.Add("An account reference is required for transaction type " & type & ".")
+        End If
+        If splits.Exists(Function(s) String.IsNullOrEmpty(s.nominalCode)) Then errorLines.Add("A nominal code is required.")
+        If [DATE] = Nothing Then errorLines.Add("A date is required.")
+        Return errorLines
     End Function
+    ''' <summary>
+    ''' An error line for the account and for each nominal code given that the record lists don't
+    ''' hold, worded as RecordLookupCache.FindRecord words it, so a row's lookup error isn't repeated.
+    ''' </summary>
     Friend Function verifyAccountsExist() As List(Of String)
-        Throw New NotSupportedException()
+        Dim errorLines As New List(Of String)
+        Dim find As Action(Of String, String) = Sub(tableName, key)
+                                                    Try
+                                                        RecordExceptions.EmptyPlaceholder.FindRecord(tableName, key)
+                                                    Catch ex As Exception
+                                                        errorLines.Add(ex.Message)
+                                                    End Try
+                                                End Sub
+        If Not String.IsNullOrEmpty(ACCOUNT_REF) AndAlso accountTableName() IsNot Nothing Then find(accountTableName(), ACCOUNT_REF)
+        For Each split As SplitData In splits
+            If Not String.IsNullOrEmpty(split.nominalCode) Then find(StringTable.GetString(-54300910), split.nominalCode)
+        Next
+        Return errorLines
+    End Function
+    ''' <summary>
+    ''' The table that holds this type's account, by the names TransactionImporter.getAccountInformation
+    ''' passes to FindRecord; Nothing for a type with no account (journals).
+    ''' </summary>
+    Private Function accountTableName() As String
+        If SplitData.customerTransactionTypes.Contains(typeAsSdoInteger) Then Return StringTable.GetString(-54300867)
+        If SplitData.supplierTransactionTypes.Contains(typeAsSdoInteger) Then Return StringTable.GetString(-54300881)
+        If SplitData.bankTransactionTypes.Contains(typeAsSdoInteger) Then Return StringTable.GetString(-54300922)
+        Return Nothing
     End Function
     ''' <summary>
     ''' The journal that reverses this one: a copy with debit and credit swapped, dated the reversal

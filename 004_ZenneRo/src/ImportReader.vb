@@ -171,11 +171,11 @@ Friend Module ImportReader
             ProjectTransaction.CostCode = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54413954)))
             ProjectTransaction.SetAmount(ProjectTransaction.GetDebitAmount() * ProjectTransaction.GetCreditAmount())
             ProjectTransaction.SetDescription(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304274))))
-            ' Only a FatalException from deq is caught. It is logged at ERR, which also raises a
+            ' Only a FatalException from DecodeTaxCode is caught. It is logged at ERR, which also raises a
             ' ticket, and the line is kept without a unit id. Any other exception ends the whole
             ' load.
             Try
-                ProjectTransaction.SetUnitId(TransactionFunctions.deq(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304525)))))
+                ProjectTransaction.SetUnitId(TransactionFunctions.DecodeTaxCode(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304525)))))
             Catch ex As FatalException
                 EventLogWriter.WriteLog(LogLevel.[Error], ex.Message, 0, 0, 0)
             End Try

@@ -373,7 +373,7 @@ Partial Module LineItemFunctions
             Try
                 ' A missing or unreadable tax code leaves TAX_CODE and its override flag as they
                 ' were.
-                aLineItem.TAX_CODE = CShort(TransactionFunctions.deq(data.getCellValueString(row, data.getMatchedColumn(CType(1000 * (n - 1) + 9, SpreadsheetImportFields)))))
+                aLineItem.TAX_CODE = CShort(TransactionFunctions.DecodeTaxCode(data.getCellValueString(row, data.getMatchedColumn(CType(1000 * (n - 1) + 9, SpreadsheetImportFields)))))
                 aLineItem.taxCodeIsOverridden = True
             Catch
             End Try

@@ -438,8 +438,8 @@ Public NotInheritable Class TransactionImporter
                     errorLines.Add("Negative values not allowed on import.")
                 End If
 
-                If HeaderData.getSdoIntegerForTypeString(transactionHeader.type) > 0 And Not TransactionFunctions.Constants.docTypesThatDoNotUseVatCodes.Contains(transactionHeader.type) Then
-                    ' the type uses a vat code
+                If HeaderData.getSdoIntegerForTypeString(transactionHeader.type) > 0 And TransactionFunctions.Constants.docTypesThatDoNotUseVatCodes.Contains(transactionHeader.type) Then
+                    ' the type does not use a vat code
                     If transactionHeader.splits(0).taxAmount <> Nothing And Not SetupDataFunctions.SetupData.isVatCashAccountingScheme() Then
                         errorLines.Add("This transaction type does not use a VAT code. Cash-accounting is not selected, so the entered VAT code must be blank or zero.")
                     End If

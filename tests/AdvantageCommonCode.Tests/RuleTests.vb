@@ -45,9 +45,9 @@ Public Class RuleTests
     <Fact> Public Sub ImportColumnsMatchHeadingsAndMissingMandatoryOnesStopTheImport()
         Dim sheet As New ExcelWorksheet("Sheet1", 2, 2, New List(Of SpreadsheetRow) From {HeaderRow("Date", " amount "), HeaderRow("2026-01-01", "12")})
         Dim columns As New List(Of SpreadsheetColumn) From {
-            New SpreadsheetColumn(SpreadsheetImportFields.DateSheet, "dateHeading", "Date", True),
-            New SpreadsheetColumn(SpreadsheetImportFields.netAmount, "amountHeading", "Net", True),
-            New SpreadsheetColumn(SpreadsheetImportFields.Details, "detailsHeading", "Details", False)}
+            New SpreadsheetColumn(SpreadsheetImportFields.DateSheet, "Date", "dateHeading", True),
+            New SpreadsheetColumn(SpreadsheetImportFields.netAmount, "Net", "amountHeading", True),
+            New SpreadsheetColumn(SpreadsheetImportFields.Details, "Details", "detailsHeading", False)}
         Dim headings As New Dictionary(Of String, String) From {{"dateHeading", ""}, {"amountHeading", "AMOUNT"}, {"detailsHeading", ""}}
         sheet.setMatchedColumns(sheet.getColumnHeadersInImportSpreadsheet(sheet.spreadsheetRows(0), columns, headings).matchedColumns)
         Assert.Equal(12, sheet.getCellValueInteger(1, sheet.getMatchedColumn(SpreadsheetImportFields.NET_AMOUNT), True))
@@ -55,7 +55,7 @@ Public Class RuleTests
         Assert.Throws(Of FatalException)(Function() sheet.getMatchedColumn(SpreadsheetImportFields.Details))
 
         headings("amountHeading") = "Total"
-        Dim fresh As New List(Of SpreadsheetColumn) From {New SpreadsheetColumn(SpreadsheetImportFields.netAmount, "amountHeading", "Net", True)}
+        Dim fresh As New List(Of SpreadsheetColumn) From {New SpreadsheetColumn(SpreadsheetImportFields.netAmount, "Net", "amountHeading", True)}
         Dim refused = Assert.Throws(Of RecoverableException)(Function() sheet.getColumnHeadersInImportSpreadsheet(sheet.spreadsheetRows(0), fresh, headings))
         Assert.Contains("Net", refused.Message)
     End Sub

@@ -1,8 +1,8 @@
 Imports AdvantageCommonCode
 
 ''' <summary>
-''' The transaction-type and reversal rules the spreadsheet import rests on, and the batch load of
-''' purchase orders through their index file.
+''' The spreadsheet import of transactions and the rules it rests on, and the batch load of purchase
+''' orders through their index file.
 ''' </summary>
 Public Class AreaCImportAndOrderTests
 
@@ -63,6 +63,85 @@ Public Class AreaCImportAndOrderTests
         Assert.Equal("42", order.ORDER_NUMBER)
         Assert.Equal("ACME01", order.ACCOUNT_REF)
         Assert.Equal(2, order.RecordNumber)
+    End Sub
+
+    Private Shared Function SheetRow(ParamArray values As String()) As SpreadsheetRow
+        Dim row As New SpreadsheetRow()
+        For Each value As String In values
+            row.cells.Add(New SpreadsheetCell(value, String.Empty, 0))
+        Next
+        Return row
+    End Function
+
+    ''' <summary>
+    ''' Job: a transaction sheet becomes headers. The settings name the column headings (their keys are
+    ''' hidden: the test names them by the program's own expressions); the record lists are the ones
+    ''' the service loads. Two bank payments with the same reference become one header, a balanced
+    ''' journal pair passes, and the row with an unknown bank account is rejected with one line.
+    ''' </summary>
+    <Fact>
+    Public Sub ASheetOfPaymentsAndAJournalBecomesHeadersAndAnUnknownAccountIsRejected()
+        Dim values As New Dictionary(Of String, String) From {
+            {StringTable.GetString(-54009896), "Type"}, {StringTable.GetString(-54010260), "Account"}, {StringTable.GetString(-54010157), "Nominal"},
+            {StringTable.GetString(-54010855), "Date"}, {StringTable.GetString(-54011085), "Ref"}, {StringTable.GetString(-54011060), "Details"},
+            {StringTable.GetString(-54010909), "Net"}, {StringTable.GetString(-54011295), "Tax code"}, {StringTable.GetString(-54011145), "Tax"},
+            {"transactionReversingRefPrefix", "REV"}, {"transactionReversingExtraRefPrefix", "REV"}, {"transactionAllocationReferences", ""},
+            {"duplicateRefWarningsGenerate", TransactionFunctions.duplicateReferenceWarningOptions(0)}}
+        For Each unused As Integer In {-54010441, -54010707, -54011531, -54011409, -54011797, -54011661, -54012061, -54011938, -54012343, -54022776, -54022922}
+            values.Add(StringTable.GetString(unused), "")
+        Next
+        AreaDSettings.NewSettings(IO.Path.GetTempPath(), values)
+        SetupDataFunctions.SetupData.setSetupData(New SetupDataFunctions.SetupData With {.BASE_CURRENCY = 0})
+        CurrencyFunctions.Currency.setCurrencies(New List(Of CurrencyFunctions.Currency) From {New CurrencyFunctions.Currency With {.id = 0, .CODE = "GBP", .EXCHANGE_RATE = 1D}})
+        BankFunctions.BankCode.setBankCodes(New List(Of BankFunctions.BankCode) From {New BankFunctions.BankCode With {.ACCOUNT_REF = "1200"}, New BankFunctions.BankCode With {.ACCOUNT_REF = "1210"}})
+        NominalFunctions.NominalCode.setNominalCodes(New List(Of NominalFunctions.NominalCode) From {
+            New NominalFunctions.NominalCode With {.ACCOUNT_REF = "7500"}, New NominalFunctions.NominalCode With {.ACCOUNT_REF = "7501"}, New NominalFunctions.NominalCode With {.ACCOUNT_REF = "2200"}})
+        Dim rows As New List(Of SpreadsheetRow) From {
+            SheetRow("Type", "Account", "Nominal", "Date", "Ref", "Details", "Net", "Tax code", "Tax"),
+            SheetRow("BP", "1200", "7500", "2026-01-10", "CHQ1", "Paper", "100", "T1", "20"),
+            SheetRow("BP", "1210", "7500", "2026-01-11", "CHQ2", "Stamps", "30", "0", "0"),
+            SheetRow("BP", "1200", "7501", "2026-01-10", "CHQ1", "Ink", "50", "t1", "10"),
+            SheetRow("JD", "", "7500", "2026-01-12", "ACC1", "Accrual", "80", "T9", "0"),
+            SheetRow("JC", "", "2200", "2026-01-12", "ACC1", "Accrual", "80", "T9", "0"),
+            SheetRow("BP", "9999", "7500", "2026-01-12", "CHQ3", "Unknown", "10", "T1", "2")}
+        Dim importer As New TransactionImporter()
+
+        importer.BuildTransactions(New ExcelWorksheet("Sheet1", rows.Count, 9, rows), New Dictionary(Of String, Dictionary(Of String, String)))
+
+        Assert.Equal({7}, importer.ErrorsByRow.Keys.ToArray())
+        Assert.Equal({"Bank code 9999 not found in bank code list."}, importer.ErrorsByRow(7).ToArray())
+        Assert.Equal({"BP", "BP", "JD", "JC"}, importer.Headers.Select(Function(h) h.type).ToArray())
+        Dim cheque As HeaderData = importer.Headers(0)
+        Assert.Equal({"Paper", "Ink"}, cheque.splits.Select(Function(s) s.details).ToArray())
+        Assert.Equal({1, 1}, cheque.splits.Select(Function(s) CInt(s.taxCode)).ToArray())
+        Assert.Equal(150D, cheque.getNetAmount())
+        Assert.Equal(30D, cheque.getTaxAmount())
+        Assert.Equal(30D, importer.Headers(1).getNetAmount())
+    End Sub
+
+    ''' <summary>
+    ''' The rules under the import: a tax code with or without its T, in either case; the journal
+    ''' balance of a batch; the known types that can't be posted.
+    ''' </summary>
+    <Fact>
+    Public Sub TaxCodesDecodeJournalsMustBalanceAndProjectTypesAreRefused()
+        Assert.Equal(1, TransactionFunctions.DecodeTaxCode("T1"))
+        Assert.Equal(1, TransactionFunctions.DecodeTaxCode("t1"))
+        Assert.Equal(9, TransactionFunctions.DecodeTaxCode("9"))
+        Assert.Throws(Of FatalException)(Function() TransactionFunctions.DecodeTaxCode("X1"))
+        Assert.Throws(Of FatalException)(Function() TransactionFunctions.DecodeTaxCode(""))
+
+        Dim debit As New HeaderData(TransactionFunctions.TransactionTypes.sdoJD, "A")
+        debit.splits.Add(New SplitData With {.netAmount = 80D})
+        Dim credit As New HeaderData(TransactionFunctions.TransactionTypes.sdoJC, "A")
+        credit.splits.Add(New SplitData With {.netAmount = 60D, .taxAmount = 20D})
+        Assert.Empty(HeaderData.ensureTransactionImportsBalance(New List(Of HeaderData) From {debit, credit}))
+        credit.splits(0).taxAmount = 0D
+        Assert.Single(HeaderData.ensureTransactionImportsBalance(New List(Of HeaderData) From {debit, credit}))
+
+        Assert.True(HeaderData.disallowedTransactionType("CC"))
+        Assert.False(HeaderData.disallowedTransactionType("BP"))
+        Assert.False(HeaderData.disallowedTransactionType("XX"))
     End Sub
 
 End Class
