@@ -104,38 +104,39 @@ Public Class CsvInterface
     Private Function loadCsvFileWithGenericParser(path As String) As DataTable
         ' The file itself is tried first. An IOException on opening it, such as a lock held by
         ' another program, falls back to reading a temporary copy.
-        Dim parser As GenericParserAdapter = New GenericParserAdapter()
+        Using parser As GenericParserAdapter = New GenericParserAdapter()
 
-        Try
-            parser.SetDataSource(path)
-        Catch openException As IOException
             Try
-                ' The copy's name is kept in copyFilename so ReleaseResources can delete it.
-                Me.copyFilename = CStr(ExcelDocument.getUniqueTemporaryFilename("CsvInterface", "csv"))
-                File.Copy(path, Me.copyFilename)
-                parser.SetDataSource(Me.copyFilename)
-            Catch copyException As Exception
-                ' If the copy also fails, the original open error is rethrown, so the caller sees
-                ' why the file itself could not be read.
-                Throw openException
+                parser.SetDataSource(path)
+            Catch openException As IOException
+                Try
+                    ' The copy's name is kept in copyFilename so ReleaseResources can delete it.
+                    Me.copyFilename = CStr(ExcelDocument.getUniqueTemporaryFilename("CsvInterface", "csv"))
+                    File.Copy(path, Me.copyFilename)
+                    parser.SetDataSource(Me.copyFilename)
+                Catch copyException As Exception
+                    ' If the copy also fails, the original open error is rethrown, so the caller sees
+                    ' why the file itself could not be read.
+                    Throw openException
+                End Try
             End Try
-        End Try
 
-        parser.ColumnDelimiter = Chr(ExcelDocument.commaChar)
-        ' With no header row, the first line of the file is data and becomes row 1.
-        parser.FirstRowHasHeader = False
-        parser.MaxBufferSize = 4096
-        ' At most 20000 rows are read. Lines past that limit never reach the worksheet.
-        parser.MaxRows = 20000
-        parser.TextQualifier = Chr(ExcelDocument.quoteChar)
+            parser.ColumnDelimiter = Chr(ExcelDocument.commaChar)
+            ' With no header row, the first line of the file is data and becomes row 1.
+            parser.FirstRowHasHeader = False
+            parser.MaxBufferSize = 4096
+            ' At most 20000 rows are read. Lines past that limit never reach the worksheet.
+            parser.MaxRows = 20000
+            parser.TextQualifier = Chr(ExcelDocument.quoteChar)
 
-        Dim csvDataSet As DataSet = parser.GetDataSet()
-        ' Any result other than exactly one table is treated as a recoverable load failure.
-        If csvDataSet.Tables.Count <> 1 Then
-            Throw New RecoverableException("The CSV file could not be loaded as a single table.")
-        End If
+            Dim csvDataSet As DataSet = parser.GetDataSet()
+            ' Any result other than exactly one table is treated as a recoverable load failure.
+            If csvDataSet.Tables.Count <> 1 Then
+                Throw New RecoverableException("The CSV file could not be loaded as a single table.")
+            End If
 
-        Return csvDataSet.Tables(0)
+            Return csvDataSet.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
