@@ -110,7 +110,7 @@ Public Class DatabaseChange
     Public ReadOnly Property rowNumber As String
         Get
             ' Exposed as text for display, while the stored value is an Integer?.
-            Return CStr(Me._rowNumber)
+            Return If(Me._rowNumber.HasValue, CStr(Me._rowNumber.Value), Nothing)
         End Get
     End Property
 
@@ -135,7 +135,7 @@ Public Class DatabaseChange
     ''' <remarks></remarks>
     Public ReadOnly Property arrayItemNo As String
         Get
-            Return CStr(Me._arrayItemNo)
+            Return If(Me._arrayItemNo.HasValue, CStr(Me._arrayItemNo.Value), Nothing)
         End Get
     End Property
 
