@@ -71,11 +71,18 @@ Public Class DatabaseCompare
                                                                    Else
                                                                        Console.WriteLine("Error comparing table: " + databaseConversionTable1.name)
                                                                    End If
-                                                                   errors.Add(ex)
+                                                                   ' A table missing from database2 is already reported as TableDeleted.
+                                                                   If _database2.tableNames.Any(Function(item As String) item = tableName) Then
+                                                                       errors.Add(ex)
+                                                                   End If
                                                                End SyncLock
                                                            End Try
 
                                                        End Sub)
+
+        If errors.Count > 0 Then
+            Throw New AggregateException(errors)
+        End If
     End Sub
 
     ''' <summary>
