@@ -37,7 +37,7 @@ Module DocumentStorage
       End If
 
 
-      stream = New FileStream(path, FileMode.OpenOrCreate)
+      stream = New FileStream(path, FileMode.Create)
 
       formatter.Serialize(stream, doc)
     Catch ex As Exception
