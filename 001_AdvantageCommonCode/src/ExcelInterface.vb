@@ -146,7 +146,14 @@ Public Class ExcelInterface
     ' style names and indent levels; cell values come from EPPlus.
     excelApplication = Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid(ResourceStrings.GetString(852985178))))
     excelWorkbooks = excelApplication.Workbooks
-    excelWorkbook = excelWorkbooks.Open(_path)
+    Try
+      excelWorkbook = excelWorkbooks.Open(_path)
+    Catch
+      releaseComObject(excelWorkbooks)
+      excelApplication.Quit()
+      releaseComObject(excelApplication)
+      Throw
+    End Try
 
     excelWorkbook.Application.Visible = False
 
@@ -544,7 +551,8 @@ Public Class ExcelInterface
     Dim theExcelPackage As ExcelPackage
 
     If _path IsNot Nothing Then
-      theExcelPackage = New ExcelPackage(New FileInfo(path))
+      theExcelPackage = New ExcelPackage()
+      theExcelPackage.File = New FileInfo(path)
     Else
       Dim tempFile As String
       tempFile = ExcelDocument.getUniqueTemporaryFilename(ResourceStrings.GetString(852985191), ".xlsx")
