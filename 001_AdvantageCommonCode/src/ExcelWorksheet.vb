@@ -417,7 +417,7 @@ Public Class ExcelWorksheet
     ''' An empty string returns 0.
     ''' </summary>
     Public Shared Function getColumnIndex(column As String) As Integer
-        'Calculates the value of each character of the column and sums them up to discover the column's index
+        'Calculates the value of each character of the column in base 26 to discover the column's index
         Dim index As Integer = 0
         column = column.ToUpper
         For Each c As Char In column
@@ -425,23 +425,23 @@ Public Class ExcelWorksheet
             If i < 65 Or i > 90 Then
                 Throw New RecoverableException("Invalid column letter " + column)
             Else
-                index += (i - 65)
+                index = index * 26 + (i - 64)
             End If
         Next
-        Return index
+        Return If(index > 0, index - 1, 0)
     End Function
 
     Public Shared Function getColumnLetter(columnIndex As Integer) As String
-        'Calculates the column letter for an index in the range 0 to 25. Single letters only.
+        'Calculates the column letter for an index in the range 0 to 701. One or two letters.
         Dim column As String = String.Empty
         columnIndex += 65
         Dim prefixes As Integer
         While (columnIndex > 90)
             prefixes = prefixes + 1
-            columnIndex = columnIndex - 25
+            columnIndex = columnIndex - 26
         End While
         Dim suffix As Integer = columnIndex
-        If (prefixes > 0) Then column = Chr(prefixes + 65)
+        If (prefixes > 0) Then column = Chr(prefixes + 64)
         column += Chr(suffix)
         Return column
     End Function
