@@ -14,7 +14,7 @@ Public Module FileHelper
 
                 If goodExtension Then
                     If hasText Then
-                        Dim file As String = Path.Combine(folderPath, item)
+                        Dim file As String = item
                         files.Add(file)
                     End If
                 End If
@@ -40,10 +40,10 @@ Public Module FileHelper
                            End Function)
             Case SortType.ParsedDateAscending
                 files = files.OrderBy(Function(e)
-                                          ' Each entry must match this format exactly, or
-                                          ' ParseExact throws FormatException and no list is
-                                          ' returned.
-                                          Return DateTime.ParseExact(e, "yyyy-MM-dd - HH.mm.ss.fff", System.Globalization.CultureInfo.InvariantCulture)
+                                          ' Each file name, without folder and extension, must
+                                          ' match this format exactly, or ParseExact throws
+                                          ' FormatException and no list is returned.
+                                          Return DateTime.ParseExact(Path.GetFileNameWithoutExtension(e), "yyyy-MM-dd - HH.mm.ss.fff", System.Globalization.CultureInfo.InvariantCulture)
                                       End Function).ToList()
             Case SortType.None
                 'Do nothing... 
