@@ -55,7 +55,7 @@ Public Class FrmServerConnection
             Cursor.Current = Cursors.Arrow
         Catch ex As ServerCommunication.ServerCommunicationException
             Cursor.Current = Cursors.Arrow
-            MessageBox.Show("Failed to connect to server with the following error: ", "Error Connecting to Advantage Server", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Failed to connect to server with the following error: " & ex.Message, "Error Connecting to Advantage Server", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Me.DialogResult = DialogResult.None
             Exit Sub
         End Try
