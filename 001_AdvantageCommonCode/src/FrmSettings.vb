@@ -14,6 +14,9 @@ Public Class FrmSettings
 
     Private confirmableParams As List(Of Settings.Parameter) = Nothing
 
+    Private settingToolTips As New List(Of ToolTip)
+    Private serverParamsShown As Boolean = False
+
     Friend _hasSections As Boolean = False
 
     Friend Sub PopulateSections(ByVal sectionToShow As Settings.SettingsSection, ByVal tabToShow As Licencing.ProgramTab, ByVal operationToShow As Licencing.Operation)
@@ -22,10 +25,22 @@ Public Class FrmSettings
         Me._operation = operationToShow
 
         Me.SettingsPanel.SuspendLayout()
+        For Each oldTip As ToolTip In settingToolTips
+            oldTip.Dispose()
+        Next
+        settingToolTips.Clear()
+        Dim oldControls As New List(Of Control)
+        For Each oc As Control In Me.SettingsPanel.Controls
+            oldControls.Add(oc)
+        Next
         Me.SettingsPanel.Controls.Clear()
+        For Each oc As Control In oldControls
+            oc.Dispose()
+        Next
 
         ' Reset on every populate so a profile reload does not check confirmations twice.
         confirmableParams = New List(Of Settings.Parameter)
+        serverParamsShown = False
 
         For Each t In System.Enum.GetValues(GetType(Settings.SettingsSection))
             Dim section As Settings.SettingsSection = CType(t, Settings.SettingsSection)
@@ -54,6 +69,7 @@ Public Class FrmSettings
 
         Dim t2 As New ToolTip
         t2.SetToolTip(Me.SaveButton, GlobalDefaultsAC.FRM_SETTINGS_OK_TOOLTIP)
+        settingToolTips.Add(t2)
 
     End Sub
 
@@ -119,7 +135,8 @@ Public Class FrmSettings
         Next
 
         'get server settings. If successful then loadup the server settings too
-        If _operation IsNot Nothing AndAlso ServerCommunication.IsConnected Then
+        If _operation IsNot Nothing AndAlso ServerCommunication.IsConnected AndAlso Not serverParamsShown Then
+            serverParamsShown = True
             Try
                 ' Server parameters are listed only when one operation is shown and the server is
                 ' connected. A RecoverableException drops them and leaves the local ones.
@@ -276,7 +293,8 @@ Public Class FrmSettings
 
         If setting.type = Settings.ParameterType.HTML Then
             ' HTML values can only be changed through the edit window button.
-            entryControl.Enabled = False
+            CType(entryControl, TextBox).ReadOnly = True
+            entryControl.Enabled = True
         Else
             entryControl.Enabled = True
         End If
@@ -298,12 +316,15 @@ Public Class FrmSettings
         setting.isServerSetting = isServerSetting
         If entryControl.GetType Is GetType(TextBox) Then
             ' These handlers are attached only after the initial value is set above, so filling
-            ' the form does not mark it as changed. CheckBox controls get neither handler.
+            ' the form does not mark it as changed.
             AddHandler CType(entryControl, TextBox).TextChanged, AddressOf onchangeToForm
             AddHandler CType(entryControl, TextBox).TextChanged, AddressOf updateLayout
         ElseIf entryControl.GetType Is GetType(ComboBox) Then
             AddHandler CType(entryControl, ComboBox).SelectedValueChanged, AddressOf onchangeToForm
             AddHandler CType(entryControl, ComboBox).SelectedValueChanged, AddressOf updateLayout
+        ElseIf entryControl.GetType Is GetType(CheckBox) Then
+            AddHandler CType(entryControl, CheckBox).CheckedChanged, AddressOf onchangeToForm
+            AddHandler CType(entryControl, CheckBox).CheckedChanged, AddressOf updateLayout
         End If
 
         Dim l As New Label
@@ -313,9 +334,11 @@ Public Class FrmSettings
 
         Dim t As New ToolTip
         t.SetToolTip(l, setting.description)
+        settingToolTips.Add(t)
 
         Dim t2 As New ToolTip
         t2.SetToolTip(entryControl, setting.description)
+        settingToolTips.Add(t2)
 
         Dim y As Integer
         If nonExpandableContainer Then
@@ -343,6 +366,7 @@ Public Class FrmSettings
             b.Cursor = Cursors.Hand
             Dim t3 As New ToolTip
             t3.SetToolTip(b, setting.description)
+            settingToolTips.Add(t3)
 
             flowLayoutParent.Controls.Add(b)
             Select Case setting.type
@@ -483,15 +507,27 @@ Public Class FrmSettings
         If Not IsNumeric(newText) And newText <> String.Empty Then
             Dim n As Integer = 0
             Dim e2 As Integer = 0
+            Dim nAll As Integer = 0
+            Dim eAll As Integer = 0
             Dim c As Integer
             For c = 0 To newText.Length - 1 Step 1
                 If Not (IsNumeric(newText(c))) Then
-                    n = n + 1
-                    If n = 1 Then
-                        e2 = c
+                    nAll = nAll + 1
+                    If nAll = 1 Then
+                        eAll = c
+                    End If
+                    If newText(c) <> "."c AndAlso newText(c) <> "-"c Then
+                        n = n + 1
+                        If n = 1 Then
+                            e2 = c
+                        End If
                     End If
                 End If
             Next
+            If n <> 1 Then
+                n = nAll
+                e2 = eAll
+            End If
 
             If n = 1 Then
                 tb.Text = newText.Remove(e2, 1)
@@ -552,7 +588,11 @@ Public Class FrmSettings
                                 ' containers are searched. compVal stays Nothing if no control has
                                 ' the key's name.
                                 If Not (TypeOf c Is Label Or TypeOf c Is Button Or TypeOf c Is Panel) AndAlso x.Key = c.Name Then
-                                    compVal = c.Text
+                                    If TypeOf c Is CheckBox Then
+                                        compVal = If(CType(c, CheckBox).Checked, GlobalText.TRUE_KEY, GlobalText.FALSE_KEY)
+                                    Else
+                                        compVal = c.Text
+                                    End If
                                     Exit For
                                 End If
                             Next
@@ -578,7 +618,7 @@ Public Class FrmSettings
                     End If
 
                     ' Plain dependency values need an exact, case-sensitive match with the
-                    ' controlling control's Text. All dependencies must match for the setting to
+                    ' controlling control's Text, or a tick box's true/false key. All dependencies must match for the setting to
                     ' show.
                     If x.Value <> compVal Then
                         'invalidate it
@@ -657,6 +697,7 @@ Public Class FrmSettings
         Next
 
         Dim serverChanges As Dictionary(Of String, Settings.Parameter) = Nothing
+        Dim serverOldValues As New Dictionary(Of String, String)
         ' This scans the same two-level layout that showSetting builds. Every other child must
         ' carry a Parameter in its Tag.
         For Each fpc As Control In SettingsPanel.Controls
@@ -669,6 +710,7 @@ Public Class FrmSettings
                             ' collected for one update. Dictionary.Add throws if a key appears
                             ' twice.
                             If setting.value <> c.Text Then
+                                serverOldValues(setting.key) = setting.value
                                 setting.value = c.Text
                                 If serverChanges Is Nothing Then
                                     serverChanges = New Dictionary(Of String, Settings.Parameter)
@@ -691,11 +733,20 @@ Public Class FrmSettings
             End If
         Next
 
-        ' Local settings are written before the server update. updateServerSettings catches a
-        ' RecoverableException itself, so the status still reads Saved.
+        ' Local settings are written before the server update. If the server update fails, the
+        ' server values are restored and the status does not read Saved.
         Settings.saveSettings()
         If serverChanges IsNot Nothing Then
-            updateServerSettings(serverChanges)
+            Try
+                updateServerSettings(serverChanges)
+            Catch ex As RecoverableException
+                For Each k As String In serverChanges.Keys
+                    serverChanges(k).value = serverOldValues(k)
+                Next
+                If ex.Message <> String.Empty Then MessageBox.Show(ex.Message, GlobalText.APP_TITLE_FOR_DIALOGUE, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Me.DialogResult = DialogResult.None
+                Exit Sub
+            End Try
         End If
 
         Me.StatusLabel.Text = "*Saved*"
@@ -809,7 +860,7 @@ Public Class FrmSettings
         Dim r As TransportClasses.GeneralResponseMessage = sm.sendWithErrorHandler(True)
         Cursor.Current = Cursors.Arrow
 
-        ' A failed update becomes a RecoverableException, which updateServerSettings catches.
+        ' A failed update becomes a RecoverableException, which is passed back to saveChanges.
         If r.operationSucceeded = False Then
             Throw New RecoverableException(GlobalText.ERROR_SERVER_CONN & r.message)
         End If
@@ -823,8 +874,10 @@ Public Class FrmSettings
                     Me.updateServerParameters(e)
                 End If
             Catch ex As RecoverableException
-
+                Throw
             End Try
+        ElseIf e IsNot Nothing AndAlso e.Count > 0 Then
+            Throw New RecoverableException(GlobalText.ERROR_SERVER_CONN)
         End If
 
     End Sub
