@@ -8,8 +8,12 @@ Friend Module LogViewerModule
 
 
     log = New FrmLogs
-    log.RefreshLogView()
-    log.ShowDialog()
+    Try
+      log.RefreshLogView()
+      log.ShowDialog()
+    Finally
+      log.Dispose()
+    End Try
   End Sub
 
 End Module
