@@ -279,7 +279,10 @@ Partial Public Module ServerCommunication
 
         ' Attempt to use the known server IP and port
         If theIPAddress IsNot Nothing Then
-            connection = connectToSpecificIPOnPort(theIPAddress, theServerPort)
+            Try
+                connection = connectToSpecificIPOnPort(theIPAddress, theServerPort)
+            Catch ex As SocketException
+            End Try
         End If
 
         ' If that fails, do a fresh DNS lookup
@@ -291,7 +294,10 @@ Partial Public Module ServerCommunication
             ' moving on; for example, 3 addresses give at most 66 attempts.
             For port = 8250 To 8271
                 For Each thisIP As IPAddress In addressList
-                    connection = connectToSpecificIPOnPort(thisIP, port)
+                    Try
+                        connection = connectToSpecificIPOnPort(thisIP, port)
+                    Catch ex As SocketException
+                    End Try
                     If connection._connected Then
                         ' Save the port we succeeded with
                         Settings.setValue(ResourceStrings.GetString(853000364), CStr(port))
@@ -368,6 +374,9 @@ Partial Public Module ServerCommunication
             ' Covers every exit without a completed handshake, including the plain Return paths.
             If Not connection._connected AndAlso theTcpClient IsNot Nothing Then
                 theTcpClient.StopRunning()
+            End If
+            If Not connection._connected AndAlso sendReceiveSocket IsNot Nothing Then
+                sendReceiveSocket.Close()
             End If
         End Try
 
@@ -489,12 +498,12 @@ Partial Public Module ServerCommunication
                                 ' JSON object
                                 Try
                                     tmpResponse.message = JsonConvert.DeserializeObject(Of ResponseMessage)(receivedMessage, DisplayDefaults.JsonSettings)
-                                Catch ex As JsonSerializationException
+                                Catch ex As JsonException
                                     tmpResponse.errorOccurred = True
                                     AppLogger.Log(AppLogger.LogLevel.ERROR, ResourceStrings.GetString(853002497) & receivedMessage, 0, 0, 0)
-                                    ' The entry is flagged before the throw, but the throw leaves
-                                    ' this handler before the event is set, so the sender waits
-                                    ' out its timeout.
+                                    ' The entry is flagged and the sender woken before the throw
+                                    ' leaves this handler.
+                                    tmpResponse.responseReceivedEvent.Set()
                                     Throw New ServerCommunicationException(ResourceStrings.GetString(853002533))
                                 End Try
                             Else
