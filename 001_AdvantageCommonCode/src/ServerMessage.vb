@@ -92,30 +92,32 @@ Partial Public Module ServerCommunication
                 End If
             End If
 
+            Dim pendingResponse As ServerResponse = Nothing
             Try
                 Dim serializedMessage As String = JsonConvert.SerializeObject(GetMessage(), DisplayDefaults.JsonSettings)
                 ' Registered before sending, so a fast reply already finds its entry in
                 ' HandleIncomingData.
-                Dim pendingResponse As New ServerResponse(GetResponseChannel())
+                pendingResponse = New ServerResponse(GetResponseChannel())
 
                 serverResponses.Add(pendingResponse)
                 If enableExtraLogging Then
                     AppLogger.Log(AppLogger.LogLevel.INFO, ResourceStrings.GetString(852999450) & serializedMessage, 0, 0, 0)
                 End If
+                If IsResponseRequired() Then
+                    pendingResponse.responseReceivedEvent.Reset()
+                End If
                 theTcpClient.SendBytes(UtilityHelpers.EncodeUtf8(serializedMessage), GetRequestChannel())
 
                 ' Do we need to wait for a response? If so, wait
                 If IsResponseRequired() Then
-                    pendingResponse.responseReceivedEvent.Reset()
-                    ' The WaitOne result is not used; responseReceived decides success. That flag
-                    ' is set on the first chunk, so a timeout after partial data does not raise
-                    ' the timeout error.
-                    pendingResponse.responseReceivedEvent.WaitOne(responseTimeout)
+                    ' A wait that ends by timeout counts as no reply, even when part of the
+                    ' reply has already arrived.
+                    Dim replyComplete As Boolean = pendingResponse.responseReceivedEvent.WaitOne(responseTimeout)
                     ' Removed after the wait whatever the outcome, so later data on this channel
                     ' is not stored here.
                     serverResponses.Remove(pendingResponse)
 
-                    If Not pendingResponse.responseReceived Then
+                    If Not replyComplete OrElse Not pendingResponse.responseReceived Then
                         Throw New ServerCommunicationException(ResourceStrings.GetString(852999457) & c & ResourceStrings.GetString(852999192))
                     End If
                     If pendingResponse.errorOccurred Then
@@ -128,6 +130,8 @@ Partial Public Module ServerCommunication
                 Return pendingResponse
             Catch ex As JsonSerializationException
                 Throw New ServerCommunicationException(ResourceStrings.GetString(853001051))
+            Finally
+                If pendingResponse IsNot Nothing Then serverResponses.Remove(pendingResponse)
             End Try
 
         End Function
@@ -162,6 +166,8 @@ Partial Public Module ServerCommunication
                     Throw New RecoverableException(ResourceStrings.GetString(852993773) & ex.Message)
                 End If
                 Throw New RecoverableException()
+            Finally
+                Cursor.Current = Cursors.Arrow
             End Try
 
             ' Errors created here are not socket issues but higher up request issues
