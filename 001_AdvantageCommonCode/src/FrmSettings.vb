@@ -462,14 +462,15 @@ Public Class FrmSettings
         Dim setting As Settings.Parameter = Settings.getParameter(paramName)
 
         Dim currentVal As String = tb.Text
-        Dim frm As New FrmEditHtml
-        frm.Text = "Edit " & setting.displayName
+        Using frm As New FrmEditHtml
+            frm.Text = "Edit " & setting.displayName
 
-        frm.ContentTextBox.Text = currentVal
-        If frm.ShowDialog = DialogResult.OK Then
-            ' Writing Text raises TextChanged, which marks the form as changed.
-            tb.Text = frm.ContentTextBox.Text
-        End If
+            frm.ContentTextBox.Text = currentVal
+            If frm.ShowDialog = DialogResult.OK Then
+                ' Writing Text raises TextChanged, which marks the form as changed.
+                tb.Text = frm.ContentTextBox.Text
+            End If
+        End Using
 
     End Sub
 

@@ -912,8 +912,8 @@ Public Class Settings
             End If
         Catch ex As Exception
             ' The tables are created only when the error message matches both fragments checked
-            ' here and createTablesIfMissing is set. Any other failure is logged, and the result
-            ' stays False.
+            ' here and createTablesIfMissing is set. Any other failure is logged; it is raised
+            ' again when createTablesIfMissing is set, otherwise the result stays False.
             If ex.Message.StartsWith(ResourceStrings.GetString(853003322)) And ex.Message.Contains(ResourceStrings.GetString(853005264)) Then
                 If createTablesIfMissing Then
                     settingsDatabase.executeSql(ResourceStrings.GetString(853005252), Nothing, Nothing, ResourceStrings.GetString(853003368))
@@ -925,6 +925,7 @@ Public Class Settings
                 End If
             Else
                 AppLogger.Log(AppLogger.LogLevel.[ERROR], ResourceStrings.GetString(853004708), 54001, 0, 0)
+                If createTablesIfMissing Then Throw
             End If
         Finally
             ' This runs on every path, so the connection opened above never outlives the call.
@@ -1225,50 +1226,53 @@ Public Class Settings
     ''' </summary>
     Private Sub populateMemoryFromSettingsDatabase(logFilePath As String, filePath As String, loadGlobalParameters As Boolean)
         connectToSettingsDatabase()
-        Dim settingsTable As DataTable = settingsDatabase.readRecords(ResourceStrings.GetString(853006068), New List(Of String) From {ResourceStrings.GetString(853006051), ResourceStrings.GetString(853006059)}, New List(Of String), New List(Of List(Of Object)), ResourceStrings.GetString(853003368))
-        For Each settingRow As DataRow In settingsTable.Rows
-            Dim paramKey As String = CStr(settingRow(ResourceStrings.GetString(853006051)))
-            ' CStr of a null column value throws InvalidCastException, which
-            ' populateFromDatabaseFile catches.
-            Dim paramValue As String = CStr(settingRow(ResourceStrings.GetString(853006059)))
-            If parameters.ContainsKey(paramKey) Then
-                Dim aParameter As Parameter = parameters(paramKey)
-                If aParameter.isEncrypted Then
-                    Try
-                        aParameter.value = StringCipher.DecryptString(paramValue, False, True)
-                        Continue For
-                    Catch ex As Exception
+        Try
+            Dim settingsTable As DataTable = settingsDatabase.readRecords(ResourceStrings.GetString(853006068), New List(Of String) From {ResourceStrings.GetString(853006051), ResourceStrings.GetString(853006059)}, New List(Of String), New List(Of List(Of Object)), ResourceStrings.GetString(853003368))
+            For Each settingRow As DataRow In settingsTable.Rows
+                Dim paramKey As String = CStr(settingRow(ResourceStrings.GetString(853006051)))
+                ' CStr of a null column value throws InvalidCastException, which
+                ' populateFromDatabaseFile catches.
+                Dim paramValue As String = CStr(settingRow(ResourceStrings.GetString(853006059)))
+                If parameters.ContainsKey(paramKey) Then
+                    Dim aParameter As Parameter = parameters(paramKey)
+                    If aParameter.isEncrypted Then
                         Try
-                            ' Trim of Nothing throws, so a missing value becomes an empty string.
-                            aParameter.value = paramValue.Trim
-                        Catch ex2 As Exception
-                            aParameter.value = String.Empty
+                            aParameter.value = StringCipher.DecryptString(paramValue, False, True)
+                            Continue For
+                        Catch ex As Exception
+                            Try
+                                ' Trim of Nothing throws, so a missing value becomes an empty string.
+                                aParameter.value = paramValue.Trim
+                            Catch ex2 As Exception
+                                aParameter.value = String.Empty
+                            End Try
+                            Continue For
                         End Try
-                        Continue For
+                    End If
+                    Try
+                        aParameter.value = paramValue.Trim
+                    Catch ex As Exception
+                        aParameter.value = String.Empty
                     End Try
                 End If
-                Try
-                    aParameter.value = paramValue.Trim
-                Catch ex As Exception
-                    aParameter.value = String.Empty
-                End Try
-            End If
-        Next
-        If loadGlobalParameters Then
-            Dim globalsTable As DataTable = settingsDatabase.readRecords(ResourceStrings.GetString(853005971), New List(Of String) From {ResourceStrings.GetString(853006051), ResourceStrings.GetString(853006059)}, New List(Of String), New List(Of List(Of Object)), ResourceStrings.GetString(853003368))
-            For Each globalRow As DataRow In globalsTable.Rows
-                Dim globalKey As String = CStr(globalRow(ResourceStrings.GetString(853006051)))
-                Dim globalValue As String = CStr(globalRow(ResourceStrings.GetString(853006059)))
-                If globalParameterKeysToSynFromSettingsToLicences.Contains(globalKey) Then
-                    If globalParameterValues.ContainsKey(globalKey) Then
-                        globalParameterValues(globalKey) = globalValue
-                    Else
-                        globalParameterValues.Add(globalKey, globalValue)
-                    End If
-                End If
             Next
-        End If
-        closeSettingsDatabase()
+            If loadGlobalParameters Then
+                Dim globalsTable As DataTable = settingsDatabase.readRecords(ResourceStrings.GetString(853005971), New List(Of String) From {ResourceStrings.GetString(853006051), ResourceStrings.GetString(853006059)}, New List(Of String), New List(Of List(Of Object)), ResourceStrings.GetString(853003368))
+                For Each globalRow As DataRow In globalsTable.Rows
+                    Dim globalKey As String = CStr(globalRow(ResourceStrings.GetString(853006051)))
+                    Dim globalValue As String = CStr(globalRow(ResourceStrings.GetString(853006059)))
+                    If globalParameterKeysToSynFromSettingsToLicences.Contains(globalKey) Then
+                        If globalParameterValues.ContainsKey(globalKey) Then
+                            globalParameterValues(globalKey) = globalValue
+                        Else
+                            globalParameterValues.Add(globalKey, globalValue)
+                        End If
+                    End If
+                Next
+            End If
+        Finally
+            closeSettingsDatabase()
+        End Try
     End Sub
 
     ''' <summary>
@@ -1312,8 +1316,8 @@ Public Class Settings
         End If
 
         busySaving = 0
-        ' A locked file is retried up to 20 times, 100 ms apart, about 2 seconds in all. After the
-        ' 20th IOException the loop ends without saving and without raising.
+        ' A locked file is retried up to 20 times, 100 ms apart, about 2 seconds in all. The
+        ' 20th IOException is raised to the caller.
         Do While busySaving < 20
             Try
                 settingsDoc.Save(currentSettings.settingsPath)
@@ -1321,6 +1325,7 @@ Public Class Settings
             Catch ex As IO.IOException
                 Threading.Thread.Sleep(100)
                 busySaving += 1
+                If busySaving >= 20 Then Throw
             End Try
         Loop
         settingsDoc = Nothing
@@ -1473,16 +1478,17 @@ Public Class Settings
             Throw New FatalException("Not authorised to view advantage settings")
         End If
 
-        Dim aFrmSettings As New FrmSettings
-        aFrmSettings.PopulateSections(theSettingsSection, theCurrentProgramTabOperation, theOperation)
-        If aFrmSettings._hasSections Then
-            aFrmSettings.ShowDialog()
-            aSettingsChangeInfo.accountsDisconnectionRequired = True
-            aSettingsChangeInfo.settingsChanged = aFrmSettings._settingsChanged
-            aSettingsChangeInfo.settingsSaved = aFrmSettings._settingsSaved
-        Else
-            MessageBox.Show("You have no settings to change", "Advantage Settings", MessageBoxButtons.OK, MessageBoxIcon.Information)
-        End If
+        Using aFrmSettings As New FrmSettings
+            aFrmSettings.PopulateSections(theSettingsSection, theCurrentProgramTabOperation, theOperation)
+            If aFrmSettings._hasSections Then
+                aFrmSettings.ShowDialog()
+                aSettingsChangeInfo.accountsDisconnectionRequired = True
+                aSettingsChangeInfo.settingsChanged = aFrmSettings._settingsChanged
+                aSettingsChangeInfo.settingsSaved = aFrmSettings._settingsSaved
+            Else
+                MessageBox.Show("You have no settings to change", "Advantage Settings", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            End If
+        End Using
 
         Return aSettingsChangeInfo
     End Function
