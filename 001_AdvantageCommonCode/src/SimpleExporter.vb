@@ -42,7 +42,7 @@ Public Module SimpleExporter
         Try
             Using streamWriter As StreamWriter = File.CreateText(filePath)
                 Dim configuration As New CsvConfiguration(CultureInfo.InvariantCulture) With {
-                    .ShouldQuote = Function(args) quoteAllFields
+                    .ShouldQuote = Function(args) quoteAllFields OrElse ConfigurationFunctions.ShouldQuote(args)
                 }
 
                 Using csvWriter As New CsvWriter(streamWriter, configuration)
@@ -217,9 +217,9 @@ Public Module SimpleExporter
         Dim firstPass As Boolean = True
 
         For Each prop As PropertyInfo In propertyList
-            ' Collection-typed properties are left out. buildEntry applies the same test over the
-            ' same array, so header and row columns stay aligned.
-            If Not prop.PropertyType.IsCollectionType() Then
+            ' Collection-typed properties are left out when excludeCollections is set. buildEntry
+            ' applies the same test over the same array, so header and row columns stay aligned.
+            If Not (excludeCollections AndAlso prop.PropertyType.IsCollectionType()) Then
                 If Not firstPass Then headerBuilder.Append(delimiter)
                 headerBuilder.Append(prop.Name)
                 If firstPass Then firstPass = False
@@ -246,11 +246,11 @@ Public Module SimpleExporter
         Dim firstPass As Boolean = True
 
         For Each prop As PropertyInfo In propertyList
-            If Not prop.PropertyType.IsCollectionType() Then
+            If Not (excludeCollections AndAlso prop.PropertyType.IsCollectionType()) Then
                 If Not firstPass Then rowBuilder.Append(delimiter)
                 Dim value As Object = prop.GetValue(record, Nothing)
                 ' A Nothing value appends nothing, leaving an empty field.
-                rowBuilder.Append(value)
+                rowBuilder.Append(escapeField(value, delimiter))
                 If firstPass Then firstPass = False
             End If
         Next
@@ -263,10 +263,18 @@ Public Module SimpleExporter
 
         For Each col As Object In row.ItemArray
             ' A DBNull cell becomes an empty string.
-            stringifiedRow.Add(col.ToString)
+            stringifiedRow.Add(escapeField(col, delimiter))
         Next
 
         Return stringifiedRow.JoinItems(delimiter)
+    End Function
+
+    Private Function escapeField(value As Object, delimiter As Char) As String
+        Dim text As String = If(value Is Nothing, String.Empty, value.ToString())
+        If text.IndexOfAny(New Char() {delimiter, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
+            Return """" & text.Replace("""", """""") & """"
+        End If
+        Return text
     End Function
 
 
