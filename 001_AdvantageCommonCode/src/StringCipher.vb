@@ -179,12 +179,17 @@ Friend NotInheritable Class StringCipher
         memory.Flush()
         memory.Position = 0
 
-        Dim count = cryptoStream.Read(output, 0, memory.Length)
+        Dim count As Integer = 0
+        Dim read As Integer
+        Do
+            read = cryptoStream.Read(output, count, output.Length - count)
+            count += read
+        Loop While read > 0
 
         memory.Close()
         cryptoStream.Close()
 
-        Return System.Text.Encoding.UTF8.GetString(output, 0, count).Replace(" ", String.Empty)
+        Return System.Text.Encoding.UTF8.GetString(output, 0, count).TrimEnd(ChrW(0), " "c)
 
     End Function
 
