@@ -152,16 +152,16 @@ Public Class TableCompare
     End Function
 
     ''' <summary>
-    ''' Rows are paired by index and cells are read by column name. Orange therefore needs at least
-    ''' apple's row count and every apple column. _rowNumber is the loop counter, so rowNumber shows
-    ''' the current row while changes are built.
+    ''' Rows are paired by index up to the shorter table and cells are read by column name; a column
+    ''' missing from orange is skipped. _rowNumber is the loop counter, so rowNumber shows the
+    ''' current row while changes are built.
     ''' </summary>
     Private Function getDataValueChanges() As List(Of DatabaseChange)
         Dim dataChanges As New List(Of DatabaseChange)
 
         For Each appleRow In appleTable.columnsSchema.Rows
             _columnName = appleRow(CType(AccessTable.schemaFields.ColumnName, Integer)).ToString
-            For _rowNumber = 0 To appleTable.data.Rows.Count - 1
+            For _rowNumber = 0 To If(orangeTable.columnNames.Contains(columnName), Math.Min(appleTable.data.Rows.Count, orangeTable.data.Rows.Count), 0) - 1
                 Dim appleValue = appleTable.data(rowNumber.Value).Item(columnName)
                 Dim orangeValue = orangeTable.data(rowNumber.Value).Item(columnName)
                 Dim changes As List(Of DatabaseChange) = getEntireAttributeChanges(appleValue, orangeValue)
@@ -249,10 +249,8 @@ Public Class TableCompare
 
         ElseIf appleValue.GetType.IsArray Then
 
-            For _arrayItemNo = 0 To appleValue.Length - 1
-                Dim listOfChanges As Object = getArrayChanges(appleValue, orangeValue)
-                attributeChanges.AddRange(listOfChanges)
-            Next
+            Dim listOfChanges As Object = getArrayChanges(appleValue, orangeValue)
+            attributeChanges.AddRange(listOfChanges)
 
         Else
             If appleValue <> orangeValue Then
