@@ -152,17 +152,17 @@ Public Class TableSearch
             Dim rowObjectType As Type = columnDataTypesVSObjectTypes(CType(columnType, DataTypeCode))
             ' The match must be exact: an Integer search value skips Short, Decimal and Double
             ' columns.
-            If valueToFind.GetType Is rowObjectType Then    '   is the value to find of the same data type as the column.
+            If valueToFind Is Nothing OrElse valueToFind.GetType Is rowObjectType Then    '   is the value to find of the same data type as the column.
                 Dim colName = row.Item(CType(AccessTable.schemaFields.ColumnName, Integer))
                 If columnNameToSearch = String.Empty OrElse columnNameToSearch = colName Then
                     For rowNo As Integer = 0 To tableData.Rows.Count - 1
-                        Dim val As Object = tableData(rowNo).Item(colName)
+                        Dim val As Object = tableData.Rows(rowNo).Item(colName)
                         ' A DBNull cell matches only a Nothing search value. Byte array columns
                         ' are never compared by value, so this is their only way to match.
                         If IsDBNull(val) AndAlso valueToFind Is Nothing Then
                             Dim location As New CellLocation(table.Name, CType(colName, String), rowNo)
                             matches.Add(location)
-                        ElseIf Not IsDBNull(val) AndAlso Not columnType = DataTypeCode.ByteArrayType AndAlso val = valueToFind Then '   account for a null value in the table 
+                        ElseIf valueToFind IsNot Nothing AndAlso Not IsDBNull(val) AndAlso Not columnType = DataTypeCode.ByteArrayType AndAlso val = valueToFind Then '   account for a null value in the table 
                             Dim location As New CellLocation(table.Name, CType(colName, String), rowNo)
                             matches.Add(location)
                         End If
