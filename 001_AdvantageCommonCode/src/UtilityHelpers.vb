@@ -122,7 +122,7 @@ Partial Friend Module UtilityHelpers
 
     Dim acum As New StringBuilder()
     acum.Append(str.Normalize(System.Text.NormalizationForm.FormKD).Where(Function(c As Char)
-                                                                            Return Val(c) < 128
+                                                                            Return AscW(c) < 128
                                                                           End Function).ToArray())
     Return acum.ToString()
 
@@ -137,7 +137,7 @@ Partial Friend Module UtilityHelpers
     Dim acum As New StringBuilder()
     For Each c As Char In str.ToCharArray()
 
-      If (Not Char.IsControl(c)) Or c.Equals(ResourceStrings.GetString(852984110)) Or c.Equals(ResourceStrings.GetString(853007804)) Then
+      If (Not Char.IsControl(c)) Or c.ToString().Equals(ResourceStrings.GetString(852984110)) Or c.ToString().Equals(ResourceStrings.GetString(853007804)) Then
         acum.Append(c)
       End If
 
@@ -148,20 +148,25 @@ Partial Friend Module UtilityHelpers
   End Function
 
   Friend Function StartServiceIfStopped(ByVal serviceName As String) As Boolean
-    Dim sc As ServiceController = getServiceController(serviceName)
-    Dim result As Boolean = CBool(waitStop(sc))
+    Using sc As ServiceController = getServiceController(serviceName)
+      Dim result As Boolean = CBool(waitStop(sc))
 
-    If result = True Then sc.Start()
+      If result = True Then sc.Start()
 
-    Return result
+      Return result
+    End Using
   End Function
 
   Friend Function IsServiceStopped(ByVal serviceName As String) As Boolean
-    Return CBool(waitStop(getServiceController(serviceName)))
+    Using sc As ServiceController = getServiceController(serviceName)
+      Return CBool(waitStop(sc))
+    End Using
   End Function
 
   Friend Sub StartService(ByVal serviceName As String)
-    getServiceController(serviceName).Start()
+    Using sc As ServiceController = getServiceController(serviceName)
+      sc.Start()
+    End Using
   End Sub
 
   Private Function waitStop(ByVal sc As System.ServiceProcess.ServiceController) As Object
@@ -242,9 +247,9 @@ Partial Friend Module UtilityHelpers
 
     step_ = Math.Pow(10, precision)
 
-    tmp = Math.Floor(CDbl(value) * step_)
+    tmp = CDbl(Decimal.Truncate(value * CDec(step_)))
 
-    TruncateDecimal = CDec(tmp / step_)
+    TruncateDecimal = CDec(tmp) / CDec(step_)
 
     If (is_negative) Then TruncateDecimal = -TruncateDecimal
 
