@@ -48,7 +48,7 @@ Imports System.Web
         cellStyleRetrieved = True
 
         _cellIndentLevel = 0
-        _isEmpty = True
+        _isEmpty = IsNothing(cellValue) OrElse cellValue = String.Empty
 
         cellValueRetrieved = True
         cellIndentLevelRetrieved = True
@@ -118,7 +118,7 @@ Imports System.Web
         cellStyleRetrieved = True
 
         _cellIndentLevel = indentLevel
-        _isEmpty = True
+        _isEmpty = IsNothing(cellValue) OrElse cellValue = String.Empty
 
         cellValueRetrieved = True
         cellIndentLevelRetrieved = True
