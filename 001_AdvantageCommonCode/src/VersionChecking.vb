@@ -198,7 +198,7 @@ Public Module VersionChecking
                                     bytesRead = data.Length
                                     totalBytesRead += bytesRead
 
-                                    If quietInstall Then
+                                    If quietInstall AndAlso fileSize > 0 Then
                                         Dim percentageComplete As Int32 = (totalBytesRead / fileSize) * 100
                                         pd.UpdateProgress(percentageComplete) 'updates the fprogress bar
                                     End If
@@ -242,9 +242,13 @@ Public Module VersionChecking
         Dim length As Int32 = -1
 
         ' Get length
-        Using response As System.Net.WebResponse = downloadRequest.GetResponse()
-            Int32.TryParse(response.Headers.Get("Content-Length"), length)
-        End Using
+        Try
+            Using response As System.Net.WebResponse = downloadRequest.GetResponse()
+                Int32.TryParse(response.Headers.Get("Content-Length"), length)
+            End Using
+        Catch ex As WebException
+            'length unknown, the progress bar falls back to marquee
+        End Try
 
         Return length
     End Function
