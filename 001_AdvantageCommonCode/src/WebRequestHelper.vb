@@ -16,6 +16,7 @@ Partial Friend Module WebRequestHelper
     Public Result As String
     Public HasError As Boolean
     Public [Error] As Exception
+    Public Utf8Decoder As Decoder = Encoding.UTF8.GetDecoder()
 
     Public Sub New()
       Result = String.Empty
@@ -59,7 +60,7 @@ Partial Friend Module WebRequestHelper
       Dim target As System.Uri = Nothing
 
       If Settings.getBooleanValue(ResourceStrings.GetString(853010303)) Then
-        target = WebRequest.GetSystemWebProxy().GetProxy(New System.Uri(address))
+        target = New System.Uri(address)
       Else
         target = New System.Uri(address)
       End If
@@ -68,6 +69,7 @@ Partial Friend Module WebRequestHelper
       request = CType(WebRequest.Create(target), HttpWebRequest)
 
       If Settings.getBooleanValue(ResourceStrings.GetString(853010303)) Then
+        request.Proxy = WebRequest.GetSystemWebProxy()
         Dim user As String = Settings.getValue(ResourceStrings.GetString(853010287))
         Dim pass As String = Settings.getValue(ResourceStrings.GetString(853010178))
         Dim domain As String = Settings.getValue(ResourceStrings.GetString(853010233))
@@ -110,7 +112,10 @@ Partial Friend Module WebRequestHelper
 
       ResponseDone = New ManualResetEvent(False)
       request.BeginGetResponse(New AsyncCallback(AddressOf ResponseCallback), state)
-      ResponseDone.WaitOne()
+      If Not ResponseDone.WaitOne(request.Timeout) Then
+        request.Abort()
+        ResponseDone.WaitOne()
+      End If
 
       If state.HasError Then
         result = ResourceStrings.GetString(853010051) & state.[Error].Message
@@ -200,7 +205,9 @@ Partial Friend Module WebRequestHelper
       Dim read As Integer = responseStream.EndRead(asynchronousResult)
 
       If read > 0 Then
-        state.ResponseBuilder.Append(Encoding.UTF8.GetString(state.Buffer, 0, read))
+        Dim chars As Char() = New Char(state.Utf8Decoder.GetCharCount(state.Buffer, 0, read) - 1) {}
+        Dim charCount As Integer = state.Utf8Decoder.GetChars(state.Buffer, 0, read, chars, 0)
+        state.ResponseBuilder.Append(chars, 0, charCount)
 
         responseStream.BeginRead(state.Buffer, 0, 1024, New AsyncCallback(AddressOf ReadCallBack), state)
 
@@ -224,6 +231,7 @@ Partial Friend Module WebRequestHelper
         state.ResponseBuilder.Append(ResourceStrings.GetString(853009953))
         state.ResponseBuilder.Append(ex.Message)
         state.ResponseBuilder.Append(ResourceStrings.GetString(853009856))
+        If Not state.Response Is Nothing Then state.Response.Close()
       End If
       ResponseDone.[Set]()
 
