@@ -14,6 +14,7 @@ Public Class clsAsyncUnbuffWriter
     Private flusherStopped As ManualResetEvent
     Private totalBytesWritten As Long
     Private FlushTimer As Stopwatch
+    Private closeError As Exception
 
     'public functions
     ''' <summary>
@@ -70,6 +71,9 @@ Public Class clsAsyncUnbuffWriter
         wantsDataEvent.Set()
         flusherStopped.WaitOne()
         hasDataEvent.Set()
+        If closeError IsNot Nothing Then
+            Throw New IOException("The file could not be closed.", closeError)
+        End If
     End Sub
 
     Public Function GetActiveMiliseconds() As Int64
@@ -156,15 +160,16 @@ Public Class clsAsyncUnbuffWriter
         running = False
         FlushTimer.Stop()
 
-        'signal from the close function that the class has completed it's indpendent flushing of data
-        flusherStopped.Set()
-
         'ensure filestream has a chance to close the file
         Try
             fs.Close()
             fs.Dispose()
-        Catch
+        Catch ex As Exception
+            closeError = ex
         End Try
+
+        'signal from the close function that the class has completed it's indpendent flushing of data
+        flusherStopped.Set()
 
         'destroy internal resources here
         buff.Close()
