@@ -40,7 +40,7 @@ Public Class CalendarCell
         MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
         Dim ctl As CalendarEditingControl = DirectCast(DataGridView.EditingControl, CalendarEditingControl)
 
-        ctl.Value = CDate(Me.Value)
+        If Not IsDBNull(Me.Value) Then ctl.Value = CDate(Me.Value)
 
         Try
             ' A column never registered falls outside the array, or the array is still Nothing.
@@ -86,7 +86,7 @@ Public Class CalendarCell
 
         ' DateTime.MinValue is this cell's marker for an empty date. DBNull is turned into it,
         ' both clear the format, and any other value restores the short date format "d".
-        If value.GetType() Is GetType(DBNull) Then
+        If value Is Nothing OrElse value.GetType() Is GetType(DBNull) Then
             value = DateTime.MinValue
             Me.Style.Format = String.Empty
         ElseIf value.GetType() Is GetType(DateTime) AndAlso value = DateTime.MinValue Then
@@ -105,7 +105,7 @@ Public Class CalendarCell
 
     Public Overrides Sub DetachEditingControl()
 
-        Dim theCellValue As Object = Me.GetValue(Me.RowIndex)
+        Dim theCellValue As Object = MyBase.GetValue(Me.RowIndex)
 
         ' Text cleared to empty during an edit stores MinValue, the same empty marker that
         ' SetValue uses for DBNull.
