@@ -169,10 +169,12 @@ Friend Module DtaFileStore
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355882)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.Notes, 60))
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355910)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.SupplierAccount, 8))
         fields = Nothing
-        ' When this check returns False, the save is logged as an information event (64011) rather
-        ' than raised.
+        ' When this check returns False, the save is logged as an information event (64011) and
+        ' then raised.
         If Not CallByName(recordset, StringResolver.ResolveString(-722263382), CallType.Get) Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722355932) & transaction.Code & StringResolver.ResolveString(-722354435), 64011US, 0S, 0)
+            dh.unloadCompanyTables(False, True, False)
+            Throw New InvalidOperationException(StringResolver.ResolveString(-722355932) & transaction.Code & StringResolver.ResolveString(-722354435))
         End If
         ' The record number is read back from the recordset, so a newly added row leaves here with
         ' its number.
