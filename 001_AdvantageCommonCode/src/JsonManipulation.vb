@@ -235,10 +235,10 @@ Module JsonManipulation
             If userList.operationSucceeded = True Then
                 ParseUserList = New List(Of Licencing.User)(userList.userList)
             Else
-                ' This is thrown inside the Try, so the catch below replaces it. Callers always
-                ' get the generic resource message, whatever errorMessage held.
                 Throw New RecoverableException(userList.errorMessage)
             End If
+        Catch ex As RecoverableException
+            Throw
         Catch ex As Exception
             ' Every failure path leaves as this one exception type, so callers need only one
             ' handler.

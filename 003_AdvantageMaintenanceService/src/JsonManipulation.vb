@@ -235,6 +235,8 @@ Module JsonManipulation
             Else
                 Throw New RecoverableException(foundUsers.errorMessage)
             End If
+        Catch ex As RecoverableException
+            Throw
         Catch ex As Exception
             Throw New RecoverableException("Unable to receive a correct response from the Advantage Licence server")
         End Try

@@ -240,6 +240,8 @@ Module JsonManipulation
             Else
                 Throw New RecoverableException(userListResponseMessage.errorMessage)
             End If
+        Catch ex As RecoverableException
+            Throw
         Catch
             Throw New RecoverableException("Sorry, there was a problem retrieving the User List")
 
