@@ -77,9 +77,10 @@ Module WebPostClient
                 ' character but two bytes. It must be set before GetRequestStream.
                 request.ContentLength = data.Length
 
-                Dim Stream As System.IO.Stream = request.GetRequestStream()
-                Stream.Write(data, 0, data.Length)
-                Stream.Close()
+                Using Stream As System.IO.Stream = request.GetRequestStream()
+                    Stream.Write(data, 0, data.Length)
+                    Stream.Close()
+                End Using
 
             End If
 
@@ -88,11 +89,14 @@ Module WebPostClient
 
             ' The event is created before BeginGetResponse, so a callback that finishes before
             ' WaitOne still sets the event this call waits on.
-            ResponseSignal = New System.Threading.ManualResetEvent(False)
+            boState.Signal = New System.Threading.ManualResetEvent(False)
             request.BeginGetResponse(AddressOf Response, boState)
-            ' WaitOne has no timeout. It returns only when Response or Read calls Set, so every
-            ' exit from those callbacks must either start another read or call Set.
-            ResponseSignal.WaitOne()
+            ' WaitOne is bounded by the request timeout. Within it, WaitOne returns only when Response
+            ' or Read calls Set, so every exit from those callbacks must start another read or call Set.
+            If Not boState.Signal.WaitOne(request.Timeout) Then
+                request.Abort()
+                Throw New System.Net.WebException("The operation has timed out.", System.Net.WebExceptionStatus.Timeout)
+            End If
 
             ' Errors from EndGetResponse, including HTTP error statuses, are caught in Response
             ' and reported here. The WebException handler below only sees failures raised earlier
@@ -157,9 +161,10 @@ Module WebPostClient
                 boState.ResponseText.Append(StringResolver.ResolveString(-721957400))
                 boState.ResponseText.Append(ex.Message)
                 boState.ResponseText.Append(StringResolver.ResolveString(-722388979))
+                If boState.Response IsNot Nothing Then boState.Response.Close()
+                boState.Signal.Set()
             End If
 
-            ResponseSignal.Set()
 
         End Try
 
@@ -178,17 +183,19 @@ Module WebPostClient
             ' A read of zero bytes marks the end of the response stream. Any positive count is
             ' appended, and the next read is chained.
             If (iRead > 0) Then
-                boState.ResponseText.Append(System.Text.Encoding.UTF8.GetString(boState.ReadBuffer, 0, iRead))
+                Dim chars(boState.Utf8Decoder.GetCharCount(boState.ReadBuffer, 0, iRead) - 1) As Char
+                boState.Utf8Decoder.GetChars(boState.ReadBuffer, 0, iRead, chars, 0)
+                boState.ResponseText.Append(chars)
                 s.BeginRead(boState.ReadBuffer, 0, 1024, New AsyncCallback(AddressOf Read), boState)
                 Return
             Else
                 Dim strContent As String
-                If (boState.ResponseText.Length > 1) Then
+                If (boState.ResponseText.Length > 0) Then
                     strContent = boState.ResponseText.ToString
                     boState.Result = strContent
                 End If
                 s.Close()
-                ResponseSignal.Set()
+                boState.Signal.Set()
             End If
 
         Catch ex As Exception
@@ -200,8 +207,10 @@ Module WebPostClient
                 boState.ResponseText.Append(StringResolver.ResolveString(-721957400))
                 boState.ResponseText.Append(ex.Message)
                 boState.ResponseText.Append(StringResolver.ResolveString(-722388979))
+                If boState.ResponseStream IsNot Nothing Then boState.ResponseStream.Close()
+                If boState.Response IsNot Nothing Then boState.Response.Close()
+                boState.Signal.Set()
             End If
-            ResponseSignal.Set()
 
         End Try
 
@@ -227,6 +236,8 @@ Module WebPostClient
         Public Result As String = String.Empty
         Public HasError As Boolean = False
         Public [Error] As Exception = Nothing
+        Public Signal As Threading.ManualResetEvent = Nothing
+        Public Utf8Decoder As Text.Decoder = Text.Encoding.UTF8.GetDecoder()
 
 #End Region
 
@@ -251,10 +262,5 @@ Module WebPostClient
     End Class
 
 #End Region
-
-    ''' <summary>
-    ''' This event is shared at module level by every call to SendRequest.
-    ''' </summary>
-    Public ResponseSignal As Threading.ManualResetEvent = Nothing
 
 End Module
