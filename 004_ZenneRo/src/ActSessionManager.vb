@@ -84,7 +84,7 @@ Public NotInheritable Class ActSessionManager
     Friend Shared Function GetColumnName(recordType As Act.Framework.RecordType, fieldName As String) As String
 
         Dim tableNameForField As String = String.Empty
-        For Each f As Act.Framework.Database.FieldDescriptor In Session.Fields.GetFields(Act.Framework.RecordType.Company)
+        For Each f As Act.Framework.Database.FieldDescriptor In Session.Fields.GetFields(recordType)
             If f.Name = fieldName Then
                 tableNameForField = f.TableName & ":" & f.ColumnName
             End If

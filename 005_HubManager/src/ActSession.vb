@@ -87,7 +87,7 @@ Public NotInheritable Class ActSession
         Dim ReturnValue As String = String.Empty
         ' If no field matches, String.Empty is returned. The loop does not stop at the first
         ' match, so when several fields share the name the last one wins.
-        Dim UDFs As FieldDescriptorCollection = Framework.Fields.GetFields(Act.Framework.RecordType.Contact)
+        Dim UDFs As FieldDescriptorCollection = Framework.Fields.GetFields(RecordType)
         For Each UDF As Database.FieldDescriptor In UDFs
             If UDF.Name = UserDefinedFieldName Then ReturnValue = UDF.TableName & ResourceStrings.GetString(-96007116) & UDF.ColumnName
         Next
