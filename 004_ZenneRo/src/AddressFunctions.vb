@@ -185,12 +185,19 @@ Module AddressFunctions
 
         Friend Shared Sub addAddressesForAccount(addressType As SageAddressTypes, accountRef As String, addressesToAdd As List(Of SageAddress))
             SyncLock addressesLock
-                ' resetList clears every account of this type, not only accountRef, before the new
-                ' addresses are added.
-                resetList(addressType)
+                ' The stores are created on first use. Only accountRef's earlier addresses are
+                ' replaced, and other accounts of this type are kept.
+                If addresses Is Nothing Then resetList(addressType)
+
+                If addressDictionary(addressType).ContainsKey(accountRef) Then
+                    For Each oldAddress In addressDictionary(addressType)(accountRef)
+                        addresses(addressType).Remove(oldAddress)
+                    Next
+                    addressDictionary(addressType).Remove(accountRef)
+                End If
 
                 addresses(addressType).AddRange(addressesToAdd)
-                For Each address In addresses(addressType)
+                For Each address In addressesToAdd
                     Dim key As String = Nothing
 
                     Select Case addressType
