@@ -146,6 +146,9 @@ Module AutoBackupHelper
         ByVal usersToBeNotified As List(Of AutoBackupFunctions.UserToBeNotified), ByVal logId As Integer)
         ' A save replaces the whole list: every row is deleted, then each given user is inserted.
         ' An empty list leaves no one to notify, and duplicates are inserted as given.
+        If usersToBeNotified Is Nothing Then
+            Throw New ArgumentNullException("usersToBeNotified")
+        End If
         deleteAnyNotificationUsers(logId)
         For Each aUser As AutoBackupFunctions.UserToBeNotified In usersToBeNotified
             Globals.Exporter.ExecuteBatch("backupnotification_INSERT",
