@@ -54,7 +54,7 @@ Friend NotInheritable Class FileHelpers
             ' cnt is raised before use, so passing 0 makes the first alternative name use 1. The
             ' extension must include its dot.
             cnt += 1
-            newFileName = folderPath & "\" & cleanName & "(" & cnt & extension
+            newFileName = folderPath & "\" & cleanName & "(" & cnt & ")" & extension
         End While
         Return newFileName
     End Function
@@ -148,7 +148,7 @@ Public NotInheritable Class HubService
         InitializeComponent()
 
         ' Create the source, if it does not already exist.
-        If Not System.Diagnostics.EventLog.SourceExists(ServiceConnection.EventLogName) Then
+        If Not System.Diagnostics.EventLog.SourceExists(ServiceConnection.ServiceName) Then
             System.Diagnostics.EventLog.CreateEventSource(ServiceConnection.ServiceName, ServiceConnection.EventLogName)
         End If
         EventLog1.Source = ServiceConnection.ServiceName
