@@ -84,14 +84,14 @@ Module BackgroundServiceManagement
 
         If Not _runningServices Is Nothing Then
 
-            ' The list is not cleared, so IsServiceRunning keeps reporting these names until
-            ' StartServices builds a new list.
+            ' The list is cleared afterwards, so IsServiceRunning no longer reports these names.
             For Each bgService As BackgroundService In _runningServices
 
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54314929) & bgService.serviceName, 16031, 9, 0)
                 bgService.stopThread()
 
             Next
+            _runningServices.Clear()
 
         End If
 
