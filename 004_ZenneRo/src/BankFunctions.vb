@@ -139,12 +139,14 @@ Public Module BankFunctions
             End If
 
             ' Searches by an exact, case-sensitive match on ACCOUNT_REF.
-            For Each b As BankCode In bankCodes
-                If b.ACCOUNT_REF = accountRefToFind Then
-                    containsAccountRef = True
-                    Exit For
-                End If
-            Next
+            SyncLock bankLock
+                For Each b As BankCode In bankCodes
+                    If b.ACCOUNT_REF = accountRefToFind Then
+                        containsAccountRef = True
+                        Exit For
+                    End If
+                Next
+            End SyncLock
 
             Return containsAccountRef
         End Function
@@ -173,7 +175,12 @@ Public Module BankFunctions
                 loadBankCodes(connectionMode)
             End If
 
-            For Each existingBankCode As BankCode In bankCodes
+            Dim currentBankCodes As List(Of BankCode)
+            SyncLock bankLock
+                currentBankCodes = New List(Of BankCode)(bankCodes)
+            End SyncLock
+
+            For Each existingBankCode As BankCode In currentBankCodes
                 If existingBankCode.ACCOUNT_REF = accountRefToFind Then
                     Return existingBankCode
                 End If
@@ -202,19 +209,19 @@ Public Module BankFunctions
             Dim cmd = SageAccountsSession.GetHandle(connectionMode <> Constants.ConnectionMode.odbc, False).getAccessTable("SELECT ACCOUNT_REF, ACCOUNT_TYPE, CURRENCY, NAME FROM BANK WHERE UPPER(DELETED) = 'N' ORDER BY ACCOUNT_REF")
             ' Read positions on the first row. The loop handles the current row before testing
             ' MoveNext, so that first row is included.
-            cmd.Read()
-
-            Do
-                ' The query path fills only the ref, type, currency, name and record number. Split
-                ' counts, transaction counts and the foreign balance stay at zero.
-                Dim nextRow As New BankCode
-                nextRow.ACCOUNT_REF = CStr(cmd.Fields.Item("ACCOUNT_REF").Value)
-                nextRow.ACCOUNT_TYPE = CInt(cmd.Fields.Item("ACCOUNT_TYPE").Value)
-                nextRow.CURRENCY = CInt(cmd.Fields.Item("CURRENCY").Value)
-                nextRow.NAME = CStr(cmd.Fields.Item("NAME").Value)
-                nextRow.RecordNumber = CInt(cmd.RecordNumber)
-                newBankCodes.Add(nextRow)
-            Loop Until Not cmd.MoveNext
+            If cmd.Read() Then
+                Do
+                    ' The query path fills only the ref, type, currency, name and record number. Split
+                    ' counts, transaction counts and the foreign balance stay at zero.
+                    Dim nextRow As New BankCode
+                    nextRow.ACCOUNT_REF = CStr(cmd.Fields.Item("ACCOUNT_REF").Value)
+                    nextRow.ACCOUNT_TYPE = CInt(cmd.Fields.Item("ACCOUNT_TYPE").Value)
+                    nextRow.CURRENCY = CInt(cmd.Fields.Item("CURRENCY").Value)
+                    nextRow.NAME = CStr(cmd.Fields.Item("NAME").Value)
+                    nextRow.RecordNumber = CInt(cmd.RecordNumber)
+                    newBankCodes.Add(nextRow)
+                Loop Until Not cmd.MoveNext
+            End If
 
             ' The cache is swapped only after the whole list is built, so readers under bankLock
             ' see either the old list or the new one.
