@@ -249,8 +249,8 @@ Public NotInheritable Class BullhornIntegrationService
         Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         postAddress = Replace("https://request.bullhornstaffing.com/activate/mfa?pin=VALUEPIN&response_type=code&client_id=APPKEY&username=USERNAME&password=PW", "APPSECRET", appSecret)
         postAddress = Replace(postAddress, "APPKEY", applicationKey)
-        postAddress = Replace(postAddress, "USERNAME", auth0Id)
-        postAddress = Replace(postAddress, "PW", password)
+        postAddress = Replace(postAddress, "USERNAME", WebUtility.UrlEncode(auth0Id))
+        postAddress = Replace(postAddress, "PW", WebUtility.UrlEncode(password))
 
         ' Any redirects are followed, and GetResponseInfo then reads the last response so the
         ' authorization code can be taken from the final URI's query string.
@@ -349,7 +349,7 @@ Public NotInheritable Class BullhornIntegrationService
 
         Dim appSecret As String = Settings.getValue("BullhornAppSecret" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
         Dim postAddress As String = Replace("https://auth.bullhornstaffing.com/oauth/token?grant_type=refresh_token&refresh_token=", "APPSECRET", appSecret, 1, -1, CompareMethod.Binary) _
-        + WebUtility.UrlEncode(refreshToken) + "&client_id=" + applicationKey + "&client_secret=" + redirectURI
+        + WebUtility.UrlEncode(refreshToken) + "&client_id=" + applicationKey + "&client_secret=" + appSecret
         Dim temp As String = wcBl.UploadString(postAddress, String.Empty)
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "JSON - Got Logon With RefreshToken", 46808, 0, 0)
