@@ -119,17 +119,20 @@ Friend NotInheritable Class CacheFileManager
         StartInfo.RedirectStandardError = True
         StartInfo.Arguments = StringTable.GetString(-54515075) & Source & StringTable.GetString(-54301985) & Source & StringTable.GetString(-54515091) & SourceFile & StringTable.GetString(-54515107) & OutputFile & StringTable.GetString(-54265766)
         ToolProcess = Process.Start(StartInfo)
+        ToolProcess.BeginOutputReadLine()
+        ToolProcess.BeginErrorReadLine()
+        Dim Exited As Boolean = False
         Try
             ' Waits at most 10 seconds; if the tool is still running then, the method carries on
             ' anyway.
-            ToolProcess.WaitForExit(10000)
+            Exited = ToolProcess.WaitForExit(10000)
         Finally
             ' Dispose frees only the process handle; it does not stop the tool.
             ToolProcess.Dispose()
         End Try
-        ' The source file is replaced only when the tool left an output file; otherwise it stays
-        ' as it was.
-        If System.IO.File.Exists(OutputFile) Then
+        ' The source file is replaced only when the tool exited in time and left an output file;
+        ' otherwise it stays as it was.
+        If Exited AndAlso System.IO.File.Exists(OutputFile) Then
             ' File.Move on .NET Framework throws if the target exists, so the source must be
             ' deleted first.
             System.IO.File.Delete(SourceFile)
