@@ -48,8 +48,6 @@ Module CharityFundFunctions
         End Function
 
         Friend Shared Sub resetList()
-            If charityFunds IsNot Nothing Then charityFunds.Clear()
-            If charityFundsLookup IsNot Nothing Then charityFundsLookup.Clear()
             charityFunds = Nothing
             charityFundsLookup = Nothing
             charityFundsLoaded = False
@@ -59,8 +57,8 @@ Module CharityFundFunctions
             If newCharityFunds Is Nothing Then Return
 
             SyncLock charityFundLock
-                ' Clears the previous list in place, so a list returned earlier by getCharityFunds
-                ' without the dummy is emptied as well.
+                ' Drops the previous list, so a list returned earlier by getCharityFunds
+                ' without the dummy keeps its contents.
                 resetList()
                 charityFunds = newCharityFunds
                 Try
@@ -130,6 +128,8 @@ Module CharityFundFunctions
                     Dim fund As New CharityFund
                     fund.FUNDID = adoDB.FUNDID
                     fund.DESCRIPTION = adoDB.DESCRIPTION
+                    fund.NOMINAL = adoDB.NOMINAL
+                    fund.BALANCE = adoDB.BALANCE
                     fund.recordNumber = f
                     charityFnds.Add(fund)
                 End If
