@@ -91,6 +91,7 @@ Module CompanyServiceLoader
     ''' previousCompany is passed ByRef but never reassigned here.
     ''' </summary>
     Private Function LoadCompanyService(c As Company, ByRef previousCompany As CompanyService) As CompanyService
+        Dim companyDomain As AppDomain = Nothing
 
 
         Try
@@ -98,7 +99,7 @@ Module CompanyServiceLoader
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Loading Company app Domain for: " & c.GetId(), 5005, 0, 0)
             ' Every domain shares this domain's base directory and probing path, so it resolves
             ' the same assemblies. Id 3 gives the name "Company 3".
-            Dim companyDomain As AppDomain = AppDomain.CreateDomain("Company " & c.GetId(), AppDomain.CurrentDomain.Evidence, AppDomain.CurrentDomain.BaseDirectory, AppDomain.CurrentDomain.RelativeSearchPath, False)
+            companyDomain = AppDomain.CreateDomain("Company " & c.GetId(), AppDomain.CurrentDomain.Evidence, AppDomain.CurrentDomain.BaseDirectory, AppDomain.CurrentDomain.RelativeSearchPath, False)
             'Send Debug Event - Starting Sub Program Event Id 5006
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Loading Company Program for: " & c.GetId(), 5006, 0, 0)
             Dim service = CType(companyDomain.CreateInstanceAndUnwrap(GetType(CompanyService).Assembly.FullName, GetType(CompanyService).FullName), CompanyService)
@@ -108,6 +109,7 @@ Module CompanyServiceLoader
             If c.GetId() <> 0 Then
                 If previousCompany Is Nothing Then
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Company0 not loaded!: ", 5007, 0, 0)
+                    AppDomain.Unload(companyDomain)
                     Return Nothing
                 End If
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.None, "Running Process 1: " & c.GetId(), 5008, 0, 0)
@@ -123,6 +125,12 @@ Module CompanyServiceLoader
 
         Catch ex As Exception
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Loading Company Process Failed for " & c.GetId() & ": " & ex.ToString(), 5011, 0, 0)
+            If companyDomain IsNot Nothing Then
+                Try
+                    AppDomain.Unload(companyDomain)
+                Catch
+                End Try
+            End If
         End Try
 
 
