@@ -243,6 +243,10 @@ Friend NotInheritable Class CompanySettings
             Call lCompanySettings.Currency2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & lCompanySuffix))
             Call lCompanySettings.Prefix2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & lCompanySuffix))
             Call lCompanySettings.Suffix2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & lCompanySuffix))
+            Call lCompanySettings.Locked(AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54301120) & lCompanySuffix))
+            Call lCompanySettings.Region2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301001) & lCompanySuffix))
+            Call lCompanySettings.Owner2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301027) & lCompanySuffix))
+            Call lCompanySettings.Host2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301045) & lCompanySuffix))
             Call lCompanySettings.Port(CInt(AdvantageCommonCode.Settings.getValue("SageWebServerPort" & lCompanySuffix)))
 
             ' A stored port of -1 gives each company its own default port, 8250 plus its index.
