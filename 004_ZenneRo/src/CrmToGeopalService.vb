@@ -204,37 +204,39 @@ Module CrmToGeopal
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54337413), 28021, 28, 0)
 
-            While reader.Read()
-                Dim crmJob As New CrmJobRecord
+            Try
+                While reader.Read()
+                    Dim crmJob As New CrmJobRecord
 
-                For i As Integer = 0 To reader.FieldCount - 1
-                    Dim name = reader.GetName(i).ToLower
-                    Dim value = reader(i)
+                    For i As Integer = 0 To reader.FieldCount - 1
+                        Dim name = reader.GetName(i).ToLower
+                        Dim value = reader(i)
 
-                    ' Every value starts out as either Nothing or a String. The lookups further
-                    ' down may replace a value with whatever object the lookup query returns.
-                    If TypeOf value Is System.DBNull Then value = Nothing Else value = CStr(value)
+                        ' Every value starts out as either Nothing or a String. The lookups further
+                        ' down may replace a value with whatever object the lookup query returns.
+                        If TypeOf value Is System.DBNull Then value = Nothing Else value = CStr(value)
 
-                    ' Keys are stored lowercased, so any key used later to read dict must be the
-                    ' lowercased column name. Two columns that differ only by case make Add throw
-                    ' ArgumentException.
-                    crmJob.dict.Add(name, value)
-                Next
+                        ' Keys are stored lowercased, so any key used later to read dict must be the
+                        ' lowercased column name. Two columns that differ only by case make Add throw
+                        ' ArgumentException.
+                        crmJob.dict.Add(name, value)
+                    Next
 
-                'write all the fields to the event log
-                Dim sb As New Text.StringBuilder
-                For Each k In crmJob.dict.Keys
-                    sb.Append(StringTable.GetString(-54265766) + k + StringTable.GetString(-54335633) & crmJob.dict(k) & StringTable.GetString(-54335655))
-                Next
+                    'write all the fields to the event log
+                    Dim sb As New Text.StringBuilder
+                    For Each k In crmJob.dict.Keys
+                        sb.Append(StringTable.GetString(-54265766) + k + StringTable.GetString(-54335633) & crmJob.dict(k) & StringTable.GetString(-54335655))
+                    Next
 
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54337433) + sb.ToString, 28046, 0, 0)
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54337433) + sb.ToString, 28046, 0, 0)
 
-                jobsToBeProcessed.Add(crmJob)
-            End While
-
-            ' The reader has to be closed before the lookups below. A SqlConnection without MARS
-            ' cannot run another command while a reader is still open on it.
-            reader.Close()
+                    jobsToBeProcessed.Add(crmJob)
+                End While
+            Finally
+                ' The reader has to be closed before the lookups below. A SqlConnection without MARS
+                ' cannot run another command while a reader is still open on it.
+                reader.Close()
+            End Try
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54337463), 28022, 28, 0)
 
@@ -669,7 +671,7 @@ Module CrmToGeopal
                                 value = TemplateNames(CStr(value))
                             Else
                                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54334594) & value & StringTable.GetString(-54334622), 28044, 0, 0)
-                                Throw New RecoverableException(StringTable.GetString(-54334569) & value)
+                                Throw New ApplicationException(StringTable.GetString(-54334569) & value)
                             End If
                         End If
 
