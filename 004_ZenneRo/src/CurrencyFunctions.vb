@@ -105,9 +105,10 @@ Module CurrencyFunctions
 
             SyncLock currencyLock
 
-                ' This clears the old list in place as well as dropping it, so a list handed out
-                ' earlier by getCurrencies is emptied too.
-                resetList()
+                ' This drops the old list without clearing it, so a list handed out
+                ' earlier by getCurrencies keeps its contents.
+                currencyDictionary = Nothing
+                currencyListLoaded = False
 
                 currencyList = New List(Of Currency)
                 For Each newCurrency In newCurrencies
@@ -193,7 +194,7 @@ Module CurrencyFunctions
             End If
 
             Dim ndx As Short = SetupDataFunctions.SetupData.getBaseCurrencyId()
-            Return CType(currencyList(ndx), Currency)
+            Return getCurrencyById(ndx)
         End Function
 
         Friend Shared Sub loadCurrencies(connectionMode As Constants.ConnectionMode)
