@@ -443,6 +443,7 @@ Module CustomerCommandProcessor
         If Globals.UserSession.ExecuteBatch(query, parameters, 0, False).GetCount() = 1 Then ' 1 row updated or inserted - either way it worked
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, If(StringTable.GetString(-54338912) + CStr(template.id), String.Empty), 317, 27, threadId)
         Else 'something went wrong!
+            updateWasOK = False
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54338833) + CStr(template.id) + StringTable.GetString(-54301379), 318, 27, threadId)
         End If
 
@@ -651,11 +652,11 @@ Module CustomerCommandProcessor
                 bccRecipients.Add(bccRecipient)
             End If
 
-            SendDocumentEmail(fromAddress, replyToAddress, toRecipients.ToList(), emailSubject, emailTitle, bccRecipients.ToList(), invoice, invoiceNo,
+            outcome._succeeded = SendDocumentEmail(fromAddress, replyToAddress, toRecipients.ToList(), emailSubject, emailTitle, bccRecipients.ToList(), invoice, invoiceNo,
                               bodyHtmlBuilder.ToString, threadId, New List(Of String) From {pdfFilePath})
-            ' The outcome reports success once the email is handed over. Queueing errors are
+            ' The outcome reports success only when SendDocumentEmail queued the email. Queueing errors are
             ' caught and logged inside SendDocumentEmail.
-            outcome._message = StringTable.GetString(-54341009) + toString
+            If outcome._succeeded Then outcome._message = StringTable.GetString(-54341009) + toString
 
         Catch ex As Exception
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54341042) + ex.ToString, 29038, 0, threadId)
@@ -797,9 +798,9 @@ Module CustomerCommandProcessor
                 bccRecipients.Add(bccRecipient)
             End If
 
-            SendDocumentEmail(fromAddress, replyToAddress, toRecipients.ToList(), emailSubject, emailTitle, bccRecipients.ToList(), salesOrder, orderNo,
+            outcome._succeeded = SendDocumentEmail(fromAddress, replyToAddress, toRecipients.ToList(), emailSubject, emailTitle, bccRecipients.ToList(), salesOrder, orderNo,
                               bodyHtmlBuilder.ToString, threadId, New List(Of String) From {pdfFilePath})
-            outcome._message = StringTable.GetString(-54341009) + toString
+            If outcome._succeeded Then outcome._message = StringTable.GetString(-54341009) + toString
 
         Catch ex As Exception
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54341284) + ex.ToString, 29039, 0, threadId)

@@ -518,8 +518,8 @@ Partial Module PurchaseOrderProcessing
 		args.Add(version)
 		args.Add(id)
 
-		' Exactly one affected row counts as saved; otherwise only a warning is logged. The
-		' function returns True either way.
+		' Exactly one affected row counts as saved; otherwise a warning is logged and False is
+		' returned.
 		If Globals.Reporting.ExecuteBatch(sql, args, 0, False).GetCount() = 1 Then
 			If Not d Then
 				' Only non-default template changes are pushed to the background service.
@@ -530,7 +530,7 @@ Partial Module PurchaseOrderProcessing
 
 		End If
 		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54485735) & c.id, 52806, 27, m)
-		Return result
+		Return False
 
 	End Function
 
