@@ -316,6 +316,7 @@ Public NotInheritable Class DataAccess
             Return IIf(_rdr.IsDBNull(column), Nothing, _rdr.GetString(column))
         Catch
             If ThrowOnErr Then
+                If Not _rdr.IsDBNull(column) Then Throw
                 Return Nothing
             Else
                 Return String.Empty
