@@ -46,9 +46,10 @@ Friend NotInheritable Class SageDataCacheUpdater
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "SageDataCacheFileWriter.saveDataSection() exiting due to thread abort request", 16452, 10, 0)
 
             Catch x As Exception
-                ' Any other exception is logged and swallowed, so the caller counts the attempt as
-                ' succeeded.
+                ' Any other exception is logged and rethrown, so the caller decides whether to
+                ' retry or stop.
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "SageDataCacheFileWriter.saveDataSection() [serious unhandled exception]" & x.ToString(), 16453, 10, 0)
+                Throw
 
             Finally
                 ' This runs even when StartComSession threw.

@@ -40,6 +40,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54037878) & dataFile.table & StringTable.GetString(-54037785), 16427, 10, 0)
             Catch ex As Exception
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54038238) & dataFile.table & StringTable.GetString(-54378644) & ex.ToString, 16425, 10, 0)
+                Throw
             Finally
                 ' The session is released before the mutex, and only when it was connected live.
                 If Me._copyFromSageLiveDatabaseDone Then SageAccountsSession.ReleaseSession(True, True, False)
