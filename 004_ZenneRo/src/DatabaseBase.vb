@@ -456,91 +456,93 @@ Friend MustInherit Class DatabaseBase
                 ' success. A failure sleeps 1000 ms while still holding the lock, so other threads
                 ' on this instance wait too. Retries 0 to 4 each sleep, and the failure at retries
                 ' = 5 rethrows, so a call can hold the lock for about five seconds.
-                Do
+                SyncLock threadLock
+                    Do
 
-                    ' Does this happen one thread at a time?
-                    SyncLock threadLock
+                        ' Does this happen one thread at a time?
+                        SyncLock threadLock
 
-                        Try
+                            Try
 
-                            Using sqlCmd As DbCommand = commandObject(sqlCommand)
+                                Using sqlCmd As DbCommand = commandObject(sqlCommand)
 
-                                If parameters IsNot Nothing Then
-                                    For Each param As Object In parameters
-                                        ' List order must match placeholder order in sqlCommand.
-                                        Dim newParam As DbParameter = parameter()
-                                        newParam.Value = param
-                                        sqlCmd.Parameters.Add(newParam)
-                                    Next
+                                    If parameters IsNot Nothing Then
+                                        For Each param As Object In parameters
+                                            ' List order must match placeholder order in sqlCommand.
+                                            Dim newParam As DbParameter = parameter()
+                                            newParam.Value = param
+                                            sqlCmd.Parameters.Add(newParam)
+                                        Next
+                                    End If
+
+                                    retCode.SetCount(sqlCmd.ExecuteNonQuery)
+
+                                    retCode.SetEnabled(True)
+
+                                    Exit Do
+
+                                End Using
+
+                            Catch ex As Exception
+
+                                ' These errors are not retried
+                                If ex.Message.StartsWith(StringTable.GetString(-54433476)) Then
+                                    Throw
                                 End If
 
-                                retCode.SetCount(sqlCmd.ExecuteNonQuery)
-
-                                retCode.SetEnabled(True)
-
-                                Exit Do
-
-                            End Using
-
-                        Catch ex As Exception
-
-                            ' These errors are not retried
-                            If ex.Message.StartsWith(StringTable.GetString(-54433476)) Then
-                                Throw
-                            End If
-
-                            If ex.Message.Contains(StringTable.GetString(-54433500)) Then
-                                Throw
-                            End If
-
-                            If ex.Message = StringTable.GetString(-54433536) Then
-                                Throw
-                            End If
-
-                            ' Give up after five retries
-                            If retries >= 5 Then
-
-                                Dim parameterList As String = String.Empty
-                                If parameters IsNot Nothing Then
-                                    For Each param As Object In parameters
-                                        parameterList &= StringTable.GetString(-54354758) & param.ToString
-                                    Next
+                                If ex.Message.Contains(StringTable.GetString(-54433500)) Then
+                                    Throw
                                 End If
 
-                                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54433453) & ex.Message & StringTable.GetString(-54433400) & sqlCommand & StringTable.GetString(-54433284) & parameterList, 53052, 0, callingLine)
-                                Throw
+                                If ex.Message = StringTable.GetString(-54433536) Then
+                                    Throw
+                                End If
 
-                            End If
+                                ' Give up after five retries
+                                If retries >= 5 Then
 
-                            If ex.Message.Contains(StringTable.GetString(-54433300)) Then
-                                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54433735), 53020, 0, callingLine)
-                            Else
-                                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54433772) & ex.Message & StringTable.GetString(-54298159), 53051, 0, callingLine)
-                            End If
+                                    Dim parameterList As String = String.Empty
+                                    If parameters IsNot Nothing Then
+                                        For Each param As Object In parameters
+                                            parameterList &= StringTable.GetString(-54354758) & param.ToString
+                                        Next
+                                    End If
 
-                            ' Stop retrying when the application is busy
-                            If Globals.Busy Then
-                                Exit Do
-                            End If
+                                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54433453) & ex.Message & StringTable.GetString(-54433400) & sqlCommand & StringTable.GetString(-54433284) & parameterList, 53052, 0, callingLine)
+                                    Throw
 
-                            Thread.Sleep(1000)
-                            retries += 1
+                                End If
 
-                        End Try
+                                If ex.Message.Contains(StringTable.GetString(-54433300)) Then
+                                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54433735), 53020, 0, callingLine)
+                                Else
+                                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54433772) & ex.Message & StringTable.GetString(-54298159), 53051, 0, callingLine)
+                                End If
 
-                    End SyncLock
+                                ' Stop retrying when the application is busy
+                                If Globals.Busy Then
+                                    Exit Do
+                                End If
 
-                Loop
+                                Thread.Sleep(1000)
+                                retries += 1
 
-                ' Get the last inserted row id if so directed
-                If getLastRowId Then
+                            End Try
 
-                    ' Read after the lock is released, this is the last insert on the connection
-                    ' when the line runs. An id above 2147483647 makes CInt throw, and the outer
-                    ' catch logs it.
-                    retCode.SetLimit(CInt(SqliteConnection.LastInsertRowId))
+                        End SyncLock
 
-                End If
+                    Loop
+
+                    ' Get the last inserted row id if so directed
+                    If getLastRowId Then
+
+                        ' Read while the lock is still held, this is the last insert of this call.
+                        ' An id above 2147483647 makes CInt throw, and the outer
+                        ' catch logs it.
+                        retCode.SetLimit(CInt(SqliteConnection.LastInsertRowId))
+
+                    End If
+                End SyncLock
 
             Catch sqlEx As SQLiteException
 
@@ -936,7 +938,9 @@ Friend MustInherit Class DatabaseBase
                     End If
 
                     ' Return the value from the table
-                    Return dbCmd.ExecuteScalar.ToString
+                    Using dbCmd
+                        Return dbCmd.ExecuteScalar.ToString
+                    End Using
 
                 Catch ex As Exception
 
