@@ -171,11 +171,10 @@ Public NotInheritable Class DayBookImporter
         fileNamePart = IO.Path.GetFileName(fileNamePart)
         fileNamePart = IO.Path.ChangeExtension(fileNamePart, Nothing)
 
-        Dim outputFile As String = IO.Path.Combine(exportFolder, fileNamePart & StringTable.GetString(-54309938))
+        Dim outputFile As String = GetUniqueFileName(IO.Path.Combine(exportFolder, fileNamePart & StringTable.GetString(-54309938)))
 
         If parts.Length > 3 Then
 
-            ' StreamWriter overwrites an existing file of the same name.
             Using swOutput As New IO.StreamWriter(outputFile)
 
                 Dim line As String = StringTable.GetString(-54430815)
