@@ -176,10 +176,10 @@ Public NotInheritable Class DayRecordInvoice
         If theStringToUseForDate IsNot Nothing AndAlso _
             DateTime.TryParse(theStringToUseForDate, the_date_to_not_process_after) Then
 
-            ' An unparseable record_date gives DateTime.MinValue, so any valid end date rejects
-            ' the record here, before the later date check.
+            ' An unparseable record_date gives DateTime.MinValue, which passes here and is
+            ' rejected by the later date check.
             Dim this_day_record_can_be_processed As DateTime = getFormattedDateForDB(String.Empty)
-            If the_date_to_not_process_after > this_day_record_can_be_processed Then
+            If this_day_record_can_be_processed > the_date_to_not_process_after Then
                 Dim m As String = day_record_id & DLM & this_day_record_can_be_processed.ToString("yyyy-MM-dd") & " occurs greater than the end_date " & theStringToUseForDate & " allowed if mode is set To Test And trigger is manual. "
                 _validationErrors.Add(m)
                 d.SetFlag1(False)
@@ -349,8 +349,8 @@ Public NotInheritable Class DayRecordInvoice
         End If
 
         'A line is shown when there is a value or when zero value lines are to be shown.
-        If (Me.Customer_Sold <> 0 And Me.Customer_show_zero_value_lines <> 0) Or _
-             CBool(CBool(Me.Recipient_Sold <> 0) And Me.Recipient_show_zero_value_lines) Then
+        If (Me.Customer_Sold <> 0 Or Me.Customer_show_zero_value_lines <> 0) Or _
+             (Me.Recipient_Sold <> 0 Or Me.Recipient_show_zero_value_lines <> 0) Then
 
             Dim oProduct As ProductCode = Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, Me.Invoice_Product_Code)
             ' Nothing equals String.Empty here, so a product with no stock code also counts as
@@ -428,7 +428,7 @@ Public NotInheritable Class DayRecordInvoice
         strSQL = "SELECT * FROM invoicebuilder WHERE id=?"
         theParams = New List(Of Object) From {day_record_id}
 
-        If Convert.ToInt32(Globals.Gateway.ExecuteQuery(strSQL, theParams, 0).Rows(0).Item("count")) > 0 Then
+        If Globals.Gateway.ExecuteQuery(strSQL, theParams, 0).Rows.Count > 0 Then
             strSQL = "UPDATE invoicebuilder SET data=?,date_will_be_processed=?,updated_time=? WHERE id = ?"
 
             theParams = New List(Of Object) From {theJson, date_will_be_processed, updated_time_as_now, day_record_id}
@@ -701,8 +701,8 @@ Public NotInheritable Class DayRecordInvoice
             theInvoiceDate,
             recordDate,
             invoice_doc,
-            _documentTableNames(d.theInvoiceSubType),
-            po_number
+            po_number,
+            _documentTableNames(d.theInvoiceSubType)
         }
         Globals.Gateway.ExecuteBatch(theSql, theParams, 0, False)
     End Sub
@@ -757,9 +757,9 @@ Public NotInheritable Class DayRecordInvoice
     Private Function removeChangedLineItemsFromIbFromDb(ByVal c As List(Of LineItem)) As List(Of LineItem)
         ' Walks backwards so RemoveAt does not shift items that have not been visited yet.
         For a = c.Count - 1 To 0 Step -1
-            ' Matching is by substring of the decimal text. Id 12 also matches lines whose
-            ' COMMENT_1 is 112 or 120.
-            If c.Item(a).COMMENT_1.Contains(day_record_id) Then
+            ' Matching is by the whole decimal text of the id, as written by
+            ' getSingleInvoiceChanges.
+            If c.Item(a).COMMENT_1 = Me.day_record_id.ToString Then
                 c.RemoveAt(a)
             End If
         Next
@@ -1194,7 +1194,7 @@ Public NotInheritable Class DayRecordInvoice
                 End If
                 theDocumentSkeleton.LinkedLedgerDocument2().CUST_ORDER_NUMBER = Me.Customer_PO_Number
 
-                If Me.Customer_Sold_Per.Trim.ToUpper = KG Then
+                If Me.Customer_Sold_Per IsNot Nothing AndAlso Me.Customer_Sold_Per.Trim.ToUpper = KG Then
                     Dim t = Me.weight_net / 1000
                 End If
 
@@ -1238,7 +1238,7 @@ Public NotInheritable Class DayRecordInvoice
                 End If
                 theDocumentSkeleton.LinkedLedgerDocument2().CUST_ORDER_NUMBER = Me.Recipient_PO_Number
 
-                If Me.Recipient_Sold_Per.Trim.ToUpper = KG Then
+                If Me.Recipient_Sold_Per IsNot Nothing AndAlso Me.Recipient_Sold_Per.Trim.ToUpper = KG Then
                     Dim t = Me.weight_net / 1000
                 End If
 
@@ -1276,7 +1276,7 @@ Public NotInheritable Class DayRecordInvoice
                 theDocumentSkeleton.LinkedLedgerDocument2().SUPP_ORDER_NUMBER = String.Empty
                 theDocumentSkeleton.LinkedLedgerDocument2().CUST_ORDER_NUMBER = theDocumentSkeleton.LinkedLedgerDocument2().SUPP_ORDER_NUMBER
 
-                If Me.Customer_Rebated_Per.Trim.ToUpper = KG Then
+                If Me.Customer_Rebated_Per IsNot Nothing AndAlso Me.Customer_Rebated_Per.Trim.ToUpper = KG Then
                     Dim t = Me.weight_net / 1000
                 End If
 
