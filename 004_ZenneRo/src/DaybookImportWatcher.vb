@@ -92,8 +92,8 @@ Public NotInheritable Class DaybookImportWatcher
     Private Shared queuedFiles As List(Of String) = Nothing
     Private Shared Sub QueueFile(filePath As String)
         If queuedFiles Is Nothing Then queuedFiles = New List(Of String)
-        ' A full path is queued only once while this list lives. Nothing here removes entries, so
-        ' a later file arriving at the same path is ignored.
+        ' A full path is queued only once while it is still waiting. MoveFile removes the entry
+        ' after the file is moved away, so a later file arriving at the same path is queued again.
         If queuedFiles.Contains(filePath) Then Exit Sub
         queuedFiles.Add(filePath)
         Dim task As New ScheduledTask(StringTable.GetString(-54317969), JsonConvert.SerializeObject(filePath, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.WELLATIA_DAYBOOK_IMPORTER)
@@ -154,6 +154,7 @@ Public NotInheritable Class DaybookImportWatcher
                 IO.File.Delete(target)
             End If
             IO.File.Move(filePath, target)
+            If queuedFiles IsNot Nothing Then queuedFiles.Remove(filePath)
         Catch ex As Exception
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54312593) & filePath & StringTable.GetString(-54300417) & targetFolder & StringTable.GetString(-54312632) & ex.Message, 37608US, 0S, 0)
         End Try
