@@ -69,22 +69,22 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
         EnsureFolders(WatchFolder.SUPPLIER_PRODUCTION)
         EnsureFolders(WatchFolder.SUPPLIER_TEST)
         EnsureFolders(WatchFolder.SUPPLIER_OTHER)
-        ' Files already waiting in the folders raise no Created event, so they are imported once
-        ' here before watching starts.
-        executeMonitoredAction()
 
         'Monitor the directories for new files
         Dim strSageOutboundDirectory As String
         Dim eventHandler As FileSystemEventHandler
-        strSageOutboundDirectory = Settings.getValue(StringTable.GetString(-54311764)) & StringTable.GetString(-54300513) & getSubdirectoryLocation(WatchFolder.SUPPLIER_PRODUCTION)
+        strSageOutboundDirectory = GetFolderPath(WatchFolder.SUPPLIER_PRODUCTION)
         eventHandler = New FileSystemEventHandler(AddressOf onProductionFolderChanged)
         createDirectoryHook(strSageOutboundDirectory, eventHandler)
-        strSageOutboundDirectory = Settings.getValue(StringTable.GetString(-54311764)) & StringTable.GetString(-54300513) & getSubdirectoryLocation(WatchFolder.SUPPLIER_TEST)
+        strSageOutboundDirectory = GetFolderPath(WatchFolder.SUPPLIER_TEST)
         eventHandler = New FileSystemEventHandler(AddressOf onTestFolderChanged)
         createDirectoryHook(strSageOutboundDirectory, eventHandler)
-        strSageOutboundDirectory = Settings.getValue(StringTable.GetString(-54311764)) & StringTable.GetString(-54300513) & getSubdirectoryLocation(WatchFolder.SUPPLIER_OTHER)
+        strSageOutboundDirectory = GetFolderPath(WatchFolder.SUPPLIER_OTHER)
         eventHandler = New FileSystemEventHandler(AddressOf onOtherFolderChanged)
         createDirectoryHook(strSageOutboundDirectory, eventHandler)
+        ' Files already waiting in the folders raise no Created event, so an import pass is
+        ' requested once here after watching starts.
+        enterLock()
     End Sub
 
     ''' <summary>
@@ -188,7 +188,11 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
                 triggeredFromCreateFile = False
             End SyncLock
             'Perform the action
-            executeMonitoredAction()
+            Try
+                executeMonitoredAction()
+            Catch ex As Exception
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, "DralaNixIo - Monitoring general exception: " & ex.Message & ex.StackTrace, 37502, 0, 0)
+            End Try
 
             SyncLock monitoringLock
                 triggeredFromFileCreate = triggeredFromCreateFile
@@ -198,6 +202,12 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
         SyncLock runningLock
             isRunning = False
         End SyncLock
+        SyncLock monitoringLock
+            triggeredFromFileCreate = triggeredFromCreateFile
+        End SyncLock
+        If triggeredFromFileCreate Then
+            newLockThread()
+        End If
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54312402), 37509, 0, 0)
     End Sub
 
@@ -376,6 +386,7 @@ Partial Friend NotInheritable Class DralaNixIntegrationService
                 csvRows.AddRange(buildCsvRows(purchaseOrder, auditAction))
             Catch ex As Exception
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, StringTable.GetString(-54305005) & CStr(orderId) & StringTable.GetString(-54312944) & ex.ToString(), 37515, 0, 0)
+                result = False
             End Try
             If Not result Then
                 Exit For
