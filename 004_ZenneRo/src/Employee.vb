@@ -15,8 +15,7 @@ Public Class Employee
 	''' runtime throws, and the Catch handles it.
 	''' </summary>
 	Friend Sub New(ByVal sdoEmployee As Object)
-		' Any failure is logged and the object is still built. Properties assigned before the
-		' failure keep their values; the rest stay at their defaults.
+		' Any failure is logged and then rethrown, so no partly built object is returned.
 		Try
 			With sdoEmployee
 				' Account details come as indexed members. Index 0 fills the
@@ -103,7 +102,7 @@ Public Class Employee
 				Me.previousSurname = .previousSurname
 				Me.qDPatternStartDate = .qDPatternStartDate
 				' The collection loads after the Try depend on this value. If an earlier line
-				' throws, reference stays 0 when they run.
+				' throws, the constructor exits before they run.
 				Me.reference = .reference
 				Me.relationship = .relationship()
 				Me.secondBankAccountSplitType = .secondBankAccountSplitType
@@ -124,6 +123,7 @@ Public Class Employee
 			End With
 		Catch ex As Exception
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Exception loading employees from database..." & ex.ToString(), 0, 0, 0)
+			Throw
 		End Try
 
 		' These loads sit outside the Try, so their exceptions leave the constructor. CInt throws
