@@ -39,7 +39,7 @@ Public Class EmployeeDeduction
                 Dim deductionRate As New EmployeeDeductionRate(employeeId, Me.index, index, .Rate(index))
                 Me.deductionRates.Add(deductionRate)
 
-                Dim deductionTotalToDeduct As New EmployeeDeductionTotalToDeduct(employeeId, Me.index, index, .Rate(index))
+                Dim deductionTotalToDeduct As New EmployeeDeductionTotalToDeduct(employeeId, Me.index, index, .TotalToDeduct(index))
                 Me.deductionTotalsToDeduct.Add(deductionTotalToDeduct)
             Next
         End With
