@@ -33,27 +33,31 @@ Friend NotInheritable Class EchoServer
                 'Loop to receive all the data sent by the client.
 
 
-                i = stream.Read(bytes, 0, bytes.Length)
-                ' Read returns 0 only when the client closes its side, which ends this connection.
-                Do While (i <> 0)
-
-                    Dim msg() As Byte
-
-                    'Translate data bytes to a ASCII string.
-                    data = System.Text.Encoding.ASCII.GetString(bytes, 0, i)
-                    Console.WriteLine("Received: {0}", data)
-
-                    'Process the data sent by the client.
-                    data = data.ToUpper()
-
-                    msg = System.Text.Encoding.ASCII.GetBytes(data)
-
-                    'Send back a response.
-                    stream.Write(msg, 0, msg.Length)
-                    Console.WriteLine("Sent: {0}", data)
-
+                Try
                     i = stream.Read(bytes, 0, bytes.Length)
-                Loop
+                    ' Read returns 0 only when the client closes its side, which ends this connection.
+                    Do While (i <> 0)
+
+                        Dim msg() As Byte
+
+                        'Translate data bytes to a ASCII string.
+                        data = System.Text.Encoding.ASCII.GetString(bytes, 0, i)
+                        Console.WriteLine("Received: {0}", data)
+
+                        'Process the data sent by the client.
+                        data = data.ToUpper()
+
+                        msg = System.Text.Encoding.ASCII.GetBytes(data)
+
+                        'Send back a response.
+                        stream.Write(msg, 0, msg.Length)
+                        Console.WriteLine("Sent: {0}", data)
+
+                        i = stream.Read(bytes, 0, bytes.Length)
+                    Loop
+                Catch ex As System.IO.IOException
+                    Console.WriteLine("IOException: {0}", ex.Message)
+                End Try
 
                 client.Close()
 
@@ -114,6 +118,7 @@ Public NotInheritable Class BufferedFileWriter
 
     Private _bytesWritten As Long
     Private _sw As Stopwatch
+    Private _closeError As Exception
 
     Public Sub New(filename As String,
                  Optional writeThrough As Boolean = False,
@@ -182,6 +187,10 @@ Public NotInheritable Class BufferedFileWriter
         _threadDoneEvent.WaitOne()  ' all done
 
         _threadCanReadEvent.Set()  ' make sure nobody waiting
+
+        If _closeError IsNot Nothing Then
+            Throw New IO.IOException("Closing the file failed.", _closeError)
+        End If
 
     End Sub
 
@@ -302,16 +311,16 @@ Public NotInheritable Class BufferedFileWriter
 
         _sw.Stop()
 
-        ' Finish returns once this is set, which is before the file is closed below.
-        _threadDoneEvent.Set()
-
         ' close file and clean up
         Try
             f.Close()
             f.Dispose()
-        Catch
-
+        Catch ex As Exception
+            _closeError = ex
         End Try
+
+        ' Finish returns once this is set, which is after the file has been closed.
+        _threadDoneEvent.Set()
 
         fm.Close()
         fm.Dispose()
