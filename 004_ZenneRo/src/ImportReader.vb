@@ -149,60 +149,63 @@ Friend Module ImportReader
 
         transactionBodyQuery.BuildAndExecute()
 
-        While Not transactionBodyQuery.IsAtEnd()
-            ProjectTransaction = New ProjectTransaction()
+        Try
+            While Not transactionBodyQuery.IsAtEnd()
+                ProjectTransaction = New ProjectTransaction()
 
-            ProjectTransaction.TransactionID = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420781)))
-            ProjectTransaction.AuditTrailID = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420861)))
+                ProjectTransaction.TransactionID = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420781)))
+                ProjectTransaction.AuditTrailID = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420861)))
 
-            Dim typeString As String = CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54353148)))
-            ProjectTransaction.SetTransactionGroup(HeaderData.getSdoIntegerForTypeString(typeString))
-            Dim transactionTypeLabel As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(ProjectTransaction.GetTransactionGroup())
-            ProjectTransaction.SetDetail(transactionTypeLabel.type)
-            ProjectTransaction.SetMemo(transactionTypeLabel.name)
+                Dim typeString As String = CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54353148)))
+                ProjectTransaction.SetTransactionGroup(HeaderData.getSdoIntegerForTypeString(typeString))
+                Dim transactionTypeLabel As TransactionFunctions.TransactionTypeLabel = HeaderData.sdoIntegerToType(ProjectTransaction.GetTransactionGroup())
+                ProjectTransaction.SetDetail(transactionTypeLabel.type)
+                ProjectTransaction.SetMemo(transactionTypeLabel.name)
 
-            ProjectTransaction.transactionDate = CDate(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296764)))
-            ProjectTransaction.SetBatchReference(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296696))))
-            ProjectTransaction.SetReference(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296655))))
-            ProjectTransaction.SetPostingReference(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420746))))
-            ' The debit is stored as an absolute value, but the credit keeps its sign.
-            ProjectTransaction.SetDebitAmount(CDec(Math.Abs(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296981)))))
-            ProjectTransaction.SetCreditAmount(CDec(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420762))))
-            ProjectTransaction.CostCode = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54413954)))
-            ProjectTransaction.SetAmount(ProjectTransaction.GetDebitAmount() * ProjectTransaction.GetCreditAmount())
-            ProjectTransaction.SetDescription(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304274))))
-            ' Only a FatalException from DecodeTaxCode is caught. It is logged at ERR, which also raises a
-            ' ticket, and the line is kept without a unit id. Any other exception ends the whole
-            ' load.
-            Try
-                ProjectTransaction.SetUnitId(TransactionFunctions.DecodeTaxCode(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304525)))))
-            Catch ex As FatalException
-                EventLogWriter.WriteLog(LogLevel.[Error], ex.Message, 0, 0, 0)
-            End Try
+                ProjectTransaction.transactionDate = CDate(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296764)))
+                ProjectTransaction.SetBatchReference(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296696))))
+                ProjectTransaction.SetReference(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296655))))
+                ProjectTransaction.SetPostingReference(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420746))))
+                ' The debit is stored as an absolute value, but the credit keeps its sign.
+                ProjectTransaction.SetDebitAmount(CDec(Math.Abs(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54296981)))))
+                ProjectTransaction.SetCreditAmount(CDec(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54420762))))
+                ProjectTransaction.CostCode = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54413954)))
+                ProjectTransaction.SetAmount(ProjectTransaction.GetDebitAmount() - ProjectTransaction.GetCreditAmount())
+                ProjectTransaction.SetDescription(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304274))))
+                ' Only a FatalException from DecodeTaxCode is caught. It is logged at ERR, which also raises a
+                ' ticket, and the line is kept without a unit id. Any other exception ends the whole
+                ' load.
+                Try
+                    ProjectTransaction.SetUnitId(TransactionFunctions.DecodeTaxCode(CStr(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54304525)))))
+                Catch ex As FatalException
+                    EventLogWriter.WriteLog(LogLevel.[Error], ex.Message, 0, 0, 0)
+                End Try
 
-            ' CInt rounds a fractional value to the nearest integer, with halves to even.
-            ProjectTransaction.SetQuantity(CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54442959))))
+                ' CInt rounds a fractional value to the nearest integer, with halves to even.
+                ProjectTransaction.SetQuantity(CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54442959))))
 
-#Region "build a dictionary of lists of Line Items"
-            Dim headerRecordNumber As Int32 = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54352432)))
+    #Region "build a dictionary of lists of Line Items"
+                Dim headerRecordNumber As Int32 = CInt(transactionBodyQuery.GetFieldValue(StringTable.GetString(-54352432)))
 
-            If Not transactionsByHeader.Keys.Contains(headerRecordNumber) Then
-                transactionsByHeader.Add(headerRecordNumber, New List(Of ProjectTransaction)())
-            End If
-            transactionsByHeader(headerRecordNumber).Add(ProjectTransaction)
+                If Not transactionsByHeader.Keys.Contains(headerRecordNumber) Then
+                    transactionsByHeader.Add(headerRecordNumber, New List(Of ProjectTransaction)())
+                End If
+                transactionsByHeader(headerRecordNumber).Add(ProjectTransaction)
 
-            ' The check runs after the line has been added, so lines with group 0 are still
-            ' returned. Each one is logged at ERR and raises its own ticket.
-            If ProjectTransaction.GetTransactionGroup() = 0 Then
-                EventLogWriter.WriteLog(LogLevel.[Error], StringTable.GetString(-54421197) & ProjectTransaction.TransactionID, 0, 0, 0)
-            End If
-#End Region
+                ' The check runs after the line has been added, so lines with group 0 are still
+                ' returned. Each one is logged at ERR and raises its own ticket.
+                If ProjectTransaction.GetTransactionGroup() = 0 Then
+                    EventLogWriter.WriteLog(LogLevel.[Error], StringTable.GetString(-54421197) & ProjectTransaction.TransactionID, 0, 0, 0)
+                End If
+    #End Region
 
-            transactionBodyQuery.AdvanceRecord()
-        End While
+                transactionBodyQuery.AdvanceRecord()
+            End While
+        Finally
 
-        ' close the result set after all records were read
-        transactionBodyQuery.CloseAll()
+            ' close the result set after all records were read, or after a read failed
+            transactionBodyQuery.CloseAll()
+        End Try
 
         Return transactionsByHeader
     End Function
