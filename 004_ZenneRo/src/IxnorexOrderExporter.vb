@@ -245,9 +245,9 @@ Public NotInheritable Class IxnorexOrderExporter
             Dim order As IxnorexOrderLineTO = stratOrders(i)
             orderForUrn.Add(order)
             ' Groups are cut wherever the next line's URN differs, so only adjacent lines
-            ' share a group. The input arrives sorted by lineId, not by URN: URNs 5, 5, 7, 5
-            ' give three groups, [5, 5], [7] and [5], and each group becomes its own sales
-            ' order attempt.
+            ' share a group. The input arrives sorted by URN and then by lineId, so each
+            ' URN's lines are adjacent and form one group, which becomes one sales order
+            ' attempt.
             If i = stratOrders.Count - 1 OrElse stratOrders(i + 1).urn <> order.urn Then
                 ordersGrpdByURN.Add(orderForUrn)
                 orderForUrn = New List(Of IxnorexOrderLineTO)
@@ -507,19 +507,16 @@ Public NotInheritable Class IxnorexOrderExporter
                 ' marking step in sendOrdersToSage and is logged by sendDailyOrdersToSage.
                 ' Publications earlier in the loop are already invoiced by then.
                 Dim payTypeVatValue As String = getPayTypeVatValueFromPublication(pub)
-                Dim netValue, vatValue As Integer
+                Dim netValue, vatValue As Decimal
                 Dim salesRep As String = getSalesRepFromPublication(pub)
                 Dim ipaCode As String = getIpaCodeFromPublication(pub)
 
-                ' CInt rounds each line's Decimal to a whole number before summing, using
-                ' banker's rounding. Agency amounts of 9.99 and 8.88 become 10 and 9, and 2.5
-                ' would become 2. Fractions are therefore lost per line, not once on the
-                ' total. Lines whose vat equals the table value go to the net bucket, and
-                ' every other vat value goes to the VAT bucket.
-                netValue = stratOrders.Sum(Function(c) CInt(IIf(c.vat = StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.netAmount, 0)))
-                vatValue = stratOrders.Sum(Function(c) CInt(IIf(c.vat <> StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.netAmount, 0)))
-                Dim agencyNetValue As Integer = stratOrders.Sum(Function(c) CInt(IIf(c.vat = StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.agencyAmount, 0)))
-                Dim agencyVatValue As Integer = stratOrders.Sum(Function(c) CInt(IIf(c.vat <> StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.agencyAmount, 0)))
+                ' Each line's Decimal is summed exactly. Lines whose vat equals the table value
+                ' go to the net bucket, and every other vat value goes to the VAT bucket.
+                netValue = stratOrders.Sum(Function(c) CDec(IIf(c.vat = StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.netAmount, 0)))
+                vatValue = stratOrders.Sum(Function(c) CDec(IIf(c.vat <> StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.netAmount, 0)))
+                Dim agencyNetValue As Decimal = stratOrders.Sum(Function(c) CDec(IIf(c.vat = StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.agencyAmount, 0)))
+                Dim agencyVatValue As Decimal = stratOrders.Sum(Function(c) CDec(IIf(c.vat <> StringTable.GetString(-54393752) AndAlso c.publication = payTypeVatValue, c.agencyAmount, 0)))
                 ' This is used only when one of the sums is nonzero, and that needs at least
                 ' one line for this publication, so it is never Nothing where it is read.
                 Dim prevStratObj As IxnorexOrderLineTO = stratOrders.FirstOrDefault(Function(c) c.publication = payTypeVatValue)
@@ -746,9 +743,9 @@ Public NotInheritable Class IxnorexOrderExporter
             AddressOf IxnorexOrderLineTO.callConstructor, "getIxnorexOrderLinesForSage",
             True, paramList)
 
-        ' Sorting by lineId keeps a URN's lines together only when their line ids are
-        ' consecutive, because getOrdersGroupedByURN groups adjacent lines only.
-        Return ixnorexOrders.OrderBy(Function(m) m.lineId).ToList()
+        ' Sorting by URN and then lineId keeps a URN's lines together, because
+        ' getOrdersGroupedByURN groups adjacent lines only.
+        Return ixnorexOrders.OrderBy(Function(m) m.urn).ThenBy(Function(m) m.lineId).ToList()
 
     End Function
 
