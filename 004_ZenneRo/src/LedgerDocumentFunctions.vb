@@ -1192,7 +1192,7 @@ Module LedgerDocumentFunctions
             If Not AdvantageCommonCode.Licencing.Licence.getLicence Is Nothing AndAlso AdvantageCommonCode.Licencing.Licence.getLicence.isOperationLicensed(AdvantageCommonCode.Licencing.Operation.getOperationById(AdvantageCommonCode.Licencing.OperationId.category_based_discounting)) Then
                 If Not ProductFunctions.ProductCode.isSpecialProduct(line.STOCK_CODE) Then
                     Dim stockCategoryId As Short = ProductFunctions.StockCategory.getStockCategoryId(line.STOCK_CODE)
-                    Dim linesOfThisCategory As IEnumerable(Of LineItemFunctions.LineItem) = lineItems.Where(Function(otherLine) ProductFunctions.StockCategory.getStockCategoryId(line.STOCK_CODE) = stockCategoryId)
+                    Dim linesOfThisCategory As IEnumerable(Of LineItemFunctions.LineItem) = lineItems.Where(Function(otherLine) otherLine.isOfStockCategory(stockCategoryId)).ToList()
 
                     For Each lineOfThisCategory As LineItemFunctions.LineItem In linesOfThisCategory
                         Dim quantityOfOtherLines = getTotalQuantityOfOtherLines(lineOfThisCategory)
