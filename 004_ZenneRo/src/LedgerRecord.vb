@@ -670,6 +670,8 @@ Public NotInheritable Class LedgerRecord
             dataFile._isLoaded = False
             dataFile.WriteRecord(recordBytes, record.SequenceNumber, RecordFile.DataFileWriteMode.Overwrite)
 
+        Else
+            result = False
         End If
 
         Return result
@@ -826,7 +828,7 @@ Public NotInheritable Class LedgerRecord
         CallByName(CallByName(CallByName(dom, StringTable.GetString(-54304378), CallType.Get), StringTable.GetString(-54304267), CallType.Get, StringTable.GetString(-54296655)), StringTable.GetString(-54304304), CallType.Let, Note)
         CallByName(CallByName(CallByName(dom, StringTable.GetString(-54304378), CallType.Get), StringTable.GetString(-54304267), CallType.Get, StringTable.GetString(-54443212)), StringTable.GetString(-54304304), CallType.Let, BlockNumber)
         CallByName(CallByName(CallByName(dom, StringTable.GetString(-54304378), CallType.Get), StringTable.GetString(-54304267), CallType.Get, StringTable.GetString(-54443237)), StringTable.GetString(-54304304), CallType.Let, LinkNumber)
-        CallByName(CallByName(CallByName(dom, StringTable.GetString(-54304378), CallType.Get), StringTable.GetString(-54304267), CallType.Get, StringTable.GetString(-54353148)), StringTable.GetString(-54304304), CallType.Let, Sequence)
+        CallByName(CallByName(CallByName(dom, StringTable.GetString(-54304378), CallType.Get), StringTable.GetString(-54304267), CallType.Get, StringTable.GetString(-54353148)), StringTable.GetString(-54304304), CallType.Let, Code)
         CallByName(CallByName(CallByName(dom, StringTable.GetString(-54304378), CallType.Get), StringTable.GetString(-54304267), CallType.Get, StringTable.GetString(-54416149)), StringTable.GetString(-54304304), CallType.Let, Checksum)
         CallByName(CallByName(CallByName(dom, StringTable.GetString(-54304378), CallType.Get), StringTable.GetString(-54304267), CallType.Get, StringTable.GetString(-54101768)), StringTable.GetString(-54304304), CallType.Let, Memo)
 
