@@ -199,7 +199,7 @@ Partial Module LineItemFunctions
                 ' Converts the foreign net to base by dividing by FOREIGN_RATE, rounding away from
                 ' zero to 4 places and then to 2. For example, 100 / 1.2 gives 83.3333 and then
                 ' 83.33, so a BASE_FULL_NET of 83.34 counts as a rounding error.
-                If Math.Round(Convert.ToDouble(Math.Round(FULL_NET_AMOUNT / FOREIGN_RATE, 4, MidpointRounding.AwayFromZero)), 2, MidpointRounding.AwayFromZero) <> Convert.ToDouble(BASE_FULL_NET) Then
+                If Math.Round(Convert.ToDouble(Math.Round(FULL_NET_AMOUNT / foreignRateToUse, 4, MidpointRounding.AwayFromZero)), 2, MidpointRounding.AwayFromZero) <> Convert.ToDouble(BASE_FULL_NET) Then
                     result = True
                 End If
                 ' Any difference between the foreign and base net amounts also sets the result,
