@@ -214,14 +214,16 @@ Partial Module LineItemFunctions
             Dim popSopItem = sopPost.SopItem
             Dim popInvSopItemFields = popSopItem.Fields
 
-            updateFieldValues(popInvSopItemFields)
+            Try
+                updateFieldValues(popInvSopItemFields)
 
-            Me.existsInAccounts = True
-
-            ' The COM objects are released in the reverse order they were taken: fields first,
-            ' then the item.
-            SystemHelpers.ReleaseComObject(popInvSopItemFields)
-            SystemHelpers.ReleaseComObject(popSopItem)
+                Me.existsInAccounts = True
+            Finally
+                ' The COM objects are released in the reverse order they were taken: fields first,
+                ' then the item.
+                SystemHelpers.ReleaseComObject(popInvSopItemFields)
+                SystemHelpers.ReleaseComObject(popSopItem)
+            End Try
         End Sub
 
         Friend Sub updateAdditionalDiscounts(ByVal accountType As Constants.AccountType, ByVal accountRef As String, ByVal categoryQuantityExcludingThisLine As Decimal)
