@@ -6,6 +6,8 @@ NotInheritable Friend Class MutexFactory
     Private Shared _cprefix As String = Nothing
     ''' <summary>The alternate mutex name prefix, built on first use.</summary>
     Private Shared _cprefixSingle As String = Nothing
+    ''' <summary>Guards the one-time build of both prefixes.</summary>
+    Private Shared ReadOnly _prefixLock As New Object()
 
 #Region "Methods"
 
@@ -19,14 +21,16 @@ NotInheritable Friend Class MutexFactory
     Friend Shared Function BuildName(ByVal nsid As Integer, ByVal nvm As Integer, ByVal ifrc As Boolean) As String
         ' Both prefixes are built once per process and kept in Shared fields. They do not depend
         ' on nsid or nvm, which are only logged, and only on the first call.
-        If _cprefix Is Nothing Then
-            _cprefix = StringTable.GetString(-54038511)
-            _cprefixSingle = _cprefix + StringTable.GetString(-54424694)
-            ' CShort fails for nsid outside the Short range. From AcquireMutex the value started
-            ' as a Short, so it always fits.
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54038422) + _cprefix, 3US, CShort(nsid), nvm)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54038441) + _cprefixSingle, 3US, CShort(nsid), nvm)
-        End If
+        SyncLock _prefixLock
+            If _cprefix Is Nothing Then
+                _cprefix = StringTable.GetString(-54038511)
+                _cprefixSingle = _cprefix + StringTable.GetString(-54424694)
+                ' CShort fails for nsid outside the Short range. From AcquireMutex the value started
+                ' as a Short, so it always fits.
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54038422) + _cprefix, 3US, CShort(nsid), nvm)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54038441) + _cprefixSingle, 3US, CShort(nsid), nvm)
+            End If
+        End SyncLock
 
         Dim cmtn As String
         If ifrc Then
@@ -69,6 +73,7 @@ NotInheritable Friend Class MutexFactory
         Const cmnu As Integer = 30
         Try
             If Not mtx.WaitOne(cmnu * 1000, False) Then
+                mtx.Close()
                 Throw New MutexNotObtainedException(StringTable.GetString(-54046802) + CStr(cmnu) + StringTable.GetString(-54521802))
             End If
 
