@@ -943,7 +943,7 @@ Module NominalFunctions
             Dim i As Integer = 0
             Dim indexRecord As Byte() = Nothing
 
-            Do While Not (nomFound Or i >= indexFileContents.Count - 1)
+            Do While Not (nomFound Or i >= indexFileContents.Count)
 
                 indexRecord = indexFileContents(i)
 
