@@ -509,9 +509,14 @@ Module ProductFunctions
 
         Friend Shared Sub updateProductCode(updatedProductCode As ProductCode)
             If productCodesDictionary.ContainsKey(updatedProductCode.STOCK_CODE) Then
-                ' Only productCodesDictionary is replaced. The lists and the other lookups
-                ' keep the instance they already hold, and an unknown code throws.
+                ' The lookups are replaced. The lists keep the instance they already hold, and
+                ' an unknown code throws.
                 productCodesDictionary(updatedProductCode.STOCK_CODE) = updatedProductCode
+                productCodesDictionaryIncludingSpecialProducts(updatedProductCode.STOCK_CODE) = updatedProductCode
+                productCodesActiveLookup.Remove(updatedProductCode.STOCK_CODE)
+                If updatedProductCode.INACTIVE_FLAG = 0 Then productCodesActiveLookup(updatedProductCode.STOCK_CODE) = updatedProductCode
+                productCodesActiveLookupIncludingSpecialProducts.Remove(updatedProductCode.STOCK_CODE)
+                If updatedProductCode.INACTIVE_FLAG = 0 Then productCodesActiveLookupIncludingSpecialProducts(updatedProductCode.STOCK_CODE) = updatedProductCode
             Else
                 Throw New ReportGenerationException(I032_StockCodeToUpdate & updatedProductCode.STOCK_CODE & X043_CouldNotBeFoundInAccessibleList)
             End If
@@ -686,13 +691,15 @@ Module ProductFunctions
             productRecord.F_SELECTION.D_FIELD(Stock_code).F_FIELD = STOCK_CODE
             If productRecord.GOT_RECORD(False) Then
                 Try
-                    ' InvalidRecordException from the load is ignored, and any other failure
-                    ' is logged. Either way the product may be left partly filled, and
+                    ' InvalidRecordException from the load is passed on, and any other failure
+                    ' is logged and passed on, so a partly filled product is not returned, and
                     ' fullyLoaded is not set if the failure came before the end of the load.
                     loadFullDataFromSdoRecord(productRecord)
                 Catch ex As InvalidRecordException
+                    Throw
                 Catch ex As Exception
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, sX005_CannotGetDataFromSage + ex.Message, 0, 0, 0)
+                    Throw
                 End Try
             Else
                 ' A code missing from Sage throws RecordFormatException.
@@ -1197,9 +1204,9 @@ Module ProductFunctions
                             didChildAssemblies = True
                         End If
                         ' Only the shortfall is built, not the whole requirement. Needing 10
-                        ' with 12 in stock and 5 allocated leaves 7 free, so 3 are built. CInt
-                        ' rounds half to even, so a shortfall of 2.5 becomes 2.
-                        Dim quantityRequired As Integer = CInt(componentQty - (componentProduct.QTY_IN_STOCK - componentProduct.QTY_ALLOCATED))
+                        ' with 12 in stock and 5 allocated leaves 7 free, so 3 are built. The
+                        ' shortfall is rounded up, so a shortfall of 2.5 becomes 3.
+                        Dim quantityRequired As Integer = CInt(Math.Ceiling(componentQty - (componentProduct.QTY_IN_STOCK - componentProduct.QTY_ALLOCATED)))
                         Dim parentNarrative As String = StringTable.GetString(-54525891) & CStr(quantityRequired) & StringTable.GetString(-54525913) & componentProduct.STOCK_CODE
                         assemblyNarrative.Append(parentNarrative + vbCrLf)
                         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, parentNarrative, 0, 0, 0)
