@@ -96,19 +96,19 @@ Public Class ProjectStatus
     ' A Nothing argument is ignored and the current lists are kept.
     If newProjectStatuses IsNot Nothing Then
       SyncLock projectStatusesLock
-        projectStatuses = Nothing
-        projectStatusesDictionary = Nothing
         projectStatusesListLoaded = False
 
-        projectStatuses = New SortedList(Of String, ProjectStatus)
+        Dim newProjectStatusesList As New SortedList(Of String, ProjectStatus)
         For Each status In newProjectStatuses
           ' A duplicate reference makes Add throw, and a duplicate id makes ToDictionary throw.
           ' Either way the loaded flag stays False, so the next call loads again.
-          projectStatuses.Add(status.reference, status)
+          newProjectStatusesList.Add(status.reference, status)
         Next
         ' Both maps hold the same objects, so lookup by id and by reference return the same
         ' instance.
-        projectStatusesDictionary = projectStatuses.ToDictionary(Function(c) c.Value.id, Function(c) c.Value)
+        Dim newProjectStatusesDictionary As Dictionary(Of Integer, ProjectStatus) = newProjectStatusesList.ToDictionary(Function(c) c.Value.id, Function(c) c.Value)
+        projectStatuses = newProjectStatusesList
+        projectStatusesDictionary = newProjectStatusesDictionary
         projectStatusesListLoaded = True
       End SyncLock
     End If
