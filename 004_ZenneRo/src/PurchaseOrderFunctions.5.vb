@@ -80,6 +80,11 @@ Partial Module PurchaseOrderFunctions
 
                 saveOk = False
 
+                If res IsNot Nothing Then
+                    SystemHelpers.ReleaseComObject(res)
+                    res = Nothing
+                End If
+
                 ' Returns before any record is written, so no status, stock or queue update
                 ' happens for this save.
                 Return saveOk
