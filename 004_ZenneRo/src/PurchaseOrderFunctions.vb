@@ -212,12 +212,13 @@ Partial Module PurchaseOrderFunctions
         Public Property poPreviousVersion As PurchaseOrder
 
         Friend Sub updateOnOrderQuantitiesForEditedPurchaseOrder()
-            ' Any exception is logged and not rethrown, so the caller never sees a failure.
+            ' Any exception is logged and then rethrown, so the caller sees the failure.
             ' Quantity changes already applied before the exception are not undone here.
             Try
                 updateOnOrderQuantitiesForEditedPurchaseOrderInner()
             Catch ex As Exception
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54472732) & ex.ToString(), 52525, 0, 0)
+                Throw
             End Try
         End Sub
 
