@@ -133,7 +133,7 @@ Partial Module PurchaseOrderProcessing
          End If
 
          ' With no recipients nothing is sent, no audit line is added and the order is not saved.
-         ' The outcome still reports success, because only an exception clears _succeeded.
+         ' The outcome then reports failure.
          If distinctEmailAddresses.Count > 0 Then
             SendEmailToRecipients(sendFromEmailAddressName, _
                                   sendFromEmailAddress, _
@@ -160,6 +160,7 @@ Partial Module PurchaseOrderProcessing
             po.addStatusAuditLine(emailAuth)
             UpdatePurchaseOrder(po, userRights.emailAddress, userId)
          Else
+            createPdfAndEmailReturnCode._succeeded = False
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, _
                                     StringTable.GetString(-54486734), _
                                     52808, _
