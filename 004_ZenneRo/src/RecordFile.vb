@@ -110,7 +110,7 @@ Partial Public Class RecordFile
                     Throw
                 End Try
 
-                Me._records.Add(byt)
+                Me._records.Add(CType(byt.Clone(), Byte()))
                 If PnFieldOffset <> -1 Then
                     nOffset += 1
                 End If
@@ -151,7 +151,7 @@ Partial Public Class RecordFile
                     Throw
                 End Try
 
-                oRecords.Add(lnOffset, byt)
+                oRecords.Add(lnOffset, CType(byt.Clone(), Byte()))
             Next
 
         Catch ex As Exception
@@ -173,29 +173,29 @@ Partial Public Class RecordFile
 
             Dim hFile As Integer = FreeFile()
             FileOpen(hFile, Me._fileName, OpenMode.Random, OpenAccess.Read, OpenShare.Shared, Me._recordLength)
-            Dim nRecordCounter As Integer = 0
-            Do While Not EOF(hFile)
-                FileGet(hFile, byt)
-                Dim psRecordKey As String = ReadCp1252String(byt, PnFieldOffset, PnFieldLength)
+            Try
+                Dim nRecordCounter As Integer = 0
+                Do While Not EOF(hFile)
+                    FileGet(hFile, byt)
+                    Dim psRecordKey As String = ReadCp1252String(byt, PnFieldOffset, PnFieldLength)
 
-                'Key format:
-                '   Key:            field value
-                '   Record Number:  5 chars (zero-padded)
-                'Even if actual record is greater than 99999 records, doesn't matter as only keys are sorted.
-                'The list contains references to the original values, not copies. So adding these trailing
-                '   zeroes only affects the sort.
-                psRecordKey &= Right(StringTable.GetString(-54039801) & CStr(nRecordCounter), 5)
+                    'Key format:
+                    '   Key:            field value
+                    '   Record Number:  5 chars (zero-padded), or all its digits above 99999
+                    'Adding these trailing zeroes only affects the sort.
+                    psRecordKey &= Right(StringTable.GetString(-54039801) & CStr(nRecordCounter), Math.Max(5, CStr(nRecordCounter).Length))
 
-                Try
-                    Me._indexedRecords.Add(psRecordKey, byt)
-                Catch lx As Exception
-                    Throw
-                End Try
+                    Try
+                        Me._indexedRecords.Add(psRecordKey, CType(byt.Clone(), Byte()))
+                    Catch lx As Exception
+                        Throw
+                    End Try
 
-                nRecordCounter += 1
-            Loop
-
-            FileClose(hFile)
+                    nRecordCounter += 1
+                Loop
+            Finally
+                FileClose(hFile)
+            End Try
 
             Me._isIndexed = True
 
@@ -225,9 +225,9 @@ Partial Public Class RecordFile
                 Throw
             Catch ex As Exception
                 Throw
+            Finally
+                FileClose(hFile)
             End Try
-
-            FileClose(hFile)
         End If
 
         Return retval
@@ -252,7 +252,7 @@ Partial Public Class RecordFile
                 Catch ex As Exception
                     Throw
                 End Try
-                oRecords.Add(byt)
+                oRecords.Add(CType(byt.Clone(), Byte()))
             Next
         Catch ex As Exception
 
@@ -280,13 +280,13 @@ Partial Public Class RecordFile
         Try
             hFile = FreeFile()
             FileOpen(hFile, Me._fileName, OpenMode.Random, OpenAccess.Read, OpenShare.Shared, Me._recordLength)
-            Do While Not EOF(hFile) OrElse PoValues.Count = 0
+            Do While Not EOF(hFile) AndAlso PoValues.Count > 0
                 nOffset += 1
                 FileGet(hFile, data)
                 Dim ivalue As Integer = ReadInt32(data, PnFieldOffset)
                 If PoValues.Contains(ivalue) Then
                     'Tagged to be in the output file.
-                    values.Add(data)
+                    values.Add(CType(data.Clone(), Byte()))
                 End If
             Loop
         Catch ex As Exception
