@@ -82,12 +82,13 @@ NotInheritable Friend Class RecordIndex
             Next
         Catch ex As Exception
             ' Any failure is caught, so Load returns a RecordIndex instead of throwing. Groups
-            ' read before the failure stay. The message goes into group 0 only when group 0 does
-            ' not exist yet; otherwise it is dropped. It then shares key 0 with real type-0
+            ' read before the failure stay. The message is appended to group 0, which is created
+            ' when it does not exist yet. It then shares key 0 with real type-0
             ' records, and ToReport prints both alike.
             If Not lns._isss.ContainsKey(0) Then
-                lns._isss.Add(0, New List(Of String) From {StringTable.GetString(-54277817) + ex.Message})
+                lns._isss.Add(0, New List(Of String))
             End If
+            lns._isss(0).Add(StringTable.GetString(-54277817) + ex.Message)
         End Try
         Return lns
     End Function
