@@ -510,7 +510,7 @@ Friend Module RecordLoader
             .POP_ITEM_NO = Sage50FileLayout.ReadUInt16(data, 21)
 
             Try
-                .POSTED_DATE = Sage50FileLayout.ReadOADate(data, 196)
+                .POSTED_DATE = Sage50FileLayout.ReadDate(data, 196)
             Catch ex As Exception
                 .POSTED_DATE = New Date(1899, 12, 30)
             End Try

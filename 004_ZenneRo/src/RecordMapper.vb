@@ -483,9 +483,9 @@ Friend Module RecordMapper
         grn.ITEM_NO = Sage50FileLayout.ReadInt32(buf, 8)
         grn.ORDER_NO = Sage50FileLayout.ReadInt32(buf, 0)
         grn.POP_ITEM_NO = Sage50FileLayout.ReadUInt16(buf, &H15)
-        ' Any failure reading the date falls back to 30 Dec 1899. That is OLE Automation day zero,
-        ' so a stored zero and a failed read look the same.
-        Try : grn.POSTED_DATE = Sage50FileLayout.ReadOADate(buf, &H88) : Catch : grn.POSTED_DATE = #12/30/1899# : End Try
+        ' Any failure reading the date falls back to 30 Dec 1899. That is OLE Automation day zero.
+        ' The date is two bytes wide, ending where QTY_AMOUNT starts at 0x8A.
+        Try : grn.POSTED_DATE = Sage50FileLayout.ReadDate(buf, &H88) : Catch : grn.POSTED_DATE = #12/30/1899# : End Try
         grn.QTY_AMOUNT = CDec(Sage50FileLayout.ReadDouble(buf, &H8A))
         grn.QTY_BALANCE = CDec(Sage50FileLayout.ReadDouble(buf, &HAA))
         grn.QTY_ORDERED = CDec(Sage50FileLayout.ReadDouble(buf, &H92))

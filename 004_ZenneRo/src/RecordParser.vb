@@ -425,7 +425,7 @@ Module RecordParser
         result.POP_ITEM_NO = Sage50FileLayout.ReadUInt16(data, 21)  'POP_ITEM
         Try
             ' Each date here has its own fallback, so one bad date does not lose the other fields.
-            result.POSTED_DATE = Sage50FileLayout.ReadOADate(data, 136)  ' POSTED_DATE 
+            result.POSTED_DATE = Sage50FileLayout.ReadDate(data, 136)  ' POSTED_DATE 
         Catch
             result.POSTED_DATE = #12/30/1899#
         End Try

@@ -342,7 +342,7 @@ Module RecordParser2
         note.ORDER_NO = Sage50FileLayout.ReadInt32(data, 0)
         note.POP_ITEM_NO = Sage50FileLayout.ReadUInt16(data, 21)
         Try
-            note.POSTED_DATE = Sage50FileLayout.ReadOADate(data, 196)
+            note.POSTED_DATE = Sage50FileLayout.ReadDate(data, 196)
         Catch
             note.POSTED_DATE = New DateTime(1899, 12, 30)
         End Try

@@ -396,7 +396,7 @@ Friend Module RecordParsers
         grn.ORDER_NO = Sage50FileLayout.ReadInt32(data, 0)
         grn.POP_ITEM_NO = Sage50FileLayout.ReadUInt16(data, 21)
         Try
-            grn.POSTED_DATE = Sage50FileLayout.ReadOADate(data, 136)
+            grn.POSTED_DATE = Sage50FileLayout.ReadDate(data, 136)
         Catch ex As Exception
             grn.POSTED_DATE = New DateTime(1899, 12, 30)
         End Try

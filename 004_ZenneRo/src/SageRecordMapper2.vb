@@ -579,7 +579,7 @@ Module SageRecordMapper2
 
         ' this is null sometimes so try/catch.
         Try
-            GRN.POSTED_DATE = Sage50FileLayout.ReadOADate(data, 196)
+            GRN.POSTED_DATE = Sage50FileLayout.ReadDate(data, 196)
         Catch
             GRN.POSTED_DATE = New DateTime(1899, 12, 30)
         End Try

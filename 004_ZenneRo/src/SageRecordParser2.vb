@@ -406,7 +406,7 @@ Friend Module SageRecordParser2
         a.ORDER_NO = ReadInt32(data, 0)
         a.POP_ITEM_NO = ReadUInt16(data, 21)
         Try
-            a.POSTED_DATE = ReadOADate(data, 136)
+            a.POSTED_DATE = ReadDate(data, 136)
         Catch
             a.POSTED_DATE = New Date(1899, 12, 30)
         End Try

@@ -362,7 +362,7 @@ Friend Module SageRecordParser3
         note.ORDER_NO = Sage50FileLayout.ReadInt32(buffer, 0)
         note.POP_ITEM_NO = Sage50FileLayout.ReadUInt16(buffer, 21)
         Try
-            note.POSTED_DATE = Sage50FileLayout.ReadOADate(buffer, 136)
+            note.POSTED_DATE = Sage50FileLayout.ReadDate(buffer, 136)
         Catch
             note.POSTED_DATE = New Date(1899, 12, 30)
         End Try

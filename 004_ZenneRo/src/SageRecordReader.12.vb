@@ -21,7 +21,7 @@ Partial Module SageRecordReader
 
         ' Any date here that cannot be read falls back to 30 Dec 1899.
         Try
-            _grn.POSTED_DATE = ReadOADate(_data, 136)
+            _grn.POSTED_DATE = ReadDate(_data, 136)
         Catch
             _grn.POSTED_DATE = New Date(1899, 12, 30)
         End Try
