@@ -52,6 +52,7 @@ Friend NotInheritable Class RecordsetReader
             recordset = connection.Execute(query)
         Catch ex As Exception
             Debugger.Break()
+            Throw
         End Try
     End Sub
 
@@ -97,11 +98,13 @@ Friend NotInheritable Class RecordsetReader
     End Sub
 
     ''' <summary>
-    ''' Closes the recordset before its connection. This throws if BuildAndExecute never produced a
-    ''' recordset.
+    ''' Closes the recordset before its connection. The recordset is skipped if BuildAndExecute never
+    ''' produced one.
     ''' </summary>
     Friend Sub CloseAll()
-        recordset.Close()
+        If recordset IsNot Nothing Then
+            recordset.Close()
+        End If
         connection.Close()
     End Sub
 End Class
