@@ -360,7 +360,7 @@ Friend NotInheritable Class SpreadsheetSectionBuilder
         If GetTotal() <> 0 Then
             row.cells.Add(New SpreadsheetCell(GetTotal(), StringTable.GetString(-54040549), 0))
         Else
-            row.cells.Add(New SpreadsheetCell(String.Empty))
+            row.cells.Add(New SpreadsheetCell(String.Empty, StringTable.GetString(-54040549), 0))
         End If
         SummaryRows.Add(row)
         SummaryRows.Add(SpreadsheetRow.getBlankRow())
