@@ -2235,11 +2235,11 @@ Module Sage50FileLayout
     Friend Function ToDayNumber(ByVal Value As DateTime) As UShort
         Dim DayNumber As UShort = 0
         Try
-            ' CUShort rounds TotalDays half to even, so the time of day can move the result.
-            ' 1970-01-01 12:00 is 1.5 days past the base and becomes 2, and 1970-01-02 12:00 is
-            ' 2.5 and also becomes 2. A date before the base, or more than 65535 days after it,
+            ' TotalDays is rounded down before conversion, so the time of day does not move the
+            ' result. 1970-01-01 12:00 is 1.5 days past the base and becomes 1, and 1970-01-02
+            ' 12:00 is 2.5 and becomes 2. A date before the base, or more than 65535 days after it,
             ' overflows the UShort. The empty Catch then leaves DayNumber at 0.
-            DayNumber = CUShort(Value.Subtract(GetBaseDate()).TotalDays)
+            DayNumber = CUShort(Math.Floor(Value.Subtract(GetBaseDate()).TotalDays))
         Catch ex As Exception
         End Try
         Return DayNumber
