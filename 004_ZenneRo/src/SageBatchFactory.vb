@@ -249,13 +249,12 @@ Public NotInheritable Class SageBatchFactory
 
             Try
                 ' ToList enumerates here, so a Nothing dataObjects (unknown restOperation, or a
-                ' file loader that returned Nothing) or any exception raised while reading records
-                ' is caught and gives an empty batch instead of an error. Live rows all get hash
-                ' 0.
+                ' file loader that returned Nothing) is caught and gives an empty batch instead of
+                ' an error; an exception raised while reading records propagates to the caller.
+                ' Live rows all get hash 0.
                 dataBatch.SetRows(dataObjects.ToList.ConvertAll(Function(x) New SageDataObjectWithHash(x, 0UI)))
-            Catch
-                ' A failed read and an empty source both give zero rows, so callers cannot tell
-                ' them apart from the batch alone.
+            Catch When dataObjects Is Nothing
+                ' A missing source gives zero rows.
                 dataBatch.SetRows(New List(Of SageDataObjectWithHash))
             End Try
         End If
