@@ -404,7 +404,7 @@ Friend Module SageRecordMapper
         note.POP_ITEM_NO = Sage50FileLayout.ReadUInt16(fileRecord, 21)
         ' Same 30 December 1899 fallback for the posted date and the two record dates below.
         Try
-            note.POSTED_DATE = Sage50FileLayout.ReadOADate(fileRecord, 136)
+            note.POSTED_DATE = Sage50FileLayout.ReadDate(fileRecord, 136)
         Catch ex As Exception
             note.POSTED_DATE = New Date(1899, 12, 30)
         End Try
