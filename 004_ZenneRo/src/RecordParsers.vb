@@ -1440,7 +1440,7 @@ Friend Module RecordParsers
         supplier.INVOICE_MTH11 = CDec(Sage50FileLayout.ReadDouble(data, 4761))
         supplier.INVOICE_MTH12 = CDec(Sage50FileLayout.ReadDouble(data, 4769))
         supplier.PAYMENT_DUE_DAYS = Sage50FileLayout.ReadInt16(data, 1667)
-        supplier.PAYMENT_DUE_FROM = Sage50FileLayout.ReadUInt16(data, 4325)
+        supplier.PAYMENT_DUE_FROM = Sage50FileLayout.ReadUInt16(data, 4659)
         supplier.PAYMENT_MTH1 = CDec(Sage50FileLayout.ReadDouble(data, 4905))
         supplier.PAYMENT_MTH2 = CDec(Sage50FileLayout.ReadDouble(data, 4913))
         supplier.PAYMENT_MTH3 = CDec(Sage50FileLayout.ReadDouble(data, 4921))

@@ -412,7 +412,7 @@ Module SageRecordParser4
         result.ORDER_NO = Sage50FileLayout.ReadInt32(data, 0)
         result.POP_ITEM_NO = Sage50FileLayout.ReadUInt16(data, 21)
         Try
-            result.POSTED_DATE = Sage50FileLayout.ReadOADate(data, 136)
+            result.POSTED_DATE = Sage50FileLayout.ReadDate(data, 136)
         Catch
             result.POSTED_DATE = New Date(1899, 12, 30)
         End Try
@@ -1538,7 +1538,7 @@ Module SageRecordParser4
         result.INVOICE_MTH11 = Sage50FileLayout.ReadDouble(data, 4384)
         result.INVOICE_MTH12 = Sage50FileLayout.ReadDouble(data, 4392)
         result.PAYMENT_DUE_DAYS = Sage50FileLayout.ReadInt16(data, 1667)
-        result.PAYMENT_DUE_FROM = Sage50FileLayout.ReadUInt16(data, 4325)
+        result.PAYMENT_DUE_FROM = Sage50FileLayout.ReadUInt16(data, 4282)
         result.PAYMENT_MTH1 = Sage50FileLayout.ReadDouble(data, 4528)
         result.PAYMENT_MTH2 = Sage50FileLayout.ReadDouble(data, 4536)
         result.PAYMENT_MTH3 = Sage50FileLayout.ReadDouble(data, 4544)
