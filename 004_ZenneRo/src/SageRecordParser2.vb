@@ -170,7 +170,7 @@ Friend Module SageRecordParser2
         a.FUNDTYPE = ReadInt32(data, 4)
         a.DESCRIPTION = ReadCp1252String(data, 8, 63).Trim
         a.CONTACT = ReadCp1252String(data, 72, 30).Trim
-        a.HELDBY = ReadCp1252String(data, 72, 62).Trim
+        a.HELDBY = ReadCp1252String(data, 103, 62).Trim
         a.NOMINAL = ReadCp1252String(data, 166, 8).Trim
         a.BALANCE = ReadDouble(data, 175)
         a.OPENING_BALANCE = ReadDouble(data, 183)

@@ -19,7 +19,7 @@ Partial Module SageRecordReader
         cf.DESCRIPTION = ReadCp1252String(_data, 8, 63).Trim
 
         cf.CONTACT = ReadCp1252String(_data, 72, 30).Trim
-        cf.HELDBY = ReadCp1252String(_data, 72, 62).Trim
+        cf.HELDBY = ReadCp1252String(_data, 103, 62).Trim
         cf.NOMINAL = ReadCp1252String(_data, 166, 8).Trim
         cf.BALANCE = New Decimal(ReadDouble(_data, 175))
         cf.OPENING_BALANCE = New Decimal(ReadDouble(_data, 183))
