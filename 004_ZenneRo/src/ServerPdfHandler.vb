@@ -124,15 +124,16 @@ Friend NotInheritable Class ServerPdfHandler
                                         0,
                                         0)
                 Throw
+            Finally
+                If (footer IsNot Nothing) Then
+                    ' Errors while deleting the temporary footer file are ignored, so cleanup never
+                    ' fails a conversion that already succeeded.
+                    Try
+                        IO.File.Delete(pth)
+                    Catch
+                    End Try
+                End If
             End Try
-            If (footer IsNot Nothing) Then
-                ' Errors while deleting the temporary footer file are ignored, so cleanup never
-                ' fails a conversion that already succeeded.
-                Try
-                    IO.File.Delete(pth)
-                Catch
-                End Try
-            End If
             bytes = pdfBytes
         End If
         Return bytes
