@@ -260,7 +260,7 @@ Friend Module SettingsBootstrap
             ' file passes the two trailing arrays as one-element arrays of equal length.
             Settings.addParameter(StringTable.GetString(-54385126) & suffix, StringTable.GetString(-54060717), StringTable.GetString(-54385036), StringTable.GetString(-54060647),
                                   Settings.ParameterType.String, True, True, Settings.SettingsSection.ServicesGeneral, False, String.Empty, Nothing,
-                                  New List(Of String) From {StringTable.GetString(-54385036) & suffix, StringTable.GetString(-54385080)},
+                                  New List(Of String) From {StringTable.GetString(-54385036), StringTable.GetString(-54385080)},
                                   {StringTable.GetString(-54385096) & suffix}, {StringTable.GetString(-54302385)})
             Settings.addParameter(StringTable.GetString(-54384984) & suffix, StringTable.GetString(-54060580), StringTable.GetString(-54302385), StringTable.GetString(-54061014),
                                   Settings.ParameterType.Bool, True, True, Settings.SettingsSection.ServicesGeneral, False, String.Empty, Nothing, Nothing)
