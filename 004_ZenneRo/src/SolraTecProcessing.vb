@@ -60,64 +60,70 @@ Public NotInheritable Class PurchaseOrderImporter2
       ' Files are taken oldest first by creation date, so earlier orders are submitted before
       ' later ones. Only CSV files are read.
       For Each solraTecFilePath In FileHelper.getFiles(DralaNixIntegrationService.GetFolderRootPath(DralaNixIntegrationService.WatchFolder.SolraTec), FileHelper.SortType.DateAscending, New List(Of String) From {"EvtLogWriter"}, New List(Of String) From {".csv"}) ' loop round all files in input folder
-        SolraTecData = FileHelper.importToDataTable(solraTecFilePath)
+        Try
+            SolraTecData = FileHelper.importToDataTable(solraTecFilePath)
 
-        ' Every code is checked before any order is built, so a file with a missing supplier or
-        ' product creates no orders. AndAlso skips the product check when suppliers fail, so
-        ' missing products are only logged once the suppliers pass.
-        If allSupplierCodesInSolraTecFileAreSetupInSAH() AndAlso allProductCodesInSolraTecFileAreSetupInSAH() Then
-          For Each solraTecOrder In getSolraTecOrders()
-            ' The supplier, order reference and due date on the header come from the first row of
-            ' the group only. Differing values on later rows of the same group are ignored.
-            Dim newPurchaseOrder As PurchaseOrder = createNewPurchaseOrder(solraTecOrder.First)
+            ' Every code is checked before any order is built, so a file with a missing supplier or
+            ' product creates no orders. AndAlso skips the product check when suppliers fail, so
+            ' missing products are only logged once the suppliers pass.
+            If allSupplierCodesInSolraTecFileAreSetupInSAH() AndAlso allProductCodesInSolraTecFileAreSetupInSAH() Then
+              For Each solraTecOrder In getSolraTecOrders()
+                ' The supplier, order reference and due date on the header come from the first row of
+                ' the group only. Differing values on later rows of the same group are ignored.
+                Dim newPurchaseOrder As PurchaseOrder = createNewPurchaseOrder(solraTecOrder.First)
 
-            newPurchaseOrder.poVersion = 1
-            newPurchaseOrder.raisedByName = addLedgerDocumentUserRights.name
-            newPurchaseOrder.raisedByEmailAddress = addLedgerDocumentUserRights.emailAddress
-            newPurchaseOrder.awaitingAuthorisationInGroup = addLedgerDocumentUserRights.authorisationGroup
-            newPurchaseOrder.poStatus = PurchaseOrder.PurchaseOrderStatuses.AwaitingAuthorisation
-            newPurchaseOrder.ORDER_NUMBER = CStr(0)
-            newPurchaseOrder.ORDER_NUMBER_AS_INTEGER = 0
-            newPurchaseOrder.TAKEN_BY = String.Empty
+                newPurchaseOrder.poVersion = 1
+                newPurchaseOrder.raisedByName = addLedgerDocumentUserRights.name
+                newPurchaseOrder.raisedByEmailAddress = addLedgerDocumentUserRights.emailAddress
+                newPurchaseOrder.awaitingAuthorisationInGroup = addLedgerDocumentUserRights.authorisationGroup
+                newPurchaseOrder.poStatus = PurchaseOrder.PurchaseOrderStatuses.AwaitingAuthorisation
+                newPurchaseOrder.ORDER_NUMBER = CStr(0)
+                newPurchaseOrder.ORDER_NUMBER_AS_INTEGER = 0
+                newPurchaseOrder.TAKEN_BY = String.Empty
 
-            For Each solraTecOrderLine In solraTecOrder
-              Dim newPOLineItem As New LineItem(newPurchaseOrder)
+                For Each solraTecOrderLine In solraTecOrder
+                  Dim newPOLineItem As New LineItem(newPurchaseOrder)
 
-              Dim SolraTecProduct As ProductCode = Globals.Database.FindFirstRecord(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER))
-              ' This repeats the earlier check and only fires if the product disappears after the
-              ' file was validated.
-              If SolraTecProduct Is Nothing Then Throw New FatalException("Product code " & solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER) & " not present in SAH database.")
+                  Dim SolraTecProduct As ProductCode = Globals.Database.FindFirstRecord(Of ProductCode)(TableNames.PRODUCT_CODES, TableColumnNames.ProductCode.STOCK_CODE, solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER))
+                  ' This repeats the earlier check and only fires if the product disappears after the
+                  ' file was validated.
+                  If SolraTecProduct Is Nothing Then Throw New FatalException("Product code " & solraTecOrderLine.Item(TableColumnNames.ProductCodeDetails.VENDOR_STOCK_NUMBER) & " not present in SAH database.")
 
-              newPOLineItem.STOCK_CODE = SolraTecProduct.STOCK_CODE
-              newPOLineItem.setLineProduct(SolraTecProduct)
+                  newPOLineItem.STOCK_CODE = SolraTecProduct.STOCK_CODE
+                  newPOLineItem.setLineProduct(SolraTecProduct)
 
-              newPOLineItem.QTY_ORDER = CInt(solraTecOrderLine.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.QUANTITY))
-              ' The round trip through CInt normalises the project number, so "0042" becomes "42".
-              ' Text that is not numeric throws and ends the run.
-              newPOLineItem.JOB_REFERENCE = CStr(CInt(solraTecOrderLine.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.PROJECT_NUMBER)))
-              newPOLineItem.DUE_DATE = CDate(solraTecOrderLine(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.NEED_BY_DATE))
-              newPOLineItem.changeInProduct(newPOLineItem.lineProduct, True)
+                  newPOLineItem.QTY_ORDER = CInt(solraTecOrderLine.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.QUANTITY))
+                  ' The round trip through CInt normalises the project number, so "0042" becomes "42".
+                  ' Text that is not numeric throws and the file goes to the error folder.
+                  newPOLineItem.JOB_REFERENCE = CStr(CInt(solraTecOrderLine.Item(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.PROJECT_NUMBER)))
+                  newPOLineItem.DUE_DATE = CDate(solraTecOrderLine(TableColumnNames.ApplicationSpecificProcessing.SolraTecFile.NEED_BY_DATE))
+                  newPOLineItem.changeInProduct(newPOLineItem.lineProduct, True)
 
-              newPurchaseOrder.lineItems.Add(newPOLineItem)
-            Next
+                  newPurchaseOrder.lineItems.Add(newPOLineItem)
+                Next
 
-            ' Totals are calculated only after every line has been added, so they cover the whole
-            ' group.
-            newPurchaseOrder.calculateInvoiceTotals()
+                ' Totals are calculated only after every line has been added, so they cover the whole
+                ' group.
+                newPurchaseOrder.calculateInvoiceTotals()
 
-            PurchaseOrderProcessing.ProcessPurchaseOrder(newPurchaseOrder, addLedgerDocumentUserRights, 0)
-          Next
+                PurchaseOrderProcessing.ProcessPurchaseOrder(newPurchaseOrder, addLedgerDocumentUserRights, 0)
+              Next
 
-          DralaNixIntegrationService.MoveToArchive(DralaNixIntegrationService.WatchFolder.SolraTec, solraTecFilePath)
-        Else
+              DralaNixIntegrationService.MoveToArchive(DralaNixIntegrationService.WatchFolder.SolraTec, solraTecFilePath)
+            Else
+              DralaNixIntegrationService.MoveToErrorFolder(DralaNixIntegrationService.WatchFolder.SolraTec, solraTecFilePath)
+            End If
+        Catch fileEx As Exception
+          ' The file leaves the watch folder so its groups are not submitted again on the next
+          ' run; orders already submitted from its earlier groups stay submitted.
+          EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "ProcessSolraTecData exception: " & fileEx.ToString, 37562, 0, 0)
           DralaNixIntegrationService.MoveToErrorFolder(DralaNixIntegrationService.WatchFolder.SolraTec, solraTecFilePath)
-        End If
+        End Try
       Next
 
     Catch ex As Exception
-      ' The Try wraps the whole file loop, so one exception stops every remaining file. The
-      ' current file is neither archived nor moved to the error folder, and orders already
-      ' submitted from its earlier groups stay submitted.
+      ' Failures outside the per-file handling, such as listing the folder or moving a file to
+      ' the error folder, stop every remaining file.
       EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "ProcessSolraTecData exception: " & ex.ToString, 37562, 0, 0)
     End Try
 
