@@ -150,8 +150,10 @@ Public Class SplitData
                 thisSplit = getSplitDataFromDtaRecord(sage50_version, splitRecord, Nothing, nextRecNoToProcess, False)
                 If thisSplit IsNot Nothing Then
                     splitDataForHeader.Add(thisSplit)
+                    nextRecNoToProcess = thisSplit.NEXT_SPLIT
+                Else
+                    Exit Do
                 End If
-                nextRecNoToProcess = thisSplit.NEXT_SPLIT
             Loop
         End Using
         Return splitDataForHeader
@@ -569,9 +571,9 @@ Public Class SplitData
         foreignGrossAmt = foreignNetAmount + foreignTaxAmount
         grossAmt = netAmount + taxAmount
 
-        Me.signedForeignNetAmt = (Me.netAmount * signToUse)
+        Me.signedForeignNetAmt = (Me.foreignNetAmount * signToUse)
         Me.signedNetAmt = (Me.netAmount * signToUse)
-        Me.signedForeignGrossAmt = (Me.grossAmt * signToUse)
+        Me.signedForeignGrossAmt = (Me.foreignGrossAmt * signToUse)
         Me.signedGrossAmt = (Me.grossAmt * signToUse)
 
         Me.TransactionDay = Me.transactionDate.Day
@@ -617,7 +619,7 @@ Public Class SplitData
             Sage50FileLayout.WriteDouble(row, CDbl(thisSplit.amountPaid), field)
 
             field = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54385020), StringTable.GetString(-54442537))
-            Sage50FileLayout.WriteDouble(row, CDbl(thisSplit.amountPaid), field)
+            Sage50FileLayout.WriteDouble(row, CDbl(thisSplit.foreignAmountPaid), field)
 
             field = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54385020), StringTable.GetString(-54442608))
             Sage50FileLayout.WriteUInt16(row, thisSplit.PAID_FLAG, field)
