@@ -205,17 +205,17 @@ Public Class SplitDetails
                 postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 12 'bank receipt
-                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 13 'bank pay
-                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 14 'bank receipt
-                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
@@ -226,12 +226,12 @@ Public Class SplitDetails
                 postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 17
-                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 18
-                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
                 postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
