@@ -310,6 +310,7 @@ Friend NotInheritable Class SingleInstanceLock
             Try
                 ' Waits 5000 ms, the same 5 seconds quoted in the message.
                 If customLogMutex.WaitOne(5000, False) = False Then
+                    customLogMutex.Close()
                     Throw New AdvantageCommonCode.FatalException("Another instance of the common logging code is running. This is process was given " & 5 & " to complete, and terminated.")
                 End If
             Catch ex As Threading.AbandonedMutexException
