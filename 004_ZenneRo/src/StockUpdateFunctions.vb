@@ -40,17 +40,19 @@ Friend Module StockUpdateFunctions
         ' The costCentreCode argument is stored in the ISP reference field and comes back as
         ' ISP_REFERENCE.
         adsStockTransactionsDataHandle.Item(ctKeywords.ctISPREFERENCE).Value = costCentreCode
-        ' When the save fails this throws before the release calls below run, so the handles
-        ' opened above are not released on that path.
-        If Not adsStockTransactionsHandle.ctSaveRecord() Then
-            Throw New AdvantageCommonCode.RecoverableException("Failed to save stock transaction of quantity " + CStr(quantity) + ", " + productCodeToAdd.STOCK_CODE + ", " + productCodeToAdd.DESCRIPTION)
-        End If
-        'Close stock transactions
-        SystemHelpers.ReleaseComObject(adsStockTransactionsDataHandle)
-        SystemHelpers.ReleaseComObject(stockItemHandle)
-        SystemHelpers.ReleaseComObject(stockItemsHandle)
-        SystemHelpers.ReleaseComObject(stockHeaderHandle)
-        SystemHelpers.ReleaseComObject(adsStockTransactionsHandle)
+        ' When the save fails this throws; the release calls in the Finally block still run.
+        Try
+            If Not adsStockTransactionsHandle.ctSaveRecord() Then
+                Throw New AdvantageCommonCode.RecoverableException("Failed to save stock transaction of quantity " + CStr(quantity) + ", " + productCodeToAdd.STOCK_CODE + ", " + productCodeToAdd.DESCRIPTION)
+            End If
+        Finally
+            'Close stock transactions
+            SystemHelpers.ReleaseComObject(adsStockTransactionsDataHandle)
+            SystemHelpers.ReleaseComObject(stockItemHandle)
+            SystemHelpers.ReleaseComObject(stockItemsHandle)
+            SystemHelpers.ReleaseComObject(stockHeaderHandle)
+            SystemHelpers.ReleaseComObject(adsStockTransactionsHandle)
+        End Try
     End Sub
 
     ''' <summary>
@@ -146,9 +148,10 @@ Friend Module StockUpdateFunctions
                 loadStockTransactions(connectionMode)
             End If
             SyncLock stockTransactionLock
-                ' Returns the shared cached list itself, not a copy; a later reset or reload
-                ' clears it under the caller.
-                Return stockTransactions
+                ' Returns a copy of the shared cached list, so a later reset or reload does not
+                ' clear it under the caller.
+                If stockTransactions Is Nothing Then Return Nothing
+                Return New List(Of StockTransaction)(stockTransactions)
             End SyncLock
         End Function
 
@@ -212,6 +215,7 @@ Friend Module StockUpdateFunctions
                     Loop Until Not .moveNext
                 End If
             End With
+            SystemHelpers.ReleaseComObject(adoSageDataHandle)
             setStockTransaction(objectList)
         End Sub
 
@@ -308,19 +312,23 @@ Friend Module StockUpdateFunctions
             Dim adoSageDataHandle As Object
             adoSageDataHandle = SageAccountsSession.GetHandle(False, False).openRecordSetForUpdate(ctKeywords.ctSTOCKTRAN)
 
-            With adoSageDataHandle
-                'set record pointer back to the record that was read
-                If .findRecordNumber(recordNumber) Then
-                    If .setFindRecordNumber(recordNumber) Then
-                        'copy record data to ADO fields
-                        updateStockTransactionRecordValues(adoSageDataHandle)
+            Try
+                With adoSageDataHandle
+                    'set record pointer back to the record that was read
+                    If .findRecordNumber(recordNumber) Then
+                        If .setFindRecordNumber(recordNumber) Then
+                            'copy record data to ADO fields
+                            updateStockTransactionRecordValues(adoSageDataHandle)
+                        Else
+                            Throw New InvalidRecordException("failed to realign record set stock transaction record[" & recordNumber.ToString & "] ")
+                        End If
                     Else
-                        Throw New InvalidRecordException("failed to realign record set stock transaction record[" & recordNumber.ToString & "] ")
+                        Throw New InvalidRecordException("failed to realign record set stock transaction record[" & recordNumber.ToString & "]")
                     End If
-                Else
-                    Throw New InvalidRecordException("failed to realign record set stock transaction record[" & recordNumber.ToString & "]")
-                End If
-            End With
+                End With
+            Finally
+                SystemHelpers.ReleaseComObject(adoSageDataHandle)
+            End Try
         End Sub
 
         ''' <summary>
