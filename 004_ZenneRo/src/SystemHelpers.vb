@@ -203,23 +203,28 @@ Module SystemHelpers
 #Region "Service related"
 
     Friend Function TryStartService(ByVal serviceName As String) As Boolean
-        Dim controller As ServiceController = GetServiceController(serviceName)
+        Using controller As ServiceController = GetServiceController(serviceName)
 
-        ' The service is started only after it is confirmed Stopped. The return value is whether
-        ' that stop succeeded, not whether the start succeeded.
-        Dim stopped As Boolean = CBool(WaitForServiceStop(controller))
+            ' The service is started only after it is confirmed Stopped. The return value is whether
+            ' that stop succeeded, not whether the start succeeded.
+            Dim stopped As Boolean = CBool(WaitForServiceStop(controller))
 
-        If stopped Then controller.Start()
+            If stopped Then controller.Start()
 
-        Return stopped
+            Return stopped
+        End Using
     End Function
 
     Friend Function IsServiceStopped(ByVal serviceName As String) As Boolean
-        Return CBool(WaitForServiceStop(GetServiceController(serviceName)))
+        Using controller As ServiceController = GetServiceController(serviceName)
+            Return CBool(WaitForServiceStop(controller))
+        End Using
     End Function
 
     Friend Sub StartService(ByVal serviceName As String)
-        GetServiceController(serviceName).Start()
+        Using controller As ServiceController = GetServiceController(serviceName)
+            controller.Start()
+        End Using
     End Sub
 
     Private Function WaitForServiceStop(ByVal controller As ServiceController) As Object
@@ -350,7 +355,7 @@ Module SystemHelpers
 
         ' Truncates toward zero. For example, 2.789 with 2 digits gives Floor(278.9) = 278, then
         ' 2.78. Working on the absolute value makes -2.789 give -2.78 rather than -2.79.
-        Dim factor As Double = Math.Pow(10, digits)
+        Dim factor As Decimal = CDec(Math.Pow(10, digits))
         result = Math.Floor(value * factor) / factor
 
         If isNegative Then
