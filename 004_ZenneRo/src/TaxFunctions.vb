@@ -381,13 +381,15 @@ Module TaxFunctions
                 loadTaxCodes(Constants.ConnectionMode.Standard)
             End If
 
-            For Each taxCode As TaxCode In taxCodes
-                ' The string is compared numerically with the integer rate number. A non-numeric
-                ' value fails the conversion instead of just not matching.
-                If taxCode.taxRateNumber = taxRateNumberToFind Then
-                    Return taxCode
-                End If
-            Next
+            SyncLock taxCodeLock
+                For Each taxCode As TaxCode In taxCodes
+                    ' The string is compared numerically with the integer rate number. A non-numeric
+                    ' value fails the conversion instead of just not matching.
+                    If taxCode.taxRateNumber = taxRateNumberToFind Then
+                        Return taxCode
+                    End If
+                Next
+            End SyncLock
 
             ' Reached for numbers outside 0 to 99, for example "100".
             Throw New RecordExceptions.RecordFormatException( _
