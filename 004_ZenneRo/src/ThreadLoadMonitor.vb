@@ -77,6 +77,7 @@ Public NotInheritable Class ThreadLoadMonitor
     ' Runs the monitoring on its own thread
     Public Sub Start()
         current_thread = New System.Threading.Thread(AddressOf EnableMonitoring)
+        current_thread.IsBackground = True
         current_thread.Start()
     End Sub
 
@@ -154,6 +155,7 @@ Public NotInheritable Class ThreadLoadMonitor
                     If loop_number = 5 Then loop_number = 0
                 Loop
             Catch ex As Exception
+                is_loop_good = False
             End Try
         End If
     End Sub
