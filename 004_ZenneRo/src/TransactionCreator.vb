@@ -58,7 +58,7 @@ Imports Act.Framework
                 Continue For
             End If
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Creating transaction " & ToString(), 27042, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Creating transaction " & transaction.ToString(), 27042, 0, 0)
             transaction.createSingleTransactionPostOnceLoggedOn()
 
             ' This reads the header's own flag, so a header flagged before this call is queued
