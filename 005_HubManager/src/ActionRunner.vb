@@ -3,8 +3,8 @@ Imports AdvantageCommonCode
 Friend Module ActionRunner
 
     ''' <summary>
-    ''' Returns False when the user cancels or an exception escapes. The session is always logged
-    ''' off in Finally, so this only tests that logon works.
+    ''' Returns False when the user cancels, the logon fails or an exception escapes. The session is
+    ''' always logged off in Finally, so this only tests that logon works.
     ''' </summary>
     Friend Function ConfirmAndExecute(ByVal databaseName As String, ByVal userName As String, ByVal password As String) As Boolean
         If MessageBox.Show(ResourceStrings.GetString(-96061109) & databaseName & ResourceStrings.GetString(-96066820) & userName & ResourceStrings.GetString(-96066834), ResourceStrings.GetString(-96060951), MessageBoxButtons.OKCancel, MessageBoxIcon.Information) = DialogResult.Cancel Then
@@ -15,6 +15,8 @@ Friend Module ActionRunner
             ' Dialog mode never parses logLevelText, so an empty string is fine here.
             If RunWithErrorHandling(ErrorDisplayMode.Dialog, databaseName, userName, password, String.Empty) Then
                 MessageBox.Show(ResourceStrings.GetString(-96060988), ResourceStrings.GetString(-96060073), MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Else
+                Return False
             End If
         Catch ex As RecoverableException
             Cursor.Current = Cursors.Arrow
