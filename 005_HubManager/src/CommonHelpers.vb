@@ -171,23 +171,28 @@ Module CommonHelpers
 
   Friend Function StartServiceIfStopped(ByVal serviceName As String) As Boolean
 
-    Dim controller As ServiceController = GetServiceController(serviceName)
-    Dim stopped As Boolean = CBool(StopService(controller))
+    Using controller As ServiceController = GetServiceController(serviceName)
+      Dim stopped As Boolean = CBool(StopService(controller))
 
-    If stopped Then
-      controller.Start()
-    End If
+      If stopped Then
+        controller.Start()
+      End If
 
-    Return stopped
+      Return stopped
+    End Using
 
   End Function
 
   Friend Function IsServiceRunning(ByVal serviceName As String) As Boolean
-    Return CBool(StopService(GetServiceController(serviceName)))
+    Using controller As ServiceController = GetServiceController(serviceName)
+      Return CBool(StopService(controller))
+    End Using
   End Function
 
   Friend Sub StartService(ByVal serviceName As String)
-    GetServiceController(serviceName).Start()
+    Using controller As ServiceController = GetServiceController(serviceName)
+      controller.Start()
+    End Using
   End Sub
 
   Private Function StopService(ByVal controller As ServiceController) As Object
@@ -279,9 +284,9 @@ Module CommonHelpers
     End If
 
     Dim result As Decimal
-    Dim factor As Double = Math.Pow(10, places)
+    Dim factor As Decimal = CDec(Math.Pow(10, places))
 
-    result = CDec(Math.Floor(CDbl(value) * factor) / factor)
+    result = value - (value Mod (1D / factor))
 
     If isNegative Then
       result = -result
