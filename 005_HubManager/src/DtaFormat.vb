@@ -1345,7 +1345,7 @@ Partial Friend Module DtaFormat
     End Sub
 
     Friend Sub WriteDate(ByRef buffer As Byte(), value As DateTime, offset As Integer)
-        ' This goes through ToDaysSinceEpoch, so the time of day is rounded into the day count,
+        ' This goes through ToDaysSinceEpoch, so the time of day is dropped from the day count,
         ' and out-of-range dates are written as 0.
         Dim days As UShort = ToDaysSinceEpoch(value)
         WriteUInt16(buffer, days, offset)
@@ -1497,11 +1497,10 @@ Partial Friend Module DtaFormat
         ' stored. That 0 reads back as the epoch itself, so a failed conversion cannot be told
         ' apart from a date that really is the epoch.
         Try
-            ' CUShort rounds the fractional day count to the nearest whole number, with halves
-            ' going to the even neighbour, so the time of day can move the stored date. With the
-            ' default epoch, noon on 1 Jan 1970 is 1.5 days and is stored as 2. Noon on 31 Dec
-            ' 1969 is 0.5 days and is stored as 0.
-            days = CUShort(value.Subtract(GetEpoch()).TotalDays)
+            ' The fractional day count is floored before conversion, so the time of day never
+            ' moves the stored date. With the default epoch, noon on 1 Jan 1970 is 1.5 days and is
+            ' stored as 1. Noon on 31 Dec 1969 is 0.5 days and is stored as 0.
+            days = CUShort(Math.Floor(value.Subtract(GetEpoch()).TotalDays))
         Catch ex As Exception
         End Try
         Return days
