@@ -442,10 +442,10 @@ Public Class FrmSetupWizard
 
                     FolderStatusLabel.Text = ResourceStrings.GetString(-95962801) & sOrganisation & sCurrentYear
 
+                    _companies(_companyIndex).SetTimeout(Integer.Parse(sOrganisation))
+
                     'Allow the user to proceed
                     Wizard.NextEnabled = True
-
-                    _companies(_companyIndex).SetTimeout(Integer.Parse(sOrganisation))
 
                     Return True
                 End If
@@ -656,13 +656,14 @@ Public Class FrmSetupWizard
 
         If SenderClass = ResourceStrings.GetString(-95961381) Then
             Try
-                Dim sc As New ServiceController(ResourceStrings.GetString(-96007828))
-                ' Only a running service that can stop is stopped; in any other state the page
-                ' still reports success. Stop() requests the stop and returns without waiting for
-                ' it.
-                If sc.Status = ServiceControllerStatus.Running And sc.CanStop Then
-                    sc.Stop()
-                End If
+                Using sc As New ServiceController(ResourceStrings.GetString(-96007828))
+                    ' Only a running service that can stop is stopped; in any other state the page
+                    ' still reports success. Stop() requests the stop and returns without waiting for
+                    ' it.
+                    If sc.Status = ServiceControllerStatus.Running And sc.CanStop Then
+                        sc.Stop()
+                    End If
+                End Using
                 BackGroundUpdate(SenderClass, Color.Black, ResourceStrings.GetString(-95962234), True)
 
             Catch ex As Exception
@@ -685,12 +686,13 @@ Public Class FrmSetupWizard
 
         ElseIf SenderClass = ResourceStrings.GetString(-95962796) Then
             Try
-                Dim sc As New ServiceController(ResourceStrings.GetString(-96007828))
-                ' Only a stopped service is started. A running or pending service is left as it is
-                ' and reported as success.
-                If sc.Status = ServiceControllerStatus.Stopped Then
-                    sc.Start()
-                End If
+                Using sc As New ServiceController(ResourceStrings.GetString(-96007828))
+                    ' Only a stopped service is started. A running or pending service is left as it is
+                    ' and reported as success.
+                    If sc.Status = ServiceControllerStatus.Stopped Then
+                        sc.Start()
+                    End If
+                End Using
                 BackGroundUpdate(SenderClass, Color.Black, ResourceStrings.GetString(-95962596), True)
 
             Catch ex As Exception
