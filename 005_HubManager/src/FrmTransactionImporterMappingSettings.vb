@@ -12,12 +12,13 @@ Public Class FrmTransactionImporterMappingSettings
     Private Sub Form_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Try
-            ' Any exception while reading or parsing the saved setting is caught below. Only that
-            ' path replaces the result; whatever the deserializer returns is kept as it is.
+            ' Any exception while reading or parsing the saved setting is caught below. An empty or
+            ' missing setting, for which the deserializer returns Nothing, also leaves an empty map.
             _mapHow = JsonConvert.DeserializeObject(Of Dictionary(Of String, Dictionary(Of String, String)))(
                 AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-95964687)),
                 AppState.JsonSettings
             )
+            If _mapHow Is Nothing Then _mapHow = New Dictionary(Of String, Dictionary(Of String, String))
         Catch ex As Exception
             ' An unreadable or malformed setting leaves an empty map, so every button can still
             ' open its editor.
