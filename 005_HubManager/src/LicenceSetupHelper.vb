@@ -112,6 +112,7 @@ Friend Module LicenceSetupHelper
         Catch
             rc = False
         Finally
+            If client IsNot Nothing Then client.Close()
             client = Nothing
         End Try
 
