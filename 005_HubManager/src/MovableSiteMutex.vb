@@ -55,6 +55,7 @@ Friend NotInheritable Class MutexFactory
         ReportLogger.ShowErrorMessage(ReportLogger.LogLevel.Trace, "Waiting for mutex to be obtained", 17012, workstationID, siteID)
         Try
             If Not myMutex.WaitOne(30000, False) Then
+                myMutex.Close()
                 Throw New MutexNotObtainedException("Operation timed out after " & 30 & " seconds")
             End If
         Catch excAbandoned As System.Threading.AbandonedMutexException
