@@ -154,7 +154,7 @@ via_brute_force:
                     Throw
                 End Try
 
-                _records.Add(recordBuf)
+                _records.Add(CType(recordBuf.Clone(), Byte()))
 
                 If startIndex <> -1 Then
                     recordNumber = recordNumber + 1
@@ -208,7 +208,7 @@ via_brute_force:
 
                 ' A record number listed twice makes Dictionary.Add throw. An empty list returns
                 ' an empty dictionary.
-                ReadRecordsByIndex.Add(recordNumber, recordBuf)
+                ReadRecordsByIndex.Add(recordNumber, CType(recordBuf.Clone(), Byte()))
             Next
 
         Catch ex As Exception
@@ -232,27 +232,30 @@ via_brute_force:
             _indexedRecords = New SortedList(Of String, Byte())
             Dim filenum As Integer = FreeFile()
             FileOpen(filenum, _fullFilename, OpenMode.Random, OpenAccess.Read, OpenShare.Shared, _recordLength)
+            Try
 
-            ' Record numbering here is 0-based, unlike the 1-based positions used by ReadRecord
-            ' and WriteRecord.
-            Dim recordNumber As Integer = 0
-            Do Until EOF(filenum)
-                Dim key As String
-                FileGet(filenum, recordBuf)
-                key = DtaFormat.ReadCp1252String(recordBuf, keyStart, keyWidth)
-                ' The suffix keeps records with equal field values distinct. Right(…, 5) keeps
-                ' only five characters, so record numbers with more than five digits lose their
-                ' leading digits and can collide, which makes Add throw.
-                key &= Right(ResourceStrings.GetString(-96073178) & CStr(recordNumber), 5)
-                Try
-                    _indexedRecords.Add(key, recordBuf)
-                Catch ex As Exception
-                    Throw
-                End Try
-                recordNumber += 1
-            Loop
+                ' Record numbering here is 0-based, unlike the 1-based positions used by ReadRecord
+                ' and WriteRecord.
+                Dim recordNumber As Integer = 0
+                Do Until EOF(filenum)
+                    Dim key As String
+                    FileGet(filenum, recordBuf)
+                    key = DtaFormat.ReadCp1252String(recordBuf, keyStart, keyWidth)
+                    ' The suffix keeps records with equal field values distinct. It is five
+                    ' characters wide, or the whole record number when that has more than five
+                    ' digits.
+                    key &= Right(ResourceStrings.GetString(-96073178) & CStr(recordNumber), Math.Max(5, CStr(recordNumber).Length))
+                    Try
+                        _indexedRecords.Add(key, CType(recordBuf.Clone(), Byte()))
+                    Catch ex As Exception
+                        Throw
+                    End Try
+                    recordNumber += 1
+                Loop
 
-            FileClose(filenum)
+            Finally
+                FileClose(filenum)
+            End Try
             _indexBuilt = True
         End If
 
@@ -282,9 +285,10 @@ via_brute_force:
             Catch ex As Exception
                 'Rethrow all other exceptions
                 Throw
+            Finally
+                FileClose(filenum)
             End Try
 
-            FileClose(filenum)
             ReadRecord = recordBuf
         End If
     End Function
@@ -316,13 +320,14 @@ via_brute_force:
                     Throw
                 End Try
 
-                lst.Add(recordBuf)
+                lst.Add(CType(recordBuf.Clone(), Byte()))
             Next
 
         Catch ex As Exception
-            ' Errors are logged and not thrown, so the caller gets the records read before the
-            ' failure, possibly none.
+            ' Errors are logged and then rethrown, so the caller never gets a partial list as a
+            ' complete result.
             ReportLogger.ShowErrorMessage(ReportLogger.LogLevel.Exception, ResourceStrings.GetString(-96072899) & _fullFilename & ResourceStrings.GetString(-96073199) & ex.Message, 24005, 0, 0)
+            Throw
         Finally
             FileClose(filenum)
         End Try
@@ -352,14 +357,15 @@ via_brute_force:
                 ' The section argument is the byte offset of a 32-bit field, not a field number.
                 fieldValue = DtaFormat.ReadInt32(recordBuf, section)
                 If fromEnumeration.Contains(fieldValue) Then
-                    lst.Add(recordBuf)
+                    lst.Add(CType(recordBuf.Clone(), Byte()))
                 End If
             Loop
 
 
         Catch ex As Exception
-            ' As in ReadRecordList, a failure is logged and a partial list is returned.
+            ' As in ReadRecordList, a failure is logged and then rethrown.
             ReportLogger.ShowErrorMessage(ReportLogger.LogLevel.Exception, ResourceStrings.GetString(-96072899) & _fullFilename & ResourceStrings.GetString(-96073199) & ex.Message, 24006, 0, 0)
+            Throw
         Finally
             FileClose(filenum)
         End Try
@@ -587,9 +593,12 @@ via_brute_force:
 
         ' Delete from cache if it is initialised.
         If _isLoaded Then
-            ' Only the deleted entry leaves the cache. The cached following records keep their old
-            ' field values, because the decrement is applied to copies read from disk.
+            ' The deleted entry leaves the cache, and the cached following records get the same
+            ' decrement as the records written to disk.
             _records.RemoveAt(CInt(position - 1))
+            For i As Integer = CInt(position - 1) To _records.Count - 1
+                DtaFormat.WriteInt32(_records(i), DtaFormat.ReadInt32(_records(i), fileField) - 1, fileField)
+            Next
         End If
     End Sub
 
