@@ -719,8 +719,8 @@ Public MustInherit Class SageDataObject
             ' A numeric key equal to -1 drops the record before any target lookup.
             If Not IsNumeric(lookupIdStr) OrElse Not lookupIdStr = -1 Then
                ' A string key whose first character is Chr(255) drops the record. Numeric keys
-               ' and empty strings pass this check.
-               If IsNumeric(lookupIdStr) OrElse Not lookupIdStr.Length > 0 OrElse Not lookupIdStr.Substring(0, 1) = Chr(255) Then
+               ' and empty strings pass this check, as does a missing key.
+               If lookupIdStr Is Nothing OrElse IsNumeric(lookupIdStr) OrElse Not lookupIdStr.Length > 0 OrElse Not lookupIdStr.Substring(0, 1) = Chr(255) Then
                   ' This record number, read from the source record, is the key later used to
                   ' fetch the matching target record. Only numbers of 1 or more are kept.
                   rowLookupIdentifier = CInt(recordNumberOf(buffer))
