@@ -60,6 +60,7 @@ Friend NotInheritable Class SingleInstanceGuard
         Try
 
             If (appInstanceMutex.WaitOne(timeoutSecs * 1000, False) = False) Then
+                appInstanceMutex.Close()
                 Throw New FatalException(ResourceStrings.GetString(-96066670) & _
                  timeoutSecs & ResourceStrings.GetString(-96064465))
             End If
