@@ -10,14 +10,17 @@ Partial Module UiHelpers
     Private buttonLinks As Dictionary(Of Button, String) = Nothing
 
     Friend Sub BindLinkButton(ByRef button As Button, ByVal link As String)
-        ' The handler is added on every call, but only the first link is stored. Binding the same
-        ' button twice opens that first link twice.
+        ' The handler is attached once per button, and binding the same button again replaces
+        ' its stored link.
+        RemoveHandler button.Click, AddressOf OpenButtonLink
         AddHandler button.Click, AddressOf OpenButtonLink
         If buttonLinks Is Nothing Then
             buttonLinks = New Dictionary(Of Button, String)
         End If
         If Not buttonLinks.ContainsKey(button) Then
             buttonLinks.Add(button, link)
+        Else
+            buttonLinks(button) = link
         End If
     End Sub
 
