@@ -94,6 +94,9 @@ Friend Module WebRequestHelper
             ' Reads in 1024-byte chunks, chained through readCallback until a read returns 0.
             responseStream.BeginRead(state.ReadBuffer, 0, 1024, New AsyncCallback(AddressOf readCallback), state)
         Catch ex As Exception
+            If TypeOf ex Is System.Net.WebException AndAlso DirectCast(ex, System.Net.WebException).Response IsNot Nothing Then
+                DirectCast(ex, System.Net.WebException).Response.Close()
+            End If
             If Not state Is Nothing Then
                 state.HasError = True
                 state.[Error] = ex
@@ -130,6 +133,8 @@ Friend Module WebRequestHelper
             End If
         Catch ex As Exception
             If Not state Is Nothing Then
+                If state.ResponseStream IsNot Nothing Then state.ResponseStream.Close()
+                If state.Response IsNot Nothing Then state.Response.Close()
                 state.HasError = True
                 state.[Error] = ex
                 state.ResponseBuilder.Append("Error")
