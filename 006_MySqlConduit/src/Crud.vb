@@ -120,7 +120,12 @@ Public Class Crud
             rvNumberOfRecordsAffectedTotal = Me.executeCudQueriesInner(sqlText, sqliteParameterList, sqliteParameterSets)
         Else
             Using sqliteAccessMutex As Mutex = New Mutex(False, mutexName)
-                rvNumberOfRecordsAffectedTotal = executeCudQueriesInner(sqlText, sqliteParameterList, sqliteParameterSets)
+                sqliteAccessMutex.WaitOne()
+                Try
+                    rvNumberOfRecordsAffectedTotal = executeCudQueriesInner(sqlText, sqliteParameterList, sqliteParameterSets)
+                Finally
+                    sqliteAccessMutex.ReleaseMutex()
+                End Try
             End Using
         End If
 
@@ -197,7 +202,7 @@ Public Class Crud
         Dim rv As Boolean = False
         'if the error code is 1213, which indicates a deadlock, or the error code is -2147467259 and the message indicates a lock conflict
         'then these are retryable errors
-        If ( ex.ErrorCode = 1213 ) Or
+        If ( ex.Number = 1213 ) Or
             ( ex.ErrorCode = -2147467259 ) _
            And ( ( ex.Message.StartsWith("Cannot commit a transaction") ) Or
                     ( ex.Message.StartsWith("MySql.Data.MySqlClient.MySqlException (0x80004005): Deadlock found when trying to get lock") ) _
@@ -349,7 +354,12 @@ Public Class Crud
             rvDt = Me.executeSelectQueryNotInTransaction(sqlText, sqliteParameterSets)
         Else
             Using sqliteAccessMutex As Mutex = New Mutex(False, mutexName)
-                rvDt = Me.executeSelectQueryNotInTransaction(sqlText, sqliteParameterSets)
+                sqliteAccessMutex.WaitOne()
+                Try
+                    rvDt = Me.executeSelectQueryNotInTransaction(sqlText, sqliteParameterSets)
+                Finally
+                    sqliteAccessMutex.ReleaseMutex()
+                End Try
             End Using
         End If
 
@@ -416,7 +426,12 @@ Public Class Crud
             rvResult = Me.executeScalarQuery(sqlText, sqliteParameterList)
         Else
             Using sqliteAccessMutex As Mutex = New Mutex(False, mutexName)
-                rvResult = Me.executeScalarQuery(sqlText, sqliteParameterList)
+                sqliteAccessMutex.WaitOne()
+                Try
+                    rvResult = Me.executeScalarQuery(sqlText, sqliteParameterList)
+                Finally
+                    sqliteAccessMutex.ReleaseMutex()
+                End Try
             End Using
         End If
 
@@ -530,11 +545,10 @@ Public Class Crud
 
         Dim rvDt As DataTable
 
-        rvDt = readRecords(sql,
-                           New List(Of String),
-                           {"@databaseName", "@tableName"}.ToList,
-                           {New Object() {Me._database.connection.Database, tableName}.ToList}.ToList,
-                           Nothing)
+        rvDt = Me.ExecuteScalarLocked(sql,
+                                      {New List(Of MySqlParameter) From {New MySqlParameter("@databaseName", Me._database.connection.Database),
+                                                                         New MySqlParameter("@tableName", tableName)}}.ToList,
+                                      Nothing)
 
         ' A query error is recorded in errors and leaves the table empty, so it reports False
         ' rather than throwing.
