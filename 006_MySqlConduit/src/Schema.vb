@@ -250,15 +250,16 @@ Public Class TableBlueprint(Of T As Class)
     Friend Function GetRowValues(ByVal theObjects As List(Of T), ByVal nonAutoNumberFieldsOnly As Boolean, ByVal primaryKeyFieldsOnly As Boolean) As List(Of List(Of Object))
         Dim result As New List(Of List(Of Object))
 
+        Dim selectedFields As List(Of FieldBlueprint) = _fields
         If nonAutoNumberFieldsOnly Then
-            getFieldsWithoutAutoIncrementingFields()
+            selectedFields = getFieldsWithoutAutoIncrementingFields()
         End If
         For Each theObject As T In theObjects
             Dim fieldValues As New List(Of Object)
 
             ' Values follow the CreateParameters order. With primaryKeyFieldsOnly, only fields
             ' whose ha() is True are kept.
-            For Each field As FieldBlueprint In getFieldsWithoutAutoIncrementingFields()
+            For Each field As FieldBlueprint In selectedFields
                 If Not primaryKeyFieldsOnly OrElse field.ha() Then
                     Dim fieldValue = field.calculateFieldValue(theObject)
 
