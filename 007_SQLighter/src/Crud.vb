@@ -252,10 +252,10 @@ Public Class Crud
       ElseIf ex.Message.StartsWith("sql error 25: column index out of range ") And ex.Message.Contains("in SELECT") Then
         Throw New SQLiteException(ex.Message + " in table " + sqlString + " for " + CollectionHelpers.JoinItems(appliedSqlitePramList), ex)
       Else
-        Throw New SQLiteException(" (SQL Query: " + sqlString + " - " + CollectionHelpers.JoinItems(appliedSqlitePramList))
+        Throw New SQLiteException(ex.Message + " (SQL Query: " + sqlString + " - " + CollectionHelpers.JoinItems(appliedSqlitePramList), ex)
       End If
     Catch ex As InvalidOperationException
-      Throw New SQLiteException(" (SQL Query: " + sqlString + " - " + CollectionHelpers.JoinItems(appliedSqlitePramList) + " - you either called a method without checking if _connection is nothing or the method that uses the _connection is not allowed to call this method)")
+      Throw New SQLiteException(ex.Message + " (SQL Query: " + sqlString + " - " + CollectionHelpers.JoinItems(appliedSqlitePramList) + " - you either called a method without checking if _connection is nothing or the method that uses the _connection is not allowed to call this method)", ex)
     Catch ex As Exception
       Throw New SQLiteException(" (SQL Query: " + sqlString + " - " + CollectionHelpers.JoinItems(appliedSqlitePramList) + StringDecoder.Decode(1687649827) + ex.ToString(), ex)
     End Try
