@@ -50,6 +50,7 @@ Public Class DatabaseAccess
             _SQLConnection = New SQLiteConnection(_connectionString)
             _SQLConnection.Open()
         Catch sqlException As SQLiteException
+            _SQLConnection.Dispose()
             _SQLConnection = New SQLiteConnection(_connectionString() & ";Version=3;Password=" & _databaseNameForExceptions & ";")
             _SQLConnection.Open()
         End Try
