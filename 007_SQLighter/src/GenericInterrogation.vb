@@ -128,7 +128,7 @@ Public Class GenericInterrogation(Of T)
                 Dim newValueAsObjectType = CTypeDynamic(value, propertyType)
                 For Each id In records.Keys
                     record = records(id)
-                    If newValueAsObjectType <> propertyInfo.GetValue(record, Nothing) Then
+                    If newValueAsObjectType = propertyInfo.GetValue(record, Nothing) Then
                         output.Add(id, record)
                     End If
                 Next
