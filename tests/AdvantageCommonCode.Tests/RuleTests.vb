@@ -86,4 +86,87 @@ Public Class RuleTests
         listener.Stop()
         Assert.True(Threading.SpinWait.SpinUntil(Function() Not client.isClientRunning(), 5000))
     End Sub
+
+    <Fact> Public Sub SavingOverAnExistingWorkbookReplacesIt()
+        Dim library As AdvantageCommonCodeLibrary = Unlocked()
+        Dim xlsx As String = Path.Combine(folder, "again.xlsx")
+        For Each region As String In {"North", "South"}
+            Dim document As ExcelDocument = library.createExcelDocument(ExcelDocumentFileType.XLSX)
+            Dim row As New SpreadsheetRow()
+            row.cells.Add(New SpreadsheetCell(region))
+            document.addWorksheet("Totals", 0, 0).spreadsheetRows.Add(row)
+            Try
+                document.writeToFile(xlsx)
+            Catch ex As FatalException When ex.Message.Contains("Win32Exception")
+                ' Saved; only opening it in the desktop's spreadsheet program fails where there is none.
+            End Try
+        Next
+        Dim reread As New ExcelInterface(xlsx, ExcelDocumentFileType.XLSX, library)
+        CallFriendOn(reread, "FinishLoad")
+        Assert.Equal("South", CStr(reread.getWorksheet("Totals").spreadsheetRows(0).cells(0).cellValue))
+        reread.Dispose()
+    End Sub
+
+    <Fact> Public Sub ColumnsPastZTakeTwoLetters()
+        Dim rowIndex, columnIndex As Integer
+        ExcelWorksheet.getIndicesFromCellReference("AB7", rowIndex, columnIndex)
+        Assert.Equal(27, columnIndex)
+        Assert.Equal("AA1", ExcelWorksheet.getCellReferenceFromIndices(0, 26))
+    End Sub
+
+    <Fact> Public Sub OptionalColumnReadsTheTextOfAStringCell()
+        Dim sheet As New ExcelWorksheet("Sheet1", 2, 1, New List(Of SpreadsheetRow) From {HeaderRow("Tax"), HeaderRow("2.50")})
+        Dim columns As New List(Of SpreadsheetColumn) From {New SpreadsheetColumn(SpreadsheetImportFields.TAX_AMOUNT, "Tax", "taxHeading", False)}
+        sheet.setMatchedColumns(sheet.getColumnHeadersInImportSpreadsheet(sheet.spreadsheetRows(0), columns, New Dictionary(Of String, String) From {{"taxHeading", ""}}).matchedColumns)
+        Assert.Equal(2.5D, sheet.getCellValueDecimal(1, sheet.getMatchedColumn(SpreadsheetImportFields.TAX_AMOUNT), False))
+    End Sub
+
+    Public Class Contact
+        Public Property Name As String
+    End Class
+
+    <Fact> Public Sub ExportedFieldWithACommaStaysOneField()
+        SimpleExporter.writeCSV(folder, New List(Of Contact) From {New Contact With {.Name = "Smith, Jo"}}, "Contact")
+        Dim table As DataTable = FileHelper.importToDataTable(Path.Combine(folder, "Contact.csv"))
+        Assert.Equal("Smith, Jo", table.Rows(0)("Name"))
+    End Sub
+
+    <Fact> Public Sub FilesSortByTheDateInTheirNames()
+        File.WriteAllText(Path.Combine(folder, "2026-02-01 - 08.00.00.000.csv"), "")
+        File.WriteAllText(Path.Combine(folder, "2026-01-01 - 08.00.00.000.csv"), "")
+        Dim files As List(Of String) = FileHelper.getFiles(folder, FileHelper.SortType.ParsedDateAscending, Nothing, New List(Of String) From {".csv"})
+        Assert.Equal({"2026-01-01 - 08.00.00.000.csv", "2026-02-01 - 08.00.00.000.csv"}, files.Select(Function(f) Path.GetFileName(f)).ToArray())
+    End Sub
+
+    <Fact> Public Sub MalformedReplyEndsTheWaitAtOnce()
+        Dim library As AdvantageCommonCodeLibrary = Unlocked()
+        Dim comms As Type = GetType(AdvantageCommonCodeLibrary).Assembly.GetType("AdvantageCommonCode.ServerCommunication")
+        Dim any As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim client As TcpCommClient = library.createTcpClient(DirectCast([Delegate].CreateDelegate(GetType(TcpCommClient.ClientCallbackDelegate), comms.GetMethod("HandleIncomingData", any)), TcpCommClient.ClientCallbackDelegate))
+        Dim socket As New TcpClient()
+        socket.Connect(IPAddress.Loopback, port)
+        client.Connect(IPAddress.Loopback, port, socket)
+        comms.GetField("theTcpClient", any).SetValue(Nothing, client)
+        comms.GetField("serverResponses", any).SetValue(Nothing, New List(Of ServerCommunication.ServerResponse))
+        Dim server As TcpClient = listener.AcceptTcpClient()
+        Dim reply As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub()
+                                                                         Dim header(4) As Byte
+                                                                         server.GetStream().Read(header, 0, 5)
+                                                                         server.GetStream().Read(New Byte(BitConverter.ToInt32(header, 1) - 1) {}, 0, BitConverter.ToInt32(header, 1))
+                                                                         server.GetStream().Write({1, 8, 0, 0, 0}.Select(Function(b) CByte(b)).Concat(Text.Encoding.UTF8.GetBytes("not json")).ToArray(), 0, 13)
+                                                                     End Sub)
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Try
+            Assert.Throws(Of ServerCommunication.ServerCommunicationException)(Function() New ServerCommunication.ServerMessage(Of ServerCommunication.ResponseMessage)(New ServerCommunication.ServerRequestMessage(), 1, True, 1).send())
+            Assert.True(watch.ElapsedMilliseconds < 10000)
+        Finally
+            client.StopRunning()
+            server.Close()
+            listener.Stop()
+            comms.GetField("theTcpClient", any).SetValue(Nothing, Nothing)
+        End Try
+    End Sub
 End Class

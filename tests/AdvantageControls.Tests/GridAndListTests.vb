@@ -35,6 +35,18 @@ Public Class GridAndListTests
     End Sub
 
     <Fact>
+    Public Sub DateCellClearedToNothingHoldsNoDate()
+        Using form As New FrmAdvantageBaseForm()
+            Dim grid As New DataGridView()
+            form.Controls.Add(grid)
+            AdvantageDatePickerColumn.createDatePickerColumn(grid, "Due", "due date", 50, True, 0)
+            grid.Rows.Add(New Date(2026, 1, 31))
+            grid.Rows(0).Cells(0).Value = Nothing
+            Assert.Equal(DateTime.MinValue, grid.Rows(0).Cells(0).Value)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DropdownIsFilledFromAListAndSelectsTheStartingValue()
         Dim box As New AdvantageDropdown()
         box.populate(Of String)({"North", "South"}, "South")
