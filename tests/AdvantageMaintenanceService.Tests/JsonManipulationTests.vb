@@ -10,4 +10,11 @@ Public Class JsonManipulationTests
         Assert.NotNull(response.user)
     End Sub
 
+    <Fact>
+    Public Sub AUserListRefusedByTheServerCarriesTheServerMessage()
+        Dim failure = Assert.Throws(Of AdvantageCommonCode.RecoverableException)(
+            Function() JsonManipulation.ParseUserList("{""operationSucceeded"":false,""errorMessage"":""Licence expired""}"))
+        Assert.Equal("Licence expired", failure.Message)
+    End Sub
+
 End Class

@@ -67,6 +67,14 @@ Public Class PiCrudTests
         Assert.False(Crud.databaseExists(pi.database.connection, "no_such_database"))
     End Sub
 
+    <Fact>
+    Public Sub TableExistsFindsATableOfTheDatabase()
+        Dim pi As PiCrud = newPi()
+        pi.executeCudQueries("CREATE OR REPLACE TABLE present (code VARCHAR(8))", Nothing, Nothing, Nothing)
+        Assert.True(pi.tableExists("present"))
+        Assert.False(pi.tableExists("absent"))
+    End Sub
+
     ' The jobs below stop on the hidden SQL templates (ResourceStrings returns each id as text):
     ' the statement sent is the bare id, the server refuses it, and the refusal lands in errors,
     ' which is where the service reads it (reportPiError).
