@@ -35,7 +35,8 @@ Public Class DataFolderTests
         Assert.Equal({ResourceStrings.GetString(-96060951), ResourceStrings.GetString(-96060073)}, captions)
         Assert.Null(ActSession.Framework)
 
-        captions = Dialogs.AnswerOk(Sub() ActionRunner.ConfirmAndExecute(database & ".missing", "Chris", "pw"))
+        captions = Dialogs.AnswerOk(Sub() ok = ActionRunner.ConfirmAndExecute(database & ".missing", "Chris", "pw"))
+        Assert.False(ok)
         Assert.Equal({ResourceStrings.GetString(-96060951), ResourceStrings.GetString(-96061012)}, captions)
     End Sub
 
