@@ -1,5 +1,6 @@
 Imports AdvantageCommonCode
 
+''' <summary>Records and date fields of the accounting data files.</summary>
 <Collection("AreaB session")>
 Public Class DataFileMendTests
 
@@ -33,6 +34,28 @@ Public Class DataFileMendTests
 
         Assert.NotNull(nominal)
         Assert.Equal("2000", nominal.ACCOUNT_REF)
+    End Sub
+
+    ' The goods received note date is a two-byte day number just before the quantity.
+    <Fact>
+    Public Sub GoodsReceivedNoteDateIsReadAsADayNumber()
+        Dim record(255) As Byte
+        Sage50FileLayout.WriteInt32(record, 42, 0)
+        Sage50FileLayout.WriteDayNumber(record, New Date(2024, 5, 17), 136)
+        Sage50FileLayout.WriteDouble(record, 4.0, 138)
+
+        Dim note = CType(GoodsNoteFunctions.GoodsReceivedNote.getGoodsReceivedNoteFromDtaRecord(28, record, Nothing, 1, True), GoodsNoteFunctions.GoodsReceivedNote)
+
+        Assert.Equal(New Date(2024, 5, 17), note.POSTED_DATE)
+        Assert.Equal(4D, note.QTY_AMOUNT)
+    End Sub
+
+    ' A date written with an afternoon time keeps its own day.
+    <Fact>
+    Public Sub AnAfternoonTimeDoesNotMoveTheStoredDay()
+        Dim buffer(3) As Byte
+        Sage50FileLayout.WriteDayNumber(buffer, New Date(2024, 5, 17, 15, 30, 0), 2)
+        Assert.Equal(New Date(2024, 5, 17), Sage50FileLayout.ReadDate(buffer, 2))
     End Sub
 
 End Class
