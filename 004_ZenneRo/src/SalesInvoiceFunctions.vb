@@ -139,12 +139,12 @@ End Function
         Private Shared Function parseInvoice(sageVersion As Integer, invoiceNumber As Integer, row As Byte()) As Invoice
             Select Case sageVersion
                 Case 19 : Return LedgerRecordReader.BuildInvoice(invoiceNumber, row, True)
-                Case 20 : Return SageRecordParser.ReadInvoice(invoiceNumber, row, False)
+                Case 20 : Return SageRecordParser.ReadInvoice(invoiceNumber, row, True)
                 Case 21 : Return SageRecordParser3.ParseSalesInvoice(invoiceNumber, row, True)
-                Case 22 : Return RecordParser.ParseSalesInvoice(invoiceNumber, row, False)
+                Case 22 : Return RecordParser.ParseSalesInvoice(invoiceNumber, row, True)
                 Case 23 : Return SageRecordParser4.ParseSalesInvoice(invoiceNumber, row, True)
                 Case 24 : Return RecordParsers.ParseSalesInvoice(invoiceNumber, row, True)
-                Case 25 : Return SageRecordParser2.ParseSalesInvoice(invoiceNumber, row, False)
+                Case 25 : Return SageRecordParser2.ParseSalesInvoice(invoiceNumber, row, True)
                 Case 26 : Return SageRecordReader.BuildSalesInvoice(invoiceNumber, row, True)
                 Case 27 : Return SageRecordMapper.MapSalesInvoice(invoiceNumber, row, True)
                 Case 28 : Return RecordMapper.ReadSalesInvoice(invoiceNumber, row, True)

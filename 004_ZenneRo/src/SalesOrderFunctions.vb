@@ -157,12 +157,12 @@ End Function
         Private Shared Function parseOrder(sageVersion As Integer, orderNumber As Integer, row As Byte()) As SalesOrder
             Select Case sageVersion
                 Case 19 : Return LedgerRecordReader.BuildSalesOrder(orderNumber, row, True)
-                Case 20 : Return SageRecordParser.ReadSalesOrder(orderNumber, row, False)
+                Case 20 : Return SageRecordParser.ReadSalesOrder(orderNumber, row, True)
                 Case 21 : Return SageRecordParser3.ParseSalesOrder(orderNumber, row, True)
-                Case 22 : Return RecordParser.ParseSalesOrder(orderNumber, row, False)
+                Case 22 : Return RecordParser.ParseSalesOrder(orderNumber, row, True)
                 Case 23 : Return SageRecordParser4.ParseSalesOrder(orderNumber, row, True)
                 Case 24 : Return RecordParsers.ParseSalesOrder(orderNumber, row, True)
-                Case 25 : Return SageRecordParser2.ParseSalesOrder(orderNumber, row, False)
+                Case 25 : Return SageRecordParser2.ParseSalesOrder(orderNumber, row, True)
                 Case 26 : Return SageRecordReader.BuildSalesOrder(orderNumber, row, True)
                 Case 27 : Return SageRecordMapper.MapSalesOrder(orderNumber, row, True)
                 Case 28 : Return RecordMapper.ReadSalesOrder(orderNumber, row, True)
