@@ -170,7 +170,7 @@ Friend Module SageRecordParser2
         a.FUNDTYPE = ReadInt32(data, 4)
         a.DESCRIPTION = ReadCp1252String(data, 8, 63).Trim
         a.CONTACT = ReadCp1252String(data, 72, 30).Trim
-        a.HELDBY = ReadCp1252String(data, 72, 62).Trim
+        a.HELDBY = ReadCp1252String(data, 103, 62).Trim
         a.NOMINAL = ReadCp1252String(data, 166, 8).Trim
         a.BALANCE = ReadDouble(data, 175)
         a.OPENING_BALANCE = ReadDouble(data, 183)
@@ -406,7 +406,7 @@ Friend Module SageRecordParser2
         a.ORDER_NO = ReadInt32(data, 0)
         a.POP_ITEM_NO = ReadUInt16(data, 21)
         Try
-            a.POSTED_DATE = ReadOADate(data, 136)
+            a.POSTED_DATE = ReadDate(data, 136)
         Catch
             a.POSTED_DATE = New Date(1899, 12, 30)
         End Try
