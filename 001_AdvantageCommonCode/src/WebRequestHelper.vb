@@ -57,13 +57,7 @@ Partial Friend Module WebRequestHelper
     Dim state As RequestState = New RequestState
 
     Try
-      Dim target As System.Uri = Nothing
-
-      If Settings.getBooleanValue(ResourceStrings.GetString(853010303)) Then
-        target = New System.Uri(address)
-      Else
-        target = New System.Uri(address)
-      End If
+      Dim target As System.Uri = New System.Uri(address)
 
 
       request = CType(WebRequest.Create(target), HttpWebRequest)
