@@ -21,14 +21,14 @@ Public MustInherit Class FieldBlueprint
     ''' <summary>
     ''' True if the field is part of the primary key.
     ''' </summary>
-    Friend Function ha() As Boolean
+    Friend Function IsPrimaryKey() As Boolean
         Return _isPrimaryKey
     End Function
 
     ''' <summary>
     ''' The column name.
     ''' </summary>
-    Friend Function eu() As String
+    Friend Function GetFieldName() As String
         Return _fieldName
     End Function
 

@@ -119,13 +119,13 @@ Public Class TableBlueprint(Of T As Class)
     Private Function getSqlPrimaryKeyText() As String
         Dim result As String = String.Empty
 
-        ' Returns an empty string when _hasDefaultPrimaryKey is set or no field passes ha(), and
+        ' Returns an empty string when _hasDefaultPrimaryKey is set or no field passes IsPrimaryKey(), and
         ' GetCreateTableSql then formats that empty text in.
         If Not _hasDefaultPrimaryKey Then
             Dim primaryFields As New List(Of String)
             For Each field As FieldBlueprint In _fields
-                If field.ha() Then
-                    primaryFields.Add(field.eu())
+                If field.IsPrimaryKey() Then
+                    primaryFields.Add(field.GetFieldName())
                 End If
             Next
             If primaryFields.Count > 0 Then result = String.Format(ResourceStrings.bp(1875470209), CollectionHelpers.cd(primaryFields))
@@ -203,8 +203,8 @@ Public Class TableBlueprint(Of T As Class)
         Dim result As List(Of String) = New List(Of String)
         ' Names come out in _fields order, which is also the column order of the creation SQL.
         For Each field In _fields
-            If Not primaryKeysOnly OrElse field.ha() Then
-                result.Add(field.eu())
+            If Not primaryKeysOnly OrElse field.IsPrimaryKey() Then
+                result.Add(field.GetFieldName())
             End If
         Next
         Return result
@@ -241,7 +241,7 @@ Public Class TableBlueprint(Of T As Class)
             ' Only the name is set here; values are assigned from the row lists by position.
             Dim parameter As New MySql.Data.MySqlClient.MySqlParameter
 
-            parameter.ParameterName = ResourceStrings.bp(1875472796) & field.eu()
+            parameter.ParameterName = ResourceStrings.bp(1875472796) & field.GetFieldName()
             result.Add(parameter)
         Next
         Return result
@@ -258,9 +258,9 @@ Public Class TableBlueprint(Of T As Class)
             Dim fieldValues As New List(Of Object)
 
             ' Values follow the CreateParameters order. With primaryKeyFieldsOnly, only fields
-            ' whose ha() is True are kept.
+            ' whose IsPrimaryKey() is True are kept.
             For Each field As FieldBlueprint In selectedFields
-                If Not primaryKeyFieldsOnly OrElse field.ha() Then
+                If Not primaryKeyFieldsOnly OrElse field.IsPrimaryKey() Then
                     Dim fieldValue = field.calculateFieldValue(theObject)
 
                     fieldValues.Add(fieldValue)
@@ -285,13 +285,13 @@ Public Class TableBlueprint(Of T As Class)
     Friend Function CreatePrimaryKeyParameters() As List(Of MySql.Data.MySqlClient.MySqlParameter)
         Dim result As List(Of MySql.Data.MySqlClient.MySqlParameter) = New List(Of MySql.Data.MySqlClient.MySqlParameter)
 
-        ' This list and GetAllValues both walk the full _fields list filtered by ha(), so
+        ' This list and GetAllValues both walk the full _fields list filtered by IsPrimaryKey(), so
         ' autonumber key fields are included and the two stay aligned by position.
         For Each field As FieldBlueprint In _fields
-            If field.ha() Then
+            If field.IsPrimaryKey() Then
                 Dim parameter As MySql.Data.MySqlClient.MySqlParameter = New MySql.Data.MySqlClient.MySqlParameter
 
-                parameter.ParameterName = ResourceStrings.bp(1875473033) & field.eu()
+                parameter.ParameterName = ResourceStrings.bp(1875473033) & field.GetFieldName()
                 result.Add(parameter)
             End If
         Next
@@ -303,7 +303,7 @@ Public Class TableBlueprint(Of T As Class)
         For Each theObject In theObjects
             Dim fieldValues As New List(Of Object)
             For Each field In _fields
-                If field.ha() Then
+                If field.IsPrimaryKey() Then
                     Dim fieldValue = field.calculateFieldValue(theObject)
                     fieldValues.Add(fieldValue)
                 End If
