@@ -11,10 +11,6 @@ Module CollectionHelpers
         Return list.ContainsData()
     End Function
 
-    Friend Function bv(Of T)(ByVal list As List(Of T)) As Boolean
-        Return list.ContainsData()
-    End Function
-
     ''' <summary>
     ''' Joins the items with ", ": {1, 2, 3} gives "1, 2, 3". Nothing gives an empty string.
     ''' </summary>
@@ -24,14 +20,10 @@ Module CollectionHelpers
         Return String.Join(", ", list)
     End Function
 
-    Friend Function cd(Of T)(ByVal list As List(Of T)) As String
-        Return list.ToDelimitedBatch()
-    End Function
-
     ''' <summary>
     ''' Whether a property of this type holds a collection. String is IEnumerable but is one value.
     ''' </summary>
-    Friend Function bu(ByVal t As Type) As Boolean
+    Friend Function IsCollectionType(ByVal t As Type) As Boolean
         Return GetType(IEnumerable).IsAssignableFrom(t) AndAlso t IsNot GetType(String)
     End Function
 

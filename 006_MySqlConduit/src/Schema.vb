@@ -128,7 +128,7 @@ Public Class TableBlueprint(Of T As Class)
                     primaryFields.Add(field.GetFieldName())
                 End If
             Next
-            If primaryFields.Count > 0 Then result = String.Format(ResourceStrings.bp(1875470209), CollectionHelpers.cd(primaryFields))
+            If primaryFields.Count > 0 Then result = String.Format(ResourceStrings.bp(1875470209), primaryFields.ToDelimitedBatch())
         End If
         Return result
     End Function
@@ -149,9 +149,9 @@ Public Class TableBlueprint(Of T As Class)
         Dim property_ As Reflection.PropertyInfo
         Dim fields As New List(Of FieldBlueprint)
 
-        ' Unless CollectionHelpers.bv returns True, the PrimaryKeyBlueprint is added first, so it
-        ' comes ahead of every property column in the creation SQL.
-        If Not CollectionHelpers.bv(getCurrentTableNonPrimaryFields()) Then
+        ' Unless CollectionHelpers.isNotNullOrEmpty returns True, the PrimaryKeyBlueprint is added
+        ' first, so it comes ahead of every property column in the creation SQL.
+        If Not CollectionHelpers.isNotNullOrEmpty(getCurrentTableNonPrimaryFields()) Then
             Dim primaryKeyField As New PrimaryKeyBlueprint(ResourceStrings.bp(1875476464), _tableName, True)
 
             fields.Add(primaryKeyField)
@@ -171,9 +171,9 @@ Public Class TableBlueprint(Of T As Class)
         Dim fieldsToIgnore As List(Of String) = QueryMetadata.GetAliasList(tableName)
         For index = 0 To allProperties.Count - 1
             Dim property_ As Reflection.PropertyInfo = allProperties(index)
-            ' Properties whose type CollectionHelpers.bu accepts, or whose name is in the alias
-            ' list, get no field.
-            If Not CollectionHelpers.bu(property_.PropertyType) Then
+            ' Properties whose type CollectionHelpers.IsCollectionType accepts, or whose name is in
+            ' the alias list, get no field.
+            If Not CollectionHelpers.IsCollectionType(property_.PropertyType) Then
                 If Not fieldsToIgnore.Contains(property_.Name) Then
                     Dim baseProperty As Reflection.PropertyInfo = Nothing
                     ' GetProperties can return several properties with the same name when a
@@ -279,7 +279,7 @@ Public Class TableBlueprint(Of T As Class)
             Dim columnDeclaration = field.getSqlFieldCreationText
             columnDeclarations.Add(columnDeclaration)
         Next
-        Return String.Format(ResourceStrings.bp(1875470235), CollectionHelpers.cd(columnDeclarations), getSqlPrimaryKeyText)
+        Return String.Format(ResourceStrings.bp(1875470235), columnDeclarations.ToDelimitedBatch(), getSqlPrimaryKeyText)
     End Function
 
     Friend Function CreatePrimaryKeyParameters() As List(Of MySql.Data.MySqlClient.MySqlParameter)
