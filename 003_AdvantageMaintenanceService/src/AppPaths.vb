@@ -18,7 +18,7 @@ Friend Module AppPaths
     ''' <summary>
     ''' The program data folder, whose files the backup copies first.
     ''' </summary>
-    Friend bhb As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), ProductShortName)
+    Friend ProgramDataPath As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), ProductShortName)
 
     Private eventLog As EventLog = Nothing
 

@@ -86,7 +86,7 @@ Public NotInheritable Class BackupScheduler
         While Not connected
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722367709), 6, 0, 0)
             Try
-                DirectoryHelper.ecd(StringResolver.ResolveString(-722368259))
+                DirectoryHelper.ConnectShare(StringResolver.ResolveString(-722368259))
                 connected = True
             Catch ex As Exception
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringResolver.ResolveString(-722368296) & ex.Message, 110, 0, 0)
@@ -108,7 +108,7 @@ Public NotInheritable Class BackupScheduler
         While Not disconnected
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722368414), 8, 0, 0)
             Try
-                DirectoryHelper.ece(StringResolver.ResolveString(-722368259))
+                DirectoryHelper.DisconnectShare(StringResolver.ResolveString(-722368259))
                 disconnected = True
             Catch ex As Exception
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringResolver.ResolveString(-722368452) & ex.Message, 108, 0, 0)
@@ -150,7 +150,7 @@ Public NotInheritable Class BackupScheduler
         DirectoryHelper.EnsureDirectory(backupFolder)
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722366820) & backupFolder, 112, 0, 0)
         If Not File.Exists(backupFolder & StringResolver.ResolveString(-722366887)) Then
-            CopyFile(AppPaths.bhb, StringResolver.ResolveString(-722366900), backupFolder)
+            CopyFile(AppPaths.ProgramDataPath, StringResolver.ResolveString(-722366900), backupFolder)
         End If
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722366928) & backupFolder, 103, 0, 0)
         ' Scans indexes 0 to 19 and stops at the first index whose BackupFiles(0) file is missing
@@ -170,10 +170,10 @@ Public NotInheritable Class BackupScheduler
     End Sub
 
     ''' <summary>
-    ''' Runs StartupHelper.azj(0) before each read, so both copy and delete read the setting afresh.
+    ''' Runs StartupHelper.ReloadSettings(0) before each read, so both copy and delete read the setting afresh.
     ''' </summary>
     Private Shared Function GetBackupRoot() As String
-        StartupHelper.azj(0)
+        StartupHelper.ReloadSettings(0)
         Return AdvantageCommonCode.Settings.getValue(StringResolver.ResolveString(-722275725))
     End Function
 

@@ -9,7 +9,7 @@ Friend Module DirectoryHelper
     ''' <summary>
     ''' Connects the backup share; throws when it cannot be reached.
     ''' </summary>
-    Friend Sub ecd(sharePath As String)
+    Friend Sub ConnectShare(sharePath As String)
         If Not Directory.Exists(sharePath) Then
             Throw New DirectoryNotFoundException(sharePath)
         End If
@@ -18,7 +18,7 @@ Friend Module DirectoryHelper
     ''' <summary>
     ''' Disconnects the backup share.
     ''' </summary>
-    Friend Sub ece(sharePath As String)
+    Friend Sub DisconnectShare(sharePath As String)
     End Sub
 
     ''' <summary>

@@ -4,7 +4,7 @@ Friend Module StartupHelper
     ''' Rereads the stored settings, so a value changed since the start is seen. Before any settings
     ''' are loaded there is nothing to reread.
     ''' </summary>
-    Friend Sub azj(companyId As Integer)
+    Friend Sub ReloadSettings(companyId As Integer)
         Try
             AdvantageCommonCode.Settings.updateSettings(String.Empty)
         Catch ex As NullReferenceException
