@@ -23,7 +23,7 @@ Public Class DatabaseAccess
     End Sub
 
     Public Sub New(libraryDatabaseName As String, companyNumber As Integer?)
-        Dim parsedInfo = StorageLocation.DatabaseProfile.fromDdDateDsn(libraryDatabaseName)
+        Dim parsedInfo = StorageLocation.DatabaseProfile.fromLibraryDatabaseName(libraryDatabaseName)
         _directory = parsedInfo.getParsedDirectory()
         _databaseName = parsedInfo.getParsedDatabaseName(companyNumber)
         ' An empty database name in the profile yields the label "Opening Default Database".

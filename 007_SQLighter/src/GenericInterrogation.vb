@@ -14,7 +14,7 @@ Public Class GenericInterrogation(Of T)
     Friend Sub New(libraryDatabaseName As String, companyNumber As Integer, tableName As String, Optional idFieldName As String = "id")
         _tableName = tableName
         _idFieldName = idFieldName
-        Dim parsedInfo = StorageLocation.DatabaseProfile.fromDdDateDsn(libraryDatabaseName)
+        Dim parsedInfo = StorageLocation.DatabaseProfile.fromLibraryDatabaseName(libraryDatabaseName)
         ' The JSON column name is derived from the table name through the database profile.
         _fieldName = parsedInfo.getFieldNameFromtableName(tableName)
         _genericCrud = New GenericCrud(libraryDatabaseName, companyNumber)

@@ -4,7 +4,7 @@ Partial Module StorageLocation
         ''' The profile of a library database name such as "library" or "settings.s3db": the name
         ''' without its extension, keyed in the profile table by the whole name.
         ''' </summary>
-        Public Shared Function fromDdDateDsn(libraryDatabaseName As String) As DatabaseProfile
+        Public Shared Function fromLibraryDatabaseName(libraryDatabaseName As String) As DatabaseProfile
             Dim extension As String = IO.Path.GetExtension(libraryDatabaseName)
             If extension = String.Empty Then
                 Return New DatabaseProfile(libraryDatabaseName, libraryDatabaseName)
