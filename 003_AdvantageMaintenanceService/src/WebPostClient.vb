@@ -15,7 +15,7 @@ Module WebPostClient
     End Function
     Private Function SendRequest(ByVal URL As String, ByVal ParameterString As String) As String
 
-        Dim boResult As String = New String(String.Empty)
+        Dim boResult As String = String.Empty
         Dim request As System.Net.HttpWebRequest
         Dim boState As New FetchState
 
