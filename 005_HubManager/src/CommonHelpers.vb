@@ -169,7 +169,7 @@ Module CommonHelpers
 
 #Region " Services "
 
-  Friend Function StartServiceIfStopped(ByVal serviceName As String) As Boolean
+  Friend Function RestartService(ByVal serviceName As String) As Boolean
 
     Using controller As ServiceController = GetServiceController(serviceName)
       Dim stopped As Boolean = CBool(StopService(controller))
@@ -183,7 +183,7 @@ Module CommonHelpers
 
   End Function
 
-  Friend Function IsServiceRunning(ByVal serviceName As String) As Boolean
+  Friend Function TryStopService(ByVal serviceName As String) As Boolean
     Using controller As ServiceController = GetServiceController(serviceName)
       Return CBool(StopService(controller))
     End Using

@@ -2,9 +2,9 @@ Imports System.IO
 
 Friend NotInheritable Class FileDeployer
 
-    ' Check that the service is running and a licence is present
+    ' Check that the service could be stopped and a licence is present
     Friend Shared Sub CheckLicence()
-        If Not CommonHelpers.IsServiceRunning(ResourceStrings.GetString(-96007828)) Then
+        If Not CommonHelpers.TryStopService(ResourceStrings.GetString(-96007828)) Then
             MessageBox.Show(ResourceStrings.GetString(-96007863), ResourceStrings.GetString(-96007736), _
              MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Throw New AdvantageCommonCode.RecoverableException()

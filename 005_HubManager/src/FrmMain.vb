@@ -40,7 +40,7 @@ Public Class FrmMain
         ' The service is restarted only when the settings form reports a change.
         If mySettingsForm.settingsChanged Then
             Cursor.Current = Cursors.WaitCursor
-            CommonHelpers.StartServiceIfStopped(ResourceStrings.GetString(-96007828))
+            CommonHelpers.RestartService(ResourceStrings.GetString(-96007828))
             Cursor.Current = Cursors.Arrow
         End If
     End Sub
@@ -102,7 +102,7 @@ Public Class FrmMain
         ' The service is restarted only when RefreshData returns True.
         If RefreshHelper.RefreshData() Then
             Cursor.Current = Cursors.WaitCursor
-            CommonHelpers.StartServiceIfStopped(ResourceStrings.GetString(-96007828))
+            CommonHelpers.RestartService(ResourceStrings.GetString(-96007828))
             Cursor.Current = Cursors.Arrow
         End If
     End Sub
@@ -110,7 +110,7 @@ Public Class FrmMain
     Private Sub AboutButton_Click(sender As Object, e As EventArgs) Handles AboutButton.Click
         If AppState.MdiForm.showAboutForm(ResourceStrings.GetString(-95970370), Me.ProductVersion, ResourceStrings.GetString(-95970391), ResourceStrings.GetString(-95970721), True) Then
             Cursor.Current = Cursors.WaitCursor
-            CommonHelpers.StartServiceIfStopped(ResourceStrings.GetString(-96007828))
+            CommonHelpers.RestartService(ResourceStrings.GetString(-96007828))
             Cursor.Current = Cursors.Arrow
         End If
         ' Runs whether or not the about box returned True, so the refresh group always reflects

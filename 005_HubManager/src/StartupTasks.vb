@@ -16,14 +16,15 @@ Module StartupTasks
     End Sub
 
     ''' <summary>
-    ''' Nothing else runs if the service is stopped or no licence is returned. Otherwise the cached
-    ''' company files are deleted first, then the admin tool is launched and the service is started.
+    ''' Nothing else runs if the service cannot be stopped or no licence is returned. Otherwise the
+    ''' cached company files are deleted first, then the admin tool is launched and the service is
+    ''' started.
     ''' </summary>
     Friend Sub RunLicenceChecks()
 
         Dim i As Integer = 0
 
-        If CommonHelpers.IsServiceRunning(ResourceStrings.GetString(-96007828)) = False Then
+        If CommonHelpers.TryStopService(ResourceStrings.GetString(-96007828)) = False Then
 
             MessageBox.Show(ResourceStrings.GetString(-96007863), ResourceStrings.GetString(-96007736), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
 
