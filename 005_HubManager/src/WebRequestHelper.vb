@@ -27,7 +27,7 @@ Friend Module WebRequestHelper
     ''' <returns>The response as a string</returns>
     Private Function sendHTTPPost(ByVal url As String, ByVal postData As String) As String
         ' Starts empty; the Catch blocks append their error text to it.
-        Dim httpResponse As String = New String(CType(String.Empty, Char()))
+        Dim httpResponse As String = String.Empty
         Dim state As New AsyncRequestState
         Try
             Dim request As System.Net.HttpWebRequest = DirectCast(System.Net.WebRequest.Create(New Uri(url)), System.Net.HttpWebRequest)
@@ -125,7 +125,6 @@ Friend Module WebRequestHelper
             Else
                 ' An empty or one-character body skips CompleteResponse.
                 If state.ResponseBuilder.Length > 1 Then
-                    Dim stringContents As String = state.ResponseBuilder.ToString
                     state.CompleteResponse()
                 End If
                 responseStream.Close()
