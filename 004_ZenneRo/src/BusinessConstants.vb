@@ -1,4 +1,4 @@
-' Named constants that area C's modules use and that no file holds. Log and message texts that are
+' Named constants that the business modules use and that no file holds. Log and message texts that are
 ' missing carry their own name as text; names of fields, files and tables carry the name they stand for.
 
 Partial Module ProductFunctions

@@ -1,4 +1,4 @@
-' Enumerations and small types that area C's modules use and that no file declares.
+' Enumerations and small types that the business modules use and that no file declares.
 
 Partial Module TaxFunctions
     Partial Public Class ControlData

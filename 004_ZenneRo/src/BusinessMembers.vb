@@ -1,4 +1,4 @@
-' Members that area C's classes are called with and that none of their pieces holds: accessors of
+' Members that the business classes are called with and that none of their pieces holds: accessors of
 ' fields the pieces declare, and the small modules and classes their callers name.
 
 ''' <summary>Whether a day record's document already exists, its record number and posted flag.</summary>
