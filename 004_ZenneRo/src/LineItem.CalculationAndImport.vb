@@ -475,7 +475,7 @@ Partial Module LineItemFunctions
     Partial Public Class IxnorexOrderLineTO
 
 
-#If False Then ' duplicate of the fields of IxnorexOrderLineTO in LineItemFunctions.7.vb
+#If False Then ' duplicate of the fields of IxnorexOrderLineTO in LineItemFunctions.IxnorexOrderLine.vb
         ''' <summary>
         ''' Maps publication names to short prefixes. Keys must match exactly, including case.
         ''' </summary>
