@@ -1,4 +1,4 @@
-' Members of PurchaseOrderFunctions (PurchaseOrderFunctions.6.vb) that other files call and no file holds.
+' Members of PurchaseOrderFunctions (PurchaseOrderFunctions.LedgerRecords.vb) that other files call and no file holds.
 
 Partial Module PurchaseOrderFunctions
     Public Class PurchaseOrderEmail
