@@ -15,20 +15,20 @@ Partial Public Class RecordFile
     Partial Public NotInheritable Class RecordKey
 
         ''' <summary>The segment value, compared first.</summary>
-        Friend Function bjq() As Integer
+        Friend Function SegmentValue() As Integer
             Return _segmentValue
         End Function
 
-        Friend Sub bjq(ByVal value As Integer)
+        Friend Sub SegmentValue(ByVal value As Integer)
             _segmentValue = value
         End Sub
 
         ''' <summary>The total value, compared within a segment.</summary>
-        Friend Function bjr() As Integer
+        Friend Function TotalValue() As Integer
             Return _totalValue
         End Function
 
-        Friend Sub bjr(ByVal value As Integer)
+        Friend Sub TotalValue(ByVal value As Integer)
             _totalValue = value
         End Sub
 

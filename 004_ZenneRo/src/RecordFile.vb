@@ -552,22 +552,22 @@ Partial Public Class RecordFile
 
         For nRecordCounter As Integer = 0 To Me._records.Count - 1
             Dim value As New RecordKey
-            value.bjq(ReadInt32(Me._records.Item(nRecordCounter), PnSegmentOffset))
-            value.bjr(ReadInt32(Me._records.Item(nRecordCounter), PnTotalOffset))
+            value.SegmentValue(ReadInt32(Me._records.Item(nRecordCounter), PnSegmentOffset))
+            value.TotalValue(ReadInt32(Me._records.Item(nRecordCounter), PnTotalOffset))
             Dim nomatch As New Integer
             nomatch = -1
             ' A record moves to the end only when both values are -1; a single -1 sorts as an
             ' ordinary negative number. Two such records both become (MaxValue, MaxValue), so the
             ' second one's Add below throws.
-            If value.bjq().Equals(nomatch) And value.bjr().Equals(nomatch) Then
-                value.bjq(Integer.MaxValue)
-                value.bjr(Integer.MaxValue)
+            If value.SegmentValue().Equals(nomatch) And value.TotalValue().Equals(nomatch) Then
+                value.SegmentValue(Integer.MaxValue)
+                value.TotalValue(Integer.MaxValue)
             End If
 
             Try
                 Me._keyedRecords.Add(value, Me._records.Item(nRecordCounter))
             Catch lx As Exception
-                Throw New ReportDataException(StringTable.GetString(-54039597) & CStr(value.bjq()) & StringTable.GetString(-54370969) & CStr(value.bjr()) & StringTable.GetString(-54040009) & Me._fileName & StringTable.GetString(-54040063))
+                Throw New ReportDataException(StringTable.GetString(-54039597) & CStr(value.SegmentValue()) & StringTable.GetString(-54370969) & CStr(value.TotalValue()) & StringTable.GetString(-54040009) & Me._fileName & StringTable.GetString(-54040063))
             End Try
         Next
 
@@ -784,16 +784,16 @@ Partial Public Class RecordFile
         Private _segmentValue, _totalValue As Integer
 
         ''' <summary>
-        ''' Orders by bjq() first and uses bjr() only on a tie. Equal pairs compare as 0, which
+        ''' Orders by SegmentValue() first and uses TotalValue() only on a tie. Equal pairs compare as 0, which
         ''' SortedList.Add rejects as a duplicate key.
         ''' </summary>
         Public Function CompareTo(ByVal other As RecordKey) As Integer Implements System.IComparable(Of RecordKey).CompareTo
             'Compare by the first value, then by the second.
-            If other.bjq() <> Me.bjq() Then
-                Return Me.bjq().CompareTo(other.bjq())
+            If other.SegmentValue() <> Me.SegmentValue() Then
+                Return Me.SegmentValue().CompareTo(other.SegmentValue())
             End If
 
-            Return Me.bjr().CompareTo(other.bjr())
+            Return Me.TotalValue().CompareTo(other.TotalValue())
 
         End Function
     End Class
