@@ -62,32 +62,32 @@ Public Class SplitDetails
 
         With aSplitData
 
-            Dim postingsRequired As List(Of WorkItem) = getPostingsForTransactionType(.typeAsSdoInteger)
+            Dim postingsRequired As List(Of PostingDefinition) = getPostingsForTransactionType(.typeAsSdoInteger)
 
-            For Each postingRec As WorkItem In postingsRequired
+            For Each postingRec As PostingDefinition In postingsRequired
                 newSplitDetails = New SplitDetails
                 newSplitDetails.copyPropertiesFromSplitData(aSplitData)
 
-                Select Case postingRec.GetOwner()
+                Select Case postingRec.GetAmountType()
 
                     Case sPostingAmountType.NET_AMOUNT
-                        ' GetMaxAttempts is used as the sign multiplier. For example, net 100 and
+                        ' GetSign is used as the sign multiplier. For example, net 100 and
                         ' tax 20 with NET_AND_TAX_AMOUNT and a multiplier of -1 gives AMOUNT =
                         ' -120. If no case matches, AMOUNT stays 0 and reaches the zero test
                         ' below.
-                        newSplitDetails.AMOUNT = aSplitData.netAmount * postingRec.GetMaxAttempts()
-                        newSplitDetails.FOREIGN_AMOUNT = aSplitData.foreignNetAmount * postingRec.GetMaxAttempts()
+                        newSplitDetails.AMOUNT = aSplitData.netAmount * postingRec.GetSign()
+                        newSplitDetails.FOREIGN_AMOUNT = aSplitData.foreignNetAmount * postingRec.GetSign()
                     Case sPostingAmountType.TAX_AMOUNT
-                        newSplitDetails.AMOUNT = aSplitData.taxAmount * postingRec.GetMaxAttempts()
-                        newSplitDetails.FOREIGN_AMOUNT = aSplitData.foreignTaxAmount * postingRec.GetMaxAttempts()
+                        newSplitDetails.AMOUNT = aSplitData.taxAmount * postingRec.GetSign()
+                        newSplitDetails.FOREIGN_AMOUNT = aSplitData.foreignTaxAmount * postingRec.GetSign()
                     Case sPostingAmountType.NET_AND_TAX_AMOUNT
-                        newSplitDetails.AMOUNT = (aSplitData.netAmount + aSplitData.taxAmount) * postingRec.GetMaxAttempts()
-                        newSplitDetails.FOREIGN_AMOUNT = (aSplitData.foreignNetAmount + aSplitData.foreignTaxAmount) * postingRec.GetMaxAttempts()
+                        newSplitDetails.AMOUNT = (aSplitData.netAmount + aSplitData.taxAmount) * postingRec.GetSign()
+                        newSplitDetails.FOREIGN_AMOUNT = (aSplitData.foreignNetAmount + aSplitData.foreignTaxAmount) * postingRec.GetSign()
 
                 End Select
 
                 'Under some circumstances, a nominal posting is not required.
-                If newSplitDetails.AMOUNT = 0 AndAlso postingRec.GetIsUrgent() = True Then
+                If newSplitDetails.AMOUNT = 0 AndAlso postingRec.GetSkipWhenZero() = True Then
                     ' The skip applies only when the flag is True. Entries flagged False are still
                     ' added when their amount is zero.
                     Continue For
@@ -99,10 +99,10 @@ Public Class SplitDetails
 
                 ' -1 keeps the split line's own nominal, and -2 takes the bank nominal from the
                 ' header. Any other value is used as the nominal code itself.
-                If postingRec.GetSortOrder() = -1 Then
+                If postingRec.GetNominalCode() = -1 Then
                     newSplitDetails.NOMINAL_CODE_AS_INTEGER = aSplitData.NOMINAL_CODE_AS_INTEGER
 
-                ElseIf postingRec.GetSortOrder() = -2 Then
+                ElseIf postingRec.GetNominalCode() = -2 Then
                     'This will need to be pulled in from the bank data 
                     If forceSavingOfBankTransactionsUntilHeaderDataIsLoaded = True Then
                         ' When forced, the header is not consulted at all. The posting goes to
@@ -126,7 +126,7 @@ Public Class SplitDetails
                 Else
                     ' For control postings this value is the account ref already resolved by
                     ' lookupControlNominalAccountRef.
-                    newSplitDetails.NOMINAL_CODE_AS_INTEGER = postingRec.GetSortOrder()
+                    newSplitDetails.NOMINAL_CODE_AS_INTEGER = postingRec.GetNominalCode()
 
                 End If
 
@@ -146,102 +146,102 @@ Public Class SplitDetails
     ''' type are looked up again on every call. In each type, the debtor or creditor posting and the
     ''' line posting use opposite multipliers, so the postings balance.
     ''' </summary>
-    Private Shared Function getPostingsForTransactionType(typeAsSdoInteger As Integer) As List(Of WorkItem)
-        Dim postingDefinitionList As New List(Of WorkItem)
+    Private Shared Function getPostingsForTransactionType(typeAsSdoInteger As Integer) As List(Of PostingDefinition)
+        Dim postingDefinitionList As New List(Of PostingDefinition)
 
         Select Case typeAsSdoInteger
 
 
             Case 1 'SI
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 2
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 3
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 4
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 5
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 6
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 7
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 8
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 9
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 10
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
 
             Case 11 'bank pay
-                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 12 'bank receipt
-                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 13 'bank pay
-                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 14 'bank receipt
-                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 15 'Manual Bank receipt
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 16 'Manual bank pay
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 17
-                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 18
-                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New PostingDefinition(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 24 'interco
-                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 25 'interco
-                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
         End Select
 

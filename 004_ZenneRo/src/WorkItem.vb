@@ -1,50 +1,50 @@
-Friend NotInheritable Class WorkItem
-    Private _sortOrder As Integer
-    Private _maxAttempts As Integer
-    Private _owner As ModuleNameHelper.ModuleKind
-    Private _isUrgent As Boolean
+Friend NotInheritable Class PostingDefinition
+    Private _nominalCode As Integer
+    Private _sign As Integer
+    Private _amountType As ModuleNameHelper.ModuleKind
+    Private _skipWhenZero As Boolean
 
 
-    Friend Sub New(ByVal sortOrder As Integer, ByVal maxAttempts As Integer, ByVal owner As ModuleNameHelper.ModuleKind, Optional ByVal isUrgent As Boolean = False)
-        SetSortOrder(-1)
-        SetMaxAttempts(1)
-        SetOwner(CType(1, ModuleNameHelper.ModuleKind))
-        SetIsUrgent(False)
-        SetSortOrder(sortOrder)
-        SetMaxAttempts(maxAttempts)
-        SetOwner(owner)
-        SetIsUrgent(isUrgent)
+    Friend Sub New(ByVal nominalCode As Integer, ByVal sign As Integer, ByVal amountType As ModuleNameHelper.ModuleKind, Optional ByVal skipWhenZero As Boolean = False)
+        SetNominalCode(-1)
+        SetSign(1)
+        SetAmountType(CType(1, ModuleNameHelper.ModuleKind))
+        SetSkipWhenZero(False)
+        SetNominalCode(nominalCode)
+        SetSign(sign)
+        SetAmountType(amountType)
+        SetSkipWhenZero(skipWhenZero)
     End Sub
 
-    Friend Function GetSortOrder() As Integer
-        Return _sortOrder
+    Friend Function GetNominalCode() As Integer
+        Return _nominalCode
     End Function
 
-    Friend Sub SetSortOrder(ByVal value As Integer)
-        _sortOrder = value
+    Friend Sub SetNominalCode(ByVal value As Integer)
+        _nominalCode = value
     End Sub
 
-    Friend Function GetMaxAttempts() As Integer
-        Return _maxAttempts
+    Friend Function GetSign() As Integer
+        Return _sign
     End Function
 
-    Friend Sub SetMaxAttempts(ByVal value As Integer)
-        _maxAttempts = value
+    Friend Sub SetSign(ByVal value As Integer)
+        _sign = value
     End Sub
 
-    Friend Function GetOwner() As ModuleNameHelper.ModuleKind
-        Return _owner
+    Friend Function GetAmountType() As ModuleNameHelper.ModuleKind
+        Return _amountType
     End Function
 
-    Friend Sub SetOwner(ByVal value As ModuleNameHelper.ModuleKind)
-        _owner = value
+    Friend Sub SetAmountType(ByVal value As ModuleNameHelper.ModuleKind)
+        _amountType = value
     End Sub
 
-    Friend Function GetIsUrgent() As Boolean
-        Return _isUrgent
+    Friend Function GetSkipWhenZero() As Boolean
+        Return _skipWhenZero
     End Function
 
-    Friend Sub SetIsUrgent(ByVal value As Boolean)
-        _isUrgent = value
+    Friend Sub SetSkipWhenZero(ByVal value As Boolean)
+        _skipWhenZero = value
     End Sub
 End Class
