@@ -62,9 +62,9 @@ Public Class SplitDetails
 
         With aSplitData
 
-            Dim postingsRequired As List(Of PostingDefinition) = getPostingsForTransactionType(.typeAsSdoInteger)
+            Dim postingsRequired As List(Of WorkItem) = getPostingsForTransactionType(.typeAsSdoInteger)
 
-            For Each postingRec As PostingDefinition In postingsRequired
+            For Each postingRec As WorkItem In postingsRequired
                 newSplitDetails = New SplitDetails
                 newSplitDetails.copyPropertiesFromSplitData(aSplitData)
 
@@ -146,102 +146,102 @@ Public Class SplitDetails
     ''' type are looked up again on every call. In each type, the debtor or creditor posting and the
     ''' line posting use opposite multipliers, so the postings balance.
     ''' </summary>
-    Private Shared Function getPostingsForTransactionType(typeAsSdoInteger As Integer) As List(Of PostingDefinition)
-        Dim postingDefinitionList As New List(Of PostingDefinition)
+    Private Shared Function getPostingsForTransactionType(typeAsSdoInteger As Integer) As List(Of WorkItem)
+        Dim postingDefinitionList As New List(Of WorkItem)
 
         Select Case typeAsSdoInteger
 
 
             Case 1 'SI
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 2
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 3
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 4
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 5
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 6
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 7
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 8
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 9
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 10
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
 
             Case 11 'bank pay
-                postingDefinitionList.Add(New PostingDefinition(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 12 'bank receipt
-                postingDefinitionList.Add(New PostingDefinition(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 13 'bank pay
-                postingDefinitionList.Add(New PostingDefinition(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 14 'bank receipt
-                postingDefinitionList.Add(New PostingDefinition(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 15 'Manual Bank receipt
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 16 'Manual bank pay
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 17
-                postingDefinitionList.Add(New PostingDefinition(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-2, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.PURCHASE_TAX), 1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 18
-                postingDefinitionList.Add(New PostingDefinition(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
+                postingDefinitionList.Add(New WorkItem(-2, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.SALES_TAX), -1, sPostingAmountType.TAX_AMOUNT, True))
 
             Case 24 'interco
-                postingDefinitionList.Add(New PostingDefinition(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.DEBTORS), 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
             Case 25 'interco
-                postingDefinitionList.Add(New PostingDefinition(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
-                postingDefinitionList.Add(New PostingDefinition(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(-1, 1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
+                postingDefinitionList.Add(New WorkItem(lookupControlNominalAccountRef(ControlAccount.CREDITORS), -1, sPostingAmountType.NET_AND_TAX_AMOUNT, False))
 
         End Select
 

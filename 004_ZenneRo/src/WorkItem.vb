@@ -1,4 +1,4 @@
-Friend NotInheritable Class PostingDefinition
+Friend NotInheritable Class WorkItem
     Private _nominalCode As Integer
     Private _sign As Integer
     Private _amountType As ModuleNameHelper.ModuleKind
