@@ -4,11 +4,11 @@ Imports System.IO
 ''' A company's start as the loader runs it: RunForCompany starts the company thread.
 ''' </summary>
 <Collection("ZenneRo settings")>
-Public Class AreaAStartTests
+Public Class StartTests
 
     Private Shared Function Logged() As List(Of EventLogEntry)
-        If Not EventLog.Exists("AreaAStart") Then Return New List(Of EventLogEntry)
-        Return New EventLog("AreaAStart").Entries.Cast(Of EventLogEntry)().ToList()
+        If Not EventLog.Exists("StartTests") Then Return New List(Of EventLogEntry)
+        Return New EventLog("StartTests").Entries.Cast(Of EventLogEntry)().ToList()
     End Function
 
     ''' <summary>
@@ -25,7 +25,7 @@ Public Class AreaAStartTests
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & folder)
         Dim previousLog As EventLog = JsonSettings.GetEventLog()
         Dim previousCompany As Company = Globals.CurrentCompany
-        JsonSettings.setEventLog(New EventLog() With {.Log = "AreaAStart", .Source = "AreaAStart"})
+        JsonSettings.setEventLog(New EventLog() With {.Log = "StartTests", .Source = "StartTests"})
         Try
             Dim company As New Company()
             company.SetId(1)

@@ -6,7 +6,7 @@ Imports System.Threading
 ''' with the columns ScheduledTask and CacheUpdateWorker name, and the settings the loop reads.
 ''' </summary>
 <Collection("ZenneRo settings")>
-Public Class AreaASchedulingTests
+Public Class SchedulingTests
 
     ' Job: rows queued by ScheduledTask.Dispatch are polled by the worker's own thread entry; a daily
     ' row whose time has come runs and gets today as its last run, one whose time is still ahead stays.
@@ -19,9 +19,9 @@ Public Class AreaASchedulingTests
                 cmd.ExecuteNonQuery()
             End Using
         End Using
-        AreaDSettings.NewSettings(Path.GetTempPath(), New Dictionary(Of String, String) From {
+        TestSettings.NewSettings(Path.GetTempPath(), New Dictionary(Of String, String) From {
             {"LoopTime", "1"}, {"BroadcastWebMessageCount", "False"}, {"MessageCountTriggerLevel", "0"}})
-        Globals.Gateway = AreaDSettings.OpenStore(Of SchemaUpgradeScript)(db)
+        Globals.Gateway = TestSettings.OpenStore(Of SchemaUpgradeScript)(db)
 
         Dim kind = ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING
         Call New ScheduledTask("NoOperation", "", kind, True, Now.AddSeconds(2)).Dispatch(False, 0)

@@ -5,8 +5,8 @@ Imports AdvantageCommonCode
 ''' The two routes from the accounting data into the service: the data files of a company's data
 ''' folder, read into the data cache, and the accounting engine's COM session.
 ''' </summary>
-<Collection("AreaB session")>
-Public Class AreaBCacheTests
+<Collection("Data file session")>
+Public Class CacheTests
 
     Private Const Any As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
 
@@ -29,8 +29,8 @@ Public Class AreaBCacheTests
         GetType(SageAccountsSession).GetField("_instance", Any).SetValue(Nothing, Nothing)
         IO.File.WriteAllBytes(folder & StringTable.GetString(-54035798), New Byte() {26})
         IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & CustomerFunctions.Customer.DATA_FILE_NAME,
-                              AreaBDataFileTests.CustomerRecord("ACME01", "Acme Supplies Ltd", 1520.75, New Date(2024, 2, 14)).Concat(
-                              AreaBDataFileTests.CustomerRecord("BETA02", "Beta Traders", -40.5, New Date(2023, 11, 30))).ToArray())
+                              DataFileTests.CustomerRecord("ACME01", "Acme Supplies Ltd", 1520.75, New Date(2024, 2, 14)).Concat(
+                              DataFileTests.CustomerRecord("BETA02", "Beta Traders", -40.5, New Date(2023, 11, 30))).ToArray())
         Return folder
     End Function
 

@@ -5,11 +5,11 @@ Imports AdvantageCommonCode
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The settings store's password and the licence are behind hidden strings, so the area-D tests
+''' The settings store's password and the licence are behind hidden strings, so the tests
 ''' start behind them: an empty settings store is set up the way createEmptySettingsInstance does
 ''' after its password check, and the current licence is one with no module licensed.
 ''' </summary>
-Friend Module AreaDSettings
+Friend Module TestSettings
     Private Const Any As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
 
     Friend Sub NewSettings(folder As String, values As Dictionary(Of String, String))

@@ -1,6 +1,6 @@
 Imports System.IO
 
-Public Class AreaCTimesheetTests
+Public Class TimesheetTests
 
     Private Shared Function Rate(reference As String, Optional useDay As Boolean = True, Optional useOvertime As Boolean = True) As CreateTimesheetRate
         Return New CreateTimesheetRate With {.rate = 20D, .reference = reference, .useDayRate = useDay, .dayRateThreshold = 8D, .dayRate = 150D, .dayRateReference = reference & "-DAY",
@@ -32,7 +32,7 @@ Public Class AreaCTimesheetTests
                 End Using
             Next
         End Using
-        Globals.Gateway = AreaDSettings.OpenStore(Of SchemaUpgradeScript)(db)
+        Globals.Gateway = TestSettings.OpenStore(Of SchemaUpgradeScript)(db)
 
         Dim batches = TimesheetCosting.BuildCostingData()
 

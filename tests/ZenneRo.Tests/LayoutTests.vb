@@ -1,5 +1,5 @@
-<Collection("AreaB session")>
-Public Class AreaBLayoutTests
+<Collection("Data file session")>
+Public Class LayoutTests
 
     <Fact>
     Public Sub RecordSizesFollowTheProductVersion()

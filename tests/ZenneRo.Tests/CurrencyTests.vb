@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The currency list the service keeps: the base currency and lists handed out before a reload.
 ''' </summary>
-Public Class CurrencyMendTests
+Public Class CurrencyTests
 
     <Fact>
     Public Sub BaseCurrencyIsFoundByItsIdWhenABlankRowComesFirst()

@@ -1,4 +1,4 @@
-Public Class AreaAKeySuffixTests
+Public Class KeySuffixTests
 
     ''' <summary>
     ''' The loader, the workers and the port key read per-company settings under the suffix the

@@ -2,10 +2,10 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.IO
 
-Public Class AreaCEmailTests
+Public Class EmailTests
 
     Public Sub New()
-        AreaDSettings.UseEventLog()
+        TestSettings.UseEventLog()
     End Sub
 
     ''' <summary>A one-message SMTP listener on loopback: answers the dialogue and keeps what came after DATA.</summary>

@@ -4,7 +4,7 @@ Imports AdvantageCommonCode
 ''' The spreadsheet import of transactions and the rules it rests on, and the batch load of purchase
 ''' orders through their index file.
 ''' </summary>
-Public Class AreaCImportAndOrderTests
+Public Class ImportAndOrderTests
 
     <Fact>
     Public Sub TypeCodesGiveTheirStoredNumbersAndUnknownCodesNone()
@@ -90,7 +90,7 @@ Public Class AreaCImportAndOrderTests
         For Each unused As Integer In {-54010441, -54010707, -54011531, -54011409, -54011797, -54011661, -54012061, -54011938, -54012343, -54022776, -54022922}
             values.Add(StringTable.GetString(unused), "")
         Next
-        AreaDSettings.NewSettings(IO.Path.GetTempPath(), values)
+        TestSettings.NewSettings(IO.Path.GetTempPath(), values)
         SetupDataFunctions.SetupData.setSetupData(New SetupDataFunctions.SetupData With {.BASE_CURRENCY = 0})
         CurrencyFunctions.Currency.setCurrencies(New List(Of CurrencyFunctions.Currency) From {New CurrencyFunctions.Currency With {.id = 0, .CODE = "GBP", .EXCHANGE_RATE = 1D}})
         BankFunctions.BankCode.setBankCodes(New List(Of BankFunctions.BankCode) From {New BankFunctions.BankCode With {.ACCOUNT_REF = "1200"}, New BankFunctions.BankCode With {.ACCOUNT_REF = "1210"}})

@@ -6,13 +6,13 @@ Imports System.Reflection
 ''' (operation 124 or 138), so the tests begin behind it, at the handler its watcher calls.
 ''' </summary>
 <Collection("ZenneRo settings")>
-Public Class AreaDFolderWatchTests
+Public Class FolderWatchTests
 
     Private ReadOnly root As String
 
     Public Sub New()
         root = Path.Combine(Path.GetTempPath(), "areaD-import-" & Guid.NewGuid().ToString("N"))
-        AreaDSettings.NewSettings(root, New Dictionary(Of String, String) From {
+        TestSettings.NewSettings(root, New Dictionary(Of String, String) From {
             {"abm_import_root_directory_path", root},
             {"abm_import_move_unknown_file_types_to_processed_folder", "False"},
             {"abm_enable_moving_system_generated_files_to_processed", "False"},

@@ -7,11 +7,11 @@ Imports AdvantageCommonCode
 
 ''' <summary>
 ''' 001's client talking to 004's ServerMessaging over loopback, from behind the licence gate: the
-''' settings store as AreaDSettings sets it up (with the plain key "fzp" that ProcessRequest reads),
+''' settings store as TestSettings sets it up (with the plain key "fzp" that ProcessRequest reads),
 ''' a licence with no module licensed, and company 0's gateway store opened behind its hidden
 ''' connection string with the schema version its upgrade check leaves.
 ''' </summary>
-Public Class AreaAMessagingTests
+Public Class MessagingTests
     Implements IDisposable
 
     Private Const Any As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static
@@ -22,8 +22,8 @@ Public Class AreaAMessagingTests
     Public Sub New()
         IO.Directory.CreateDirectory(folder)
         JsonSettings.setEventLog(New EventLog("Application", ".", "ZenneRo.Tests"))
-        AreaDSettings.NewSettings(folder, New Dictionary(Of String, String) From {{"fzp", "False"}})
-        Globals.Gateway = AreaDSettings.OpenStore(Of SchemaUpgradeScript)(IO.Path.Combine(folder, "gateway.db"))
+        TestSettings.NewSettings(folder, New Dictionary(Of String, String) From {{"fzp", "False"}})
+        Globals.Gateway = TestSettings.OpenStore(Of SchemaUpgradeScript)(IO.Path.Combine(folder, "gateway.db"))
         Globals.Gateway.SchemaVersion = "91"
         Globals.CurrentCompany = New Company()
         Globals.CurrentCompany.SetId(0)

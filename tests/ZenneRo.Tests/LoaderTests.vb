@@ -2,8 +2,8 @@
 ''' The per-record factories that the batch loaders hand each data-file record to: they pick the
 ''' parser of the data version, take the key from the record and skip deleted records.
 ''' </summary>
-<Collection("AreaB session")>
-Public Class AreaBLoaderTests
+<Collection("Data file session")>
+Public Class LoaderTests
 
     <Fact>
     Public Sub ACustomerRecordIsReadByItsVersionsParserAndKeepsItsRecordNumber()

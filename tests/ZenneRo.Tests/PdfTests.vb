@@ -1,10 +1,10 @@
 Imports System.Text
 
 <Collection("ZenneRo settings")>
-Public Class AreaCPdfTests
+Public Class PdfTests
 
     Public Sub New()
-        AreaDSettings.UseEventLog()
+        TestSettings.UseEventLog()
     End Sub
 
     ' Job: HTML is rendered to a PDF document on company 0, A4, with the footer file's text and

@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Threading
 Imports AdvantageCommonCode
 
-Public Class AreaAListenerTests
+Public Class ListenerTests
 
     Private Shared Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The column readers the SQL Server sync jobs (phone sync, Ixnorex, company sync) map rows with.
 ''' </summary>
-Public Class AreaDDataAccessTests
+Public Class DataAccessTests
 
     <Fact>
     Public Sub NullColumnsReadAsTheCallerAsks()
@@ -20,6 +20,18 @@ Public Class AreaDDataAccessTests
         Assert.Null(DataAccess.ReadString(reader, 0))
         Assert.Equal(String.Empty, DataAccess.ReadString(reader, 0, False))
         Assert.Equal(CDate(SqlTypes.SqlDateTime.MinValue), DataAccess.ReadDate(reader, 1))
+    End Sub
+
+    <Fact>
+    Public Sub ReadingANonTextColumnAsTextThrowsUnlessTheCallerAsksForEmpty()
+        Dim table As New DataTable()
+        table.Columns.Add("id", GetType(Integer))
+        table.Rows.Add(7)
+        Dim reader As IDataReader = table.CreateDataReader()
+        reader.Read()
+
+        Assert.Throws(Of InvalidCastException)(Function() DataAccess.ReadString(reader, 0))
+        Assert.Equal(String.Empty, DataAccess.ReadString(reader, 0, False))
     End Sub
 
 End Class

@@ -6,13 +6,13 @@ Imports System.IO
 ''' contact the web app asks for.
 ''' </summary>
 <Collection("ZenneRo settings")>
-Public Class AreaDActTests
+Public Class ActTests
 
     <Fact>
     Public Sub AContactIsCreatedForItsCompanyInTheActDatabase()
         Dim database As String = Path.Combine(Path.GetTempPath(), "areaD-" & Guid.NewGuid().ToString("N") & ".pad")
         File.WriteAllText(database, String.Empty)
-        AreaDSettings.NewSettings(Path.GetTempPath(), New Dictionary(Of String, String) From {
+        TestSettings.NewSettings(Path.GetTempPath(), New Dictionary(Of String, String) From {
             {"LoginFromApplicationSettings", "True"}, {"ActUserName", "service"}, {"ActPassword", ""}, {"ActDatabasePath", database}})
         Dim company As New ZenneRo.Company()
         company.SetId(0)

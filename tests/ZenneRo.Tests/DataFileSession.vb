@@ -4,7 +4,7 @@ Imports System.Reflection
 ''' The product version normally comes from the first byte of a marker file whose name and settings
 ''' key are hidden; the tests start behind that read and give the session the version directly.
 ''' </summary>
-Friend Module AreaBSession
+Friend Module DataFileSession
 
     Friend Sub UseProductCode(code As Integer)
         Dim session As New SageAccountsSession()
@@ -16,7 +16,7 @@ Friend Module AreaBSession
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "areab-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(folder)
         ' RecordFile takes its temp folder from the settings store.
-        AreaDSettings.NewSettings(folder, New Dictionary(Of String, String) From {{StringTable.GetString(-54407179), folder}})
+        TestSettings.NewSettings(folder, New Dictionary(Of String, String) From {{StringTable.GetString(-54407179), folder}})
         Return folder
     End Function
 
