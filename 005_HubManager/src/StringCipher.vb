@@ -101,12 +101,7 @@ Friend NotInheritable Class StringCipher
         Dim buffer As Byte() = New Byte(CInt(stream.Length)) {}
         stream.Flush()
         stream.Position = 0
-        Dim count As Integer = 0
-        Dim read As Integer
-        Do
-            read = cryptoStream.Read(buffer, count, buffer.Length - count)
-            count += read
-        Loop While read > 0
+        Dim count As Integer = cryptoStream.Read(buffer, 0, CInt(stream.Length))
         stream.Close()
         cryptoStream.Close()
         Return Encoding.UTF8.GetString(buffer, 0, count).Replace(ResourceStrings.GetString(-96009337), String.Empty)
