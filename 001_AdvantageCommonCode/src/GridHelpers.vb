@@ -216,32 +216,32 @@ Friend Module GridHelpers
         Private _sortColumn As DataGridViewColumn
 
         Public Sub New(ByVal column As DataGridViewColumn, ByVal direction As ListSortDirection)
-            fo(1)
+            SetSortOrder(1)
             _sortColumn = column
             If direction = ListSortDirection.Ascending Then
-                fo(1)
+                SetSortOrder(1)
             Else
-                fo(-1)
+                SetSortOrder(-1)
             End If
         End Sub
 
         Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
             Dim rowX As DataGridViewRow = CType(x, DataGridViewRow)
             Dim rowY As DataGridViewRow = CType(y, DataGridViewRow)
-            Return String.Compare(fo(CStr(rowX.Cells(_sortColumn.Index).Value)), fo(CStr(rowY.Cells(_sortColumn.Index).Value))) * fo()
+            Return String.Compare(TextOrEmpty(CStr(rowX.Cells(_sortColumn.Index).Value)), TextOrEmpty(CStr(rowY.Cells(_sortColumn.Index).Value))) * GetSortOrder()
         End Function
 
         ' Sets the direction: 1 ascending, -1 descending
-        Private Sub fo(ByVal sortOrder As Integer)
+        Private Sub SetSortOrder(ByVal sortOrder As Integer)
             _sortOrder = sortOrder
         End Sub
 
         ' The text a cell is compared by; an empty cell compares as empty text
-        Private Function fo(ByVal cellText As String) As String
+        Private Function TextOrEmpty(ByVal cellText As String) As String
             Return If(cellText, String.Empty)
         End Function
 
-        Private Function fo() As Integer
+        Private Function GetSortOrder() As Integer
             Return _sortOrder
         End Function
     End Class
