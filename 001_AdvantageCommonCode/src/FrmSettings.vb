@@ -143,10 +143,10 @@ Public Class FrmSettings
                 Dim serverParams = Settings.getServerParams(Me._operation.id).Values.ToList
                 If serverParams IsNot Nothing AndAlso serverParams.Count > 0 Then
                     'get the server settings from the server
-                    Dim nas = getServerParameters(serverParams)
+                    Dim serverParameters = getServerParameters(serverParams)
 
-                    For Each key In nas.Keys
-                        Dim serverSetting = nas(key)
+                    For Each key In serverParameters.Keys
+                        Dim serverSetting = serverParameters(key)
 
                         Dim controlNonExpander As New Panel
                         controlNonExpander.Width = Me.SettingsPanel.Width - 23
@@ -205,17 +205,17 @@ Public Class FrmSettings
             Next
             collapseAll()
 
-            Dim sup As New Panel
-            sup.AutoSize = False
-            sup.Height = 5
-            Me.SettingsPanel.Controls.Add(sup)
+            Dim spacer As New Panel
+            spacer.AutoSize = False
+            spacer.Height = 5
+            Me.SettingsPanel.Controls.Add(spacer)
 
             ' add a separator
-            Dim sp As New Panel
-            sp.Width = Me.SettingsPanel.Width - 23
-            sp.Height = 1
-            sp.BackColor = DisplayDefaults.PrimaryColor
-            Me.SettingsPanel.Controls.Add(sp)
+            Dim separator As New Panel
+            separator.Width = Me.SettingsPanel.Width - 23
+            separator.Height = 1
+            separator.BackColor = DisplayDefaults.PrimaryColor
+            Me.SettingsPanel.Controls.Add(separator)
 
             Me._hasSections = True
 
@@ -845,8 +845,8 @@ Public Class FrmSettings
 
     End Function
 
-    Private Function getServerParameters(ByVal spp As List(Of Settings.ServerParameter)) As Dictionary(Of String, Settings.Parameter)
-        Return Settings.getServerParameters(spp)
+    Private Function getServerParameters(ByVal serverParams As List(Of Settings.ServerParameter)) As Dictionary(Of String, Settings.Parameter)
+        Return Settings.getServerParameters(serverParams)
     End Function
 
 
