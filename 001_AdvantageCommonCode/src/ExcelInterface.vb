@@ -276,14 +276,14 @@ Public Class ExcelInterface
 
     Dim theCell As Microsoft.Office.Interop.Excel.Range = currentInteropWorksheet.Cells(rowIndex, colIndex)
 
-    Dim theStache As Microsoft.Office.Interop.Excel.Style = theCell.Style
+    Dim theStyle As Microsoft.Office.Interop.Excel.Style = theCell.Style
 
     Dim cellStyle As String
 
-    cellStyle = theStache.Name
+    cellStyle = theStyle.Name
 
     releaseComObject(theCell)
-    releaseComObject(theStache)
+    releaseComObject(theStyle)
 
     Return cellStyle
   End Function
@@ -855,109 +855,109 @@ Public Class ExcelInterface
 
     theStyles = theWorkbook.Styles
 
-    Dim theStache As Microsoft.Office.Interop.Excel.Style
+    Dim theStyle As Microsoft.Office.Interop.Excel.Style
 
-    theStache = theStyles.Add("Dollar", Type.Missing)
+    theStyle = theStyles.Add("Dollar", Type.Missing)
 
     Dim theFont As Microsoft.Office.Interop.Excel.Font
 
-    theFont = theStache.Font
+    theFont = theStyle.Font
     theFont.Bold = False
 
-    theStache.NumberFormat = "$#,##0.00"
+    theStyle.NumberFormat = "$#,##0.00"
 
 
     releaseComObject(theFont)
     theFont = Nothing
-    releaseComObject(theStache)
-    theStache = Nothing
+    releaseComObject(theStyle)
+    theStyle = Nothing
 
-    theStache = theStyles.Add("Number", Type.Missing)
-    theStache.NumberFormat = "#,##0.00"
+    theStyle = theStyles.Add("Number", Type.Missing)
+    theStyle.NumberFormat = "#,##0.00"
 
-    releaseComObject(theStache)
-    theStache = Nothing
-
-
-    theStache = theStyles.Add("ColumnLabelR", Type.Missing)
-    theStache.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignRight
-
-    releaseComObject(theStache)
-    theStache = Nothing
-
-    theStache = theStyles.Add("ColumnLabelL", Type.Missing)
-    theStache.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft
-
-    releaseComObject(theStache)
-    theStache = Nothing
-
-    theStache = theStyles.Add("NumberCenter", Type.Missing)
-    theStache.NumberFormat = "#,##0.00"
-    theStache.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter
-
-    releaseComObject(theStache)
-    theStache = Nothing
-
-    theStache = theStyles.Add("Center", Type.Missing)
-    theStache.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter
-
-    releaseComObject(theStache)
-    theStache = Nothing
+    releaseComObject(theStyle)
+    theStyle = Nothing
 
 
-    Dim theStache2 As Microsoft.Office.Interop.Excel.Style
+    theStyle = theStyles.Add("ColumnLabelR", Type.Missing)
+    theStyle.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignRight
 
-    theStache2 = theStyles.Add("Percentage", Type.Missing)
-    theStache2.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter
+    releaseComObject(theStyle)
+    theStyle = Nothing
+
+    theStyle = theStyles.Add("ColumnLabelL", Type.Missing)
+    theStyle.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignLeft
+
+    releaseComObject(theStyle)
+    theStyle = Nothing
+
+    theStyle = theStyles.Add("NumberCenter", Type.Missing)
+    theStyle.NumberFormat = "#,##0.00"
+    theStyle.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter
+
+    releaseComObject(theStyle)
+    theStyle = Nothing
+
+    theStyle = theStyles.Add("Center", Type.Missing)
+    theStyle.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter
+
+    releaseComObject(theStyle)
+    theStyle = Nothing
+
+
+    Dim theStyle2 As Microsoft.Office.Interop.Excel.Style
+
+    theStyle2 = theStyles.Add("Percentage", Type.Missing)
+    theStyle2.HorizontalAlignment = Microsoft.Office.Interop.Excel.XlHAlign.xlHAlignCenter
 
     Dim theFont2 As Microsoft.Office.Interop.Excel.Font
 
-    theFont2 = theStache2.Font
+    theFont2 = theStyle2.Font
     theFont2.Bold = True
 
     releaseComObject(theFont2)
 
-    releaseComObject(theStache2)
-    theStache2 = Nothing
+    releaseComObject(theStyle2)
+    theStyle2 = Nothing
 
-    theStache = theStyles.Add("Date", Type.Missing)
+    theStyle = theStyles.Add("Date", Type.Missing)
 
-    theFont = theStache.Font
+    theFont = theStyle.Font
     theFont.Bold = False
 
-    theStache.NumberFormat = "MM/dd/yyyy"
+    theStyle.NumberFormat = "MM/dd/yyyy"
 
     releaseComObject(theFont)
     theFont = Nothing
-    releaseComObject(theStache)
-    theStache = Nothing
+    releaseComObject(theStyle)
+    theStyle = Nothing
 
-    theStache = theStyles.Add("SubTotalBoldDollar", Type.Missing)
+    theStyle = theStyles.Add("SubTotalBoldDollar", Type.Missing)
 
-    theFont = theStache.Font
+    theFont = theStyle.Font
     theFont.Bold = True
 
-    theStache.NumberFormat = "#,##0.00"
+    theStyle.NumberFormat = "#,##0.00"
 
     releaseComObject(theFont)
     theFont = Nothing
-    releaseComObject(theStache)
-    theStache = Nothing
+    releaseComObject(theStyle)
+    theStyle = Nothing
 
 
-    theStache = theStyles.Add("Footnote", Type.Missing)
+    theStyle = theStyles.Add("Footnote", Type.Missing)
 
     Dim theFont4 As Microsoft.Office.Interop.Excel.Font
 
-    theFont4 = theStache.Font
+    theFont4 = theStyle.Font
     theFont4.Bold = True
     theFont4.Size = 14
 
-    theStache.WrapText = False
+    theStyle.WrapText = False
 
     Dim interior2 As Microsoft.Office.Interop.Excel.Interior
 
-    interior2 = theStache.Interior
+    interior2 = theStyle.Interior
     interior2.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.WhiteSmoke)
 
     releaseComObject(theFont4)
@@ -966,27 +966,27 @@ Public Class ExcelInterface
     releaseComObject(interior2)
     interior2 = Nothing
 
-    releaseComObject(theStache)
-    theStache = Nothing
+    releaseComObject(theStyle)
+    theStyle = Nothing
 
 
-    Dim theStache3 As Microsoft.Office.Interop.Excel.Style
+    Dim theStyle3 As Microsoft.Office.Interop.Excel.Style
 
-    theStache3 = theStyles.Add("Total", Type.Missing)
+    theStyle3 = theStyles.Add("Total", Type.Missing)
 
     Dim theFont3 As Microsoft.Office.Interop.Excel.Font
 
-    theFont3 = theStache3.Font
+    theFont3 = theStyle3.Font
     theFont3.Bold = True
 
-    theStache3.NumberFormat = "#,##0.00"
+    theStyle3.NumberFormat = "#,##0.00"
 
     releaseComObject(theFont3)
     theFont3 = Nothing
 
     Dim theBorders3 As Microsoft.Office.Interop.Excel.Borders
 
-    theBorders3 = theStache3.Borders
+    theBorders3 = theStyle3.Borders
 
     theBorders3.Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
     theBorders3.LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
@@ -1035,10 +1035,10 @@ Public Class ExcelInterface
     theBorders3 = Nothing
 
     ' Without this the style would not carry the borders set above.
-    theStache3.IncludeBorder = True
+    theStyle3.IncludeBorder = True
 
-    releaseComObject(theStache3)
-    theStache3 = Nothing
+    releaseComObject(theStyle3)
+    theStyle3 = Nothing
   End Sub
 
   ''' <summary>
