@@ -12,11 +12,11 @@ Public Class JobTests
         NoSettings()
     End Sub
 
-    <Fact> Public Sub J01_LibraryUnlockRefusesAWrongPassword()
+    <Fact> Public Sub LibraryUnlockRefusesAWrongPassword()
         Assert.Throws(Of ArgumentException)(Function() New AdvantageCommonCodeLibrary("not the pass phrase"))
     End Sub
 
-    <Fact> Public Sub J02_SettingsHoldTypedValues()
+    <Fact> Public Sub SettingsHoldTypedValues()
         Unlocked()
         NewSettings(folder, "settings.xml")
         Settings.addParameter("port", "Port", "8250", "", Settings.ParameterType.Integer, True, False, Settings.SettingsSection.General, False, String.Empty, Nothing)
@@ -29,7 +29,7 @@ Public Class JobTests
         Assert.Equal("stored", Settings.getGlobalParameter("LicencingServer"))
     End Sub
 
-    <Fact> Public Sub J03_SettingsFormShowsRegisteredParameters()
+    <Fact> Public Sub SettingsFormShowsRegisteredParameters()
         Dim library As AdvantageCommonCodeLibrary = Unlocked()
         NewSettings(folder, "settings.xml")
         Settings.addParameter("name", "Name", "x", "", Settings.ParameterType.String, False, False, Settings.SettingsSection.SAGE50ACCOUNTS, False, String.Empty, Nothing)
@@ -41,7 +41,7 @@ Public Class JobTests
         Assert.False(info.settingsSaved)
     End Sub
 
-    <Fact> Public Sub J04_OperationsAreLicensedByTheLicenceModules()
+    <Fact> Public Sub OperationsAreLicensedByTheLicenceModules()
         Dim licence As New Licencing.Licence With {.licencedModules = New List(Of Licencing.LicencedModule) From {
             New Licencing.LicencedModule With {.id = Licencing.OperationId.PURCHASE_ORDER_CONTROL, .expiryDate = Date.Today.AddDays(1)},
             New Licencing.LicencedModule With {.id = Licencing.OperationId.IMPORT_TRANSACTIONS, .expiryDate = Date.Today.AddDays(-1)}}}
@@ -50,13 +50,13 @@ Public Class JobTests
         Assert.False(licence.isOperationLicensed(Licencing.Operation.getOperationById(Licencing.OperationId.RemoteAdmin)))
     End Sub
 
-    <Fact> Public Sub J05_LicenceServerQueryAnswersWithTextWhenItCannotBeReached()
+    <Fact> Public Sub LicenceServerQueryAnswersWithTextWhenItCannotBeReached()
         Dim reply As String = CStr(CallFriend("WebRequestHelper", "SendEncodedQuery", "{}"))
         Assert.False(String.IsNullOrEmpty(reply))
         Assert.False(Licencing.Licence.setupLicence(reply, Licencing.ProductShortNames.PRODUCTIVITY_SUITE, False))
     End Sub
 
-    <Fact> Public Sub J06_TcpClientFramesMessagesBothWays()
+    <Fact> Public Sub TcpClientFramesMessagesBothWays()
         Dim library As AdvantageCommonCodeLibrary = Unlocked()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
@@ -84,7 +84,7 @@ Public Class JobTests
         Assert.False(client.isTcpClientConnected())
     End Sub
 
-    <Fact> Public Sub J07_ServerConnectionFormOpensOffline()
+    <Fact> Public Sub ServerConnectionFormOpensOffline()
         Using form As New FrmServerConnection()
             CallFriendOn(form, "ShowError", "Failed to connect")
             form.Show()
@@ -93,17 +93,17 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub J08_VersionCheckRefusesWhenTheServerCannotBeReached()
+    <Fact> Public Sub VersionCheckRefusesWhenTheServerCannotBeReached()
         Assert.Throws(Of RecoverableException)(Sub() CallFriend("VersionChecking", "FetchLatestVersion", Licencing.ProductShortNames.PRODUCTIVITY_SUITE, "1.0.0", False, Nothing))
     End Sub
 
-    <Fact> Public Sub J09_AboutFormOpens()
+    <Fact> Public Sub AboutFormOpens()
         Dim library As AdvantageCommonCodeLibrary = Unlocked()
         CloseDialogsSoon()
         Assert.False(library.showAboutForm("ASPS", "1.0.0", "http://localhost/", "support@localhost", False))
     End Sub
 
-    <Fact> Public Sub J10_LogEntriesAreWrittenToTheLogFile()
+    <Fact> Public Sub LogEntriesAreWrittenToTheLogFile()
         Dim logFile As String = Path.Combine(folder, "AdvantageLogFile-2026-01-01.log")
         CallFriend("AppLogger", "WriteLogEntry", logFile, 3, "disk full", False)
         CallFriend("AppLogger", "WriteLogEntry", logFile, 3, "retrying", False)
@@ -112,7 +112,7 @@ Public Class JobTests
         Assert.Contains("retrying", text)
     End Sub
 
-    <Fact> Public Sub J11_CsvImportReadsCellsByPosition()
+    <Fact> Public Sub CsvImportReadsCellsByPosition()
         Dim library As AdvantageCommonCodeLibrary = Unlocked()
         Dim csvFile As String = Path.Combine(folder, "in.csv")
         File.WriteAllText(csvFile, "Ref,Amount" & vbCrLf & """A, 1"",12.50" & vbCrLf)
@@ -124,7 +124,7 @@ Public Class JobTests
         Assert.Equal("12.50", CStr(sheet.spreadsheetRows(1).cells(1).cellValue))
     End Sub
 
-    <Fact> Public Sub J12_ExportedSpreadsheetReadsBack()
+    <Fact> Public Sub ExportedSpreadsheetReadsBack()
         Dim library As AdvantageCommonCodeLibrary = Unlocked()
         Dim document As ExcelDocument = library.createExcelDocument(ExcelDocumentFileType.XLSX)
         Dim sheet As ExcelWorksheet = document.addWorksheet("Totals", 0, 0)
@@ -150,7 +150,7 @@ Public Class JobTests
         Public Property Amount As Decimal
     End Class
 
-    <Fact> Public Sub J13_CsvWrittenByTheExporterImportsAsATable()
+    <Fact> Public Sub CsvWrittenByTheExporterImportsAsATable()
         SimpleExporter.writeCSV(folder, New List(Of Payment) From {New Payment With {.Reference = "INV-1", .Amount = 10.5D}}, "Payment")
         Dim table As DataTable = FileHelper.importToDataTable(Path.Combine(folder, "Payment.csv"))
         Assert.Equal({"Reference", "Amount"}, table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray())
@@ -158,11 +158,11 @@ Public Class JobTests
         Assert.Equal("10.5", table.Rows(0)("Amount"))
     End Sub
 
-    <Fact> Public Sub J14_AccessDatabaseConnectionTestReportsFailure()
+    <Fact> Public Sub AccessDatabaseConnectionTestReportsFailure()
         Assert.False(SecureDatabaseAccess.testConnection(Path.Combine(folder, "missing.mdb"), String.Empty, "Admin", String.Empty))
     End Sub
 
-    <Fact> Public Sub J15_FileWatchCallsBackOnChange()
+    <Fact> Public Sub FileWatchCallsBackOnChange()
         Dim changed As New Threading.ManualResetEventSlim()
         Dim watched As String = Path.Combine(folder, "watched.txt")
         File.WriteAllText(watched, "a")
@@ -173,7 +173,7 @@ Public Class JobTests
         watch.stopAllWatchers()
     End Sub
 
-    <Fact> Public Sub J16_ResourceFileRoundTrip()
+    <Fact> Public Sub ResourceFileRoundTrip()
         Dim file As String = Path.Combine(folder, "lookup")
         ResourceFileIO.SaveObject(New List(Of String) From {"a", "b"}, file)
         Assert.Equal({"a", "b"}, DirectCast(ResourceFileIO.LoadObject(file & ".xav"), List(Of String)))
