@@ -602,7 +602,7 @@ Public Module TransportClasses
         Public Sub New()
             MyBase.New()
             ' This is assigned after MyBase.New so that the base constructor cannot overwrite it.
-            MyBase.messageType = 6
+            MyBase.messageType = ServerCommunication.MessageTypes.GENERAL
         End Sub
     End Class
 
