@@ -506,33 +506,33 @@ Public Class FrmSettings
         Dim cursorPos As Integer = tb.SelectionStart
 
         If Not IsNumeric(newText) And newText <> String.Empty Then
-            Dim n As Integer = 0
-            Dim e2 As Integer = 0
-            Dim nAll As Integer = 0
-            Dim eAll As Integer = 0
+            Dim invalidCount As Integer = 0
+            Dim invalidIndex As Integer = 0
+            Dim nonNumericCount As Integer = 0
+            Dim nonNumericIndex As Integer = 0
             Dim c As Integer
             For c = 0 To newText.Length - 1 Step 1
                 If Not (IsNumeric(newText(c))) Then
-                    nAll = nAll + 1
-                    If nAll = 1 Then
-                        eAll = c
+                    nonNumericCount = nonNumericCount + 1
+                    If nonNumericCount = 1 Then
+                        nonNumericIndex = c
                     End If
                     If newText(c) <> "."c AndAlso newText(c) <> "-"c Then
-                        n = n + 1
-                        If n = 1 Then
-                            e2 = c
+                        invalidCount = invalidCount + 1
+                        If invalidCount = 1 Then
+                            invalidIndex = c
                         End If
                     End If
                 End If
             Next
-            If n <> 1 Then
-                n = nAll
-                e2 = eAll
+            If invalidCount <> 1 Then
+                invalidCount = nonNumericCount
+                invalidIndex = nonNumericIndex
             End If
 
-            If n = 1 Then
-                tb.Text = newText.Remove(e2, 1)
-                If cursorPos = e2 + 1 Then
+            If invalidCount = 1 Then
+                tb.Text = newText.Remove(invalidIndex, 1)
+                If cursorPos = invalidIndex + 1 Then
                     tb.SelectionStart = cursorPos - 1
                 Else
                     tb.SelectionStart = cursorPos
