@@ -2,7 +2,7 @@
 ''' The current company of the accounting package: its number (the data version of its files, 22 to
 ''' 31), its data folder, and its database object, a stand-in from AccountingCom.
 ''' </summary>
-Friend Module dh
+Friend Module CompanyData
 
     Friend CompanyNumber As Integer = 0
     Private companyDatabase As AccountingCom.DtaCompanyDatabase = Nothing
@@ -30,7 +30,7 @@ Friend Module dh
 
 End Module
 
-Friend Module fx
+Friend Module CompanyPaths
 
     ''' <summary>
     ''' The data folder of the current company; file names are appended to it.
@@ -43,13 +43,13 @@ Friend Module fx
 
 End Module
 
-Friend Module ce
+Friend Module CompanyTables
 
     ''' <summary>
     ''' The records of a table of the current company whose fields hold every value of the filter.
     ''' </summary>
     Friend Function getFilteredTable(tableName As String, filter As Dictionary(Of String, String), sortFields As Object) As AccountingCom.DtaFilteredTable
-        Return New AccountingCom.DtaFilteredTable(CType(dh.getCompanyDatabase(False, False), AccountingCom.DtaCompanyDatabase), tableName, filter)
+        Return New AccountingCom.DtaFilteredTable(CType(CompanyData.getCompanyDatabase(False, False), AccountingCom.DtaCompanyDatabase), tableName, filter)
     End Function
 
 End Module

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Reads and writes the company's fixed-length data records, the 13-byte code index file and the
-''' matching database tables. Paths are built by appending to fx.getCompanyDirectory().
+''' matching database tables. Paths are built by appending to CompanyPaths.getCompanyDirectory().
 ''' </summary>
 Friend Module DtaFileStore
 
@@ -15,7 +15,7 @@ Friend Module DtaFileStore
     Friend Function LoadTransactionsFromRecordset(ByVal lineNumber As AdvantageMaintenanceService.Constants.lineNumberConstants) As List(Of TransactionRecord)
         Dim transactions As List(Of TransactionRecord) = New List(Of TransactionRecord)
         ' CBool gives True for any non-zero lineNumber value.
-        Dim recordset As Object = CallByName(dh.getCompanyDatabase(CBool(lineNumber), False), StringResolver.ResolveString(-722356051), CallType.Get, StringResolver.ResolveString(-722356070))
+        Dim recordset As Object = CallByName(CompanyData.getCompanyDatabase(CBool(lineNumber), False), StringResolver.ResolveString(-722356051), CallType.Get, StringResolver.ResolveString(-722356070))
         CallByName(recordset, StringResolver.ResolveString(-722250604), CallType.Method)
         Do
             Dim transaction As New TransactionRecord
@@ -34,8 +34,8 @@ Friend Module DtaFileStore
         Dim dtaRecord() As Byte
         Dim currentRecordNumber As Integer
         Dim transactions As List(Of TransactionRecord) = New List(Of TransactionRecord)
-        Dim companyNumber As Integer = dh.getCompanyNumber()
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        Dim companyNumber As Integer = CompanyData.getCompanyNumber()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         dtaRecord = New Byte(ae.getRecordLength(ae.Sage50AccountsDtaFile.ASTDATA) - 1) {}
         currentRecordNumber = 1
         Using fs As New IO.FileStream(companyFolder & "\ASTDATA.DTA", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
@@ -60,8 +60,8 @@ Friend Module DtaFileStore
         Dim transaction As TransactionRecord = Nothing
         Dim dtaRecord() As Byte
         Dim dtaRecordLength As Integer
-        Dim companyNumber As Integer = dh.getCompanyNumber()
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        Dim companyNumber As Integer = CompanyData.getCompanyNumber()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         dtaRecordLength = ae.getRecordLength(ae.Sage50AccountsDtaFile.ASTDATA)
         dtaRecord = New Byte(dtaRecordLength - 1) {}
         ' recordNumber is 1-based. For example, with 400-byte records, record 3 starts at byte
@@ -91,9 +91,9 @@ Friend Module DtaFileStore
 
     Friend Function LoadTransactionByAccount(ByVal accountCode As String) As TransactionRecord
         Dim transaction As TransactionRecord = New TransactionRecord
-        dh.loadCompanyTables(Nothing, False, 0S, 0, False, False)
+        CompanyData.loadCompanyTables(Nothing, False, 0S, 0, False, False)
         Dim found As Boolean = False
-        Dim recordset As Object = CallByName(dh.getCompanyDatabase(False, False), StringResolver.ResolveString(-722356130), CallType.Get, StringResolver.ResolveString(-722356070))
+        Dim recordset As Object = CallByName(CompanyData.getCompanyDatabase(False, False), StringResolver.ResolveString(-722356130), CallType.Get, StringResolver.ResolveString(-722356070))
         CallByName(recordset, StringResolver.ResolveString(-722250604), CallType.Method)
         Do
             transaction.Code = CStr(CallByName(CallByName(CallByName(recordset, StringResolver.ResolveString(-722256828), CallType.Get), StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356088)), StringResolver.ResolveString(-722256878), CallType.Get))
@@ -128,7 +128,7 @@ Friend Module DtaFileStore
                 found = True
             End If
         Loop Until Not CallByName(recordset, StringResolver.ResolveString(-722250684), CallType.Get) Or found
-        dh.unloadCompanyTables(False, True, False)
+        CompanyData.unloadCompanyTables(False, True, False)
         If Not found Then
             transaction = Nothing
         End If
@@ -136,15 +136,15 @@ Friend Module DtaFileStore
     End Function
 
     Friend Sub SaveTransactionToDatabase(ByVal transaction As TransactionRecord)
-        dh.loadCompanyTables(Nothing, False, 0S, 0, False, False)
+        CompanyData.loadCompanyTables(Nothing, False, 0S, 0, False, False)
         Dim recordset As Object
         ' A record number of 0 adds a new row. Otherwise the row is found by filtering the table
         ' on the transaction code.
         If transaction.RecordNumber = 0 Then
-            recordset = CallByName(dh.getCompanyDatabase(False, False), StringResolver.ResolveString(-722355921), CallType.Get, StringResolver.ResolveString(-722356070))
+            recordset = CallByName(CompanyData.getCompanyDatabase(False, False), StringResolver.ResolveString(-722355921), CallType.Get, StringResolver.ResolveString(-722356070))
             CallByName(recordset, StringResolver.ResolveString(-722318807), CallType.Method)
         Else
-            recordset = ce.getFilteredTable(StringResolver.ResolveString(-722356070), New Dictionary(Of String, String) From {{StringResolver.ResolveString(-722356088), transaction.Code}}, Nothing).getRecordset()
+            recordset = CompanyTables.getFilteredTable(StringResolver.ResolveString(-722356070), New Dictionary(Of String, String) From {{StringResolver.ResolveString(-722356088), transaction.Code}}, Nothing).getRecordset()
         End If
         Dim fields As Object = CallByName(recordset, StringResolver.ResolveString(-722256828), CallType.Get)
         ' Text widths match the binary record layout: 8 for codes and nominals, 60 for
@@ -173,13 +173,13 @@ Friend Module DtaFileStore
         ' then raised.
         If Not CallByName(recordset, StringResolver.ResolveString(-722263382), CallType.Get) Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringResolver.ResolveString(-722355932) & transaction.Code & StringResolver.ResolveString(-722354435), 64011US, 0S, 0)
-            dh.unloadCompanyTables(False, True, False)
+            CompanyData.unloadCompanyTables(False, True, False)
             Throw New InvalidOperationException(StringResolver.ResolveString(-722355932) & transaction.Code & StringResolver.ResolveString(-722354435))
         End If
         ' The record number is read back from the recordset, so a newly added row leaves here with
         ' its number.
         transaction.RecordNumber = CInt(CallByName(recordset, StringResolver.ResolveString(-722250665), CallType.Get))
-        dh.unloadCompanyTables(False, True, False)
+        CompanyData.unloadCompanyTables(False, True, False)
     End Sub
 
     Friend Sub DeleteRecordByCode(ByVal code As String)
@@ -187,12 +187,12 @@ Friend Module DtaFileStore
         ' passed to the recordset. A code not in the index deletes nothing.
         Dim position As Integer = FindIndexPosition(code)
         If position > -1 Then
-            dh.loadCompanyTables(Nothing, False, 0S, 0, False, False)
-            Dim recordset As Object = CallByName(dh.getCompanyDatabase(False, False), StringResolver.ResolveString(-722354460), CallType.Get, StringResolver.ResolveString(-722356070))
+            CompanyData.loadCompanyTables(Nothing, False, 0S, 0, False, False)
+            Dim recordset As Object = CallByName(CompanyData.getCompanyDatabase(False, False), StringResolver.ResolveString(-722354460), CallType.Get, StringResolver.ResolveString(-722356070))
             If CallByName(recordset, StringResolver.ResolveString(-722354479), CallType.Get, position) Then
                 CallByName(recordset, StringResolver.ResolveString(-722354482), CallType.Method)
             End If
-            dh.unloadCompanyTables(False, True, False)
+            CompanyData.unloadCompanyTables(False, True, False)
         End If
     End Sub
 
@@ -201,8 +201,8 @@ Friend Module DtaFileStore
         Dim currentCategoryNumber As Integer
         Dim category As CategoryRecord
         Dim categories As List(Of CategoryRecord) = New List(Of CategoryRecord)
-        dh.getCompanyNumber()
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        CompanyData.getCompanyNumber()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         dtaRecord = New Byte(ae.getRecordLength(ae.Sage50AccountsDtaFile.ASTCAT) - 1) {}
         currentCategoryNumber = 1
         Using fs As New IO.FileStream(companyFolder & StringResolver.ResolveString(-722354503), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
@@ -236,8 +236,8 @@ Friend Module DtaFileStore
         ' An empty folderPath means the current company with the registered record length. Any
         ' other folder is read with fixed 2030-byte records.
         If folderPath = String.Empty Then
-            dh.getCompanyNumber()
-            companyFolder = fx.getCompanyDirectory()
+            CompanyData.getCompanyNumber()
+            companyFolder = CompanyPaths.getCompanyDirectory()
             dtaRecordLength = ae.getRecordLength(ae.Sage50AccountsDtaFile.ACCESSDATA)
         Else
             ReadCompanyVersion(folderPath)
@@ -304,8 +304,8 @@ Friend Module DtaFileStore
         Dim recordIndex As Integer
         Dim headers As List(Of AdvantageMaintenanceService.HeaderData) = New List(Of AdvantageMaintenanceService.HeaderData)
         searchText = searchText.ToUpper
-        Dim companyNumber As Integer = dh.getCompanyNumber()
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        Dim companyNumber As Integer = CompanyData.getCompanyNumber()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         dtaRecordLength = ae.getRecordLength(ae.Sage50AccountsDtaFile.HEADER)
         dtaRecord = New Byte(dtaRecordLength - 1) {}
         Using fs As New IO.FileStream(companyFolder & StringResolver.ResolveString(-722304727), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
@@ -378,8 +378,8 @@ Friend Module DtaFileStore
         ae.fixString(dtaRecord, CUShort(transaction.EntryDateDays), 298)
         ae.fixString(dtaRecord, transaction.Notes.PadRight(60, " "c), 208, 60)
         ae.fixString(dtaRecord, transaction.SupplierAccount.PadRight(8, " "c), 269, 8)
-        dh.getCompanyNumber()
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        CompanyData.getCompanyNumber()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         Dim fileMode As IO.FileMode
         ' A record number of 0 marks a new record, which is appended at the end of the file. Any
         ' other number overwrites record n at (n - 1) * record length. RecordNumber is left as it
@@ -437,8 +437,8 @@ Friend Module DtaFileStore
         ' String.CompareTo compares using the current culture, so the order can differ from a
         ' byte-wise order of the codes.
         entries.Sort(Function(first As IndexEntry, second As IndexEntry) first.AccountCode.CompareTo(second.AccountCode))
-        dh.getCompanyNumber()
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        CompanyData.getCompanyNumber()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         ' FileMode.Create truncates the file before the sorted entries are written back. CInt
         ' throws if an entry's Id is not numeric.
         Using fs As New IO.FileStream(companyFolder & "\ASTIDX.INI", IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
@@ -458,8 +458,8 @@ Friend Module DtaFileStore
         Dim dtaRecord() As Byte
         Dim entry As IndexEntry
         Dim entries As List(Of IndexEntry) = New List(Of IndexEntry)
-        dh.getCompanyNumber()
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        CompanyData.getCompanyNumber()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         dtaRecord = New Byte(12) {}
         Using fs As New IO.FileStream(companyFolder & "\ASTIDX.INI", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             Do While fs.Read(dtaRecord, 0, dtaRecord.Length) > 0
@@ -477,10 +477,10 @@ Friend Module DtaFileStore
     ''' </summary>
     Friend Function FindIndexEntry(ByVal code As String) As IndexEntry
         Dim entry As IndexEntry = New IndexEntry
-        dh.getCompanyNumber()
+        CompanyData.getCompanyNumber()
         Dim dtaRecord() As Byte
         Dim recordFound As Boolean
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         dtaRecord = New Byte(12) {}
         recordFound = False
         Using fs As New IO.FileStream(companyFolder & "\ASTIDX.INI", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
@@ -504,9 +504,9 @@ Friend Module DtaFileStore
         Dim position As Integer = 0
         Dim dtaRecord() As Byte
         Dim entry As IndexEntry = New IndexEntry
-        dh.getCompanyNumber()
+        CompanyData.getCompanyNumber()
         Dim recordFound As Boolean
-        Dim companyFolder As String = fx.getCompanyDirectory()
+        Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         dtaRecord = New Byte(12) {}
         recordFound = False
         Using fs As New IO.FileStream(companyFolder & "\ASTIDX.INI", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)

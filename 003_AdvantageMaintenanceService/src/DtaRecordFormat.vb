@@ -17,7 +17,7 @@ Friend Module ae
     ''' The record size of a file at the data version of the current company.
     ''' </summary>
     Friend Function getRecordLength(file As Sage50AccountsDtaFile) As Integer
-        Dim version As Integer = dh.getCompanyNumber()
+        Dim version As Integer = CompanyData.getCompanyNumber()
         Select Case file
             Case Sage50AccountsDtaFile.ACCESSDATA
                 Select Case version

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Stand-in for the accounting package's company database COM object that the fixed-asset store
-''' (003 DtaFileStore, through its dh module) opens. It holds each table's records as field
+''' (003 DtaFileStore, through its CompanyData module) opens. It holds each table's records as field
 ''' name/value rows. The store reaches the tables, fields and record moves only by CallByName under
 ''' hidden member names, so none of those members can be named here.
 ''' </summary>

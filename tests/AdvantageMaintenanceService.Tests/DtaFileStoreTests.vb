@@ -9,10 +9,10 @@ Public Class DtaFileStoreTests
     End Function
 
     Private Shared Sub UseNewCompanyFolder()
-        fx.CompanyDirectory = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(fx.CompanyDirectory)
-        File.WriteAllBytes(Path.Combine(fx.CompanyDirectory, "ASTIDX.INI"), New Byte() {})
-        dh.CompanyNumber = 25
+        CompanyPaths.CompanyDirectory = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(CompanyPaths.CompanyDirectory)
+        File.WriteAllBytes(Path.Combine(CompanyPaths.CompanyDirectory, "ASTIDX.INI"), New Byte() {})
+        CompanyData.CompanyNumber = 25
     End Sub
 
     ''' <summary>
@@ -24,7 +24,7 @@ Public Class DtaFileStoreTests
         DtaFileStore.SaveTransactionWithIndex(Asset("VAN1", "Delivery van"), New DtaFileStore.IndexEntry With {.AccountCode = "VAN1"})
         DtaFileStore.SaveTransactionWithIndex(Asset("DESK1", "Desk"), New DtaFileStore.IndexEntry With {.AccountCode = "DESK1"})
 
-        Assert.Equal(2 * 403, New FileInfo(Path.Combine(fx.CompanyDirectory, "ASTDATA.DTA")).Length)
+        Assert.Equal(2 * 403, New FileInfo(Path.Combine(CompanyPaths.CompanyDirectory, "ASTDATA.DTA")).Length)
         Assert.Equal({"DESK1", "VAN1"}, DtaFileStore.ReadIndex().Select(Function(e) e.AccountCode).ToArray())
         Assert.Equal(2, DtaFileStore.FindIndexPosition("van1"))
         Assert.Equal(-1, DtaFileStore.FindIndexPosition("CAR1"))
