@@ -36,7 +36,7 @@ Friend Module DtaFileStore
         Dim transactions As List(Of TransactionRecord) = New List(Of TransactionRecord)
         Dim companyNumber As Integer = CompanyData.getCompanyNumber()
         Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
-        dtaRecord = New Byte(ae.getRecordLength(ae.Sage50AccountsDtaFile.ASTDATA) - 1) {}
+        dtaRecord = New Byte(DtaRecordFormat.getRecordLength(DtaRecordFormat.Sage50AccountsDtaFile.ASTDATA) - 1) {}
         currentRecordNumber = 1
         Using fs As New IO.FileStream(companyFolder & "\ASTDATA.DTA", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             Do While fs.Read(dtaRecord, 0, dtaRecord.Length) > 0
@@ -62,7 +62,7 @@ Friend Module DtaFileStore
         Dim dtaRecordLength As Integer
         Dim companyNumber As Integer = CompanyData.getCompanyNumber()
         Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
-        dtaRecordLength = ae.getRecordLength(ae.Sage50AccountsDtaFile.ASTDATA)
+        dtaRecordLength = DtaRecordFormat.getRecordLength(DtaRecordFormat.Sage50AccountsDtaFile.ASTDATA)
         dtaRecord = New Byte(dtaRecordLength - 1) {}
         ' recordNumber is 1-based. For example, with 400-byte records, record 3 starts at byte
         ' 800. A record number of 0 or less gives a negative position, and Seek throws.
@@ -83,7 +83,7 @@ Friend Module DtaFileStore
             ' Only company numbers 22 to 31 produce a record. Any other value leaves transaction
             ' as Nothing, and the next line throws NullReferenceException.
             Case 22 To 31
-                transaction = ba.getAccountFromDtaRecord(dtaRecord)
+                transaction = AssetRecordReader.getAccountFromDtaRecord(dtaRecord)
         End Select
         transaction.RecordNumber = recordNumber
         Return transaction
@@ -149,25 +149,25 @@ Friend Module DtaFileStore
         Dim fields As Object = CallByName(recordset, StringResolver.ResolveString(-722256828), CallType.Get)
         ' Text widths match the binary record layout: 8 for codes and nominals, 60 for
         ' description, location, employee and notes, and 15 for the serial number.
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356088)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.Code, 8))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356088)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.Code, 8))
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356149)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.CategoryNumber)
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356165)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.TypeNumber)
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722319727)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.DepartmentNumber)
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356179)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.BalanceSheetNominal, 8))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356179)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.BalanceSheetNominal, 8))
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356204)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.Cost)
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355717)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.DepreciationRate)
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355724)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.AccumulatedDepreciation)
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355750)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.DepreciationAmount)
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356104)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.Description, 60))
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355765)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.Location, 60))
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355781)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.Employee, 60))
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355797)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.SerialNumber, 15))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722356104)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.Description, 60))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355765)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.Location, 60))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355781)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.Employee, 60))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355797)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.SerialNumber, 15))
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355804)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.BookValue)
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355819)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.StartDate)
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355835)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.ProfitLossNominal, 8))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355835)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.ProfitLossNominal, 8))
         CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355870)), StringResolver.ResolveString(-722256878), CallType.Let, transaction.EntryDate)
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355882)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.Notes, 60))
-        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355910)), StringResolver.ResolveString(-722256878), CallType.Let, fl.fixString(transaction.SupplierAccount, 8))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355882)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.Notes, 60))
+        CallByName(CallByName(fields, StringResolver.ResolveString(-722256841), CallType.Get, StringResolver.ResolveString(-722355910)), StringResolver.ResolveString(-722256878), CallType.Let, FixedWidthText.fixString(transaction.SupplierAccount, 8))
         fields = Nothing
         ' When this check returns False, the save is logged as an information event (64011) and
         ' then raised.
@@ -203,13 +203,13 @@ Friend Module DtaFileStore
         Dim categories As List(Of CategoryRecord) = New List(Of CategoryRecord)
         CompanyData.getCompanyNumber()
         Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
-        dtaRecord = New Byte(ae.getRecordLength(ae.Sage50AccountsDtaFile.ASTCAT) - 1) {}
+        dtaRecord = New Byte(DtaRecordFormat.getRecordLength(DtaRecordFormat.Sage50AccountsDtaFile.ASTCAT) - 1) {}
         currentCategoryNumber = 1
         Using fs As New IO.FileStream(companyFolder & StringResolver.ResolveString(-722354503), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             Do While fs.Read(dtaRecord, 0, dtaRecord.Length) > 0
                 category = New CategoryRecord
                 ' The name is the first 60 bytes of the record, trimmed.
-                category.Name = ae.getString(dtaRecord, 0, 60).Trim
+                category.Name = DtaRecordFormat.getString(dtaRecord, 0, 60).Trim
                 ' Category numbers are not stored in the file; they are the 1-based order of the
                 ' records.
                 category.Number = currentCategoryNumber
@@ -238,7 +238,7 @@ Friend Module DtaFileStore
         If folderPath = String.Empty Then
             CompanyData.getCompanyNumber()
             companyFolder = CompanyPaths.getCompanyDirectory()
-            dtaRecordLength = ae.getRecordLength(ae.Sage50AccountsDtaFile.ACCESSDATA)
+            dtaRecordLength = DtaRecordFormat.getRecordLength(DtaRecordFormat.Sage50AccountsDtaFile.ACCESSDATA)
         Else
             ReadCompanyVersion(folderPath)
             companyFolder = folderPath
@@ -250,7 +250,7 @@ Friend Module DtaFileStore
             Using fs As New IO.FileStream(companyFolder & StringResolver.ResolveString(-722354520), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                 Do While fs.Read(dtaRecord, 0, dtaRecord.Length) > 0
                     ' Each entry is the first 32 bytes of its record, trimmed.
-                    Dim entry As String = ae.getString(dtaRecord, 0, 32).Trim
+                    Dim entry As String = DtaRecordFormat.getString(dtaRecord, 0, 32).Trim
                     entries.Add(entry)
                 Loop
             End Using
@@ -267,7 +267,7 @@ Friend Module DtaFileStore
                 ' Only one byte is read, so the second byte of the buffer is always zero. A
                 ' missing file returns 0.
                 fs.Read(buffer, 0, 1)
-                version = ae.getInteger(buffer, 0)
+                version = DtaRecordFormat.getInteger(buffer, 0)
             End Using
         End If
         Return version
@@ -306,7 +306,7 @@ Friend Module DtaFileStore
         searchText = searchText.ToUpper
         Dim companyNumber As Integer = CompanyData.getCompanyNumber()
         Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
-        dtaRecordLength = ae.getRecordLength(ae.Sage50AccountsDtaFile.HEADER)
+        dtaRecordLength = DtaRecordFormat.getRecordLength(DtaRecordFormat.Sage50AccountsDtaFile.HEADER)
         dtaRecord = New Byte(dtaRecordLength - 1) {}
         Using fs As New IO.FileStream(companyFolder & StringResolver.ResolveString(-722304727), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             ' The file is read in blocks of up to 1000 records rather than one record per read.
@@ -321,7 +321,7 @@ Friend Module DtaFileStore
                 For recordIndex = 0 To recordCount - 1
                     Array.Copy(buffer, offset, dtaRecord, 0, dtaRecord.Length)
                     ' The code is taken from bytes 1 to 8; byte 0 is not part of it.
-                    Dim code As String = ae.getString(dtaRecord, 1, 8).Trim
+                    Dim code As String = DtaRecordFormat.getString(dtaRecord, 1, 8).Trim
                     header = AdvantageMaintenanceService.HeaderData.getHeaderDataFromDtaRecord(companyNumber, dtaRecord, code, 1, False)
                     ' Only headers that are not deleted and whose type is 15 or 16 are considered.
                     If header IsNot Nothing AndAlso header.DELETED_FLAG = 0 AndAlso (header.typeAsSdoInteger = 16 Or header.typeAsSdoInteger = 15) Then
@@ -349,35 +349,35 @@ Friend Module DtaFileStore
         Dim filePosition As Integer
         Dim currentEntry As IndexEntry
         Dim recordFound As Boolean
-        Dim dtaRecordLength As Integer = ae.getRecordLength(ae.Sage50AccountsDtaFile.ASTDATA)
+        Dim dtaRecordLength As Integer = DtaRecordFormat.getRecordLength(DtaRecordFormat.Sage50AccountsDtaFile.ASTDATA)
         dtaRecord = New Byte(dtaRecordLength - 1) {}
         ' Byte layout of a record: text at 0 (code, 8), 9 (description, 60), 70 (location, 60),
         ' 131 (employee, 60), 192 (serial, 15), 208 (notes, 60), 269 (supplier, 8), 278 and 287
         ' (nominals, 8); 16-bit values at 296, 298, 300, 302 and 304; doubles at 306, 314, 322,
         ' 330 and 338. Bytes not written stay zero.
-        ae.fixString(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
-        ae.fixString(dtaRecord, CUShort(transaction.CategoryNumber), 300)
-        ae.fixString(dtaRecord, transaction.BalanceSheetNominal.PadRight(8, " "c), 278, 8)
+        DtaRecordFormat.fixString(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
+        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.CategoryNumber), 300)
+        DtaRecordFormat.fixString(dtaRecord, transaction.BalanceSheetNominal.PadRight(8, " "c), 278, 8)
         ' Cost and BookValue are Decimal in memory but stored as Double in the file.
-        ae.fixString(dtaRecord, Convert.ToDouble(transaction.Cost), 314)
-        ae.fixString(dtaRecord, CUShort(transaction.TypeNumber), 296)
-        ae.fixString(dtaRecord, transaction.DepreciationAmount, 322)
-        ae.fixString(dtaRecord, transaction.DepreciationRate, 306)
-        ae.fixString(dtaRecord, transaction.AccumulatedDepreciation, 330)
-        ae.fixString(dtaRecord, CUShort(transaction.DepartmentNumber), 302)
-        ' PadRight only pads, so values longer than the field width reach ae.fixString unchanged.
-        ae.fixString(dtaRecord, transaction.Description.PadRight(60, " "c), 9, 60)
-        ae.fixString(dtaRecord, transaction.Location.PadRight(60, " "c), 70, 60)
-        ae.fixString(dtaRecord, transaction.Employee.PadRight(60, " "c), 131, 60)
-        ae.fixString(dtaRecord, transaction.SerialNumber.PadRight(15, " "c), 192, 15)
-        ae.fixString(dtaRecord, Convert.ToDouble(transaction.BookValue), 338)
+        DtaRecordFormat.fixString(dtaRecord, Convert.ToDouble(transaction.Cost), 314)
+        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.TypeNumber), 296)
+        DtaRecordFormat.fixString(dtaRecord, transaction.DepreciationAmount, 322)
+        DtaRecordFormat.fixString(dtaRecord, transaction.DepreciationRate, 306)
+        DtaRecordFormat.fixString(dtaRecord, transaction.AccumulatedDepreciation, 330)
+        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.DepartmentNumber), 302)
+        ' PadRight only pads, so values longer than the field width reach DtaRecordFormat.fixString unchanged.
+        DtaRecordFormat.fixString(dtaRecord, transaction.Description.PadRight(60, " "c), 9, 60)
+        DtaRecordFormat.fixString(dtaRecord, transaction.Location.PadRight(60, " "c), 70, 60)
+        DtaRecordFormat.fixString(dtaRecord, transaction.Employee.PadRight(60, " "c), 131, 60)
+        DtaRecordFormat.fixString(dtaRecord, transaction.SerialNumber.PadRight(15, " "c), 192, 15)
+        DtaRecordFormat.fixString(dtaRecord, Convert.ToDouble(transaction.BookValue), 338)
         ' CUShort throws OverflowException on a negative Short, so StartDateDays and EntryDateDays
         ' must be zero or more here.
-        ae.fixString(dtaRecord, CUShort(transaction.StartDateDays), 304)
-        ae.fixString(dtaRecord, transaction.ProfitLossNominal.PadRight(8, " "c), 287, 8)
-        ae.fixString(dtaRecord, CUShort(transaction.EntryDateDays), 298)
-        ae.fixString(dtaRecord, transaction.Notes.PadRight(60, " "c), 208, 60)
-        ae.fixString(dtaRecord, transaction.SupplierAccount.PadRight(8, " "c), 269, 8)
+        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.StartDateDays), 304)
+        DtaRecordFormat.fixString(dtaRecord, transaction.ProfitLossNominal.PadRight(8, " "c), 287, 8)
+        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.EntryDateDays), 298)
+        DtaRecordFormat.fixString(dtaRecord, transaction.Notes.PadRight(60, " "c), 208, 60)
+        DtaRecordFormat.fixString(dtaRecord, transaction.SupplierAccount.PadRight(8, " "c), 269, 8)
         CompanyData.getCompanyNumber()
         Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         Dim fileMode As IO.FileMode
@@ -403,8 +403,8 @@ Friend Module DtaFileStore
             recordFound = False
             ' Index entries are 13 bytes: the code in bytes 0 to 7 and a number read from byte 9.
             Do While Not recordFound AndAlso indexStream.Read(dtaRecord, 0, dtaRecord.Length) > 0
-                currentEntry.AccountCode = ae.getString(dtaRecord, 0, 8).Trim
-                currentEntry.Id = CStr(ae.getNumeric(dtaRecord, 9))
+                currentEntry.AccountCode = DtaRecordFormat.getString(dtaRecord, 0, 8).Trim
+                currentEntry.Id = CStr(DtaRecordFormat.getNumeric(dtaRecord, 9))
                 ' The stored code is trimmed but entry.AccountCode is compared as given, so
                 ' callers must pass it trimmed and in upper case to find an existing entry.
                 If currentEntry.AccountCode = entry.AccountCode Then
@@ -422,9 +422,9 @@ Friend Module DtaFileStore
                 ' With no match the stream is at the end of the file, so this appends a new entry
                 ' whose number is the entry count plus one (1 for an empty file). A matched entry
                 ' keeps its stored number and only its code is rewritten.
-                ae.fixString(dtaRecord, indexRecordNumber, 9)
+                DtaRecordFormat.fixString(dtaRecord, indexRecordNumber, 9)
             End If
-            ae.fixString(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
+            DtaRecordFormat.fixString(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
             indexStream.Write(dtaRecord, 0, dtaRecord.Length)
         End Using
         ' The index is kept sorted by code after every save, so a new entry added at the end is
@@ -444,8 +444,8 @@ Friend Module DtaFileStore
         Using fs As New IO.FileStream(companyFolder & "\ASTIDX.INI", IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
             Dim dtaRecord(12) As Byte
             For Each entry As IndexEntry In entries
-                ae.fixString(dtaRecord, entry.AccountCode.PadRight(8, " "c), 0, 8)
-                ae.fixString(dtaRecord, CInt(entry.Id), 9)
+                DtaRecordFormat.fixString(dtaRecord, entry.AccountCode.PadRight(8, " "c), 0, 8)
+                DtaRecordFormat.fixString(dtaRecord, CInt(entry.Id), 9)
                 fs.Write(dtaRecord, 0, dtaRecord.Length)
             Next
         End Using
@@ -464,8 +464,8 @@ Friend Module DtaFileStore
         Using fs As New IO.FileStream(companyFolder & "\ASTIDX.INI", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             Do While fs.Read(dtaRecord, 0, dtaRecord.Length) > 0
                 entry = New IndexEntry
-                entry.AccountCode = ae.getString(dtaRecord, 0, 8).Trim
-                entry.Id = CStr(ae.getNumeric(dtaRecord, 9))
+                entry.AccountCode = DtaRecordFormat.getString(dtaRecord, 0, 8).Trim
+                entry.Id = CStr(DtaRecordFormat.getNumeric(dtaRecord, 9))
                 entries.Add(entry)
             Loop
         End Using
@@ -487,8 +487,8 @@ Friend Module DtaFileStore
             ' And evaluates both operands, so one more entry is read after a match. The body does
             ' not run again, so the returned entry is the matched one.
             Do While fs.Read(dtaRecord, 0, dtaRecord.Length) > 0 And Not recordFound
-                entry.AccountCode = ae.getString(dtaRecord, 0, 8).Trim
-                entry.Id = CStr(ae.getNumeric(dtaRecord, 9))
+                entry.AccountCode = DtaRecordFormat.getString(dtaRecord, 0, 8).Trim
+                entry.Id = CStr(DtaRecordFormat.getNumeric(dtaRecord, 9))
                 If entry.AccountCode = code.Trim.ToUpper Then
                     recordFound = True
                 End If
@@ -514,8 +514,8 @@ Friend Module DtaFileStore
             ' body. The position is 1-based: a match on the third entry returns 3, and no match
             ' returns -1.
             Do While fs.Read(dtaRecord, 0, dtaRecord.Length) > 0 And Not recordFound
-                entry.AccountCode = ae.getString(dtaRecord, 0, 8).Trim
-                entry.Id = CStr(ae.getNumeric(dtaRecord, 9))
+                entry.AccountCode = DtaRecordFormat.getString(dtaRecord, 0, 8).Trim
+                entry.Id = CStr(DtaRecordFormat.getNumeric(dtaRecord, 9))
                 If entry.AccountCode = code.Trim.ToUpper Then
                     recordFound = True
                 End If

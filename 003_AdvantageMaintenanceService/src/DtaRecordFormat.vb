@@ -4,7 +4,7 @@ Imports System.Text
 ''' Fixed-length records of the accounting package's data files: record sizes by data version, and
 ''' values written and read at byte offsets, low byte first.
 ''' </summary>
-Friend Module ae
+Friend Module DtaRecordFormat
 
     Friend Enum Sage50AccountsDtaFile As Integer
         ACCESSDATA
@@ -87,34 +87,34 @@ End Module
 ''' Reads a record of the asset data file, in the layout that DtaFileStore.SaveTransactionWithIndex
 ''' writes.
 ''' </summary>
-Friend Module ba
+Friend Module AssetRecordReader
 
     Friend Function getAccountFromDtaRecord(record() As Byte) As DtaFileStore.TransactionRecord
         Return New DtaFileStore.TransactionRecord With {
-            .Code = ae.getString(record, 0, 8).Trim,
-            .Description = ae.getString(record, 9, 60).Trim,
-            .Location = ae.getString(record, 70, 60).Trim,
-            .Employee = ae.getString(record, 131, 60).Trim,
-            .SerialNumber = ae.getString(record, 192, 15).Trim,
-            .Notes = ae.getString(record, 208, 60).Trim,
-            .SupplierAccount = ae.getString(record, 269, 8).Trim,
-            .BalanceSheetNominal = ae.getString(record, 278, 8).Trim,
-            .ProfitLossNominal = ae.getString(record, 287, 8).Trim,
-            .TypeNumber = ae.getInteger(record, 296),
-            .EntryDateDays = ae.getInteger(record, 298),
-            .CategoryNumber = ae.getInteger(record, 300),
-            .DepartmentNumber = ae.getInteger(record, 302),
-            .StartDateDays = ae.getInteger(record, 304),
-            .DepreciationRate = ae.getDouble(record, 306),
-            .Cost = CDec(ae.getDouble(record, 314)),
-            .DepreciationAmount = ae.getDouble(record, 322),
-            .AccumulatedDepreciation = ae.getDouble(record, 330),
-            .BookValue = CDec(ae.getDouble(record, 338))}
+            .Code = DtaRecordFormat.getString(record, 0, 8).Trim,
+            .Description = DtaRecordFormat.getString(record, 9, 60).Trim,
+            .Location = DtaRecordFormat.getString(record, 70, 60).Trim,
+            .Employee = DtaRecordFormat.getString(record, 131, 60).Trim,
+            .SerialNumber = DtaRecordFormat.getString(record, 192, 15).Trim,
+            .Notes = DtaRecordFormat.getString(record, 208, 60).Trim,
+            .SupplierAccount = DtaRecordFormat.getString(record, 269, 8).Trim,
+            .BalanceSheetNominal = DtaRecordFormat.getString(record, 278, 8).Trim,
+            .ProfitLossNominal = DtaRecordFormat.getString(record, 287, 8).Trim,
+            .TypeNumber = DtaRecordFormat.getInteger(record, 296),
+            .EntryDateDays = DtaRecordFormat.getInteger(record, 298),
+            .CategoryNumber = DtaRecordFormat.getInteger(record, 300),
+            .DepartmentNumber = DtaRecordFormat.getInteger(record, 302),
+            .StartDateDays = DtaRecordFormat.getInteger(record, 304),
+            .DepreciationRate = DtaRecordFormat.getDouble(record, 306),
+            .Cost = CDec(DtaRecordFormat.getDouble(record, 314)),
+            .DepreciationAmount = DtaRecordFormat.getDouble(record, 322),
+            .AccumulatedDepreciation = DtaRecordFormat.getDouble(record, 330),
+            .BookValue = CDec(DtaRecordFormat.getDouble(record, 338))}
     End Function
 
 End Module
 
-Friend Module fl
+Friend Module FixedWidthText
 
     ''' <summary>
     ''' Text padded with spaces or cut to the width of its field.
@@ -138,8 +138,8 @@ Friend NotInheritable Class HeaderData
         Return New HeaderData With {
             .ACCOUNT_REF = accountRef,
             .typeAsSdoInteger = record(0),
-            .INV_REF = ae.getString(record, 19, 30).Trim,
-            .DETAILS = ae.getString(record, 50, 60).Trim,
-            .DELETED_FLAG = ae.getInteger(record, 236)}
+            .INV_REF = DtaRecordFormat.getString(record, 19, 30).Trim,
+            .DETAILS = DtaRecordFormat.getString(record, 50, 60).Trim,
+            .DELETED_FLAG = DtaRecordFormat.getInteger(record, 236)}
     End Function
 End Class
