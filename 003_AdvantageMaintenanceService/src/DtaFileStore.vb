@@ -355,29 +355,29 @@ Friend Module DtaFileStore
         ' 131 (employee, 60), 192 (serial, 15), 208 (notes, 60), 269 (supplier, 8), 278 and 287
         ' (nominals, 8); 16-bit values at 296, 298, 300, 302 and 304; doubles at 306, 314, 322,
         ' 330 and 338. Bytes not written stay zero.
-        DtaRecordFormat.fixString(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
-        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.CategoryNumber), 300)
-        DtaRecordFormat.fixString(dtaRecord, transaction.BalanceSheetNominal.PadRight(8, " "c), 278, 8)
+        DtaRecordFormat.writeField(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
+        DtaRecordFormat.writeField(dtaRecord, CUShort(transaction.CategoryNumber), 300)
+        DtaRecordFormat.writeField(dtaRecord, transaction.BalanceSheetNominal.PadRight(8, " "c), 278, 8)
         ' Cost and BookValue are Decimal in memory but stored as Double in the file.
-        DtaRecordFormat.fixString(dtaRecord, Convert.ToDouble(transaction.Cost), 314)
-        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.TypeNumber), 296)
-        DtaRecordFormat.fixString(dtaRecord, transaction.DepreciationAmount, 322)
-        DtaRecordFormat.fixString(dtaRecord, transaction.DepreciationRate, 306)
-        DtaRecordFormat.fixString(dtaRecord, transaction.AccumulatedDepreciation, 330)
-        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.DepartmentNumber), 302)
-        ' PadRight only pads, so values longer than the field width reach DtaRecordFormat.fixString unchanged.
-        DtaRecordFormat.fixString(dtaRecord, transaction.Description.PadRight(60, " "c), 9, 60)
-        DtaRecordFormat.fixString(dtaRecord, transaction.Location.PadRight(60, " "c), 70, 60)
-        DtaRecordFormat.fixString(dtaRecord, transaction.Employee.PadRight(60, " "c), 131, 60)
-        DtaRecordFormat.fixString(dtaRecord, transaction.SerialNumber.PadRight(15, " "c), 192, 15)
-        DtaRecordFormat.fixString(dtaRecord, Convert.ToDouble(transaction.BookValue), 338)
+        DtaRecordFormat.writeField(dtaRecord, Convert.ToDouble(transaction.Cost), 314)
+        DtaRecordFormat.writeField(dtaRecord, CUShort(transaction.TypeNumber), 296)
+        DtaRecordFormat.writeField(dtaRecord, transaction.DepreciationAmount, 322)
+        DtaRecordFormat.writeField(dtaRecord, transaction.DepreciationRate, 306)
+        DtaRecordFormat.writeField(dtaRecord, transaction.AccumulatedDepreciation, 330)
+        DtaRecordFormat.writeField(dtaRecord, CUShort(transaction.DepartmentNumber), 302)
+        ' PadRight only pads, so values longer than the field width reach DtaRecordFormat.writeField unchanged.
+        DtaRecordFormat.writeField(dtaRecord, transaction.Description.PadRight(60, " "c), 9, 60)
+        DtaRecordFormat.writeField(dtaRecord, transaction.Location.PadRight(60, " "c), 70, 60)
+        DtaRecordFormat.writeField(dtaRecord, transaction.Employee.PadRight(60, " "c), 131, 60)
+        DtaRecordFormat.writeField(dtaRecord, transaction.SerialNumber.PadRight(15, " "c), 192, 15)
+        DtaRecordFormat.writeField(dtaRecord, Convert.ToDouble(transaction.BookValue), 338)
         ' CUShort throws OverflowException on a negative Short, so StartDateDays and EntryDateDays
         ' must be zero or more here.
-        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.StartDateDays), 304)
-        DtaRecordFormat.fixString(dtaRecord, transaction.ProfitLossNominal.PadRight(8, " "c), 287, 8)
-        DtaRecordFormat.fixString(dtaRecord, CUShort(transaction.EntryDateDays), 298)
-        DtaRecordFormat.fixString(dtaRecord, transaction.Notes.PadRight(60, " "c), 208, 60)
-        DtaRecordFormat.fixString(dtaRecord, transaction.SupplierAccount.PadRight(8, " "c), 269, 8)
+        DtaRecordFormat.writeField(dtaRecord, CUShort(transaction.StartDateDays), 304)
+        DtaRecordFormat.writeField(dtaRecord, transaction.ProfitLossNominal.PadRight(8, " "c), 287, 8)
+        DtaRecordFormat.writeField(dtaRecord, CUShort(transaction.EntryDateDays), 298)
+        DtaRecordFormat.writeField(dtaRecord, transaction.Notes.PadRight(60, " "c), 208, 60)
+        DtaRecordFormat.writeField(dtaRecord, transaction.SupplierAccount.PadRight(8, " "c), 269, 8)
         CompanyData.getCompanyNumber()
         Dim companyFolder As String = CompanyPaths.getCompanyDirectory()
         Dim fileMode As IO.FileMode
@@ -422,9 +422,9 @@ Friend Module DtaFileStore
                 ' With no match the stream is at the end of the file, so this appends a new entry
                 ' whose number is the entry count plus one (1 for an empty file). A matched entry
                 ' keeps its stored number and only its code is rewritten.
-                DtaRecordFormat.fixString(dtaRecord, indexRecordNumber, 9)
+                DtaRecordFormat.writeField(dtaRecord, indexRecordNumber, 9)
             End If
-            DtaRecordFormat.fixString(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
+            DtaRecordFormat.writeField(dtaRecord, transaction.Code.PadRight(8, " "c).ToUpper, 0, 8)
             indexStream.Write(dtaRecord, 0, dtaRecord.Length)
         End Using
         ' The index is kept sorted by code after every save, so a new entry added at the end is
@@ -444,8 +444,8 @@ Friend Module DtaFileStore
         Using fs As New IO.FileStream(companyFolder & "\ASTIDX.INI", IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
             Dim dtaRecord(12) As Byte
             For Each entry As IndexEntry In entries
-                DtaRecordFormat.fixString(dtaRecord, entry.AccountCode.PadRight(8, " "c), 0, 8)
-                DtaRecordFormat.fixString(dtaRecord, CInt(entry.Id), 9)
+                DtaRecordFormat.writeField(dtaRecord, entry.AccountCode.PadRight(8, " "c), 0, 8)
+                DtaRecordFormat.writeField(dtaRecord, CInt(entry.Id), 9)
                 fs.Write(dtaRecord, 0, dtaRecord.Length)
             Next
         End Using

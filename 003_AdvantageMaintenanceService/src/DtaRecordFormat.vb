@@ -48,20 +48,20 @@ Friend Module DtaRecordFormat
     ''' <summary>
     ''' Writes text into a field of the given length, padded with spaces or cut to fit.
     ''' </summary>
-    Friend Sub fixString(ByRef record() As Byte, text As String, offset As Integer, length As Integer)
+    Friend Sub writeField(ByRef record() As Byte, text As String, offset As Integer, length As Integer)
         Dim bytes() As Byte = Encoding.GetEncoding(1252).GetBytes(Left(text & Space(length), length))
         Array.Copy(bytes, 0, record, offset, length)
     End Sub
 
-    Friend Sub fixString(ByRef record() As Byte, value As UShort, offset As Integer)
+    Friend Sub writeField(ByRef record() As Byte, value As UShort, offset As Integer)
         Array.Copy(BitConverter.GetBytes(value), 0, record, offset, 2)
     End Sub
 
-    Friend Sub fixString(ByRef record() As Byte, value As Integer, offset As Integer)
+    Friend Sub writeField(ByRef record() As Byte, value As Integer, offset As Integer)
         Array.Copy(BitConverter.GetBytes(value), 0, record, offset, 4)
     End Sub
 
-    Friend Sub fixString(ByRef record() As Byte, value As Double, offset As Integer)
+    Friend Sub writeField(ByRef record() As Byte, value As Double, offset As Integer)
         Array.Copy(BitConverter.GetBytes(value), 0, record, offset, 8)
     End Sub
 
