@@ -40,7 +40,7 @@ Public Class DatabaseAccess
     ''' <summary>
     ''' The name of the database (schema) the connection is on.
     ''' </summary>
-    Public Function er() As String
+    Public Function getDatabaseName() As String
         Return _connection.Database
     End Function
 End Class

@@ -53,7 +53,7 @@ Public Class SqlTable
         Dim criteriaFields As List(Of String) = {"TABLE_SCHEMA", "TABLE_NAME"}.ToList
         ' A single criteria row pairs the schema name with the table name, so both must match for
         ' a column row to be returned.
-        Dim criteriaValues As List(Of List(Of Object)) = {(New Object() {crud.database.er(), tableName}).ToList}.ToList
+        Dim criteriaValues As List(Of List(Of Object)) = {(New Object() {crud.database.getDatabaseName(), tableName}).ToList}.ToList
 
         tableSchema = crud.readRecords("information_schema.columns", fields, criteriaFields, criteriaValues, Nothing)
         ' A table with no columns, or one that does not exist, leaves columns empty rather than
