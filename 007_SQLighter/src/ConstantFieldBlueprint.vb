@@ -3,8 +3,8 @@ Friend NotInheritable Class ConstantFieldBlueprint
 
   Private ReadOnly _value As Object
 
-  Protected Friend Sub New(fieldName As String, fieldType As Type, value As Object, Optional flag As Boolean = False)
-    MyBase.New(fieldName, fieldType, flag)
+  Protected Friend Sub New(fieldName As String, fieldType As Type, value As Object, Optional primaryKey As Boolean = False)
+    MyBase.New(fieldName, fieldType, primaryKey)
     _value = value
   End Sub
 

@@ -5,8 +5,8 @@ Friend NotInheritable Class MethodFieldBlueprint
 
     Private ReadOnly _method As MethodInfo
 
-    Friend Sub New(name As String, fieldType As Type, method As MethodInfo, Optional flag As Boolean = False)
-        MyBase.New(name, fieldType, flag)
+    Friend Sub New(name As String, fieldType As Type, method As MethodInfo, Optional primaryKey As Boolean = False)
+        MyBase.New(name, fieldType, primaryKey)
         _method = method
     End Sub
 
@@ -21,8 +21,8 @@ Friend NotInheritable Class PropertyFieldBlueprint
 
     Private ReadOnly _property As PropertyInfo
 
-    Protected Friend Sub New(name As String, fieldType As Type, prop As PropertyInfo, Optional flag As Boolean = False)
-        MyBase.New(name, fieldType, flag)
+    Protected Friend Sub New(name As String, fieldType As Type, prop As PropertyInfo, Optional primaryKey As Boolean = False)
+        MyBase.New(name, fieldType, primaryKey)
         _property = prop
     End Sub
 
@@ -35,9 +35,9 @@ End Class
 Friend NotInheritable Class PrimaryKeyBlueprint
     Inherits SQLighter.FieldBlueprint
 
-    Friend Sub New(name As String, Optional flag As Boolean = False)
+    Friend Sub New(name As String, Optional primaryKey As Boolean = False)
         ' The key column type is always Integer.
-        MyBase.New(name, GetType(Integer), flag)
+        MyBase.New(name, GetType(Integer), primaryKey)
     End Sub
 
     Protected Friend Overrides Function calculateFieldValue(Of T)(record As T) As Object
