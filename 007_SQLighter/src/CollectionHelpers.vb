@@ -99,8 +99,7 @@ Module CollectionHelpers
         For Each el As T In items
             ' Each element goes into its own one-item list, so {a, b} becomes {{a}, {b}}, the
             ' nested shape that ChunkIntoGroups and AppendEach take.
-            Dim eol As List(Of T) = {el}.ToList
-            output.Add(eol)
+            output.Add({el}.ToList)
         Next
         Return output
     End Function
@@ -109,17 +108,17 @@ Module CollectionHelpers
     Friend Function DescribeParameter(par As SQLite.SQLiteParameter) As String
         Dim output As String = String.Empty
         If par IsNot Nothing Then
-            Dim pn As String = String.Empty
+            Dim parameterName As String = String.Empty
             If par.ParameterName IsNot Nothing Then
-                pn = par.ParameterName.ToString
+                parameterName = par.ParameterName.ToString
             End If
 
-            Dim pv As String = String.Empty
+            Dim parameterValue As String = String.Empty
             If par.Value IsNot Nothing Then
-                pv = par.Value.ToString
+                parameterValue = par.Value.ToString
             End If
             ' Name and value are joined with no separator between them.
-            output = $"{pn}{pv}"
+            output = $"{parameterName}{parameterValue}"
         End If
         Return output
     End Function
@@ -129,11 +128,11 @@ Module CollectionHelpers
         ' A null list gives "EMPTY", while an empty list gives an empty string from JoinItems.
         Dim output As String = "EMPTY"
         If pars IsNot Nothing Then
-            Dim guind As New List(Of String)
+            Dim descriptions As New List(Of String)
             For Each par As SQLite.SQLiteParameter In pars
-                guind.Add(par.DescribeParameter)
+                descriptions.Add(par.DescribeParameter)
             Next
-            output = guind.JoinItems
+            output = descriptions.JoinItems
         End If
         Return output
     End Function
