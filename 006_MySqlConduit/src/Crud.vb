@@ -80,7 +80,7 @@ Public Class Crud
                                   whereValues As List(Of List(Of Object)),
                                   Optional mutexName As String = Nothing) As Integer
 
-        Dim sql As String = SqlClauseBuilder.BuildJoinClause(tableName, whereFieldNames, whereValues)
+        Dim sql As String = SqlClauseBuilder.BuildDeleteStatement(tableName, whereFieldNames, whereValues)
         ' Each inner list of whereValues is one row of values in whereFieldNames order, bound to
         ' the @where parameters. Each row runs as one delete.
         Dim whereParameters As List(Of MySqlParameter) = SqlClauseBuilder.CreateParameters(whereFieldNames, "@where")
@@ -474,7 +474,7 @@ Public Class Crud
 
         Dim rvNumberOfRecordsInserted As Integer = 0
 
-        Dim sql As String = SqlClauseBuilder.BuildInClause(tableName, insertFieldNames)
+        Dim sql As String = SqlClauseBuilder.BuildInsertStatement(tableName, insertFieldNames)
         ' splitSqliteParameterList decides how the rows are grouped. Each resulting group is then
         ' one transaction.
         Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(insertValues, QueryMetadata.GetCommandTimeout())
@@ -497,7 +497,7 @@ Public Class Crud
 
         Dim rvNumberOfRecordsReplaced As Integer = 0
 
-        Dim sql As String = SqlClauseBuilder.BuildSecondaryClause(tableName, replaceFieldNames)
+        Dim sql As String = SqlClauseBuilder.BuildReplaceStatement(tableName, replaceFieldNames)
         Dim parameterList As List(Of MySqlParameter) = SqlClauseBuilder.CreateParameters(replaceFieldNames, "@fieldData")
         Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(replaceValues, QueryMetadata.GetCommandTimeout())
         Dim rowsReplacedForParameterSet As Integer
@@ -515,7 +515,7 @@ Public Class Crud
                                 whereValues As List(Of List(Of Object)),
                                 Optional mutexName As String = Nothing) As DataTable
         SqlClauseBuilder.BuildRowValues(whereFieldNames, whereValues)
-        Dim sql As String = SqlClauseBuilder.BuildUpdateClause(tableName, selectFieldNames, whereFieldNames, whereValues)
+        Dim sql As String = SqlClauseBuilder.BuildSelectStatement(tableName, selectFieldNames, whereFieldNames, whereValues)
         Dim whereParameterSetList As List(Of List(Of MySqlParameter)) = SqlClauseBuilder.CreateParameterRows(whereFieldNames, whereValues)
 
         Return Me.ExecuteScalarLocked(sql, whereParameterSetList, mutexName)
@@ -527,7 +527,7 @@ Public Class Crud
                            whereValues As List(Of Object),
                            Optional mutexName As String = vbNullString) As Object
         SqlClauseBuilder.BuildRowValues(whereFieldNames, {whereValues}.ToList)
-        Dim sql As String = SqlClauseBuilder.BuildUpdateClause(tableName,
+        Dim sql As String = SqlClauseBuilder.BuildSelectStatement(tableName,
                                                                {selectField}.ToList,
                                                                whereFieldNames,
                                                                {whereValues}.ToList)
@@ -592,7 +592,7 @@ Public Class Crud
                                   Optional mutexName As String = Nothing) As Integer
         Dim rvNumberOfRecordsUpdated As Integer = 0
 
-        Dim sql As String = SqlClauseBuilder.BuildJoinClause(tableName, setFieldNames, whereFieldNames)
+        Dim sql As String = SqlClauseBuilder.BuildUpdateStatement(tableName, setFieldNames, whereFieldNames)
 
         ' parameterLength is the same list object as the caller's setSqliteParameterList, so
         ' AddRange grows that list too. Set parameters come first and where parameters after them,

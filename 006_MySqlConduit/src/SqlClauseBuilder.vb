@@ -8,38 +8,38 @@ Module SqlClauseBuilder
     ''' <typeparam name="T">The type of elements in the list.</typeparam>
     ''' <param name="items">The list of elements.</param>
     ''' <param name="prefix">The prefix to be added to each element in the list.</param>
-    Friend Function JoinPairs(Of T)(items As List(Of T), prefix As String) As String
+    Friend Function JoinPrefixedNames(Of T)(items As List(Of T), prefix As String) As String
         Return items.[Select](Function(item) prefix + item.ToString()).ToList.ToDelimitedBatch()
     End Function
 
-    Friend Function BuildJoinClause(tableName As String, columns As List(Of String), rows As List(Of List(Of Object))) As String
+    Friend Function BuildDeleteStatement(tableName As String, columns As List(Of String), rows As List(Of List(Of Object))) As String
         Dim values As String = SqlClauseBuilder.BuildRowValues(columns, rows)
         Return [String].Format(ResourceStrings.GetString(1875469935), tableName, values)
     End Function
 
-    Friend Function BuildPairClause(column As String, value As String) As String
+    Friend Function BuildEqualityCondition(column As String, value As String) As String
         ' column fills both {0} and {2}, so the format text can name it in two places.
         Return [String].Format(ResourceStrings.GetString(1875469888), column, value, column)
     End Function
 
-    Friend Function JoinPairs(columns As List(Of String), value As String) As String
-        Return columns.[Select](Function(column) SqlClauseBuilder.BuildPairClause(column, value)).ToList.ToDelimitedBatch()
+    Friend Function BuildSetList(columns As List(Of String), value As String) As String
+        Return columns.[Select](Function(column) SqlClauseBuilder.BuildEqualityCondition(column, value)).ToList.ToDelimitedBatch()
     End Function
 
-    Friend Function BuildInClause(tableName As String, columns As List(Of String)) As String
+    Friend Function BuildInsertStatement(tableName As String, columns As List(Of String)) As String
 
         Dim item As String = columns.ToDelimitedBatch()
 
         ' The column list and parameter list come from the same list in the same order, so the
         ' i-th parameter belongs to the i-th column.
-        Dim fieldParam As String = SqlClauseBuilder.JoinPairs(Of String)(columns, ResourceStrings.GetString(1875472840))
+        Dim fieldParam As String = SqlClauseBuilder.JoinPrefixedNames(Of String)(columns, ResourceStrings.GetString(1875472840))
         Return [String].Format(ResourceStrings.GetString(1875469907), tableName, item, fieldParam)
     End Function
 
-    Friend Function BuildSecondaryClause(tableName As String, columns As List(Of String)) As String
+    Friend Function BuildReplaceStatement(tableName As String, columns As List(Of String)) As String
 
         Dim columnList As String = columns.ToDelimitedBatch()
-        Dim parameterList As String = SqlClauseBuilder.JoinPairs(Of String)(columns, ResourceStrings.GetString(1875472840))
+        Dim parameterList As String = SqlClauseBuilder.JoinPrefixedNames(Of String)(columns, ResourceStrings.GetString(1875472840))
         Return [String].Format(ResourceStrings.GetString(1875469828), tableName, columnList, parameterList)
     End Function
 
@@ -60,10 +60,10 @@ Module SqlClauseBuilder
             For Each column As String In columns
                 part = [String].Empty
                 If isFirst Then
-                    part = " VALUES " + SqlClauseBuilder.BuildPairClause(column, ResourceStrings.GetString(1875473033))
+                    part = " VALUES " + SqlClauseBuilder.BuildEqualityCondition(column, ResourceStrings.GetString(1875473033))
                     isFirst = False
                 Else
-                    part = ", " + SqlClauseBuilder.BuildPairClause(column, ResourceStrings.GetString(1875473033))
+                    part = ", " + SqlClauseBuilder.BuildEqualityCondition(column, ResourceStrings.GetString(1875473033))
                 End If
 
                 builder.Append(part)
@@ -74,7 +74,7 @@ Module SqlClauseBuilder
         Return builder.ToString()
     End Function
 
-    Friend Function BuildUpdateClause(tableName As String, selectColumns As List(Of String), columns As List(Of String), rows As List(Of List(Of Object))) As String
+    Friend Function BuildSelectStatement(tableName As String, selectColumns As List(Of String), columns As List(Of String), rows As List(Of List(Of Object))) As String
 
         ' This is used when selectColumns holds no data.
         Dim selection As [String] = ResourceStrings.GetString(1875470272)
@@ -102,12 +102,12 @@ Module SqlClauseBuilder
 
     End Function
 
-    Friend Function BuildJoinClause(tableName As String, keyColumns As List(Of String), columns As List(Of String)) As String
-        Dim pairs As String = SqlClauseBuilder.JoinPairs(keyColumns, ResourceStrings.GetString(1875472796))
+    Friend Function BuildUpdateStatement(tableName As String, setColumns As List(Of String), whereColumns As List(Of String)) As String
+        Dim pairs As String = SqlClauseBuilder.BuildSetList(setColumns, ResourceStrings.GetString(1875472796))
 
         ' This single placeholder row only makes rows non-empty, so that BuildRowValues emits the
         ' column entries.
-        Dim values As String = SqlClauseBuilder.BuildRowValues(columns, (New List(Of Object)() {(New Object() {New Object()}).ToList()}).ToList())
+        Dim values As String = SqlClauseBuilder.BuildRowValues(whereColumns, (New List(Of Object)() {(New Object() {New Object()}).ToList()}).ToList())
         Return [String].Format(ResourceStrings.GetString(1875470253), tableName, pairs, values)
     End Function
 
