@@ -8,7 +8,7 @@ Module QueryMetadata
 
     Private ReadOnly _connectionName_ = "MySqlConduit"
 
-    Private ReadOnly _databaseTypes_ = New Dictionary(Of String, String()) From {
+    Private ReadOnly _excludedFieldsByTable_ = New Dictionary(Of String, String()) From {
         {ResourceStrings.GetString(1875476450), New String() {ResourceStrings.GetString(1875476464), ResourceStrings.GetString(1875476473)}},
         {ResourceStrings.GetString(1875476437), New String() {ResourceStrings.GetString(1875476391)}}
     }
@@ -35,8 +35,8 @@ Module QueryMetadata
     }
 
     ''' <summary>
-    ''' Several keys here are also keys of _databaseTypes_ and _lookups_. Changing a resource id in
-    ''' one table without the others breaks the link between them.
+    ''' Several keys here are also keys of _excludedFieldsByTable_ and _primaryKeysByTable_.
+    ''' Changing a resource id in one table without the others breaks the link between them.
     ''' </summary>
     Private ReadOnly _columnConfigAttributes_ = New Dictionary(Of String, String()) From {
         {ResourceStrings.GetString(1875475877), New String() {ResourceStrings.GetString(1875475892)}},
@@ -51,9 +51,9 @@ Module QueryMetadata
 
     ''' <summary>
     ''' Every list here starts with the same shared entry, so a key found in this table always has
-    ''' at least one value. ContainsLookup answers True for that entry under any listed key.
+    ''' at least one value. IsPrimaryKeyField answers True for that entry under any listed key.
     ''' </summary>
-    Private ReadOnly _lookups_ = New Dictionary(Of String, String()) From {
+    Private ReadOnly _primaryKeysByTable_ = New Dictionary(Of String, String()) From {
         {ResourceStrings.GetString(1875475775), New String() {ResourceStrings.GetString(1875475720)}},
         {ResourceStrings.GetString(1875475877), New String() {ResourceStrings.GetString(1875475986), ResourceStrings.GetString(1875475731)}},
         {ResourceStrings.GetString(1875469040), New String() {ResourceStrings.GetString(1875475986), ResourceStrings.GetString(1875468999), ResourceStrings.GetString(1875469015)}},
@@ -121,8 +121,8 @@ Module QueryMetadata
     ''' change what every later lookup in this module sees. The same holds for GetColumnMap and
     ''' GetRelationMap.
     ''' </summary>
-    Public Function GetAliasMap() As Dictionary(Of String, [String]())
-        Return _databaseTypes_
+    Public Function GetExcludedFieldsMap() As Dictionary(Of String, [String]())
+        Return _excludedFieldsByTable_
     End Function
 
     Public Function GetColumnMap() As Dictionary(Of String, String)
@@ -154,10 +154,10 @@ Module QueryMetadata
     ''' result leaves the table unchanged. A Nothing key makes TryGetValue throw
     ''' ArgumentNullException.
     ''' </summary>
-    Public Function GetLookupList(key As String) As List(Of String)
+    Public Function GetPrimaryKeyList(key As String) As List(Of String)
         Dim values As [String]() = New [String](-1) {}
 
-        If Not _lookups_.TryGetValue(key, values) Then
+        If Not _primaryKeysByTable_.TryGetValue(key, values) Then
             values = New [String](-1) {}
         End If
 
@@ -165,12 +165,12 @@ Module QueryMetadata
     End Function
 
     ''' <summary>
-    ''' This has the same contract as GetLookupList, but reads the alias table. A missing key gives
-    ''' a new empty list, and a found one gives a copy.
+    ''' This has the same contract as GetPrimaryKeyList, but reads the excluded-field table. A
+    ''' missing key gives a new empty list, and a found one gives a copy.
     ''' </summary>
-    Public Function GetAliasList(ByVal key As String) As List(Of String)
+    Public Function GetExcludedFieldList(ByVal key As String) As List(Of String)
         Dim values As [String]() = Nothing
-        If _databaseTypes_.TryGetValue(key, values) Then
+        If _excludedFieldsByTable_.TryGetValue(key, values) Then
             Return values.ToList()
         Else
             Return New List(Of [String])()
@@ -185,14 +185,14 @@ Module QueryMetadata
     ''' <param name="value">The value to search for.</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function ContainsLookup(key As String, value As String) As Boolean
+    Public Function IsPrimaryKeyField(key As String, value As String) As Boolean
         ' A missing key gives False. Matching uses default string equality, so it is
         ' case-sensitive.
         Dim result As Boolean = False
 
         Dim values As [String]() = Nothing
 
-        If _lookups_.TryGetValue(key, values) Then
+        If _primaryKeysByTable_.TryGetValue(key, values) Then
             result = values.Contains(value)
         End If
 
@@ -200,12 +200,12 @@ Module QueryMetadata
     End Function
 
     ''' <summary>
-    ''' This is True only when the key is absent from _lookups_. A present key counts even if its
-    ''' list were empty.
+    ''' This is True only when the key is absent from _primaryKeysByTable_. A present key counts
+    ''' even if its list were empty.
     ''' </summary>
-    Public Function HasNoLookup(key As String) As Boolean
+    Public Function HasDefaultPrimaryKey(key As String) As Boolean
         Dim values As [String]() = Nothing
-        Return Not _lookups_.TryGetValue(key, values)
+        Return Not _primaryKeysByTable_.TryGetValue(key, values)
     End Function
 
     Public Function GetMaxRetries() As Integer

@@ -92,15 +92,15 @@ Public Class TableBlueprint(Of T As Class)
         _tableName = _genericType.Name
         Dim genericProperties() As Reflection.PropertyInfo = _genericType.GetProperties
 
-        _hasDefaultPrimaryKey = QueryMetadata.HasNoLookup(_tableName)
+        _hasDefaultPrimaryKey = QueryMetadata.HasDefaultPrimaryKey(_tableName)
         _qualifiedTypeProperties = GetQualifiedProperties(genericProperties, _tableName, _genericType.Name)
         ' This must run last, because createFieldBlueprints reads _qualifiedTypeProperties set
         ' just above.
         _fields = createFieldBlueprints()
     End Sub
 
-    Private Function getCurrentTableNonPrimaryFields() As List(Of String)
-        Return QueryMetadata.GetLookupList(_tableName)
+    Private Function getCurrentTablePrimaryKeyFields() As List(Of String)
+        Return QueryMetadata.GetPrimaryKeyList(_tableName)
     End Function
 
     Private Function getFieldsWithoutAutoIncrementingFields() As List(Of FieldBlueprint)
@@ -151,13 +151,13 @@ Public Class TableBlueprint(Of T As Class)
 
         ' Unless CollectionHelpers.isNotNullOrEmpty returns True, the PrimaryKeyBlueprint is added
         ' first, so it comes ahead of every property column in the creation SQL.
-        If Not CollectionHelpers.isNotNullOrEmpty(getCurrentTableNonPrimaryFields()) Then
+        If Not CollectionHelpers.isNotNullOrEmpty(getCurrentTablePrimaryKeyFields()) Then
             Dim primaryKeyField As New PrimaryKeyBlueprint(ResourceStrings.bp(1875476464), _tableName, True)
 
             fields.Add(primaryKeyField)
         End If
         For Each property_ In _qualifiedTypeProperties
-            Dim propertyField As New PropertyFieldBlueprint(property_.Name, property_.PropertyType, property_, _tableName, QueryMetadata.ContainsLookup(_tableName, property_.Name))
+            Dim propertyField As New PropertyFieldBlueprint(property_.Name, property_.PropertyType, property_, _tableName, QueryMetadata.IsPrimaryKeyField(_tableName, property_.Name))
 
             fields.Add(propertyField)
         Next
@@ -168,11 +168,11 @@ Public Class TableBlueprint(Of T As Class)
         Dim result As New List(Of Reflection.PropertyInfo)
         Dim index As Integer
 
-        Dim fieldsToIgnore As List(Of String) = QueryMetadata.GetAliasList(tableName)
+        Dim fieldsToIgnore As List(Of String) = QueryMetadata.GetExcludedFieldList(tableName)
         For index = 0 To allProperties.Count - 1
             Dim property_ As Reflection.PropertyInfo = allProperties(index)
             ' Properties whose type CollectionHelpers.IsCollectionType accepts, or whose name is in
-            ' the alias list, get no field.
+            ' the excluded-field list, get no field.
             If Not CollectionHelpers.IsCollectionType(property_.PropertyType) Then
                 If Not fieldsToIgnore.Contains(property_.Name) Then
                     Dim baseProperty As Reflection.PropertyInfo = Nothing
