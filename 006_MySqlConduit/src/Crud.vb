@@ -101,7 +101,7 @@ Public Class Crud
 
         Dim rvNumberOfRecordsAffectedTotal As Integer = 0
 
-        Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(sqliteParameterSets, QueryMetadata.GetCommandTimeout())
+        Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(sqliteParameterSets, QueryMetadata.GetBatchSize())
         For Each parameterSet As List(Of List(Of Object)) In parameterSetList
             rvNumberOfRecordsAffectedTotal += Me.executeCudQueries(sqlText, sqliteParameterList, parameterSet, mutexName)
         Next
@@ -477,7 +477,7 @@ Public Class Crud
         Dim sql As String = SqlClauseBuilder.BuildInsertStatement(tableName, insertFieldNames)
         ' splitSqliteParameterList decides how the rows are grouped. Each resulting group is then
         ' one transaction.
-        Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(insertValues, QueryMetadata.GetCommandTimeout())
+        Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(insertValues, QueryMetadata.GetBatchSize())
         Dim rowsInsertedForParameterSet As Integer
         ' The parameters are created once and shared by every chunk. Each inner list of
         ' insertValues is one row in insertFieldNames order.
@@ -499,7 +499,7 @@ Public Class Crud
 
         Dim sql As String = SqlClauseBuilder.BuildReplaceStatement(tableName, replaceFieldNames)
         Dim parameterList As List(Of MySqlParameter) = SqlClauseBuilder.CreateParameters(replaceFieldNames, "@fieldData")
-        Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(replaceValues, QueryMetadata.GetCommandTimeout())
+        Dim parameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(replaceValues, QueryMetadata.GetBatchSize())
         Dim rowsReplacedForParameterSet As Integer
         For Each parameterSet As List(Of List(Of Object)) In parameterSetList
             rowsReplacedForParameterSet = Me.executeCudQueries(sql, parameterList, parameterSet, mutexName)
@@ -605,7 +605,7 @@ Public Class Crud
         Dim parameters As List(Of List(Of Object)) = setParams
         CollectionHelpers.append(parameters, whereParams)
 
-        Dim updateSetParameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(parameters, QueryMetadata.GetCommandTimeout())
+        Dim updateSetParameterSetList As List(Of List(Of List(Of Object))) = CollectionHelpers.splitSqliteParameterList(parameters, QueryMetadata.GetBatchSize())
         Dim recordsUpdatedForParameterSet As Integer
         For Each parameterSet As List(Of List(Of Object)) In updateSetParameterSetList
             recordsUpdatedForParameterSet = Me.executeCudQueries(sql, parameterLength, parameterSet, mutexName)

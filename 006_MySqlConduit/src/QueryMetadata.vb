@@ -4,7 +4,7 @@ Module QueryMetadata
     ''' Keys in every table must be unique. Each From entry calls Add, so a repeated key throws
     ''' while the module initializes, and every member of QueryMetadata then fails.
     ''' </summary>
-    Private ReadOnly _commandTimeout_ = 10000
+    Private ReadOnly _batchSize_ = 10000
 
     Private ReadOnly _connectionName_ = "MySqlConduit"
 
@@ -108,8 +108,8 @@ Module QueryMetadata
 
     Private ReadOnly _maxRetries_ = 10000
 
-    Public Function GetCommandTimeout() As Integer
-        Return _commandTimeout_
+    Public Function GetBatchSize() As Integer
+        Return _batchSize_
     End Function
 
     Public Function GetConnectionName() As String
