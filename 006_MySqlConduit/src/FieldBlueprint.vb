@@ -50,7 +50,7 @@ Public MustInherit Class FieldBlueprint
     Protected Function getSqlType() As String
         Dim typeName As String = If(_fieldType.IsEnum, GetType(Integer).Name, _fieldType.Name)
         Dim sqlType As String = Nothing
-        If Not QueryMetadata.GetColumnMap().TryGetValue(typeName, sqlType) Then
+        If Not QueryMetadata.GetSqlTypeMap().TryGetValue(typeName, sqlType) Then
             Throw New NotImplementedException(ResourceStrings.bp(1875474899) & typeName & ResourceStrings.bp(1875474869))
         End If
         Return sqlType

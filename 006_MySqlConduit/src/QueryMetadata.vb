@@ -118,14 +118,14 @@ Module QueryMetadata
 
     ''' <summary>
     ''' This returns the shared dictionary itself, not a copy. Additions or removals by a caller
-    ''' change what every later lookup in this module sees. The same holds for GetColumnMap and
+    ''' change what every later lookup in this module sees. The same holds for GetSqlTypeMap and
     ''' GetRelationMap.
     ''' </summary>
     Public Function GetExcludedFieldsMap() As Dictionary(Of String, [String]())
         Return _excludedFieldsByTable_
     End Function
 
-    Public Function GetColumnMap() As Dictionary(Of String, String)
+    Public Function GetSqlTypeMap() As Dictionary(Of String, String)
         Return _sqlTypes_
     End Function
 

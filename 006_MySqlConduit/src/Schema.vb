@@ -373,7 +373,7 @@ Public Class TableCreation(Of T As Class)
         Dim mysqlDataType As String = Nothing
 
         ' An unmapped .NET type name throws before any SQL is sent.
-        If Not QueryMetadata.GetColumnMap().TryGetValue(netTypeName_p, mysqlDataType) Then
+        If Not QueryMetadata.GetSqlTypeMap().TryGetValue(netTypeName_p, mysqlDataType) Then
             Throw New NotImplementedException(ResourceStrings.bp(1875474899) & netTypeName_p & ResourceStrings.bp(1875474869))
         End If
         tryToAddField(fieldName_p, mysqlDataType)
