@@ -193,12 +193,12 @@ Partial Module UiHelpers
         Private sortColumn As DataGridViewColumn
 
         Public Sub New(ByVal column As DataGridViewColumn, ByVal direction As ListSortDirection)
-            kk(1)
+            SetSortOrder(1)
             sortColumn = column
             If direction = ListSortDirection.Ascending Then
-                kk(1)
+                SetSortOrder(1)
             Else
-                kk(-1)
+                SetSortOrder(-1)
             End If
         End Sub
 
@@ -206,7 +206,7 @@ Partial Module UiHelpers
             ' Both items must be DataGridViewRow, or the cast throws InvalidCastException.
             Dim firstRow As DataGridViewRow = CType(x, DataGridViewRow)
             Dim secondRow As DataGridViewRow = CType(y, DataGridViewRow)
-            Return String.Compare(kk(CStr(firstRow.Cells(sortColumn.Index).Value)), kk(CStr(secondRow.Cells(sortColumn.Index).Value))) * kk()
+            Return String.Compare(GetComparableText(CStr(firstRow.Cells(sortColumn.Index).Value)), GetComparableText(CStr(secondRow.Cells(sortColumn.Index).Value))) * GetSortOrder()
         End Function
     End Class
 End Module
