@@ -2,7 +2,7 @@ Partial Module DataObjects
 
     Partial Friend NotInheritable Class ContactDataObject
 
-        Friend Sub ko(value As Object)
+        Friend Sub SetRecordNumber(value As Object)
             recordNumberValue = If(value Is Nothing, Nothing, CStr(value))
         End Sub
 
@@ -21,7 +21,7 @@ Partial Module DataObjects
 
     Partial Friend NotInheritable Class CompanyDataObject
 
-        Friend Sub kq(value As Object)
+        Friend Sub SetRecordNumber(value As Object)
             recordNumberValue = If(value Is Nothing, Nothing, CStr(value))
         End Sub
 

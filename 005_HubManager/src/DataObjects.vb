@@ -9,7 +9,7 @@ Partial Module DataObjects
         Private recordNumberValue As String
 
         Public Sub New()
-            ko(Nothing)
+            SetRecordNumber(Nothing)
         End Sub
     End Class
 
@@ -19,7 +19,7 @@ Partial Module DataObjects
         Private recordNumberValue As String
 
         Public Sub New()
-            kq(Nothing)
+            SetRecordNumber(Nothing)
         End Sub
     End Class
 End Module
