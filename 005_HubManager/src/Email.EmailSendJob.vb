@@ -15,7 +15,7 @@ Partial Friend Module Email
         ''' <summary>
         ''' Gathers the address lists (recipients, cc, bcc) given so far; a missing list is empty.
         ''' </summary>
-        Private Sub aio()
+        Private Sub CollectAddressLists()
             status = 0
             messageParts = New List(Of List(Of String)) From {If(toAddressList, New List(Of String)), If(attachments, New List(Of String)), If(embeddedItems, New List(Of String))}
         End Sub

@@ -1153,13 +1153,13 @@ Friend Module Email
             Me.html = html
             Me.extraItems = extraItems
             Me.extraFlag = extraFlag
-            ' aio runs between the two groups of assignments. At that point subject through
+            ' CollectAddressLists runs between the two groups of assignments. At that point subject through
             ' extraFlag already hold the caller's values. serverAddress, sourceApp,
             ' accountName, portNumber, userName, userPassword, useSsl, replyAddress,
             ' retryCount and retryDelay still hold their field defaults: Nothing, 0 or False.
-            ' Moving this call, or moving an assignment across it, changes which values aio
+            ' Moving this call, or moving an assignment across it, changes which values CollectAddressLists
             ' can see.
-            aio()
+            CollectAddressLists()
             Me.serverAddress = serverAddress
             Me.sourceApp = sourceApp
             Me.accountName = accountName
