@@ -30,12 +30,6 @@ Friend NotInheritable Class AppState
         End Get
     End Property
 
-    Friend Shared ReadOnly Property mf As JsonSerializerSettings
-        Get
-            Return JsonSettings
-        End Get
-    End Property
-
     Private Sub New()
     End Sub
 

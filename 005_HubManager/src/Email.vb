@@ -1059,11 +1059,11 @@ Friend Module Email
 
     ''' <summary>
     ''' Sends one message through the relay web service. The request is serialized and the reply
-    ''' deserialized with the same AppState.mf settings. There is no Try here, so a failure in
+    ''' deserialized with the same AppState.JsonSettings settings. There is no Try here, so a failure in
     ''' SendEncodedQuery or in deserializing the reply reaches the caller.
     ''' </summary>
     Friend Function SendPostmarkEmail(ByVal theEmail As PostmarkEmailTO) As SendPostmarkEmailResponse
-        Return JsonConvert.DeserializeObject(Of SendPostmarkEmailResponse)(WebRequestHelper.SendEncodedQuery(BuildPostmarkRequest(ResourceStrings.GetString(-95973407), theEmail)), AppState.mf)
+        Return JsonConvert.DeserializeObject(Of SendPostmarkEmailResponse)(WebRequestHelper.SendEncodedQuery(BuildPostmarkRequest(ResourceStrings.GetString(-95973407), theEmail)), AppState.JsonSettings)
     End Function
 
     ''' <summary>
@@ -1077,7 +1077,7 @@ Friend Module Email
             .companyId = 0,
             .theEmail = theEmail
         }
-        Return JsonConvert.SerializeObject(request, AppState.mf)
+        Return JsonConvert.SerializeObject(request, AppState.JsonSettings)
     End Function
 
     ''' <summary>
@@ -1200,7 +1200,7 @@ Friend Module Email
     End Class
 
     ''' <summary>
-    ''' Filled from the relay's reply by JsonConvert with the AppState.mf settings. When the
+    ''' Filled from the relay's reply by JsonConvert with the AppState.JsonSettings settings. When the
     ''' reply lacks a property, it keeps its default: False for success, Nothing for message.
     ''' </summary>
     <System.Serializable(), System.Reflection.Obfuscation(ApplyToMembers:=True, Exclude:=True, Feature:="renaming", StripAfterObfuscation:=False)>
