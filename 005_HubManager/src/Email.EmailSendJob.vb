@@ -8,7 +8,7 @@ Partial Friend Module Email
     ''' reply name, reply address, cc, bcc, subject, body, attachment, send method, source
     ''' application, server, port, SSL, user, password, temporary folder, timeout (seconds),
     ''' retries, extra items and whether the body is HTML. The fields keep the constructor's
-    ''' parameter names, so subject holds the sender name, fromEmailAddress the subject, and so on.
+    ''' parameter names.
     ''' </summary>
     Partial Friend NotInheritable Class EmailSendJob
 
@@ -17,7 +17,7 @@ Partial Friend Module Email
         ''' </summary>
         Private Sub CollectAddressLists()
             status = 0
-            messageParts = New List(Of List(Of String)) From {If(toAddressList, New List(Of String)), If(attachments, New List(Of String)), If(embeddedItems, New List(Of String))}
+            messageParts = New List(Of List(Of String)) From {If(recipients, New List(Of String)), If(ccList, New List(Of String)), If(bccList, New List(Of String))}
         End Sub
 
         ''' <summary>
@@ -32,9 +32,9 @@ Partial Friend Module Email
         End Function
 
         Private Function TrySend() As Boolean
-            For attempt As Integer = 0 To Math.Max(0, retryDelay)
+            For attempt As Integer = 0 To Math.Max(0, retries)
                 Try
-                    If serverAddress = ResourceStrings.GetString(-96003031) Then
+                    If sendMethod = ResourceStrings.GetString(-96003031) Then
                         SendThroughRelay()
                     Else
                         SendThroughSmtp()
@@ -43,7 +43,7 @@ Partial Friend Module Email
                     Return True
                 Catch ex As Exception
                     status = -1
-                    If attempt = Math.Max(0, retryDelay) Then Throw
+                    If attempt = Math.Max(0, retries) Then Throw
                 End Try
             Next
             Return False
@@ -51,7 +51,7 @@ Partial Friend Module Email
 
         Private Sub SendThroughSmtp()
             Using message As New MailMessage()
-                message.From = New MailAddress(toAddress, subject)
+                message.From = New MailAddress(senderAddress, senderName)
                 For Each recipient As String In messageParts(0)
                     message.To.Add(recipient)
                 Next
@@ -61,23 +61,23 @@ Partial Friend Module Email
                 For Each recipient As String In messageParts(2)
                     message.Bcc.Add(recipient)
                 Next
-                If Not String.IsNullOrEmpty(displayAddress) Then message.ReplyToList.Add(New MailAddress(displayAddress, displaySubject))
-                message.Subject = fromEmailAddress
-                message.Body = fromName
-                message.IsBodyHtml = extraFlag
-                If Not String.IsNullOrEmpty(html) Then message.Attachments.Add(New Attachment(html))
-                Using client As New SmtpClient(accountName, portNumber)
+                If Not String.IsNullOrEmpty(replyAddress) Then message.ReplyToList.Add(New MailAddress(replyAddress, replyName))
+                message.Subject = subject
+                message.Body = body
+                message.IsBodyHtml = isHtml
+                If Not String.IsNullOrEmpty(attachment) Then message.Attachments.Add(New Attachment(attachment))
+                Using client As New SmtpClient(server, portNumber)
                     client.EnableSsl = useSsl
-                    If retryCount > 0 Then client.Timeout = retryCount * 1000
-                    If Not String.IsNullOrEmpty(userName) Then client.Credentials = New Net.NetworkCredential(userName, userPassword)
+                    If timeoutSeconds > 0 Then client.Timeout = timeoutSeconds * 1000
+                    If Not String.IsNullOrEmpty(userName) Then client.Credentials = New Net.NetworkCredential(userName, password)
                     client.Send(message)
                 End Using
             End Using
         End Sub
 
         Private Sub SendThroughRelay()
-            Dim theEmail As New PostmarkEmailTO With {.fromName = subject, .fromEmailAddress = toAddress, .toEmailAddressList = String.Join(",", messageParts(0)),
-                .subject = fromEmailAddress, .html = fromName, .attachments = New List(Of PostmarkAttachment), .sourceApp = sourceApp}
+            Dim theEmail As New PostmarkEmailTO With {.fromName = senderName, .fromEmailAddress = senderAddress, .toEmailAddressList = String.Join(",", messageParts(0)),
+                .subject = subject, .html = body, .attachments = New List(Of PostmarkAttachment), .sourceApp = sourceApp}
             Dim response As SendPostmarkEmailResponse = SendPostmarkEmail(theEmail)
             If response Is Nothing OrElse Not response.success Then Throw New AdvantageCommonCode.RecoverableException(If(response Is Nothing, String.Empty, response.message))
         End Sub

@@ -1096,10 +1096,10 @@ Friend Module Email
         End If
         ' The job constructor is positional and most of its parameters are Strings, so a
         ' swapped argument still compiles. From the fragment after html, the arguments map in
-        ' order to serverAddress (setting -96002458) and sourceApp (from the caller). Then
-        ' come accountName (-96002465), portNumber (-96002512, numeric), useSsl (-96002497,
-        ' boolean), userName (-96002549), userPassword (-96002307) and replyAddress
-        ' (-95973415). Last are retryCount (-95973429) and retryDelay (-95973468). Every
+        ' order to sendMethod (setting -96002458) and sourceApp (from the caller). Then
+        ' come server (-96002465), portNumber (-96002512, numeric), useSsl (-96002497,
+        ' boolean), userName (-96002549), password (-96002307) and temporaryFolder
+        ' (-95973415). Last are timeoutSeconds (-95973429) and retries (-95973468). Every
         ' setting is read again on each call to this method.
         Dim job As EmailSendJob = New EmailSendJob(subject, toAddress, toAddressList, displaySubject, displayAddress, attachments, embeddedItems, fromEmailAddress, fromName, html, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002458)), sourceApp, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002465)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-96002512)), AdvantageCommonCode.Settings.getBooleanValue(ResourceStrings.GetString(-96002497)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002549)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002307)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-95973415)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973429)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973468)), extraItems, extraFlag)
         Return job.Send(sendMode, waitForSend)
@@ -1111,65 +1111,65 @@ Friend Module Email
         ''' 0, Nothing and Nothing.
         ''' </summary>
         Private status As Integer
+        Private senderName As String
+        Private senderAddress As String
+        Private recipients As List(Of String)
+        Private replyName As String
+        Private replyAddress As String
+        Private ccList As List(Of String)
+        Private bccList As List(Of String)
         Private subject As String
-        Private toAddress As String
-        Private toAddressList As List(Of String)
-        Private displaySubject As String
-        Private displayAddress As String
-        Private attachments As List(Of String)
-        Private embeddedItems As List(Of String)
-        Private fromEmailAddress As String
-        Private fromName As String
-        Private html As String
+        Private body As String
+        Private attachment As String
         Private extraItems As List(Of String) = Nothing
-        Private extraFlag As Boolean = False
+        Private isHtml As Boolean = False
         Private messageParts As List(Of List(Of String)) = Nothing
-        Private serverAddress As String = Nothing
+        Private sendMethod As String = Nothing
         Private sourceApp As String = Nothing
-        Private accountName As String = Nothing
+        Private server As String = Nothing
         Private portNumber As Integer = 0
         Private useSsl As Boolean = False
         Private userName As String = Nothing
-        Private userPassword As String = Nothing
-        Private replyAddress As String = Nothing
-        Private retryCount As Integer
-        Private retryDelay As Integer
+        Private password As String = Nothing
+        Private temporaryFolder As String = Nothing
+        Private timeoutSeconds As Integer
+        Private retries As Integer
         Private sendThread As Thread = Nothing
 
         ''' <summary>
         ''' Stores each argument as given. The list parameters are assigned as references, so
         ''' the job holds the caller's List objects, not copies.
         ''' </summary>
-        Friend Sub New(ByVal subject As String, ByVal toAddress As String, ByVal toAddressList As List(Of String), ByVal displaySubject As String, ByVal displayAddress As String, ByVal attachments As List(Of String), ByVal embeddedItems As List(Of String), ByVal fromEmailAddress As String, ByVal fromName As String, ByVal html As String, ByVal serverAddress As String, ByVal sourceApp As String, ByVal accountName As String, ByVal portNumber As Integer, ByVal useSsl As Boolean, ByVal userName As String, ByVal userPassword As String, ByVal replyAddress As String, ByVal retryCount As Integer, ByVal retryDelay As Integer, ByVal extraItems As List(Of String), ByVal extraFlag As Boolean)
+        Friend Sub New(ByVal senderName As String, ByVal senderAddress As String, ByVal recipients As List(Of String), ByVal replyName As String, ByVal replyAddress As String, ByVal ccList As List(Of String), ByVal bccList As List(Of String), ByVal subject As String, ByVal body As String, ByVal attachment As String, ByVal sendMethod As String, ByVal sourceApp As String, ByVal server As String, ByVal portNumber As Integer, ByVal useSsl As Boolean, ByVal userName As String, ByVal password As String, ByVal temporaryFolder As String, ByVal timeoutSeconds As Integer, ByVal retries As Integer, ByVal extraItems As List(Of String), ByVal isHtml As Boolean)
+            Me.senderName = senderName
+            Me.senderAddress = senderAddress
+            Me.recipients = recipients
+            Me.replyName = replyName
+            Me.replyAddress = replyAddress
+            Me.ccList = ccList
+            Me.bccList = bccList
             Me.subject = subject
-            Me.toAddress = toAddress
-            Me.toAddressList = toAddressList
-            Me.displaySubject = displaySubject
-            Me.displayAddress = displayAddress
-            Me.attachments = attachments
-            Me.embeddedItems = embeddedItems
-            Me.fromEmailAddress = fromEmailAddress
-            Me.fromName = fromName
-            Me.html = html
+            Me.body = body
+            Me.attachment = attachment
             Me.extraItems = extraItems
-            Me.extraFlag = extraFlag
-            ' CollectAddressLists runs between the two groups of assignments. At that point subject through
-            ' extraFlag already hold the caller's values. serverAddress, sourceApp,
-            ' accountName, portNumber, userName, userPassword, useSsl, replyAddress,
-            ' retryCount and retryDelay still hold their field defaults: Nothing, 0 or False.
-            ' Moving this call, or moving an assignment across it, changes which values CollectAddressLists
-            ' can see.
+            Me.isHtml = isHtml
+            ' CollectAddressLists runs between the two groups of assignments. At that point senderName
+            ' through isHtml already hold the caller's values. sendMethod, sourceApp,
+            ' server, portNumber, userName, password, useSsl, temporaryFolder,
+            ' timeoutSeconds and retries still hold their field defaults: Nothing, 0 or False.
+            ' Moving this call, or moving an assignment across it, changes which values
+            ' CollectAddressLists can see.
             CollectAddressLists()
-            Me.serverAddress = serverAddress
+            Me.sendMethod = sendMethod
             Me.sourceApp = sourceApp
-            Me.accountName = accountName
+            Me.server = server
             Me.portNumber = portNumber
             Me.userName = userName
-            Me.userPassword = userPassword
+            Me.password = password
             Me.useSsl = useSsl
-            Me.replyAddress = replyAddress
-            Me.retryCount = retryCount
-            Me.retryDelay = retryDelay
+            Me.temporaryFolder = temporaryFolder
+            Me.timeoutSeconds = timeoutSeconds
+            Me.retries = retries
         End Sub
     End Class
 
