@@ -1029,21 +1029,21 @@ Friend Module Email
     End Function
 
     ''' <summary>
-    ''' Sends from the fixed sender address and name taken from resources, with empty attachment
-    ''' and embedded-item lists and no extra items. Returns True only when SendEmail completes
+    ''' Sends the fixed subject and body taken from resources, with empty cc and bcc lists
+    ''' and no extra items. Returns True only when SendEmail completes
     ''' without throwing. The Boolean that SendEmail returns is not consulted.
     ''' </summary>
-    Friend Function TrySendEmail(ByVal subject As String, ByVal toAddress As String, ByVal toAddressList As List(Of String), ByVal sendMode As Integer) As Boolean
+    Friend Function TrySendEmail(ByVal senderName As String, ByVal senderAddress As String, ByVal recipients As List(Of String), ByVal sendMode As Integer) As Boolean
         Dim success As Boolean = False
-        Dim fromEmailAddress As String = ResourceStrings.GetString(-95974228)
-        Dim fromName As String = ResourceStrings.GetString(-95974243)
-        Dim attachments As New List(Of String)
-        Dim embeddedItems As New List(Of String)
+        Dim subject As String = ResourceStrings.GetString(-95974228)
+        Dim body As String = ResourceStrings.GetString(-95974243)
+        Dim ccList As New List(Of String)
+        Dim bccList As New List(Of String)
         Try
-            ' subject and toAddress each fill both the real slot and the display slot. html is
-            ' String.Empty and waitForSend is False. The attachment and embedded lists are
+            ' senderName and senderAddress each fill both the sender slot and the reply slot.
+            ' attachment is String.Empty and waitForSend is False. The cc and bcc lists are
             ' new, empty lists, not Nothing, while extraItems is Nothing.
-            SendEmail(subject, toAddress, toAddressList, subject, toAddress, attachments, embeddedItems, fromEmailAddress, fromName, String.Empty, sendMode, False, Nothing, False, ResourceStrings.GetString(-95973569))
+            SendEmail(senderName, senderAddress, recipients, senderName, senderAddress, ccList, bccList, subject, body, String.Empty, sendMode, False, Nothing, False, ResourceStrings.GetString(-95973569))
             success = True
         Catch ex As Exception
             ' Every exception is caught here, shown with its message after a resource prefix,
@@ -1083,25 +1083,25 @@ Friend Module Email
     ''' <summary>
     ''' Sends one message through an EmailSendJob built from the caller's values and the
     ''' configured mail settings. No errors are handled here. An exception from reading
-    ''' settings, from building the job or from rd reaches the caller.
+    ''' settings, from building the job or from Send reaches the caller.
     ''' </summary>
-    Friend Function SendEmail(ByVal subject As String, ByVal toAddress As String, ByVal toAddressList As List(Of String), ByVal displaySubject As String, ByVal displayAddress As String, ByVal attachments As List(Of String), ByVal embeddedItems As List(Of String), ByVal fromEmailAddress As String, ByVal fromName As String, ByVal html As String, ByVal sendMode As Integer, ByVal waitForSend As Boolean, ByVal extraItems As List(Of String), ByVal extraFlag As Boolean, ByVal sourceApp As String) As Boolean
+    Friend Function SendEmail(ByVal senderName As String, ByVal senderAddress As String, ByVal recipients As List(Of String), ByVal replyName As String, ByVal replyAddress As String, ByVal ccList As List(Of String), ByVal bccList As List(Of String), ByVal subject As String, ByVal body As String, ByVal attachment As String, ByVal sendMode As Integer, ByVal waitForSend As Boolean, ByVal extraItems As List(Of String), ByVal isHtml As Boolean, ByVal sourceApp As String) As Boolean
         Dim overrideAddress As String = AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002544))
-        ' When the override is non-empty, it replaces toAddress only. toAddressList and
-        ' displayAddress keep the caller's values. VB's <> treats Nothing as equal to
-        ' String.Empty, so an override that comes back as Nothing also leaves toAddress
+        ' When the override is non-empty, it replaces senderAddress only. recipients and
+        ' replyAddress keep the caller's values. VB's <> treats Nothing as equal to
+        ' String.Empty, so an override that comes back as Nothing also leaves senderAddress
         ' unchanged.
         If overrideAddress <> String.Empty Then
-            toAddress = overrideAddress
+            senderAddress = overrideAddress
         End If
         ' The job constructor is positional and most of its parameters are Strings, so a
-        ' swapped argument still compiles. From the fragment after html, the arguments map in
+        ' swapped argument still compiles. From the fragment after attachment, the arguments map in
         ' order to sendMethod (setting -96002458) and sourceApp (from the caller). Then
         ' come server (-96002465), portNumber (-96002512, numeric), useSsl (-96002497,
         ' boolean), userName (-96002549), password (-96002307) and temporaryFolder
         ' (-95973415). Last are timeoutSeconds (-95973429) and retries (-95973468). Every
         ' setting is read again on each call to this method.
-        Dim job As EmailSendJob = New EmailSendJob(subject, toAddress, toAddressList, displaySubject, displayAddress, attachments, embeddedItems, fromEmailAddress, fromName, html, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002458)), sourceApp, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002465)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-96002512)), AdvantageCommonCode.Settings.getBooleanValue(ResourceStrings.GetString(-96002497)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002549)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002307)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-95973415)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973429)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973468)), extraItems, extraFlag)
+        Dim job As EmailSendJob = New EmailSendJob(senderName, senderAddress, recipients, replyName, replyAddress, ccList, bccList, subject, body, attachment, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002458)), sourceApp, AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002465)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-96002512)), AdvantageCommonCode.Settings.getBooleanValue(ResourceStrings.GetString(-96002497)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002549)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-96002307)), AdvantageCommonCode.Settings.getValue(ResourceStrings.GetString(-95973415)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973429)), AdvantageCommonCode.Settings.getNumericValue(ResourceStrings.GetString(-95973468)), extraItems, isHtml)
         Return job.Send(sendMode, waitForSend)
     End Function
 
