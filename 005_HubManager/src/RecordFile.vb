@@ -294,7 +294,7 @@ via_brute_force:
     End Function
 
     Public Function ReadRecordList(fromRecord As List(Of Int32)) As List(Of Byte())
-        Dim lst As New List(Of Byte())
+        Dim records As New List(Of Byte())
         Dim recordBuf(_recordLength - 1) As Byte
         Dim recordNumber As Integer
         Dim filenum As Integer = FreeFile()
@@ -320,7 +320,7 @@ via_brute_force:
                     Throw
                 End Try
 
-                lst.Add(CType(recordBuf.Clone(), Byte()))
+                records.Add(CType(recordBuf.Clone(), Byte()))
             Next
 
         Catch ex As Exception
@@ -331,12 +331,12 @@ via_brute_force:
         Finally
             FileClose(filenum)
         End Try
-        Return lst
+        Return records
     End Function
 
 
     Public Function ReadMatchingRecords(fromEnumeration As HashSet(Of Int32), section As Integer) As List(Of Byte())
-        Dim lst As New List(Of Byte())
+        Dim records As New List(Of Byte())
         Dim recordBuf(_recordLength - 1) As Byte
 
         Dim filenum As Integer
@@ -357,7 +357,7 @@ via_brute_force:
                 ' The section argument is the byte offset of a 32-bit field, not a field number.
                 fieldValue = DtaFormat.ReadInt32(recordBuf, section)
                 If fromEnumeration.Contains(fieldValue) Then
-                    lst.Add(CType(recordBuf.Clone(), Byte()))
+                    records.Add(CType(recordBuf.Clone(), Byte()))
                 End If
             Loop
 
@@ -369,7 +369,7 @@ via_brute_force:
         Finally
             FileClose(filenum)
         End Try
-        Return lst
+        Return records
     End Function
 
 
@@ -380,7 +380,7 @@ via_brute_force:
         Dim record As Integer = 0
 
         'Flag set to stop processing once the target has been reached.
-        Dim got As Boolean = False
+        Dim found As Boolean = False
 
         'The array byte that reads data from the file
         Dim recordBuf(_recordLength - 1) As Byte
@@ -393,10 +393,10 @@ via_brute_force:
 
             ' This scans whole records only. A trailing partial record is ignored, and the result
             ' stays 0 when no record matches.
-            Do While Not got And bytesRead = recordBuf.Length
+            Do While Not found And bytesRead = recordBuf.Length
                 ' The field is trimmed before comparison, so value must be passed without padding.
                 If DtaFormat.ReadCp1252String(recordBuf, field, width).Trim = value Then
-                    got = True
+                    found = True
                     record = DtaFormat.ReadInt32(recordBuf, resultField)
                 Else
                     bytesRead = filestrm.Read(recordBuf, 0, recordBuf.Length)
@@ -415,7 +415,7 @@ via_brute_force:
     ''' </summary>
     ''' <param name="theRecord">Record to write to disk</param>
     ''' <remarks></remarks>
-    Friend Sub AppendRecord(ByVal theRecord As Byte(), upt As WriteMode)
+    Friend Sub AppendRecord(ByVal theRecord As Byte(), mode As WriteMode)
         ' The next record number is taken before the file is opened for writing. FilePut at that
         ' position then extends the file by one record.
         Dim recbytes As Int64 = GetRecordCount()
@@ -423,7 +423,7 @@ via_brute_force:
 
         ' UPDT_INSERT writes to both the file and the cache, and UPDT_INSERT_OR_AMMEND writes only
         ' to the file. Any other mode only updates the cache, and only when the file is loaded.
-        If upt = WriteMode.UPDT_INSERT Or upt = WriteMode.UPDT_INSERT_OR_AMMEND Then
+        If mode = WriteMode.UPDT_INSERT Or mode = WriteMode.UPDT_INSERT_OR_AMMEND Then
             'Commit the record to the file system
             FileOpen(filenum, _fullFilename, OpenMode.Random, , , _recordLength)
             FilePut(filenum, theRecord, recbytes)
@@ -432,7 +432,7 @@ via_brute_force:
 
 
         'Only UPDT_INSERT_OR_AMMEND leaves the internal "records" array untouched
-        If Not upt = WriteMode.UPDT_INSERT_OR_AMMEND Then
+        If Not mode = WriteMode.UPDT_INSERT_OR_AMMEND Then
             'Add to the records collection
             If _isLoaded Then
                 _records.Add(theRecord)
@@ -447,17 +447,17 @@ via_brute_force:
     ''' <param name="theRecord">The replacement data</param>
     ''' <param name="position">The record position of the replacement</param>
     ''' <remarks></remarks>
-    Friend Sub WriteRecord(ByVal theRecord As Byte(), ByVal position As Long, upt As WriteMode)
+    Friend Sub WriteRecord(ByVal theRecord As Byte(), ByVal position As Long, mode As WriteMode)
         ' Writes follow the same mode rules as AppendRecord. Position is 1-based and the cache
         ' index is position - 1.
-        If upt = WriteMode.UPDT_INSERT Or upt = WriteMode.UPDT_INSERT_OR_AMMEND Then
+        If mode = WriteMode.UPDT_INSERT Or mode = WriteMode.UPDT_INSERT_OR_AMMEND Then
             Dim filenum As Integer = FreeFile()
             FileOpen(filenum, _fullFilename, OpenMode.Random, , , _recordLength)
             FilePut(filenum, theRecord, position)
             FileClose(filenum)
         End If
 
-        If Not upt = WriteMode.UPDT_INSERT_OR_AMMEND Then
+        If Not mode = WriteMode.UPDT_INSERT_OR_AMMEND Then
             If _isLoaded Then
                 _records(CInt(position - 1)) = theRecord
             End If
