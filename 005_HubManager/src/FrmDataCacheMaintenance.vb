@@ -36,8 +36,8 @@ Public Class FrmDataCacheMaintenance
         ' Read before the settings dialog opens, because the dialog may overwrite this value and
         ' the old folder is the source of the move.
         Dim originalPath = AdvantageCommonCode.Settings.getValue("LocalCacheFolder")
-        Dim sr = AppState.SettingsForm.showSettingsForm(AdvantageCommonCode.Settings.SettingsSection.FilesFolder, Licencing.ProgramTab.None, Nothing)
-        If sr.settingsChanged Then
+        Dim settingsInfo = AppState.SettingsForm.showSettingsForm(AdvantageCommonCode.Settings.SettingsSection.FilesFolder, Licencing.ProgramTab.None, Nothing)
+        If settingsInfo.settingsChanged Then
             Dim newPath = AdvantageCommonCode.Settings.getValue("LocalCacheFolder")
             ' Nothing is moved unless the newly chosen folder exists.
             If Not Directory.Exists(newPath) Then
@@ -54,9 +54,9 @@ Public Class FrmDataCacheMaintenance
         ' Read before the dialog for the same reason: the old temp folder is the source of the
         ' move.
         Dim originalPath = AdvantageCommonCode.Settings.getValue("TempFilesFolder")
-        Dim sr = AppState.SettingsForm.showSettingsForm(AdvantageCommonCode.Settings.SettingsSection.TempFilesFolder, Licencing.ProgramTab.None, Nothing)
+        Dim settingsInfo = AppState.SettingsForm.showSettingsForm(AdvantageCommonCode.Settings.SettingsSection.TempFilesFolder, Licencing.ProgramTab.None, Nothing)
 
-        If sr.settingsChanged Then
+        If settingsInfo.settingsChanged Then
             Dim newPath = AdvantageCommonCode.Settings.getValue("TempFilesFolder")
             If Not Directory.Exists(newPath) Then
                 MessageBox.Show("Unable to copy files. " & newPath & " does not exist.", "Unable to Find Requested Directory", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
