@@ -63,7 +63,7 @@ End Module
 
 Partial Module PurchaseOrderFunctions
     ''' <summary>Which field a purchase-order update matches the stored order on.</summary>
-    Friend Enum pg
+    Friend Enum OrderMatchField
         ORDER_NUMBER
     End Enum
 End Module

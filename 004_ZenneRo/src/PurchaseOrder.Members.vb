@@ -191,7 +191,7 @@ Partial Module PurchaseOrderFunctions
 
         ''' <summary>Saves the order with its reference as the matching field.</summary>
         Friend Function update() As Boolean
-            Return update(pg.ORDER_NUMBER)
+            Return update(OrderMatchField.ORDER_NUMBER)
         End Function
 
     End Class

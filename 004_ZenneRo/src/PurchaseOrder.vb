@@ -75,14 +75,14 @@ Partial Module PurchaseOrderFunctions
         End Sub
 
         Friend Sub updateIfReferenceMatches()
-            update(pg.ORDER_NUMBER)
+            update(OrderMatchField.ORDER_NUMBER)
         End Sub
 
         Friend Function updateIfReferenceMatchesAndEmailSupplierUpdated() As Boolean
 
             ' The supplier email is sent whenever update returns True, and that includes a True
             ' from the fallback path in update's Catch.
-            Dim poUpdated As Boolean = update(pg.ORDER_NUMBER)
+            Dim poUpdated As Boolean = update(OrderMatchField.ORDER_NUMBER)
             If poUpdated Then
                 Dim attachDocumentsToEmailsSentToSupplier As Boolean = PurchaseOrderProcessing.GetSystemSettings().attachDocumentsToEmailsSentToSupplier
                 PurchaseOrderProcessing.SendPurchaseOrderEmail(Me, PurchaseOrderDocumentType.UPDATED, Nothing, attachDocumentsToEmailsSentToSupplier, sessionId)
@@ -93,7 +93,7 @@ Partial Module PurchaseOrderFunctions
 
         Friend Function updateIfReferenceMatchesAndEmailSupplierCancelled() As Boolean
 
-            Dim poUpdated As Boolean = update(pg.ORDER_NUMBER)
+            Dim poUpdated As Boolean = update(OrderMatchField.ORDER_NUMBER)
             If poUpdated Then
                 Dim attachDocumentsToEmailsSentToSupplier As Boolean = PurchaseOrderProcessing.GetSystemSettings().attachDocumentsToEmailsSentToSupplier
                 PurchaseOrderProcessing.SendPurchaseOrderEmail(Me, PurchaseOrderDocumentType.CANCELLED, Nothing, attachDocumentsToEmailsSentToSupplier, sessionId)
@@ -102,7 +102,7 @@ Partial Module PurchaseOrderFunctions
 
         End Function
 
-        Friend Function update(updateRule As pg) As Boolean
+        Friend Function update(updateRule As OrderMatchField) As Boolean
             Dim updated As Boolean = False
             Try
 
