@@ -87,16 +87,16 @@ Partial Module ProductFunctions
 End Module
 
 Partial Module ReportHeadings
-    ''' <summary>Options of the department rows: anu leaves out the column header row, dpv picks the
-    ''' columns (0 fixed items, else transactions).</summary>
+    ''' <summary>Options of the department rows: omitColumnHeaderRow leaves out the column header row,
+    ''' columnLayout picks the columns (0 fixed items, else transactions).</summary>
     Friend NotInheritable Class ReportOptions
-        Private _anu As Boolean
-        Private _dpv As Integer
-        Friend Function anu() As Boolean
-            Return _anu
+        Private _omitColumnHeaderRow As Boolean
+        Private _columnLayout As Integer
+        Friend Function omitColumnHeaderRow() As Boolean
+            Return _omitColumnHeaderRow
         End Function
-        Friend Function dpv() As Integer
-            Return _dpv
+        Friend Function columnLayout() As Integer
+            Return _columnLayout
         End Function
     End Class
 End Module

@@ -196,10 +196,10 @@ Friend NotInheritable Class SpreadsheetSectionBuilder
         currentRow1.cells.Add(New SpreadsheetCell(deptRef1, StringTable.GetString(-54473566), 0))
         Rows.Add(currentRow1)
 
-        ' The column header row is added only when anu() is false. When dpv() is 0 the fixed item
-        ' columns are used, and any other value uses the transaction columns.
-        If Not options.anu() Then
-            If options.dpv() = 0 Then
+        ' The column header row is added only when omitColumnHeaderRow() is false. When columnLayout()
+        ' is 0 the fixed item columns are used, and any other value uses the transaction columns.
+        If Not options.omitColumnHeaderRow() Then
+            If options.columnLayout() = 0 Then
                 Rows.Add(SpreadsheetRow.getHeaderRow(New List(Of String) From {"Fixed Item", "Item Notes", "Date Purchased", "Date Disposed", "Qty"}, Nothing))
             Else
                 Rows.Add(SpreadsheetRow.getHeaderRow(New List(Of String) From {"Trans No.", String.Empty, "Date Authorised", "Account"}, Nothing))
