@@ -120,10 +120,10 @@ End Module
 
 Partial Module PurchaseOrderFunctions
     Partial Public NotInheritable Class OrderKeys
-        Friend Sub cyj(value As Integer)
+        Friend Sub setGrnNumber(value As Integer)
             SequenceNumber = value
         End Sub
-        Friend Sub cyj(value As List(Of Integer))
+        Friend Sub setAllGrnIds(value As List(Of Integer))
             LineNumbers = value
         End Sub
         ''' <summary>The goods received note number.</summary>
@@ -137,10 +137,10 @@ Partial Module PurchaseOrderFunctions
     End Class
 
     Partial Friend NotInheritable Class AttachmentLink
-        Friend Sub czc(value As AdvantageCommonCode.TransportClasses.AttachedDocument)
+        Friend Sub setAttachedDocument(value As AdvantageCommonCode.TransportClasses.AttachedDocument)
             _attachedDocument = value
         End Sub
-        Friend Sub czc(value As PurchaseOrder)
+        Friend Sub setLinkedPurchaseOrder(value As PurchaseOrder)
             _linkedPurchaseOrder = value
         End Sub
     End Class

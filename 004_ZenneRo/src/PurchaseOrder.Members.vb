@@ -168,8 +168,8 @@ Partial Module PurchaseOrderFunctions
             Next
             If Not grn.Update() Then Throw New PurchaseOrderException("Goods received note for order " & ORDER_NUMBER & " was not saved.")
             Dim keys As New OrderKeys()
-            keys.cyj(CInt(grn.Fields.Item("GRN_NUMBER").Value))
-            keys.cyj(lineNumbers)
+            keys.setGrnNumber(CInt(grn.Fields.Item("GRN_NUMBER").Value))
+            keys.setAllGrnIds(lineNumbers)
             Return keys
         End Function
 

@@ -7,8 +7,8 @@ Partial Module PurchaseOrderFunctions
         Private LineNumbers As List(Of Integer)
 
         Public Sub New()
-            cyj(0)
-            cyj(CType(Nothing, List(Of Integer)))
+            setGrnNumber(0)
+            setAllGrnIds(Nothing)
         End Sub
     End Class
 
@@ -103,8 +103,8 @@ Partial Module PurchaseOrderFunctions
         Private _linkedPurchaseOrder As PurchaseOrder
 
         Friend Sub New(ByVal document As AdvantageCommonCode.TransportClasses.AttachedDocument, ByVal linkedOrder As PurchaseOrder)
-            czc(document)
-            czc(linkedOrder)
+            setAttachedDocument(document)
+            setLinkedPurchaseOrder(linkedOrder)
         End Sub
     End Class
 
