@@ -283,8 +283,8 @@ Friend Module Sage3DataIO
 End Module
 
 ''' <summary>Names of the accounting data files read directly.</summary>
-Friend Module gs
+Friend Module AccountsFileNames
     Friend NotInheritable Class sage
-        Friend Const chtOfAcctsRecordLength As String = "CATEGORY"
+        Friend Const chartOfAccounts As String = "CATEGORY"
     End Class
 End Module

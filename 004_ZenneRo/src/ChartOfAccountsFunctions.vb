@@ -157,7 +157,7 @@ Module ChartOfAccountsFunctions
         Private Shared Sub loadChartDataByDirectFileAccess(sageVersion As Integer)
 
             Dim charts As New List(Of ChartOfAccountsFunctions.ChartData)
-            Dim chartBytes As List(Of Byte()) = RecordFile.OpenRecords(gs.sage.chtOfAcctsRecordLength,
+            Dim chartBytes As List(Of Byte()) = RecordFile.OpenRecords(AccountsFileNames.sage.chartOfAccounts,
                                                                     Sage50FileLayout.Sage50AccountsDtaFile.CATEGORY,
                                                                     -1, -1)
 
