@@ -10,8 +10,8 @@ Partial Module Constants
             Friend Shared ReadOnly advDataFolder As String = StringTable.GetString(-54343222)
         End Class
     End Class
-    Friend NotInheritable Class sf
-        Friend Const DiskDB As String = "DEPARTM"
+    Friend NotInheritable Class DataFileNames
+        Friend Const Departments As String = "DEPARTM"
     End Class
     Friend Const customLineItemStockCode As String = "customLineItemStockCode"
     Friend Const purchaseOrderNotFoundPrefix As String = "purchaseOrderNotFoundPrefix"

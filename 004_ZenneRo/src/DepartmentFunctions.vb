@@ -129,7 +129,7 @@ Module DepartmentFunctions
             Dim newDepartmentList As New List(Of DepartmentCode)
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading Department Codes by Direct File Access", 39000, 39, 0)
-            Dim DepartmentRecords As List(Of Byte()) = RecordFile.OpenRecords(Constants.sf.DiskDB, Sage50FileLayout.Sage50AccountsDtaFile.DEPARTM, -1, -1)
+            Dim DepartmentRecords As List(Of Byte()) = RecordFile.OpenRecords(Constants.DataFileNames.Departments, Sage50FileLayout.Sage50AccountsDtaFile.DEPARTM, -1, -1)
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "Loading Department Codes by Direct File Access", 39001, 39, 0)
             For i As Integer = 1 To DepartmentRecords.Count
                 Dim deptRecord As Byte() = DepartmentRecords(i - 1)
