@@ -10,10 +10,10 @@ Module CrmToGeopal
     ''' </summary>
     Private employeeId As String = 0
     Private privateKey As String = String.Empty
-    Private dfreqMillis As Long = 0
-    Private dfreqSeconds As Integer = 0
-    Private dfdaysAhead As Integer = 0
-    Private dfstagingTableName As String = String.Empty
+    Private frequencyMillis As Long = 0
+    Private frequencySeconds As Integer = 0
+    Private daysAhead As Integer = 0
+    Private stagingTableName As String = String.Empty
 
     <Serializable>
     <Reflection.Obfuscation(ApplyToMembers:=True, Exclude:=True, Feature:="renaming", StripAfterObfuscation:=False)> Friend Class CrmToGeopalService
@@ -50,13 +50,13 @@ Module CrmToGeopal
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54336163), 28016, 28, 0)
             employeeId = Settings.getValue(StringTable.GetString(-54336185))
             privateKey = Settings.getValue(StringTable.GetString(-54336091))
-            dfreqSeconds = Settings.getNumericValue(StringTable.GetString(-54336106))
-            dfdaysAhead = Settings.getNumericValue(StringTable.GetString(-54336015))
-            dfstagingTableName = Settings.getValue(StringTable.GetString(-54389016))
+            frequencySeconds = Settings.getNumericValue(StringTable.GetString(-54336106))
+            daysAhead = Settings.getNumericValue(StringTable.GetString(-54336015))
+            stagingTableName = Settings.getValue(StringTable.GetString(-54389016))
             ' The product is computed as Integer before it is widened. A setting above 2,147,483
             ' seconds raises OverflowException, which ends the service through runService. A
             ' setting of 0 makes every wait Sleep(0), so the loop polls without pause.
-            dfreqMillis = dfreqSeconds * 1000
+            frequencyMillis = frequencySeconds * 1000
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54336026), 28013, 28, 0)
             Try
@@ -104,7 +104,7 @@ Module CrmToGeopal
                     If Not verifyCrmConnection() Then
                         ' Continue Do skips the sleep at 134, so a failed reconnect still waits
                         ' exactly one interval per pass.
-                        Threading.Thread.Sleep(dfreqMillis)
+                        Threading.Thread.Sleep(frequencyMillis)
                         Continue Do
                     End If
 
@@ -159,10 +159,10 @@ Module CrmToGeopal
                 Catch ex As Exception
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error,
                                                 StringTable.GetString(-54336873) + ex.Message + StringTable.GetString(-54265416) + ex.StackTrace + StringTable.GetString(-54336806) +
-                                                CStr(dfreqSeconds) + StringTable.GetString(-54336831), 28010, 28, 0)
+                                                CStr(frequencySeconds) + StringTable.GetString(-54336831), 28010, 28, 0)
                 End Try
 
-                Threading.Thread.Sleep(dfreqMillis)
+                Threading.Thread.Sleep(frequencyMillis)
 
             Loop
         End Sub
@@ -174,7 +174,7 @@ Module CrmToGeopal
                     DatabaseConnection.OpenConnection()
                 Catch ex As Exception
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54337231) + ex.Message + StringTable.GetString(-54336806) +
-                                                CStr(dfreqSeconds) + StringTable.GetString(-54336831), 28007, 28, 0)
+                                                CStr(frequencySeconds) + StringTable.GetString(-54336831), 28007, 28, 0)
                     Return False
                 End Try
             End If
