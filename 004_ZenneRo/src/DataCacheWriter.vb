@@ -14,7 +14,7 @@ Friend NotInheritable Class DataCacheWriter
     Private firstRecord As SageDataObject = Nothing
 
     Private pi As MySqlConduit.PiCrud = Nothing
-    Private gi As AnyBase.GenericCrud = Nothing
+    Private genericCrud As AnyBase.GenericCrud = Nothing
 
     Private recordBatch As RecordBatch = Nothing
 
@@ -105,7 +105,7 @@ Friend NotInheritable Class DataCacheWriter
                                                                                     Settings.getValue(SettingKeys.UA_SQL_SERVER_USERNAME),
                                                                                     Settings.getValue(SettingKeys.UA_SQL_SERVER_PASSWORD),
                                                                                     Nothing)
-                    Me.gi = New AnyBase.GenericCrud(connectionDetail)
+                    Me.genericCrud = New AnyBase.GenericCrud(connectionDetail)
                 Catch ex As Exception
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error establishing Generic Crud connection " & ex.Message, 16618, 0, 0)
                 End Try
@@ -227,7 +227,7 @@ Friend NotInheritable Class DataCacheWriter
 
                             If Me.isUnifiedAccessServicesLicensed AndAlso StartupCoordinator.HasTable(sageTableToDelete) Then
                                 Try
-                                    Me.gi.replaceGenericRecordsHeldAsBaseType(recordsToAdd)
+                                    Me.genericCrud.replaceGenericRecordsHeldAsBaseType(recordsToAdd)
                                 Catch ex As Exception
                                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error Replacing Generic Data: " & ex.Message, 16614, 0, 0)
                                 End Try
@@ -265,7 +265,7 @@ Friend NotInheritable Class DataCacheWriter
 
                             If Me.isUnifiedAccessServicesLicensed AndAlso StartupCoordinator.HasTable(sageTableToDelete) Then
                                 Try
-                                    Me.gi.updateGenericRecordsHeldAsBaseType(recordsToUpdate)
+                                    Me.genericCrud.updateGenericRecordsHeldAsBaseType(recordsToUpdate)
                                 Catch ex As Exception
                                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error Updating Generic Data: " & ex.Message, 16615, 0, 0)
                                 End Try
@@ -542,7 +542,7 @@ Friend NotInheritable Class DataCacheWriter
     End Sub
 
     Private Sub reportGenericCrudError()
-        Dim gcErrors As List(Of AnyBase.CrudError) = Me.gi.errors
+        Dim gcErrors As List(Of AnyBase.CrudError) = Me.genericCrud.errors
 
         If gcErrors.Count > 0 Then
             Dim errorMessage As New Text.StringBuilder("Generic CUD Errors: ")
@@ -706,7 +706,7 @@ Friend NotInheritable Class DataCacheWriter
 
             If Me.isUnifiedAccessServicesLicensed AndAlso StartupCoordinator.HasTable(Me._sageTable) Then
                 Try
-                    Me.gi.deleteRecordsInCacheFormat(Me.firstRecord, Me.coaNominalCodes, Me._sageTable)
+                    Me.genericCrud.deleteRecordsInCacheFormat(Me.firstRecord, Me.coaNominalCodes, Me._sageTable)
                 Catch ex As Exception
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, "Error Removing Generic Data: " & ex.Message, 16616, 0, 0)
                 End Try
