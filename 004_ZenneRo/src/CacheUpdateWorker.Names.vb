@@ -12,8 +12,8 @@ Partial Friend NotInheritable Class CacheUpdateWorker
     Private Const CommonDbColumn_ScheduledParameters As String = "description"
     Private Const commonSql_Common_ColumnName_jobSuspended As String = "suspended"
     ' Retimes the daily rows to the bulk load hour, which goes between these two parts.
-    Private Const sql_update_JobTime_on_scheduled_Job_Table_Wtih_JobName_Paramenter As String = "UPDATE processes SET nextActive = date('now', 'localtime') || ' ' || substr('0' || '"
-    Private Const sql_sys_date_Replacement_String2 As String = "', -2) || ':00:00' WHERE daily = 1"
+    Private Const sql_RetimeDailyJobsToHour_Start As String = "UPDATE processes SET nextActive = date('now', 'localtime') || ' ' || substr('0' || '"
+    Private Const sql_RetimeDailyJobsToHour_End As String = "', -2) || ':00:00' WHERE daily = 1"
 
     ' Settings keys.
     Private Const Setting_Name_LoopTime As String = "LoopTime"
@@ -24,7 +24,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
     Private Const Setting_Name_TSC_BulkLoad_Special_Scheduling_Mode As String = "BulkLoadSpecialSchedulingMode"
     Private Const Setting_Name_BulkLoad_Time_Of_Day As String = "BulkLoadTimeOfDay"
     ' Run as SQL by updateSageUseTimeStamps: moves the one-off rows left from an earlier bulk load to now.
-    Private Const Setting_Name_TSC_BulkLoad_SetNewJobTimingToMatchOldOne As String = "UPDATE processes SET nextActive = datetime('now', 'localtime') WHERE daily = 0"
+    Private Const sql_RetimeOneOffJobsToNow As String = "UPDATE processes SET nextActive = datetime('now', 'localtime') WHERE daily = 0"
 
     ' Job sources. Where a producer queues the job under a hidden name, the consumer reads the same one.
     Private Shared ReadOnly skillJob_Scheduled_UpdateSageData As String = StringTable.GetString(-54317969)

@@ -360,7 +360,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                     bulkLoadWorkTimeScheduleNumeric = 5
                 End If
 
-                Dim jobTimeUpdateSql As String = sql_update_JobTime_on_scheduled_Job_Table_Wtih_JobName_Paramenter & bulkLoadWorkTimeScheduleNumeric.ToString() & sql_sys_date_Replacement_String2
+                Dim jobTimeUpdateSql As String = sql_RetimeDailyJobsToHour_Start & bulkLoadWorkTimeScheduleNumeric.ToString() & sql_RetimeDailyJobsToHour_End
 
                 ' The batch runs whether or not the module job above succeeded.
                 DirectCast(Globals.Gateway, DatabaseBase).ExecuteBatch(jobTimeUpdateSql, Nothing, 0, False)
@@ -878,7 +878,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                         updateSageUseTimeStamps(Setting_Name_ProductsBinLocationSwapDuplication, 13, priorityCheckTimeNumeric)
 
                         If Settings.getBooleanValue(Setting_Name_TSC_BulkLoad_Special_Scheduling_Mode) Then
-                            Dim unscheduledJobs As String = Setting_Name_TSC_BulkLoad_SetNewJobTimingToMatchOldOne
+                            Dim unscheduledJobs As String = sql_RetimeOneOffJobsToNow
 
                             ' The bulk load batch runs before the retiming batch below.
                             DirectCast(Globals.Gateway, DatabaseBase).ExecuteBatch(unscheduledJobs, Nothing, 0, False)
@@ -890,7 +890,7 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                                 bulkLoadWorkTimeScheduleNumeric = 5
                             End If
 
-                            unscheduledJobs = sql_update_JobTime_on_scheduled_Job_Table_Wtih_JobName_Paramenter & bulkLoadWorkTimeScheduleNumeric.ToString() & sql_sys_date_Replacement_String2
+                            unscheduledJobs = sql_RetimeDailyJobsToHour_Start & bulkLoadWorkTimeScheduleNumeric.ToString() & sql_RetimeDailyJobsToHour_End
 
                             DirectCast(Globals.Gateway, DatabaseBase).ExecuteBatch(unscheduledJobs, Nothing, 0, False)
 
