@@ -281,22 +281,22 @@ Partial Friend NotInheritable Class CacheUpdateWorker
             Case "InsertOrUpdatePurchaseOrder"
                 ' The handler runs on the order exactly as deserialized from the payload, and the
                 ' start and end messages use that order's id.
-                Dim ms As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.insertOrUpdatePo,
+                Dim order As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf order.insertOrUpdatePo,
                                                                                         jobData,
                                                                                         "Saving Purchase Order",
-                                                                                        "Purchase Order " & ms.id & " being saved",
-                                                                                        "Purchase Order " & ms.id & " saved",
+                                                                                        "Purchase Order " & order.id & " being saved",
+                                                                                        "Purchase Order " & order.id & " saved",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
             Case "InsertOrUpdatePurchaseOrderAndEmailSupplier"
-                Dim ms As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.insertOrUpdatePoAndEmailSupplier,
+                Dim order As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf order.insertOrUpdatePoAndEmailSupplier,
                                                                                         jobData,
                                                                                         "Saving Purchase Order",
-                                                                                        "Purchase Order " & ms.id & " being saved",
-                                                                                        "Purchase Order " & ms.id & " saved",
+                                                                                        "Purchase Order " & order.id & " being saved",
+                                                                                        "Purchase Order " & order.id & " saved",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
@@ -306,32 +306,32 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 runCompletedSuccessfully = PurchaseOrderProcessing.GetPurchaseOrderById(JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions).id, 0).emailSupplier(PurchaseOrderDocumentType.NEW_PO)
 
             Case "UpdatePurchaseOrderIfReferenceMatches"
-                Dim ms As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.updateIfReferenceMatches,
+                Dim order As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf order.updateIfReferenceMatches,
                                                                                         jobData,
                                                                                         "Updating Purchase Order",
-                                                                                        "Purchase Order " & ms.id & " being updated",
-                                                                                        "Purchase Order " & ms.id & " updated",
+                                                                                        "Purchase Order " & order.id & " being updated",
+                                                                                        "Purchase Order " & order.id & " updated",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
             Case "UpdatePurchaseOrderAndEmailSupplierUpdated"
-                Dim ms As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.updateIfReferenceMatchesAndEmailSupplierUpdated,
+                Dim order As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf order.updateIfReferenceMatchesAndEmailSupplierUpdated,
                                                                                         jobData,
                                                                                         "Updating Purchase Order",
-                                                                                        "Purchase Order " & ms.id & " being updated",
-                                                                                        "Purchase Order " & ms.id & " updated",
+                                                                                        "Purchase Order " & order.id & " being updated",
+                                                                                        "Purchase Order " & order.id & " updated",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
             Case "UpdatePurchaseOrderAndEmailSupplierCancelled"
-                Dim ms As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.updateIfReferenceMatchesAndEmailSupplierCancelled,
+                Dim order As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf order.updateIfReferenceMatchesAndEmailSupplierCancelled,
                                                                                         jobData,
                                                                                         "Updating Purchase Order",
-                                                                                        "Purchase Order " & ms.id & " being updated",
-                                                                                        "Purchase Order " & ms.id & " updated",
+                                                                                        "Purchase Order " & order.id & " being updated",
+                                                                                        "Purchase Order " & order.id & " updated",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
@@ -439,22 +439,22 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 End Try
 
             Case skillJob_Scheduled_ConfirmDeliveryInSage
-                Dim ms As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.recordDeliveryInSage,
+                Dim order As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf order.recordDeliveryInSage,
                                                                                         jobData,
                                                                                         "Recording Deliveries in Ledger",
-                                                                                        "Purchase Order " & ms.id & " delivery being recorded in Ledger",
-                                                                                        "Purchase Order " & ms.id & " delivery recorded in Ledger",
+                                                                                        "Purchase Order " & order.id & " delivery being recorded in Ledger",
+                                                                                        "Purchase Order " & order.id & " delivery recorded in Ledger",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
             Case skillJob_Scheduled_CancelDeliveriesInSage
-                Dim ms = JsonConvert.DeserializeObject(Of PurchaseOrderProcessing.PurchaseOrderDeliveryCancellation)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.cancelDeliveriesInSage,
+                Dim cancellation = JsonConvert.DeserializeObject(Of PurchaseOrderProcessing.PurchaseOrderDeliveryCancellation)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf cancellation.cancelDeliveriesInSage,
                                                                                         jobData,
                                                                                         "Recording Deliveries in Ledger",
-                                                                                        "Purchase Order " & ms.thePo.id & " deliveries being cancelled in Ledger",
-                                                                                        "Purchase Order " & ms.thePo.id & " deliveries cancelled in Ledger",
+                                                                                        "Purchase Order " & cancellation.thePo.id & " deliveries being cancelled in Ledger",
+                                                                                        "Purchase Order " & cancellation.thePo.id & " deliveries cancelled in Ledger",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
@@ -462,12 +462,12 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 ' Only NullReferenceException is caught, for example when the payload has no
                 ' previous version; other exceptions end the pass.
                 Try
-                    Dim ms = JsonConvert.DeserializeObject(Of EditedPurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                    runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.updateOnOrderQuantitiesForEditedPurchaseOrder,
+                    Dim editedOrder = JsonConvert.DeserializeObject(Of EditedPurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                    runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf editedOrder.updateOnOrderQuantitiesForEditedPurchaseOrder,
                                                                                             jobData,
                                                                                             "Updating Product Code Lists",
-                                                                                            "Purchase Order " & ms.poPreviousVersion.id & " product code lists being updated",
-                                                                                            "Purchase Order " & ms.poPreviousVersion.id & " product code lists updated",
+                                                                                            "Purchase Order " & editedOrder.poPreviousVersion.id & " product code lists being updated",
+                                                                                            "Purchase Order " & editedOrder.poPreviousVersion.id & " product code lists updated",
                                                                                             0,
                                                                                             StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
                 Catch ex As NullReferenceException
@@ -475,10 +475,10 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 End Try
 
             Case "CustomerReminders"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
                 ' The payload deserializes to Nothing when it is JSON null. The row is then logged
                 ' and retried, since success stays False.
-                If ms Is Nothing Then
+                If payload Is Nothing Then
                     EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Database Error - In JobFunctions.vb: Error occurred when reading the customer reminder parameters.", 64036, 0, 0)
                     Exit Select
                 End If
@@ -487,21 +487,21 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 ' present with a null value gives an empty list. An entry that is not an integer
                 ' throws FormatException.
                 Dim firstIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_objectIdHolder) Is Nothing Then
+                If payload(JsonProperty_objectIdHolder) Is Nothing Then
                     firstIdList = New List(Of Integer)
                 Else
-                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_objectIdHolder)).ConvertAll(
+                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_objectIdHolder)).ConvertAll(
                         Function(s As String) Integer.Parse(s))
                 End If
                 Dim secondIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_documentGroupIdHolder) Is Nothing Then
+                If payload(JsonProperty_documentGroupIdHolder) Is Nothing Then
                     secondIdList = New List(Of Integer)
                 Else
-                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(
+                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(
                         Function(s As String) Integer.Parse(s))
                 End If
 
-                Dim integrationEnabled As Boolean = CBool(ms("integrationEnabled"))
+                Dim integrationEnabled As Boolean = CBool(payload("integrationEnabled"))
                 ' Object ids come first, then group ids, and duplicates are kept.
                 Dim combinedIdList As New List(Of Integer)
                 combinedIdList.AddRange(firstIdList)
@@ -531,20 +531,20 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 runCompletedSuccessfully = CreditControllerOperations.UpdateAgencyLinks(agencyList)
 
             Case "LedgerDocumentFetch"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
 
                 Dim productCodeEntriesUpdatedList As List(Of Integer) = Nothing
-                If ms(JsonProperty_objectIdHolder) Is Nothing Then
+                If payload(JsonProperty_objectIdHolder) Is Nothing Then
                     productCodeEntriesUpdatedList = New List(Of Integer)
                 Else
-                    productCodeEntriesUpdatedList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    productCodeEntriesUpdatedList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
 
                 Dim toolEntriesUpdatedList As List(Of Integer) = Nothing
-                If ms(JsonProperty_documentGroupIdHolder) Is Nothing Then
+                If payload(JsonProperty_documentGroupIdHolder) Is Nothing Then
                     toolEntriesUpdatedList = New List(Of Integer)
                 Else
-                    toolEntriesUpdatedList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    toolEntriesUpdatedList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
 
                 Dim dataCacheUpdatedLayers As List(Of Integer) = New List(Of Integer)
@@ -553,21 +553,21 @@ Partial Friend NotInheritable Class CacheUpdateWorker
 
                 ' The document type is cast from the stored integer without a range check, so any
                 ' integer is accepted.
-                Dim documentType As LedgerDocumentFunctions.SageDocumentType = CType(CInt(ms(JsonProperty_SageDocumentType)), LedgerDocumentFunctions.SageDocumentType)
+                Dim documentType As LedgerDocumentFunctions.SageDocumentType = CType(CInt(payload(JsonProperty_SageDocumentType)), LedgerDocumentFunctions.SageDocumentType)
 
                 runCompletedSuccessfully = Globals.Database.ProcessLedgerDocuments(documentType, dataCacheUpdatedLayers)
 
             Case "LedgerDocumentFetchFiltered"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
-                If ms(JsonProperty_objectIdHolder) IsNot Nothing Then
-                    JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                If payload(JsonProperty_objectIdHolder) IsNot Nothing Then
+                    JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
 
                 Dim secondIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_documentGroupIdHolder) Is Nothing Then
+                If payload(JsonProperty_documentGroupIdHolder) Is Nothing Then
                     secondIdList = New List(Of Integer)
                 Else
-                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
 
                 ' Only the document group ids are passed as layers here; the user associate ids
@@ -576,75 +576,75 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 dataCacheUpdatedLayers.AddRange(secondIdList)
 
                 Dim filterIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_userAssociateIdHolder) Is Nothing Then
+                If payload(JsonProperty_userAssociateIdHolder) Is Nothing Then
                     filterIdList = New List(Of Integer)
                 Else
-                    filterIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    filterIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
 
-                Dim documentType As LedgerDocumentFunctions.SageDocumentType = CType(CInt(ms(JsonProperty_SageDocumentType)), LedgerDocumentFunctions.SageDocumentType)
+                Dim documentType As LedgerDocumentFunctions.SageDocumentType = CType(CInt(payload(JsonProperty_SageDocumentType)), LedgerDocumentFunctions.SageDocumentType)
 
                 runCompletedSuccessfully = Globals.Database.ProcessLedgerDocumentsWithItems(documentType, dataCacheUpdatedLayers, filterIdList)
 
             Case "DralaNixOrders"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
                 Dim firstIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_objectIdHolder) Is Nothing Then
+                If payload(JsonProperty_objectIdHolder) Is Nothing Then
                     firstIdList = New List(Of Integer)
                 Else
-                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 Dim secondIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_documentGroupIdHolder) Is Nothing Then
+                If payload(JsonProperty_documentGroupIdHolder) Is Nothing Then
                     secondIdList = New List(Of Integer)
                 Else
-                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 Dim thirdIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_userAssociateIdHolder) Is Nothing Then
+                If payload(JsonProperty_userAssociateIdHolder) Is Nothing Then
                     thirdIdList = New List(Of Integer)
                 Else
-                    thirdIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    thirdIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 runCompletedSuccessfully = DralaNixIntegrationService.ProcessOrders(firstIdList, secondIdList, thirdIdList)
 
             Case "PurchaseOrderIdList"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
                 Dim purchaseOrderIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_documentGroupIdHolder) Is Nothing Then
+                If payload(JsonProperty_documentGroupIdHolder) Is Nothing Then
                     purchaseOrderIdList = New List(Of Integer)
                 Else
-                    purchaseOrderIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    purchaseOrderIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 runCompletedSuccessfully = PurchaseOrderProcessing.ApplyExternalInvoices(purchaseOrderIdList)
 
             Case fj_Scheduled_CreateProductInSage
-                Dim ms As ProductCode = JsonConvert.DeserializeObject(Of ProductCode)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.createProductRecordInSage,
+                Dim product As ProductCode = JsonConvert.DeserializeObject(Of ProductCode)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf product.createProductRecordInSage,
                                                                                         jobData,
                                                                                         "Updating Product in Ledger",
-                                                                                        "Product " & ms.STOCK_CODE & " being created",
-                                                                                        "Product " & ms.STOCK_CODE & " created",
+                                                                                        "Product " & product.STOCK_CODE & " being created",
+                                                                                        "Product " & product.STOCK_CODE & " created",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
             Case fj_Scheduled_UpdateProductInSage
-                Dim ms As ProductCode = JsonConvert.DeserializeObject(Of ProductCode)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.updateProductRecordInSage,
+                Dim product As ProductCode = JsonConvert.DeserializeObject(Of ProductCode)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf product.updateProductRecordInSage,
                                                                                         jobData,
                                                                                         "Updating Product in Ledger",
-                                                                                        "Product " & ms.STOCK_CODE & " being updated",
-                                                                                        "Product " & ms.STOCK_CODE & " updated",
+                                                                                        "Product " & product.STOCK_CODE & " being updated",
+                                                                                        "Product " & product.STOCK_CODE & " updated",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
             Case fj_Scheduled_UpdateOrCreateProductInSage
-                Dim ms As ProductCode = JsonConvert.DeserializeObject(Of ProductCode)(jobData.Destination, JsonSettings.DefaultOptions)
-                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.updateProductRecordInSageCreatingIfNotPresent,
+                Dim product As ProductCode = JsonConvert.DeserializeObject(Of ProductCode)(jobData.Destination, JsonSettings.DefaultOptions)
+                runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf product.updateProductRecordInSageCreatingIfNotPresent,
                                                                                         jobData,
                                                                                         "Updating Product in Ledger",
-                                                                                        "Product " & ms.STOCK_CODE & " being updated",
-                                                                                        "Product " & ms.STOCK_CODE & " updated",
+                                                                                        "Product " & product.STOCK_CODE & " being updated",
+                                                                                        "Product " & product.STOCK_CODE & " updated",
                                                                                         0,
                                                                                         StartupCoordinator.GetThreadContext(), JobContext.getLockingTimeSpan())
 
@@ -698,46 +698,46 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 runCompletedSuccessfully = CustomerCommandProcessor.SendReminderEmails(firstList, secondList, thirdList)
 
             Case "RefreshCostCaches"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
                 Dim firstIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_objectIdHolder) Is Nothing Then
+                If payload(JsonProperty_objectIdHolder) Is Nothing Then
                     firstIdList = New List(Of Integer)
                 Else
-                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 Dim secondIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_documentGroupIdHolder) Is Nothing Then
+                If payload(JsonProperty_documentGroupIdHolder) Is Nothing Then
                     secondIdList = New List(Of Integer)
                 Else
-                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 Dim thirdIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_userAssociateIdHolder) Is Nothing Then
+                If payload(JsonProperty_userAssociateIdHolder) Is Nothing Then
                     thirdIdList = New List(Of Integer)
                 Else
-                    thirdIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    thirdIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 runCompletedSuccessfully = PurchaseOrderProcessing.RefreshCostCaches(firstIdList, secondIdList, thirdIdList)
 
             Case "SyncProjectsForSplits"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
                 Dim firstIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_objectIdHolder) Is Nothing Then
+                If payload(JsonProperty_objectIdHolder) Is Nothing Then
                     firstIdList = New List(Of Integer)
                 Else
-                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    firstIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_objectIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 Dim secondIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_documentGroupIdHolder) Is Nothing Then
+                If payload(JsonProperty_documentGroupIdHolder) Is Nothing Then
                     secondIdList = New List(Of Integer)
                 Else
-                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    secondIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 Dim thirdIdList As List(Of Integer) = Nothing
-                If ms(JsonProperty_userAssociateIdHolder) Is Nothing Then
+                If payload(JsonProperty_userAssociateIdHolder) Is Nothing Then
                     thirdIdList = New List(Of Integer)
                 Else
-                    thirdIdList = JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
+                    thirdIdList = JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_userAssociateIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s))
                 End If
                 runCompletedSuccessfully = PurchaseOrderProcessing.SyncProjectsForSplits(firstIdList, secondIdList, thirdIdList)
 
@@ -762,11 +762,11 @@ Partial Friend NotInheritable Class CacheUpdateWorker
                 runCompletedSuccessfully = True
 
             Case "PostDayBookDocuments"
-                Dim ms As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
+                Dim payload As Dictionary(Of String, String) = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(jobData.Destination)
                 ' With no group ids nothing is posted, yet the run still counts as successful and
                 ' the row is completed.
-                If ms(JsonProperty_documentGroupIdHolder) IsNot Nothing Then
-                    DayBookImporter.PostDocuments(JsonConvert.DeserializeObject(Of List(Of String))(ms(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s)))
+                If payload(JsonProperty_documentGroupIdHolder) IsNot Nothing Then
+                    DayBookImporter.PostDocuments(JsonConvert.DeserializeObject(Of List(Of String))(payload(JsonProperty_documentGroupIdHolder)).ConvertAll(Function(s As String) Integer.Parse(s)))
                 End If
                 runCompletedSuccessfully = True
 
@@ -775,8 +775,8 @@ Partial Friend NotInheritable Class CacheUpdateWorker
 
             Case "CheckProjectCommittedValues"
                 Try
-                    Dim ms As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
-                    runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf ms.checkProjectCommittedBucketValuesForProjectsOnThisPo,
+                    Dim order As PurchaseOrder = JsonConvert.DeserializeObject(Of PurchaseOrder)(jobData.Destination, JsonSettings.DefaultOptions)
+                    runCompletedSuccessfully = JobContext.wrapExecutionWithLockingMechanism(AddressOf order.checkProjectCommittedBucketValuesForProjectsOnThisPo,
                                                                                             jobData,
                                                                                             "Checking project committed values",
                                                                                             "Checking project committed values started",
