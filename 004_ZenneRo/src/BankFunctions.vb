@@ -332,7 +332,7 @@ Public Module BankFunctions
 
             ' use direct file access
             Dim bankRow As Byte()
-            Dim nArr As Integer
+            Dim recordSize As Integer
             Dim dtaFilePath As String, sageVersion As Integer
 
             Dim recNo As Integer = 0
@@ -343,11 +343,11 @@ Public Module BankFunctions
             ''''''''''''''''''''''''''''''
 
             ' find the account ref record in the bank index file
-            nArr = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BNKINDEX)
+            recordSize = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BNKINDEX)
             dtaFilePath = AdvantageCommonCode.Settings.getValue(Constants.Sage50.SettingsKeys.advDataFolder) & Sage50FileNames.ACCOUNTS_PREFIX
             sageVersion = SageAccountsSession.GetProductCode()
 
-            Dim binIndexFile As New RecordFile(dtaFilePath & Sage50FileNames.ACCOUNTS_BNKINDEX_DTA, nArr)
+            Dim binIndexFile As New RecordFile(dtaFilePath & Sage50FileNames.ACCOUNTS_BNKINDEX_DTA, recordSize)
 
             ' search the first 8 chars of the byte array for the Name
             ' that are representing the account "BK1". These are letters, so no special treatment of
@@ -362,16 +362,16 @@ Public Module BankFunctions
                 binAccountDataFile = New FileStream(dtaFilePath & Sage50FileNames.ACCOUNTS_BANK_DTA, FileMode.Open,
                                       FileAccess.Read, FileShare.Read)
                 Try
-                    nArr = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BANK)
+                    recordSize = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BANK)
 
                     ' Reads and discards the recNo - 1 records before the wanted one to move the
-                    ' stream forward. For example, with nArr = 200 and recNo = 3, 400 bytes are
+                    ' stream forward. For example, with recordSize = 200 and recNo = 3, 400 bytes are
                     ' skipped and the next 200 bytes are record 3. When recNo = 1 the array has
                     ' zero length and nothing is skipped.
-                    ReDim bankRow(nArr * (recNo - 1) - 1)
+                    ReDim bankRow(recordSize * (recNo - 1) - 1)
                     binAccountDataFile.Read(bankRow, 0, bankRow.Length)
 
-                    ReDim bankRow(nArr - 1)
+                    ReDim bankRow(recordSize - 1)
                     binAccountDataFile.Read(bankRow, 0, bankRow.Length)
 
                     binAccountDataFile.Close()
