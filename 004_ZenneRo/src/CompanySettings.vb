@@ -27,32 +27,32 @@ Friend NotInheritable Class CompanySettings
     Public Sub New()
         ' An Index or Port of -1 means the value is not set. LoadAll replaces both, and it
         ' replaces a stored Port of -1 with a default.
-        Call Me.Index2(-1)
+        Call Me.Index(-1)
         Call Me.Label(Nothing)
         Call Me.Enabled(False)
-        Call Me.Sequence2(0)
+        Call Me.Sequence(0)
         Call Me.Code(Nothing)
-        Call Me.Description2(Nothing)
-        Call Me.Reference2(Nothing)
-        Call Me.Category2(Nothing)
-        Call Me.Currency2(Nothing)
+        Call Me.Description(Nothing)
+        Call Me.Reference(Nothing)
+        Call Me.Category(Nothing)
+        Call Me.Currency(Nothing)
         Call Me.Visible(False)
-        Call Me.Notes2(String.Empty)
-        Call Me.Prefix2(Nothing)
-        Call Me.Suffix2(Nothing)
-        Call Me.Region2(Nothing)
+        Call Me.Notes(String.Empty)
+        Call Me.Prefix(Nothing)
+        Call Me.Suffix(Nothing)
+        Call Me.Region(Nothing)
         Call Me.Locked(False)
-        Call Me.Title2(String.Empty)
-        Call Me.Owner2(Nothing)
-        Call Me.Host2(Nothing)
+        Call Me.Title(String.Empty)
+        Call Me.Owner(Nothing)
+        Call Me.Host(Nothing)
         Call Me.Port(-1)
     End Sub
 
-    Friend Function Index2() As Integer
+    Friend Function Index() As Integer
         Return _index
     End Function
 
-    Friend Sub Index2(ByVal pIndex As Integer)
+    Friend Sub Index(ByVal pIndex As Integer)
         _index = pIndex
     End Sub
 
@@ -72,11 +72,11 @@ Friend NotInheritable Class CompanySettings
         _enabled = pEnabled
     End Sub
 
-    Friend Function Sequence2() As Integer
+    Friend Function Sequence() As Integer
         Return _sequence
     End Function
 
-    Friend Sub Sequence2(ByVal pSequence As Integer)
+    Friend Sub Sequence(ByVal pSequence As Integer)
         _sequence = pSequence
     End Sub
 
@@ -88,35 +88,35 @@ Friend NotInheritable Class CompanySettings
         _code = pCode
     End Sub
 
-    Friend Function Description2() As String
+    Friend Function Description() As String
         Return _description
     End Function
 
-    Friend Sub Description2(ByVal pDescription As String)
+    Friend Sub Description(ByVal pDescription As String)
         _description = pDescription
     End Sub
 
-    Friend Function Reference2() As String
+    Friend Function Reference() As String
         Return _reference
     End Function
 
-    Friend Sub Reference2(ByVal pReference As String)
+    Friend Sub Reference(ByVal pReference As String)
         _reference = pReference
     End Sub
 
-    Friend Function Category2() As String
+    Friend Function Category() As String
         Return _category
     End Function
 
-    Friend Sub Category2(ByVal pCategory As String)
+    Friend Sub Category(ByVal pCategory As String)
         _category = pCategory
     End Sub
 
-    Friend Function Currency2() As String
+    Friend Function Currency() As String
         Return _currency
     End Function
 
-    Friend Sub Currency2(ByVal pCurrency As String)
+    Friend Sub Currency(ByVal pCurrency As String)
         _currency = pCurrency
     End Sub
 
@@ -128,35 +128,35 @@ Friend NotInheritable Class CompanySettings
         _visible = pVisible
     End Sub
 
-    Friend Function Notes2() As String
+    Friend Function Notes() As String
         Return _notes
     End Function
 
-    Friend Sub Notes2(ByVal pNotes As String)
+    Friend Sub Notes(ByVal pNotes As String)
         _notes = pNotes
     End Sub
 
-    Friend Function Prefix2() As String
+    Friend Function Prefix() As String
         Return _prefix
     End Function
 
-    Friend Sub Prefix2(ByVal pPrefix As String)
+    Friend Sub Prefix(ByVal pPrefix As String)
         _prefix = pPrefix
     End Sub
 
-    Friend Function Suffix2() As String
+    Friend Function Suffix() As String
         Return _suffix
     End Function
 
-    Friend Sub Suffix2(ByVal pSuffix As String)
+    Friend Sub Suffix(ByVal pSuffix As String)
         _suffix = pSuffix
     End Sub
 
-    Friend Function Region2() As String
+    Friend Function Region() As String
         Return _region
     End Function
 
-    Friend Sub Region2(ByVal pRegion As String)
+    Friend Sub Region(ByVal pRegion As String)
         _region = pRegion
     End Sub
 
@@ -168,27 +168,27 @@ Friend NotInheritable Class CompanySettings
         _locked = pLocked
     End Sub
 
-    Friend Function Title2() As String
+    Friend Function Title() As String
         Return _title
     End Function
 
-    Friend Sub Title2(ByVal pTitle As String)
+    Friend Sub Title(ByVal pTitle As String)
         _title = pTitle
     End Sub
 
-    Friend Function Owner2() As String
+    Friend Function Owner() As String
         Return _owner
     End Function
 
-    Friend Sub Owner2(ByVal pOwner As String)
+    Friend Sub Owner(ByVal pOwner As String)
         _owner = pOwner
     End Sub
 
-    Friend Function Host2() As String
+    Friend Function Host() As String
         Return _host
     End Function
 
-    Friend Sub Host2(ByVal pHost As String)
+    Friend Sub Host(ByVal pHost As String)
         _host = pHost
     End Sub
 
@@ -232,21 +232,21 @@ Friend NotInheritable Class CompanySettings
                 lCompanySuffix = String.Empty
             End If
             lCompanySettings = New CompanySettings
-            Call lCompanySettings.Index2(lCompanyNo)
+            Call lCompanySettings.Index(lCompanyNo)
             Call lCompanySettings.Enabled(AdvantageCommonCode.Settings.getBooleanValue("Active" & lCompanySuffix))
             Call lCompanySettings.Label(AdvantageCommonCode.Settings.getValue("Name" & lCompanySuffix))
             Call lCompanySettings.Code(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040746) & lCompanySuffix))
-            Call lCompanySettings.Description2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040682) & lCompanySuffix))
-            Call lCompanySettings.Reference2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54041108) & lCompanySuffix))
-            Call lCompanySettings.Category2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54041152) & lCompanySuffix))
+            Call lCompanySettings.Description(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54040682) & lCompanySuffix))
+            Call lCompanySettings.Reference(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54041108) & lCompanySuffix))
+            Call lCompanySettings.Category(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54041152) & lCompanySuffix))
             Call lCompanySettings.Visible(AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54049333) & lCompanySuffix))
-            Call lCompanySettings.Currency2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & lCompanySuffix))
-            Call lCompanySettings.Prefix2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & lCompanySuffix))
-            Call lCompanySettings.Suffix2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & lCompanySuffix))
+            Call lCompanySettings.Currency(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441276) & lCompanySuffix))
+            Call lCompanySettings.Prefix(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441700) & lCompanySuffix))
+            Call lCompanySettings.Suffix(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54441602) & lCompanySuffix))
             Call lCompanySettings.Locked(AdvantageCommonCode.Settings.getBooleanValue(StringTable.GetString(-54301120) & lCompanySuffix))
-            Call lCompanySettings.Region2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301001) & lCompanySuffix))
-            Call lCompanySettings.Owner2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301027) & lCompanySuffix))
-            Call lCompanySettings.Host2(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301045) & lCompanySuffix))
+            Call lCompanySettings.Region(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301001) & lCompanySuffix))
+            Call lCompanySettings.Owner(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301027) & lCompanySuffix))
+            Call lCompanySettings.Host(AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54301045) & lCompanySuffix))
             Call lCompanySettings.Port(CInt(AdvantageCommonCode.Settings.getValue("SageWebServerPort" & lCompanySuffix)))
 
             ' A stored port of -1 gives each company its own default port, 8250 plus its index.
@@ -262,7 +262,7 @@ Friend NotInheritable Class CompanySettings
     End Function
 
     ''' <summary>
-    ''' Each entry is written by its position in the list, not by its Index2 value. The list must
+    ''' Each entry is written by its position in the list, not by its Index value. The list must
     ''' therefore be in company order, starting with company 0 at position 0.
     ''' </summary>
     Friend Shared Sub SaveAll(pCompanySettings As List(Of CompanySettings))
@@ -275,17 +275,17 @@ Friend NotInheritable Class CompanySettings
             Call AdvantageCommonCode.Settings.setValue("Active" & lCompanySuffix, pCompanySettings(lCompanyNo).Enabled())
             Call AdvantageCommonCode.Settings.setValue("Name" & lCompanySuffix, pCompanySettings(lCompanyNo).Label())
             Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54040746) & lCompanySuffix, pCompanySettings(lCompanyNo).Code())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54040682) & lCompanySuffix, pCompanySettings(lCompanyNo).Description2())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54041108) & lCompanySuffix, pCompanySettings(lCompanyNo).Reference2())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54041152) & lCompanySuffix, pCompanySettings(lCompanyNo).Category2())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54040682) & lCompanySuffix, pCompanySettings(lCompanyNo).Description())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54041108) & lCompanySuffix, pCompanySettings(lCompanyNo).Reference())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54041152) & lCompanySuffix, pCompanySettings(lCompanyNo).Category())
             Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54049333) & lCompanySuffix, pCompanySettings(lCompanyNo).Visible())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54441276) & lCompanySuffix, pCompanySettings(lCompanyNo).Currency2())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54441700) & lCompanySuffix, pCompanySettings(lCompanyNo).Prefix2())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54441602) & lCompanySuffix, pCompanySettings(lCompanyNo).Suffix2())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54441276) & lCompanySuffix, pCompanySettings(lCompanyNo).Currency())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54441700) & lCompanySuffix, pCompanySettings(lCompanyNo).Prefix())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54441602) & lCompanySuffix, pCompanySettings(lCompanyNo).Suffix())
             Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54301120) & lCompanySuffix, pCompanySettings(lCompanyNo).Locked())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54301001) & lCompanySuffix, pCompanySettings(lCompanyNo).Region2())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54301027) & lCompanySuffix, pCompanySettings(lCompanyNo).Owner2())
-            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54301045) & lCompanySuffix, pCompanySettings(lCompanyNo).Host2())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54301001) & lCompanySuffix, pCompanySettings(lCompanyNo).Region())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54301027) & lCompanySuffix, pCompanySettings(lCompanyNo).Owner())
+            Call AdvantageCommonCode.Settings.setValue(StringTable.GetString(-54301045) & lCompanySuffix, pCompanySettings(lCompanyNo).Host())
             ' The port is written even when LoadAll filled in the default. After a save, that
             ' default is kept as a stored value.
             Call AdvantageCommonCode.Settings.setValue("SageWebServerPort" & lCompanySuffix, pCompanySettings(lCompanyNo).Port())
