@@ -219,7 +219,7 @@ Friend Module ctKeywords
 End Module
 
 ''' <summary>Field names of document line records.</summary>
-Friend Module FieldNames_Ues
+Friend Module LineItemFieldNames
     Friend Const BASE_FULL_NET As String = "BASE_FULL_NET"
     Friend Const BASE_NET As String = "BASE_NET"
     Friend Const BASE_TAX As String = "BASE_TAX"

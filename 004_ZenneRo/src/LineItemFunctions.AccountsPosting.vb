@@ -244,35 +244,35 @@ Partial Module LineItemFunctions
         End Sub
 
         Private Sub updateFieldValues(ByRef popInvSopItemFields As Object)
-            popInvSopItemFields.Item(FieldNames_Ues.COMMENT_1).Value = COMMENT_1
-            popInvSopItemFields.Item(FieldNames_Ues.COMMENT_2).Value = COMMENT_2
-            popInvSopItemFields.Item(FieldNames_Ues.BASE_FULL_NET).Value = BASE_FULL_NET
-            popInvSopItemFields.Item(FieldNames_Ues.BASE_NET).Value = BASE_NET
-            popInvSopItemFields.Item(FieldNames_Ues.BASE_TAX).Value = BASE_TAX
-            popInvSopItemFields.Item(FieldNames_Ues.DELIVERY_DATE).Value = DELIVERY_DATE
-            popInvSopItemFields.Item(FieldNames_Ues.DEPT_NUMBER).Value = DEPT_NUMBER
-            popInvSopItemFields.Item(FieldNames_Ues.DESCRIPTION).Value = DESCRIPTION
-            popInvSopItemFields.Item(FieldNames_Ues.FULL_NET_AMOUNT).Value = FULL_NET_AMOUNT
-            popInvSopItemFields.Item(FieldNames_Ues.ITEM_NUMBER).Value = ITEM_NUMBER
-            popInvSopItemFields.Item(FieldNames_Ues.JOB_REFERENCE).Value = JOB_REFERENCE
-            popInvSopItemFields.Item(FieldNames_Ues.NET_AMOUNT).Value = NET_AMOUNT
-            popInvSopItemFields.Item(FieldNames_Ues.NOMINAL_CODE).Value = NOMINAL_CODE
-            popInvSopItemFields.Item(FieldNames_Ues.QTY_ALLOCATED).Value = QTY_ALLOCATED
-            popInvSopItemFields.Item(FieldNames_Ues.QTY_DELIVERED).Value = QTY_DELIVERED
-            popInvSopItemFields.Item(FieldNames_Ues.QTY_DESPATCH).Value = QTY_DESPATCH
-            popInvSopItemFields.Item(FieldNames_Ues.QTY_INTRASTAT_CONFIRMED).Value = QTY_INTRASTAT_CONFIRMED
+            popInvSopItemFields.Item(LineItemFieldNames.COMMENT_1).Value = COMMENT_1
+            popInvSopItemFields.Item(LineItemFieldNames.COMMENT_2).Value = COMMENT_2
+            popInvSopItemFields.Item(LineItemFieldNames.BASE_FULL_NET).Value = BASE_FULL_NET
+            popInvSopItemFields.Item(LineItemFieldNames.BASE_NET).Value = BASE_NET
+            popInvSopItemFields.Item(LineItemFieldNames.BASE_TAX).Value = BASE_TAX
+            popInvSopItemFields.Item(LineItemFieldNames.DELIVERY_DATE).Value = DELIVERY_DATE
+            popInvSopItemFields.Item(LineItemFieldNames.DEPT_NUMBER).Value = DEPT_NUMBER
+            popInvSopItemFields.Item(LineItemFieldNames.DESCRIPTION).Value = DESCRIPTION
+            popInvSopItemFields.Item(LineItemFieldNames.FULL_NET_AMOUNT).Value = FULL_NET_AMOUNT
+            popInvSopItemFields.Item(LineItemFieldNames.ITEM_NUMBER).Value = ITEM_NUMBER
+            popInvSopItemFields.Item(LineItemFieldNames.JOB_REFERENCE).Value = JOB_REFERENCE
+            popInvSopItemFields.Item(LineItemFieldNames.NET_AMOUNT).Value = NET_AMOUNT
+            popInvSopItemFields.Item(LineItemFieldNames.NOMINAL_CODE).Value = NOMINAL_CODE
+            popInvSopItemFields.Item(LineItemFieldNames.QTY_ALLOCATED).Value = QTY_ALLOCATED
+            popInvSopItemFields.Item(LineItemFieldNames.QTY_DELIVERED).Value = QTY_DELIVERED
+            popInvSopItemFields.Item(LineItemFieldNames.QTY_DESPATCH).Value = QTY_DESPATCH
+            popInvSopItemFields.Item(LineItemFieldNames.QTY_INTRASTAT_CONFIRMED).Value = QTY_INTRASTAT_CONFIRMED
             ' QTY_INVOICED is written back only for purchase order lines.
             If documentType = SageDocumentType.PURCHASE_ORDER Then
-                popInvSopItemFields.Item(FieldNames_Ues.QTY_INVOICED).Value = QTY_INVOICED
+                popInvSopItemFields.Item(LineItemFieldNames.QTY_INVOICED).Value = QTY_INVOICED
             End If
-            popInvSopItemFields.Item(FieldNames_Ues.QTY_ORDER).Value = QTY_ORDER
-            popInvSopItemFields.Item(FieldNames_Ues.SERVICE_FLAG).Value = SERVICE_FLAG
-            popInvSopItemFields.Item(FieldNames_Ues.STOCK_CODE).Value = STOCK_CODE
-            popInvSopItemFields.Item(FieldNames_Ues.TAX_AMOUNT).Value = TAX_AMOUNT
-            popInvSopItemFields.Item(FieldNames_Ues.TAX_CODE).Value = TAX_CODE
-            popInvSopItemFields.Item(FieldNames_Ues.TAX_RATE).Value = TAX_RATE
-            popInvSopItemFields.Item(FieldNames_Ues.UNIT_OF_SALE).Value = UNIT_OF_SALE
-            popInvSopItemFields.Item(FieldNames_Ues.UNIT_PRICE).Value = UNIT_PRICE
+            popInvSopItemFields.Item(LineItemFieldNames.QTY_ORDER).Value = QTY_ORDER
+            popInvSopItemFields.Item(LineItemFieldNames.SERVICE_FLAG).Value = SERVICE_FLAG
+            popInvSopItemFields.Item(LineItemFieldNames.STOCK_CODE).Value = STOCK_CODE
+            popInvSopItemFields.Item(LineItemFieldNames.TAX_AMOUNT).Value = TAX_AMOUNT
+            popInvSopItemFields.Item(LineItemFieldNames.TAX_CODE).Value = TAX_CODE
+            popInvSopItemFields.Item(LineItemFieldNames.TAX_RATE).Value = TAX_RATE
+            popInvSopItemFields.Item(LineItemFieldNames.UNIT_OF_SALE).Value = UNIT_OF_SALE
+            popInvSopItemFields.Item(LineItemFieldNames.UNIT_PRICE).Value = UNIT_PRICE
         End Sub
 
 
