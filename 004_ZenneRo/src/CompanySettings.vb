@@ -252,7 +252,7 @@ Friend NotInheritable Class CompanySettings
             ' A stored port of -1 gives each company its own default port, 8250 plus its index.
             ' For example, company 2 gets 8252, so no two companies share a default.
             If lCompanySettings.Port() = -1 Then
-                lCompanySettings.Port(CInt(8250 + lCompanyNo))
+                lCompanySettings.Port(8250 + lCompanyNo)
             End If
 
             lCompanies.Add(lCompanySettings)
