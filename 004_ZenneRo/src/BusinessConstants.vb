@@ -138,7 +138,7 @@ Partial Module CurrencyFunctions
 End Module
 
 Partial Module CostCodeFunctions
-    Friend Const SOP As String = "PCCOSTCD"
+    Friend Const costCodeFileName As String = "PCCOSTCD"
 End Module
 
 Partial Public NotInheritable Class DayRecordInvoice

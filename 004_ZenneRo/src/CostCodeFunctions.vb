@@ -158,7 +158,7 @@ Module CostCodeFunctions
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "connecting", 42000, 42, 0)
 
-            Dim costCodeFileLines As List(Of Byte()) = RecordFile.OpenRecords(SOP, Sage50FileLayout.Sage50AccountsDtaFile.PCCOSTCD, -1, -1)
+            Dim costCodeFileLines As List(Of Byte()) = RecordFile.OpenRecords(costCodeFileName, Sage50FileLayout.Sage50AccountsDtaFile.PCCOSTCD, -1, -1)
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "received CostCodes file", 42001, 42, 0)
 
