@@ -106,8 +106,8 @@ End Module
 Public NotInheritable Class BufferedFileWriter
 
 
-    Private f As IO.FileStream
-    Private fm As IO.MemoryStream
+    Private _fileStream As IO.FileStream
+    Private _memoryBuffer As IO.MemoryStream
     Private maxBuffer As Integer
     Private _isOpened As Boolean
     Private _keepWriting As Boolean
@@ -117,7 +117,7 @@ Public NotInheritable Class BufferedFileWriter
     Private _threadDoneEvent As Threading.ManualResetEvent
 
     Private _bytesWritten As Long
-    Private _sw As Stopwatch
+    Private _stopwatch As Stopwatch
     Private _closeError As Exception
 
     Public Sub New(filename As String,
@@ -126,8 +126,8 @@ Public NotInheritable Class BufferedFileWriter
                  Optional fileSize As Long = 0)
 
         maxBuffer = cacheSize
-        Dim fo As IO.FileOptions = System.IO.FileOptions.SequentialScan
-        If writeThrough = True Then fo = System.IO.FileOptions.WriteThrough Or System.IO.FileOptions.SequentialScan
+        Dim options As IO.FileOptions = System.IO.FileOptions.SequentialScan
+        If writeThrough = True Then options = System.IO.FileOptions.WriteThrough Or System.IO.FileOptions.SequentialScan
 
         _threadCanReadEvent = New System.Threading.ManualResetEvent(False)
         _bufferCanWriteEvent = New System.Threading.ManualResetEvent(False)
@@ -137,30 +137,30 @@ Public NotInheritable Class BufferedFileWriter
         _bufferCanWriteEvent.Reset()
         _threadDoneEvent.Reset()
 
-        f = New IO.FileStream(filename, System.IO.FileMode.Create,
+        _fileStream = New IO.FileStream(filename, System.IO.FileMode.Create,
                                System.IO.FileAccess.Write, System.IO.FileShare.None,
-                               GetFileBufferSize(), fo)
+                               GetFileBufferSize(), options)
 
         ' The file keeps at least this length even if fewer bytes are written, because writes
         ' start at offset 0.
-        If fileSize > 0 Then f.SetLength(fileSize)
+        If fileSize > 0 Then _fileStream.SetLength(fileSize)
 
         _bytesWritten = 0
 
-        fm = New IO.MemoryStream(maxBuffer)
+        _memoryBuffer = New IO.MemoryStream(maxBuffer)
         _isOpened = True
         _keepWriting = True
 
-        _sw = New Stopwatch
+        _stopwatch = New Stopwatch
 
 
-        Dim strm As New System.Threading.Thread(AddressOf BufferedWriter)
+        Dim writerThread As New System.Threading.Thread(AddressOf BufferedWriter)
         ' As a background thread it does not keep the process alive, so buffered data is lost if
         ' the process exits before Finish.
-        strm.Priority = Threading.ThreadPriority.Lowest
-        strm.IsBackground = True
-        strm.Name = "contCopy"
-        strm.Start()
+        writerThread.Priority = Threading.ThreadPriority.Lowest
+        writerThread.IsBackground = True
+        writerThread.Name = "contCopy"
+        writerThread.Start()
 
 
     End Sub
@@ -195,19 +195,19 @@ Public NotInheritable Class BufferedFileWriter
     End Sub
 
     Public Function GetElapsedMilliseconds() As Long
-        Dim C As Long
+        Dim elapsed As Long
         Try
-            C = _sw.ElapsedMilliseconds
+            elapsed = _stopwatch.ElapsedMilliseconds
         Catch
-            C = 0
+            elapsed = 0
         End Try
 
-        Return C
+        Return elapsed
 
     End Function
 
     Public Shared Function GetFileBufferSize() As Integer
-        Return Native.ama()
+        Return Native.GetPageSize()
     End Function
 
     Public Function WriteData(data As Byte(), dLen As Integer) As Boolean
@@ -219,12 +219,12 @@ Public NotInheritable Class BufferedFileWriter
         If dLen < 1 Then Return False
 
         ' A block larger than the whole buffer could never fit, even in an empty buffer.
-        If dLen > fm.Capacity Then Throw New Exception("Improper use of stream.. CApacity of memory is less than data")
+        If dLen > _memoryBuffer.Capacity Then Throw New Exception("Improper use of stream.. CApacity of memory is less than data")
 
         ' append to file data stream or file
-        If fm.Length + dLen > fm.Capacity Then
+        If _memoryBuffer.Length + dLen > _memoryBuffer.Capacity Then
             ' buffer is full
-            If fm.Length > 0 Then
+            If _memoryBuffer.Length > 0 Then
 
 
                 ' Reset before signalling the writer thread, so the WaitOne below cannot return on
@@ -241,12 +241,12 @@ Public NotInheritable Class BufferedFileWriter
                     ' stream is done - maybe canceled
                     Return False
                 End If
-                fm.Write(data, 0, dLen)
+                _memoryBuffer.Write(data, 0, dLen)
 
             End If
         Else
             ' add to buffer
-            fm.Write(data, 0, dLen)
+            _memoryBuffer.Write(data, 0, dLen)
         End If
 
         Return True
@@ -261,11 +261,11 @@ Public NotInheritable Class BufferedFileWriter
         Dim bytes() As Byte = New Byte((maxBuffer)) {}
 
         ' start stopwatch
-        _sw.Stop()
-        _sw.Reset()
+        _stopwatch.Stop()
+        _stopwatch.Reset()
         ' Timing starts on the writer thread, so elapsed time covers the thread's life until it
         ' stops below.
-        _sw.Start()
+        _stopwatch.Start()
 
         Do
             ' write first,, but still need to write last before exiting
@@ -275,12 +275,12 @@ Public NotInheritable Class BufferedFileWriter
 
 
             ' get length of memory stream
-            bytesRead = CInt(fm.Length)
+            bytesRead = CInt(_memoryBuffer.Length)
 
             ' GetBuffer exposes the memory stream's own array, so it is copied out before
             ' SetLength(0) lets the caller refill the stream while the disk write runs.
-            Buffer.BlockCopy(fm.GetBuffer, 0, bytes, 0, bytesRead)
-            fm.SetLength(0)
+            Buffer.BlockCopy(_memoryBuffer.GetBuffer, 0, bytes, 0, bytesRead)
+            _memoryBuffer.SetLength(0)
 
 
             ' From here the caller may fill the memory buffer again while this thread writes the
@@ -288,20 +288,20 @@ Public NotInheritable Class BufferedFileWriter
             _threadCanReadEvent.Set()  ' now let other guy get to work not blocked.
 
 
-            f.Write(bytes, 0, bytesRead)
+            _fileStream.Write(bytes, 0, bytesRead)
 
             _bytesWritten += bytesRead
 
         Loop While _keepWriting = True
 
         ' Writes anything still held in the memory stream after the last loop pass.
-        If fm.Length > 0 Then
+        If _memoryBuffer.Length > 0 Then
             ' one last write
-            bytesRead = CInt(fm.Length)
+            bytesRead = CInt(_memoryBuffer.Length)
 
-            Buffer.BlockCopy(fm.GetBuffer, 0, bytes, 0, bytesRead)
+            Buffer.BlockCopy(_memoryBuffer.GetBuffer, 0, bytes, 0, bytesRead)
 
-            f.Write(bytes, 0, bytesRead)
+            _fileStream.Write(bytes, 0, bytesRead)
 
             _bytesWritten += bytesRead
 
@@ -309,12 +309,12 @@ Public NotInheritable Class BufferedFileWriter
 
         _isOpened = False
 
-        _sw.Stop()
+        _stopwatch.Stop()
 
         ' close file and clean up
         Try
-            f.Close()
-            f.Dispose()
+            _fileStream.Close()
+            _fileStream.Dispose()
         Catch ex As Exception
             _closeError = ex
         End Try
@@ -322,12 +322,12 @@ Public NotInheritable Class BufferedFileWriter
         ' Finish returns once this is set, which is after the file has been closed.
         _threadDoneEvent.Set()
 
-        fm.Close()
-        fm.Dispose()
+        _memoryBuffer.Close()
+        _memoryBuffer.Dispose()
 
-        fm = Nothing
+        _memoryBuffer = Nothing
         bytes = Nothing
-        f = Nothing
+        _fileStream = Nothing
 
         ' Passing True forces a collection so the released buffers are reclaimed now.
         GC.GetTotalMemory(True)
@@ -339,7 +339,7 @@ Public NotInheritable Class BufferedFileWriter
         ''' <summary>
         ''' The system page size, the unit the unbuffered writes are aligned to.
         ''' </summary>
-        Friend Shared Function ama() As Integer
+        Friend Shared Function GetPageSize() As Integer
             Dim info As New SystemInfoNative.SystemInfo
             SystemInfoNative.GetSystemInfo(info)
             Return CInt(info._pageSize)
