@@ -77,7 +77,7 @@ Public Class Price
         ' returns the stored price with no rounding.
         If Me.type = PriceFunctions.PriceListType.SPECIAL Then
             currentPrice = recalculateCurrentPrice(salesPrice, costPrice)
-        ElseIf PriceFunctions.PriceListCache.cul(Me.type, Me.extRef).hasStaticPrices Then
+        ElseIf PriceFunctions.PriceListCache.getPriceList(Me.type, Me.extRef).hasStaticPrices Then
             currentPrice = Me.storedPrice
         Else
             currentPrice = recalculateCurrentPrice(salesPrice, costPrice)

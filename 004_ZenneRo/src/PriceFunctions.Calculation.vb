@@ -7,14 +7,12 @@ Partial Public Module PriceFunctions
     ''' <summary>
     ''' Every caller passes the mode, the product, the account reference, the quantity ordered, an
     ''' overriding unit price, two discount overrides and the quantity of the same category on the
-    ''' document's other lines, in that order (LedgerDocument.getDiscount, LineItem, PriceListCache),
-    ''' so the constructor's fields hold them under the names it gives them: _currency the account
-    ''' reference and _price the quantity.
+    ''' document's other lines, in that order (LedgerDocument.getDiscount, LineItem, PriceListCache).
     ''' </summary>
     Partial Public NotInheritable Class PriceCalculation
 
         ''' <summary>The list price for the account, then the customer's discount for the quantity.</summary>
-        Private Sub setToZero(ByVal priceMode As Constants.AccountType, ByVal accountRef As String)
+        Private Sub setListPriceAndCustomerDiscount(ByVal priceMode As Constants.AccountType, ByVal accountRef As String)
             ListPrice = 0D
             _discountFirst = 0D
             _discountSecond = 0D
@@ -33,7 +31,7 @@ Partial Public Module PriceFunctions
                 If _account IsNot Nothing Then
                     ListPrice = priceFromList(PriceListType.CUSTOMER, _account.PRICE_LIST_REF, ListPrice)
                     ListPrice = priceFromList(PriceListType.SPECIAL, _account.ACCOUNT_REF, ListPrice)
-                    _discountFirst = accountDiscount(_price)
+                    _discountFirst = accountDiscount(_quantity)
                 End If
             End If
             _calculated = True
@@ -69,7 +67,7 @@ Partial Public Module PriceFunctions
         End Function
 
         ''' <summary>An overriding unit price replaces the list price.</summary>
-        Private Sub setDiscountFirst(ByVal unitPriceOverride As Decimal?)
+        Private Sub setUnitPriceOverride(ByVal unitPriceOverride As Decimal?)
             If unitPriceOverride.HasValue Then ListPrice = unitPriceOverride.Value
         End Sub
 
@@ -85,9 +83,9 @@ Partial Public Module PriceFunctions
         ''' Lines of the same category on the rest of the document count towards the quantity discount:
         ''' the extra rate their quantity reaches is the category discount.
         ''' </summary>
-        Private Sub setNewPrice(ByVal quantityOfOtherLines As Decimal?)
+        Private Sub setCategoryDiscountFromOtherLines(ByVal quantityOfOtherLines As Decimal?)
             If Not quantityOfOtherLines.HasValue OrElse quantityOfOtherLines.Value <= 0D OrElse _account Is Nothing Then Return
-            _discountThird = accountDiscount(_price + quantityOfOtherLines.Value) - _discountFirst
+            _discountThird = accountDiscount(_quantity + quantityOfOtherLines.Value) - _discountFirst
         End Sub
 
         Friend ReadOnly Property unitPrice As Decimal
@@ -126,7 +124,7 @@ Partial Public Module PriceFunctions
         End Function
 
         Friend Function getFullNetAmount() As Decimal
-            Return Math.Round(ListPrice * _price, 2, MidpointRounding.AwayFromZero)
+            Return Math.Round(ListPrice * _quantity, 2, MidpointRounding.AwayFromZero)
         End Function
 
         Friend Function getSaleDiscountValue() As Decimal
@@ -138,7 +136,7 @@ Partial Public Module PriceFunctions
     Partial Friend NotInheritable Class PriceListCache
 
         ''' <summary>The price list of a type and reference.</summary>
-        Friend Shared Function cul(listType As PriceListType, reference As String) As PriceList
+        Friend Shared Function getPriceList(listType As PriceListType, reference As String) As PriceList
             If PriceLists Is Nothing Then PriceLists = PriceList.getPriceLists(currentMode, False)
             Dim found As PriceList = Nothing
             If PriceLists IsNot Nothing Then found = PriceLists.FirstOrDefault(Function(l) l.type = listType AndAlso l.reference = reference)

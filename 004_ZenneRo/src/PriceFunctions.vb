@@ -58,10 +58,10 @@ Partial Public Module PriceFunctions
 
 #Region "Price Class Specific Fields"
 
-        Private _currency As String
+        Private _accountRef As String
         Private _mode As Constants.AccountType
         Friend Product As ProductFunctions.ProductCode
-        Private _price As Decimal
+        Private _quantity As Decimal
         Private _discountFirst As Decimal
         Private _discountSecond As Decimal
         Private _discountThird As Decimal
@@ -85,25 +85,25 @@ Partial Public Module PriceFunctions
 
         ''' <summary>
         ''' The account price is only applied when a licence exists and licenses the PRICES_AGED_XX
-        ''' operation. Otherwise newAccountPrice is ignored.
+        ''' operation. Otherwise quantityOfOtherLines is ignored.
         ''' </summary>
-        Friend Sub New(ByVal priceMode As Constants.AccountType, ByVal prc As ProductFunctions.ProductCode, ByVal priceCurrency As String, ByVal price As Decimal, ByVal first As Decimal?, ByVal second As Decimal?, ByVal third As Decimal?, newAccountPrice As Decimal?)
+        Friend Sub New(ByVal priceMode As Constants.AccountType, ByVal pricedProduct As ProductFunctions.ProductCode, ByVal accountRef As String, ByVal quantity As Decimal, ByVal unitPriceOverride As Decimal?, ByVal productDiscountOverride As Decimal?, ByVal categoryDiscountOverride As Decimal?, quantityOfOtherLines As Decimal?)
 
             _mode = priceMode
-            Product = prc
-            _currency = priceCurrency
-            _price = price
+            Product = pricedProduct
+            _accountRef = accountRef
+            _quantity = quantity
 
-            setToZero(priceMode, priceCurrency)
+            setListPriceAndCustomerDiscount(priceMode, accountRef)
 
-            setDiscountFirst(first)
-            setDiscountSecond(second)
-            setDiscountThird(third)
+            setUnitPriceOverride(unitPriceOverride)
+            setDiscountSecond(productDiscountOverride)
+            setDiscountThird(categoryDiscountOverride)
 
             ' getLicence() is checked for Nothing first, so a missing licence skips the new price
             ' instead of throwing.
             If Not Licence.getLicence() Is Nothing Then
-                If Licence.getLicence().isOperationLicensed(Operation.getOperationById(OperationId.PRICES_AGED_XX)) Then setNewPrice(newAccountPrice)
+                If Licence.getLicence().isOperationLicensed(Operation.getOperationById(OperationId.PRICES_AGED_XX)) Then setCategoryDiscountFromOtherLines(quantityOfOtherLines)
             End If
 
         End Sub
