@@ -16,14 +16,14 @@ Friend Module Globals
     Friend Warnings As List(Of String) = Nothing
     Friend Busy As Boolean = False
 
-    Private oMut As Boolean
+    Private _initialized As Boolean
 
-    Private Function getMut() As Boolean
-        Return oMut
+    Private Function readInitializedFlag() As Boolean
+        Return _initialized
     End Function
 
-    Private Sub setMut(ByVal pMut As Boolean)
-        oMut = pMut
+    Private Sub writeInitializedFlag(ByVal value As Boolean)
+        _initialized = value
     End Sub
 
     ''' <summary>
@@ -31,11 +31,11 @@ Friend Module Globals
     ''' above have been assigned.
     ''' </summary>
     Friend Function IsInitialized() As Boolean
-        Return getMut()
+        Return readInitializedFlag()
     End Function
 
-    Friend Sub SetInitialized(pMut As Boolean)
-        Call setMut(pMut)
+    Friend Sub SetInitialized(value As Boolean)
+        Call writeInitializedFlag(value)
     End Sub
 
 End Module
