@@ -39,11 +39,11 @@ Public NotInheritable Class DayBookImporter
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54430320) & targetFile & StringTable.GetString(-54430215), 17500, 0, 0)
 
-        Dim ws As AdvantageCommonCode.ExcelWorksheet = LoadWorksheet(targetFile)
+        Dim worksheet As AdvantageCommonCode.ExcelWorksheet = LoadWorksheet(targetFile)
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54430320) & targetFile & StringTable.GetString(-54430241), 17501, 0, 0)
 
-        Me.ProcessWorksheetRows(ws, targetFile, DaybookImportWatcher.GetArchiveFolder(), DaybookImportWatcher.GetErrorFolder())
+        Me.ProcessWorksheetRows(worksheet, targetFile, DaybookImportWatcher.GetArchiveFolder(), DaybookImportWatcher.GetErrorFolder())
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "DaybookImportExcel.importDaybookImportExcelFile(" & targetFile & ") moving fully processed file.", 17502, 0, 0)
         DaybookImportWatcher.MoveToProcessed(targetFile)
@@ -59,11 +59,11 @@ Public NotInheritable Class DayBookImporter
         _errors.Clear()
 
         Dim xlDoc As AdvantageCommonCode.ExcelDocument = Nothing
-        Dim ws As AdvantageCommonCode.ExcelWorksheet = Nothing
+        Dim worksheet As AdvantageCommonCode.ExcelWorksheet = Nothing
 
         Try
             xlDoc = JsonSettings.commonCodeLibrary.getExcelFileContents(sourcePath, True)
-            ws = xlDoc.getFirstWorksheet
+            worksheet = xlDoc.getFirstWorksheet
         Catch rxe As AdvantageCommonCode.RecoverableException
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], "Rejected Excel file due to validation error (recoverable exception).", 17520, 0, 0)
         Catch x As Exception
@@ -76,7 +76,7 @@ Public NotInheritable Class DayBookImporter
 
         End Try
 
-        Return ws
+        Return worksheet
 
     End Function
 
@@ -85,32 +85,32 @@ Public NotInheritable Class DayBookImporter
     ''' Row 0 is the header, so there must be at least two rows. The joined string is laid out as
     ''' source, archive folder, error folder, and then one accepted record id per part.
     ''' </summary>
-    Friend Sub ProcessWorksheetRows(ByVal wa As AdvantageCommonCode.ExcelWorksheet,
+    Friend Sub ProcessWorksheetRows(ByVal worksheet As AdvantageCommonCode.ExcelWorksheet,
                                     ByVal target As String,
                                     ByVal archiveFolder As String,
                                     ByVal errorFolder As String)
 
-        If wa Is Nothing OrElse wa.spreadsheetRows Is Nothing Then
+        If worksheet Is Nothing OrElse worksheet.spreadsheetRows Is Nothing Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54430537), 17503, 0, 0)
 
         Else
-            If wa.spreadsheetRows.Count > 1 Then
+            If worksheet.spreadsheetRows.Count > 1 Then
                 Dim extendedTargetName As String = target & StringTable.GetString(-54370969) & archiveFolder & StringTable.GetString(-54370969) & errorFolder
 
-                For i As Integer = 1 To wa.spreadsheetRows.Count - 1
-                    Dim row As AdvantageCommonCode.SpreadsheetRow = wa.spreadsheetRows(i)
+                For i As Integer = 1 To worksheet.spreadsheetRows.Count - 1
+                    Dim row As AdvantageCommonCode.SpreadsheetRow = worksheet.spreadsheetRows(i)
                     ' The row is turned into a header-keyed dictionary and round-tripped through
                     ' JSON, so header names map onto DayRecordInvoice properties.
-                    Dim d As Dictionary(Of String, Object) = deserialized(wa.spreadsheetRows(0), row)
-                    Dim ss As String = JsonConvert.SerializeObject(d)
+                    Dim rowValues As Dictionary(Of String, Object) = rowToDictionary(worksheet.spreadsheetRows(0), row)
+                    Dim rowJson As String = JsonConvert.SerializeObject(rowValues)
 
-                    Dim tdr As DayRecordInvoice = JsonConvert.DeserializeObject(Of DayRecordInvoice)(ss)
+                    Dim dayRecord As DayRecordInvoice = JsonConvert.DeserializeObject(Of DayRecordInvoice)(rowJson)
 
                     ' Only rows whose documents were created add their id.
-                    If tdr.CreateDocuments() Then
-                        extendedTargetName &= StringTable.GetString(-54370969) & tdr.day_record_id
+                    If dayRecord.CreateDocuments() Then
+                        extendedTargetName &= StringTable.GetString(-54370969) & dayRecord.day_record_id
                     Else
-                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "DaybookImportExcel.deserializeToTable invalid row " & tdr.day_record_id & " in " & target & ".", 17521, 0, 0)
+                        EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "DaybookImportExcel.deserializeToTable invalid row " & dayRecord.day_record_id & " in " & target & ".", 17521, 0, 0)
                     End If
 
                 Next
@@ -131,7 +131,7 @@ Public NotInheritable Class DayBookImporter
     ''' Columns before index 24 are ignored. The header needs at least as many cells as the row. A
     ''' blank or duplicate header name makes Dictionary.Add throw.
     ''' </summary>
-    Private Function deserialized(ByVal header As AdvantageCommonCode.SpreadsheetRow,
+    Private Function rowToDictionary(ByVal header As AdvantageCommonCode.SpreadsheetRow,
                                   ByVal row As AdvantageCommonCode.SpreadsheetRow) As Dictionary(Of String, Object)
 
         Dim tempDictionary As New Dictionary(Of String, Object)
