@@ -14,16 +14,14 @@ Public Class PayrollCompany
 	''' the object directly.
 	''' </summary>
 	Friend Sub New(ByVal sdoCompany As Object)
-		Dim sdoC = sdoCompany
-		Me.enrolmentReviewDate = CallByName(sdoC, StringResolver.GetString(-54514447), CallType.Get)
-		Me.name = CallByName(sdoC, StringResolver.GetString(-54309543), CallType.Get)
-		Me.processDate = CallByName(sdoC, StringResolver.GetString(-54410908), CallType.Get)
+		Me.enrolmentReviewDate = CallByName(sdoCompany, StringResolver.GetString(-54514447), CallType.Get)
+		Me.name = CallByName(sdoCompany, StringResolver.GetString(-54309543), CallType.Get)
+		Me.processDate = CallByName(sdoCompany, StringResolver.GetString(-54410908), CallType.Get)
 		Me.costCentres = PayrollDataGateway.GetCostCentres(sdoCompany)
 		Me.deductions = PayrollDataGateway.GetDeductions(sdoCompany)
 		Me.departments = PayrollDataGateway.GetDepartments(sdoCompany)
 		Me.payments = PayrollDataGateway.GetPayments(sdoCompany)
 		Me.pensionSchemes = PayrollDataGateway.GetPensionSchemes(sdoCompany)
-		sdoC = Nothing
 	End Sub
 
 	''' <summary>

@@ -21,31 +21,29 @@ Public Class PensionScheme
 	''' value that cannot convert throws here and leaves the object partly filled.
 	''' </summary>
 	Friend Sub New(ByVal sdoPensionScheme As Object)
-		Dim sdoP = sdoPensionScheme
-		Me.count = CallByName(sdoP, StringResolver.GetString(-54282416), CallType.Get)
-		Me.description = CallByName(sdoP, StringResolver.GetString(-54282420), CallType.Get)
-		Me.index = CallByName(sdoP, StringResolver.GetString(-54282306), CallType.Get)
-		Me.pensionType = CallByName(sdoP, StringResolver.GetString(-54515113), CallType.Get)
-		Me.providerAccNumber = CallByName(sdoP, StringResolver.GetString(-54515015), CallType.Get)
-		Me.providerAccType = CallByName(sdoP, StringResolver.GetString(-54515039), CallType.Get)
-		Me.providerAddress1 = CallByName(sdoP, StringResolver.GetString(-54515049), CallType.Get)
-		Me.providerAddress2 = CallByName(sdoP, StringResolver.GetString(-54514948), CallType.Get)
-		Me.providerAddress3 = CallByName(sdoP, StringResolver.GetString(-54514971), CallType.Get)
-		Me.providerAddress4 = CallByName(sdoP, StringResolver.GetString(-54514998), CallType.Get)
-		Me.providerAddress5 = CallByName(sdoP, StringResolver.GetString(-54515405), CallType.Get)
-		Me.providerContact = CallByName(sdoP, StringResolver.GetString(-54515432), CallType.Get)
-		Me.providerEmail = CallByName(sdoP, StringResolver.GetString(-54515442), CallType.Get)
-		Me.providerFax = CallByName(sdoP, StringResolver.GetString(-54515342), CallType.Get)
-		Me.providerName = CallByName(sdoP, StringResolver.GetString(-54515356), CallType.Get)
-		Me.providerPostcode = CallByName(sdoP, StringResolver.GetString(-54515383), CallType.Get)
-		Me.providerRollNumber = CallByName(sdoP, StringResolver.GetString(-54515266), CallType.Get)
-		Me.providerSortCode = CallByName(sdoP, StringResolver.GetString(-54515303), CallType.Get)
-		Me.providerTelephone = CallByName(sdoP, StringResolver.GetString(-54515314), CallType.Get)
-		Me.qualifyingScheme = CallByName(sdoP, StringResolver.GetString(-54515210), CallType.Get)
-		Me.salarySacrifice = CallByName(sdoP, StringResolver.GetString(-54515233), CallType.Get)
+		Me.count = CallByName(sdoPensionScheme, StringResolver.GetString(-54282416), CallType.Get)
+		Me.description = CallByName(sdoPensionScheme, StringResolver.GetString(-54282420), CallType.Get)
+		Me.index = CallByName(sdoPensionScheme, StringResolver.GetString(-54282306), CallType.Get)
+		Me.pensionType = CallByName(sdoPensionScheme, StringResolver.GetString(-54515113), CallType.Get)
+		Me.providerAccNumber = CallByName(sdoPensionScheme, StringResolver.GetString(-54515015), CallType.Get)
+		Me.providerAccType = CallByName(sdoPensionScheme, StringResolver.GetString(-54515039), CallType.Get)
+		Me.providerAddress1 = CallByName(sdoPensionScheme, StringResolver.GetString(-54515049), CallType.Get)
+		Me.providerAddress2 = CallByName(sdoPensionScheme, StringResolver.GetString(-54514948), CallType.Get)
+		Me.providerAddress3 = CallByName(sdoPensionScheme, StringResolver.GetString(-54514971), CallType.Get)
+		Me.providerAddress4 = CallByName(sdoPensionScheme, StringResolver.GetString(-54514998), CallType.Get)
+		Me.providerAddress5 = CallByName(sdoPensionScheme, StringResolver.GetString(-54515405), CallType.Get)
+		Me.providerContact = CallByName(sdoPensionScheme, StringResolver.GetString(-54515432), CallType.Get)
+		Me.providerEmail = CallByName(sdoPensionScheme, StringResolver.GetString(-54515442), CallType.Get)
+		Me.providerFax = CallByName(sdoPensionScheme, StringResolver.GetString(-54515342), CallType.Get)
+		Me.providerName = CallByName(sdoPensionScheme, StringResolver.GetString(-54515356), CallType.Get)
+		Me.providerPostcode = CallByName(sdoPensionScheme, StringResolver.GetString(-54515383), CallType.Get)
+		Me.providerRollNumber = CallByName(sdoPensionScheme, StringResolver.GetString(-54515266), CallType.Get)
+		Me.providerSortCode = CallByName(sdoPensionScheme, StringResolver.GetString(-54515303), CallType.Get)
+		Me.providerTelephone = CallByName(sdoPensionScheme, StringResolver.GetString(-54515314), CallType.Get)
+		Me.qualifyingScheme = CallByName(sdoPensionScheme, StringResolver.GetString(-54515210), CallType.Get)
+		Me.salarySacrifice = CallByName(sdoPensionScheme, StringResolver.GetString(-54515233), CallType.Get)
 		' Clearing the local only drops this reference. The object passed in stays with the
 		' caller.
-		sdoP = Nothing
 	End Sub
 #End Region
 
