@@ -448,14 +448,14 @@ Public NotInheritable Class IxnorexOrderExporter
     ''' <summary>
     ''' Create a journal in Sage and handle success cases 
     ''' </summary> 
-    Private Function createJournalInSage(ByVal hd As HeaderData) As Boolean
-        Dim invoiceOK As Boolean = False
+    Private Function createJournalInSage(ByVal header As HeaderData) As Boolean
+        Dim journalCreated As Boolean = False
         Try
-            RetryingRunner.ExecuteGuarded(New RetryingRunner.WorkItem(AddressOf hd.createJournalInSage), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING, "Making journal", "Making Journal", "Journal created successfully", 0, StartupCoordinator.GetThreadContext(), True)
+            RetryingRunner.ExecuteGuarded(New RetryingRunner.WorkItem(AddressOf header.createJournalInSage), ModuleNameHelper.ModuleKind.CUSTOMER_PROCESSING, "Making journal", "Making Journal", "Journal created successfully", 0, StartupCoordinator.GetThreadContext(), True)
 
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "journal successfully created in Sage with a Guid of: " & hd.type & StringTable.GetString(-54030834), 18501, 0, 0)
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, "journal successfully created in Sage with a Guid of: " & header.type & StringTable.GetString(-54030834), 18501, 0, 0)
 
-            invoiceOK = True
+            journalCreated = True
 
         Catch ex As InvalidRecordException
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54022109) & ex.ToString & ". Attempting to continue", 18502, 0, 0)
@@ -465,7 +465,7 @@ Public NotInheritable Class IxnorexOrderExporter
 
         End Try
 
-        Return invoiceOK
+        Return journalCreated
     End Function
 
     Private Function createInvoiceInSage(ByVal inv As SalesInvoiceFunctions.Invoice) As Boolean
@@ -559,12 +559,12 @@ Public NotInheritable Class IxnorexOrderExporter
             type = StringTable.GetString(-54030710)
         End If
 
-        Dim sH As New HeaderData(16, "2")
+        Dim header As New HeaderData(16, "2")
 
-        Dim sT As New SplitData(CStr(isNetAmount), Convert.ToBoolean(amount), CDec(type))
-        sH.splits.Add(sT)
+        Dim split As New SplitData(CStr(isNetAmount), Convert.ToBoolean(amount), CDec(type))
+        header.splits.Add(split)
 
-        createJournalInSage(sH)
+        createJournalInSage(header)
 
     End Sub
 
