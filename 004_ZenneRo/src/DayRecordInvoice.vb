@@ -126,18 +126,18 @@ Public NotInheritable Class DayRecordInvoice
 
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54435298), 17530US, 0S, 0)
         'Get the previously saved record for this day_record_id.
-        Dim iDb As DayRecordInvoice = GetInvoiceBuilderFromDbBydayRecordId()
+        Dim previousRecord As DayRecordInvoice = GetInvoiceBuilderFromDbBydayRecordId()
 
-        If Me.ValidateRecord(iDb).GetFlag1() Then
+        If Me.ValidateRecord(previousRecord).GetFlag1() Then
 
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54435226), 17531US, 0S, 0)
 
             'save here in case an exception is triggered
             SaveRecord()
 
-            CreateInvoice(iDb, DocumentToCreate.PrimaryCustomerInvoice)
-            CreateInvoice(iDb, DocumentToCreate.SecondaryCustomerInvoice)
-            CreateInvoice(iDb, DocumentToCreate.PurchaseOrder)
+            CreateInvoice(previousRecord, DocumentToCreate.PrimaryCustomerInvoice)
+            CreateInvoice(previousRecord, DocumentToCreate.SecondaryCustomerInvoice)
+            CreateInvoice(previousRecord, DocumentToCreate.PurchaseOrder)
 
             'done
             DeliveryOccured = True
@@ -150,15 +150,15 @@ Public NotInheritable Class DayRecordInvoice
     ''' Returns Nothing when no earlier record exists, and only the first row otherwise.
     ''' </summary>
     Private Function GetInvoiceBuilderFromDbBydayRecordId() As DayRecordInvoice
-        Dim iDb As DayRecordInvoice = Nothing
+        Dim savedRecord As DayRecordInvoice = Nothing
         Dim dt As DataTable = Globals.Gateway.ExecuteQuery("Select * FROM invoicebuilder WHERE id = ?", New List(Of Object) From {Me.day_record_id}, 0)
 
         If dt.Rows.Count > 0 Then
             'Convert data to a DayRecordInvoice object
-            iDb = JsonConvert.DeserializeObject(Of DayRecordInvoice)(dt.Rows(0).Item("data").ToString.Trim)
+            savedRecord = JsonConvert.DeserializeObject(Of DayRecordInvoice)(dt.Rows(0).Item("data").ToString.Trim)
         End If
 
-        Return iDb
+        Return savedRecord
     End Function
 
     ''' <summary>
@@ -167,8 +167,8 @@ Public NotInheritable Class DayRecordInvoice
     ''' accounts exist where an account is compared. Most failures keep checking so that every
     ''' message is collected. The end-date and posted checks return at once.
     ''' </summary>
-    Friend Function ValidateRecord(ByVal c As DayRecordInvoice) As ConversionOptions
-        Dim d As New ConversionOptions
+    Friend Function ValidateRecord(ByVal previousRecord As DayRecordInvoice) As ConversionOptions
+        Dim result As New ConversionOptions
 
         Dim theStringToUseForDate As String = Settings.getValue(End_Date_for_delivery_records_to_be_processed)
         Dim the_date_to_not_process_after As DateTime
@@ -180,10 +180,10 @@ Public NotInheritable Class DayRecordInvoice
             ' rejected by the later date check.
             Dim this_day_record_can_be_processed As DateTime = getFormattedDateForDB(String.Empty)
             If this_day_record_can_be_processed > the_date_to_not_process_after Then
-                Dim m As String = day_record_id & DLM & this_day_record_can_be_processed.ToString("yyyy-MM-dd") & " occurs greater than the end_date " & theStringToUseForDate & " allowed if mode is set To Test And trigger is manual. "
-                _validationErrors.Add(m)
-                d.SetFlag1(False)
-                Return d
+                Dim message As String = day_record_id & DLM & this_day_record_can_be_processed.ToString("yyyy-MM-dd") & " occurs greater than the end_date " & theStringToUseForDate & " allowed if mode is set To Test And trigger is manual. "
+                _validationErrors.Add(message)
+                result.SetFlag1(False)
+                Return result
             End If
         End If
 
@@ -192,10 +192,10 @@ Public NotInheritable Class DayRecordInvoice
         If (Me.Invoice_Posted <> String.Empty And _
             Me.Invoice_Posted <> "None") Then
 
-            Dim m As String = day_record_id & DLM & "Invoice Already Posted To SBO. "
-            _validationErrors.Add(m)
-            d.SetFlag1(False)
-            Return d
+            Dim message As String = day_record_id & DLM & "Invoice Already Posted To SBO. "
+            _validationErrors.Add(message)
+            result.SetFlag1(False)
+            Return result
         End If
 
         'Ship surcharge and haulage costs?
@@ -204,9 +204,9 @@ Public NotInheritable Class DayRecordInvoice
             Dim oProduct As ProductCode = _
                 Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUse)
             If oProduct Is Nothing OrElse oProduct.STOCK_CODE Is Nothing Then
-                Dim m As String = day_record_id & DLM & "Haulage code " & theProductCodeToUse & " is invalid. "
-                _validationErrors.Add(m)
-                d.SetFlag1(False)
+                Dim message As String = day_record_id & DLM & "Haulage code " & theProductCodeToUse & " is invalid. "
+                _validationErrors.Add(message)
+                result.SetFlag1(False)
             End If
         End If
 
@@ -215,47 +215,47 @@ Public NotInheritable Class DayRecordInvoice
             Dim oProduct As ProductCode = _
                 Globals.Database.GetRecord(Of ProductCode)(ProductCode.indx_STOCK_CODE, theProductCodeToUseForSurcharge)
             If oProduct Is Nothing OrElse oProduct.STOCK_CODE Is Nothing Then
-                Dim m As String = day_record_id & DLM & "Surcharge code " & theProductCodeToUseForSurcharge & " is invalid. "
-                _validationErrors.Add(m)
-                d.SetFlag1(False)
+                Dim message As String = day_record_id & DLM & "Surcharge code " & theProductCodeToUseForSurcharge & " is invalid. "
+                _validationErrors.Add(message)
+                result.SetFlag1(False)
             End If
         End If
 
-        If d.GetFlag1() AndAlso c IsNot Nothing Then
-            If c.Customer_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING And _
+        If result.GetFlag1() AndAlso previousRecord IsNot Nothing Then
+            If previousRecord.Customer_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING And _
                 Me.Customer_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING Then
-                If c.Customer_Invoice_Account <> Me.Customer_Invoice_Account AndAlso _
+                If previousRecord.Customer_Invoice_Account <> Me.Customer_Invoice_Account AndAlso _
                     customerExistsInSBO(Me.Customer_Invoice_Account) AndAlso _
-                    customerExistsInSBO(c.Customer_Invoice_Account) Then
-                    d.SetFlag3(True)
+                    customerExistsInSBO(previousRecord.Customer_Invoice_Account) Then
+                    result.SetFlag3(True)
                 End If
-                If d.GetFlag1() AndAlso c.Customer_Create_Separate_Invoice <> Me.Customer_Create_Separate_Invoice Then
-                    d.SetFlag4(True)
+                If result.GetFlag1() AndAlso previousRecord.Customer_Create_Separate_Invoice <> Me.Customer_Create_Separate_Invoice Then
+                    result.SetFlag4(True)
                 End If
-                If d.GetFlag1() AndAlso c.Customer_Invoice_Date_Option <> Me.Customer_Invoice_Date_Option Then
-                    d.SetFlag5(True)
+                If result.GetFlag1() AndAlso previousRecord.Customer_Invoice_Date_Option <> Me.Customer_Invoice_Date_Option Then
+                    result.SetFlag5(True)
                 End If
             End If
-            If d.GetFlag1() AndAlso c.Recipient_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING And _
+            If result.GetFlag1() AndAlso previousRecord.Recipient_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING And _
                 Me.Recipient_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING Then
-                If d.GetFlag1() AndAlso c.Recipient_Invoice_Account <> Me.Recipient_Invoice_Account AndAlso _
+                If result.GetFlag1() AndAlso previousRecord.Recipient_Invoice_Account <> Me.Recipient_Invoice_Account AndAlso _
                     customerExistsInSBO(Me.Recipient_Invoice_Account) AndAlso _
-                    customerExistsInSBO(c.Recipient_Invoice_Account) Then
-                    d.SetFlag6(True)
+                    customerExistsInSBO(previousRecord.Recipient_Invoice_Account) Then
+                    result.SetFlag6(True)
                 End If
-                If d.GetFlag1() AndAlso c.Recipient_Create_Separate_Invoice <> Me.Recipient_Create_Separate_Invoice Then
-                    d.SetFlag7(True)
+                If result.GetFlag1() AndAlso previousRecord.Recipient_Create_Separate_Invoice <> Me.Recipient_Create_Separate_Invoice Then
+                    result.SetFlag7(True)
                 End If
-                If d.GetFlag1() AndAlso c.Recipient_Invoice_Date_Option <> Me.Recipient_Invoice_Date_Option Then
-                    d.SetFlag8(True)
+                If result.GetFlag1() AndAlso previousRecord.Recipient_Invoice_Date_Option <> Me.Recipient_Invoice_Date_Option Then
+                    result.SetFlag8(True)
                 End If
             End If
-            If c.Customer_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING And _
+            If previousRecord.Customer_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING And _
                 Me.Customer_Invoice_Date_Option <> DONT_DO_AUTO_INVOICING AndAlso _
-                c.Customer_SelfBill_Account <> Me.Customer_SelfBill_Account AndAlso _
+                previousRecord.Customer_SelfBill_Account <> Me.Customer_SelfBill_Account AndAlso _
                 supplierExistsInSBO(Me.Customer_SelfBill_Account) AndAlso _
-                supplierExistsInSBO(c.Customer_SelfBill_Account) Then
-                d.SetFlag9(True)
+                supplierExistsInSBO(previousRecord.Customer_SelfBill_Account) Then
+                result.SetFlag9(True)
             End If
         End If
 
@@ -268,10 +268,10 @@ Public NotInheritable Class DayRecordInvoice
                 theCustomerSeparateInvoice.ToLower <> CLOSER_OF_THE_TWO)) Then
 
             If theCustomerSeparateInvoice Is Nothing Then theCustomerSeparateInvoice = String.Empty
-            Dim m As String = day_record_id & DLM & "Customer_Create_Separate_Invoice" & _
+            Dim message As String = day_record_id & DLM & "Customer_Create_Separate_Invoice" & _
                 " " & theCustomerSeparateInvoice & " Is invalid. "
-            _validationErrors.Add(m)
-            d.SetFlag1(False)
+            _validationErrors.Add(message)
+            result.SetFlag1(False)
         End If
 
         Dim theRecipientSeparateInvoice As String = Me.Recipient_Create_Separate_Invoice
@@ -281,10 +281,10 @@ Public NotInheritable Class DayRecordInvoice
                 theRecipientSeparateInvoice.ToLower <> CLOSER_OF_THE_TWO)) Then
 
             If theRecipientSeparateInvoice Is Nothing Then theRecipientSeparateInvoice = String.Empty
-            Dim m As String = day_record_id & DLM & "Recipient_Create_Separate_Invoice" & _
+            Dim message As String = day_record_id & DLM & "Recipient_Create_Separate_Invoice" & _
                 " " & theRecipientSeparateInvoice & " Is invalid. "
-            _validationErrors.Add(m)
-            d.SetFlag1(False)
+            _validationErrors.Add(message)
+            result.SetFlag1(False)
         End If
 
         ' An account is required only when the document will carry lines: auto invoicing is on and
@@ -295,17 +295,17 @@ Public NotInheritable Class DayRecordInvoice
 
             Dim theAccount As String = Me.Customer_Invoice_Account
             If theAccount Is Nothing Then
-                Dim m As String = day_record_id & DLM & "No customer_invoice_account. "
-                _validationErrors.Add(m)
-                d.SetFlag1(False)
+                Dim message As String = day_record_id & DLM & "No customer_invoice_account. "
+                _validationErrors.Add(message)
+                result.SetFlag1(False)
             ElseIf Not customerExistsInSBO(theAccount) Then
-                Dim m As String = day_record_id & DLM & "customer_invoice_account " & theAccount.ToUpper & " Is invalid. "
-                _validationErrors.Add(m)
+                Dim message As String = day_record_id & DLM & "customer_invoice_account " & theAccount.ToUpper & " Is invalid. "
+                _validationErrors.Add(message)
 
-                d.SetFlag2(False)
-                d.SetFlag1(False)
+                result.SetFlag2(False)
+                result.SetFlag1(False)
             Else
-                d.SetFlag2(True)
+                result.SetFlag2(True)
             End If
         End If
 
@@ -315,37 +315,37 @@ Public NotInheritable Class DayRecordInvoice
 
             Dim theAccount As String = Me.Recipient_Invoice_Account
             If theAccount Is Nothing Then
-                Dim m As String = day_record_id & DLM & "No recipient_invoice_account. "
-                _validationErrors.Add(m)
-                d.SetFlag1(False)
+                Dim message As String = day_record_id & DLM & "No recipient_invoice_account. "
+                _validationErrors.Add(message)
+                result.SetFlag1(False)
             ElseIf Not customerExistsInSBO(theAccount) Then
-                Dim m As String = day_record_id & DLM & "recipient_invoice_account " & theAccount.ToUpper & " Is invalid. "
-                _validationErrors.Add(m)
-                d.SetFlag1(False)
+                Dim message As String = day_record_id & DLM & "recipient_invoice_account " & theAccount.ToUpper & " Is invalid. "
+                _validationErrors.Add(message)
+                result.SetFlag1(False)
             End If
         End If
 
         ' A self-bill supplier is required only when the customer account was found and a rebate
         ' is present. A record number of 0 means the supplier is not in the index.
-        If d.GetFlag1() AndAlso _
-            d.GetFlag2() And _
+        If result.GetFlag1() AndAlso _
+            result.GetFlag2() And _
             Me.Customer_Rebated <> 0 AndAlso _
             SupplierCode.getRecordNumberFromIndexByDirectFileAccess(Me.Customer_SelfBill_Account) = 0 Then
-            Dim m As String = day_record_id & DLM & "Supplier " & Me.Customer_SelfBill_Account & " Is invalid. "
-            _validationErrors.Add(m)
-            d.SetFlag1(False)
+            Dim message As String = day_record_id & DLM & "Supplier " & Me.Customer_SelfBill_Account & " Is invalid. "
+            _validationErrors.Add(message)
+            result.SetFlag1(False)
         End If
 
         If (Me.Customer_Invoice_Date_Option Is Nothing) Then
-            Dim m As String = day_record_id & DLM & "No customer_invoice_date_option. "
-            _validationErrors.Add(m)
-            d.SetFlag1(False)
+            Dim message As String = day_record_id & DLM & "No customer_invoice_date_option. "
+            _validationErrors.Add(message)
+            result.SetFlag1(False)
         End If
 
         If getFormattedDateForDB(String.Empty) = DateTime.MinValue Then
-            Dim m As String = day_record_id & DLM & "record_date Is invalid" & record_date & " Is invalid. "
-            _validationErrors.Add(m)
-            d.SetFlag1(False)
+            Dim message As String = day_record_id & DLM & "record_date Is invalid" & record_date & " Is invalid. "
+            _validationErrors.Add(message)
+            result.SetFlag1(False)
         End If
 
         'A line is shown when there is a value or when zero value lines are to be shown.
@@ -356,21 +356,21 @@ Public NotInheritable Class DayRecordInvoice
             ' Nothing equals String.Empty here, so a product with no stock code also counts as
             ' invalid.
             If oProduct Is Nothing OrElse oProduct.STOCK_CODE = String.Empty Then
-                Dim m As String = day_record_id & DLM & "Invoice_Product_Code """ & Me.Invoice_Product_Code & " Is invalid. "
-                _validationErrors.Add(m)
-                d.SetFlag1(False)
+                Dim message As String = day_record_id & DLM & "Invoice_Product_Code """ & Me.Invoice_Product_Code & " Is invalid. "
+                _validationErrors.Add(message)
+                result.SetFlag1(False)
             End If
         End If
 
-        Return d
+        Return result
     End Function
 
-    Private Shared Function customerExistsInSBO(ByVal c As String) As Boolean
-        Return Globals.Database.GetRecord(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, c) IsNot Nothing
+    Private Shared Function customerExistsInSBO(ByVal accountRef As String) As Boolean
+        Return Globals.Database.GetRecord(Of Customer)(CustomerFunctions.Customer.indx_CUSTOMER_CODE, accountRef) IsNot Nothing
     End Function
 
-    Private Shared Function supplierExistsInSBO(ByVal c As String) As Boolean
-        Return Globals.Database.GetRecord(Of SupplierCode)(SupplierCode.indx_SUPP_CODE, c) IsNot Nothing
+    Private Shared Function supplierExistsInSBO(ByVal accountRef As String) As Boolean
+        Return Globals.Database.GetRecord(Of SupplierCode)(SupplierCode.indx_SUPP_CODE, accountRef) IsNot Nothing
     End Function
 
     ''' <summary>
