@@ -201,8 +201,8 @@ Partial Module LineItemFunctions
                 ' a FatalException is swallowed and leaves the department unchanged.
                 Dim departmentCodeColumn As SpreadsheetColumn = data.getMatchedColumn(CType(1000 * (n - 1) + 30, SpreadsheetImportFields))
                 If departmentCodeColumn.isColumnMatched Then
-                    Dim aQty As Integer? = data.getCellValueIntegerAbsolute(row, departmentCodeColumn)
-                    If aQty IsNot Nothing Then aLineItem.DEPT_NUMBER = CShort(aQty.Value) : aLineItem.departmentCodeIsOverridden = True
+                    Dim departmentNumber As Integer? = data.getCellValueIntegerAbsolute(row, departmentCodeColumn)
+                    If departmentNumber IsNot Nothing Then aLineItem.DEPT_NUMBER = CShort(departmentNumber.Value) : aLineItem.departmentCodeIsOverridden = True
                 End If
             Catch ex As CellValidationException
                 Throw
