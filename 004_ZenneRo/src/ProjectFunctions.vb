@@ -174,10 +174,10 @@ Module ProjectFunctions
             If CustomerReference <> String.Empty Then
                 customerData.Seek(CustomerReference)
             End If
-            Dim dtbProectData As Object = SageAccountsSession.GetHandle(False, False).ProjectData
-            If dtbProectData.Seek(Reference) Then
-                dtbProectData.CUSTOMER = customerData
-                If Not dtbProectData.Update Then
+            Dim projectData As Object = SageAccountsSession.GetHandle(False, False).ProjectData
+            If projectData.Seek(Reference) Then
+                projectData.CUSTOMER = customerData
+                If Not projectData.Update Then
                     ' A failed Update throws; a missing project throws
                     ' ReportGenerationException below.
                     Throw New AdvantageCommonCode.FatalException("Error updating customer field: " & Reference & " passed value of: " & CustomerReference & ".")
