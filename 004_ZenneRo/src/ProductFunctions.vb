@@ -375,9 +375,9 @@ Module ProductFunctions
             ' With no discount tables the rate is zero, and the letter is only checked when
             ' tables exist.
             If discountTables IsNot Nothing Then
-                Dim ii As Integer = Asc(tableCode) - 64
-                If ii < 1 Or ii > 5 Then Throw New FatalException(CD001_InvalidCodeAdvised + tableCode + X086_ShouldBeAlphaUpperOnly)
-                For Each thisBreak As DiscountBreak In discountTables.Item(ii - 1).discountBreaks
+                Dim tableNumber As Integer = Asc(tableCode) - 64
+                If tableNumber < 1 Or tableNumber > 5 Then Throw New FatalException(CD001_InvalidCodeAdvised + tableCode + X086_ShouldBeAlphaUpperOnly)
+                For Each thisBreak As DiscountBreak In discountTables.Item(tableNumber - 1).discountBreaks
                     ' Every break is checked, and the last one in list order whose quantity is
                     ' above zero and not more than the ordered quantity wins. With breaks in
                     ' ascending quantity this gives the highest break reached. Example: breaks
@@ -1051,15 +1051,15 @@ Module ProductFunctions
             recordObject.D_FIELD(Custom1).F_FIELD = CUSTOM_1
 
             If discountTables IsNot Nothing Then
-                Dim dTNumberAlphaISO As Integer
-                Dim dtnNumber As Integer
-                For dTNumberAlphaISO = 1 To 5 ' A-E (every table assumed present)
-                    Dim alphaCode As String = Chr(64 + dTNumberAlphaISO)
-                    For dtnNumber = 1 To 10 ' 1 to 10 break levels
+                Dim tableNumber As Integer
+                Dim breakNumber As Integer
+                For tableNumber = 1 To 5 ' A-E (every table assumed present)
+                    Dim alphaCode As String = Chr(64 + tableNumber)
+                    For breakNumber = 1 To 10 ' 1 to 10 break levels
                         ' Fewer than five tables, or fewer than ten breaks in a table, raises
                         ' ArgumentOutOfRangeException.
-                        recordObject.D_FIELD(Disc_level & alphaCode & sqb & dtnNumber & rsb).F_FIELD = discountTables.Item(dTNumberAlphaISO - 1).discountBreaks.Item(dtnNumber - 1).quantity
-                        recordObject.D_FIELD(Disc_level & alphaCode & sqb & dtnNumber & StringTable.GetString(-54524622)).F_FIELD = discountTables.Item(dTNumberAlphaISO - 1).discountBreaks.Item(dtnNumber - 1).rate
+                        recordObject.D_FIELD(Disc_level & alphaCode & sqb & breakNumber & rsb).F_FIELD = discountTables.Item(tableNumber - 1).discountBreaks.Item(breakNumber - 1).quantity
+                        recordObject.D_FIELD(Disc_level & alphaCode & sqb & breakNumber & StringTable.GetString(-54524622)).F_FIELD = discountTables.Item(tableNumber - 1).discountBreaks.Item(breakNumber - 1).rate
                     Next
                 Next
             End If
