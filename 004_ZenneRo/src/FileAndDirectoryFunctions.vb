@@ -89,14 +89,14 @@ Friend Module StringList
 
     Friend NotInheritable Class ServiceWrapper
 
-        Private _caller As IndexHolder
+        Private _context As IndexHolder
 
-        Friend Sub New(caller As ZenneRo.BackgroundServiceManagement.BackgroundService, cls As IndexHolder)
-            _caller = cls
+        Friend Sub New(caller As ZenneRo.BackgroundServiceManagement.BackgroundService, context As IndexHolder)
+            _context = context
         End Sub
 
         Friend Sub Run()
-            BackgroundServiceHolders.HoldThread(_caller)
+            BackgroundServiceHolders.HoldThread(_context)
         End Sub
 
     End Class
