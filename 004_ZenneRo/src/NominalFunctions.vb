@@ -993,10 +993,10 @@ Module NominalFunctions
 
             If Not row Is Nothing AndAlso row.Count = 1 Then
 
-                Dim nom As Byte() = row.First 'data row found
+                Dim dataFileRow As Byte() = row.First 'data row found
 
                 ' No index ref is available on this path, so an empty ref is passed to the parser.
-                result = CType(getNominalFromDtaRecord(sageVersion, nom, String.Empty, recordNumber, Constants.ConnectionMode.sdoReadOnly), NominalCode)
+                result = CType(getNominalFromDtaRecord(sageVersion, dataFileRow, String.Empty, recordNumber, Constants.ConnectionMode.sdoReadOnly), NominalCode)
 
             End If
 
