@@ -564,7 +564,7 @@ Partial Module PurchaseOrderFunctions
 
                     ' The worksheet object holds a reference to this budget, not a copy.
                     Dim standardReport As New StandardBudgetReport(Me)
-                    report.addReport(New AdvantageCommonCode.ReportWorksheet(AddressOf standardReport.cyz), params)
+                    report.addReport(New AdvantageCommonCode.ReportWorksheet(AddressOf standardReport.getStandardBudgetRows), params)
 
                 Case Constants.SdoBudgetingType.sdoDepartment
                     Throw New NotImplementedException(StringTable.GetString(-54473388))
@@ -595,7 +595,7 @@ Partial Module PurchaseOrderFunctions
                                 params.Add(StringTable.GetString(-54473699), purchaseNominals)
 
                                 Dim departmentReport As New DepartmentBudgetReport(Me)
-                                report.addReport(New AdvantageCommonCode.ReportWorksheet(AddressOf departmentReport.cyt), params)
+                                report.addReport(New AdvantageCommonCode.ReportWorksheet(AddressOf departmentReport.getDepartmentBudgetRows), params)
                             End If
                         Next
                     End If

@@ -56,14 +56,14 @@ Partial Module PurchaseOrderFunctions
 
     Partial Private NotInheritable Class StandardBudgetReport
         ''' <summary>One row per nominal budget: the year's budget, actual and remaining amount.</summary>
-        Friend Function cyz(ByRef reportFile As ExcelDocument, ByVal theReportSettings As Dictionary(Of String, Object)) As List(Of SpreadsheetRow)
+        Friend Function getStandardBudgetRows(ByRef reportFile As ExcelDocument, ByVal theReportSettings As Dictionary(Of String, Object)) As List(Of SpreadsheetRow)
             Return budgetRows(If(_budget.standardBudgetList, New Dictionary(Of String, PocBudgetDetail)).Values, theReportSettings)
         End Function
     End Class
 
     Partial Private NotInheritable Class DepartmentBudgetReport
         ''' <summary>The same rows for the nominal budgets of the department named in the settings.</summary>
-        Friend Function cyt(ByRef reportFile As ExcelDocument, ByVal theReportSettings As Dictionary(Of String, Object)) As List(Of SpreadsheetRow)
+        Friend Function getDepartmentBudgetRows(ByRef reportFile As ExcelDocument, ByVal theReportSettings As Dictionary(Of String, Object)) As List(Of SpreadsheetRow)
             Dim departmentRef As String = CStr(theReportSettings(StringTable.GetString(-54473638)))
             Dim details As New List(Of PocBudgetDetail)
             If _budget.advancedBudgetList IsNot Nothing Then
