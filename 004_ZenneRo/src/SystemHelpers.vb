@@ -412,13 +412,13 @@ Module SystemHelpers
             _timerName = timerName
             _intervalMs = intervalMs
 
-            Call cdb(0)
+            Call RestartTimer(0)
         End Sub
 
         ''' <summary>
         ''' (Re)starts the timer: the first tick after dueTimeMs, then every interval.
         ''' </summary>
-        Protected Sub cdb(ByVal dueTimeMs As Integer)
+        Protected Sub RestartTimer(ByVal dueTimeMs As Integer)
             If _timer IsNot Nothing Then _timer.Dispose()
             _timer = New System.Threading.Timer(AddressOf OnTick, _state, dueTimeMs, _intervalMs)
         End Sub
@@ -430,7 +430,7 @@ Module SystemHelpers
 
 #Region "IDisposable"
 
-        Protected Overridable Sub __n42cbe6169d29b9de6ea7febf(ByVal disposing As Boolean)
+        Protected Overridable Sub Dispose(ByVal disposing As Boolean)
             If disposing AndAlso _timer IsNot Nothing Then
                 _timer.Dispose()
                 _timer = Nothing
@@ -438,7 +438,7 @@ Module SystemHelpers
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            __n42cbe6169d29b9de6ea7febf(True)
+            Dispose(True)
             ' The finalizer is skipped once cleanup has run through Dispose.
             GC.SuppressFinalize(Me)
         End Sub
@@ -455,7 +455,7 @@ Module SystemHelpers
             MyBase.New(callback, timerName, intervalMs)
 
             Me._delayMs = delayMs
-            Call cdb(0)
+            Call RestartTimer(0)
 
         End Sub
     End Class
@@ -474,7 +474,7 @@ Module SystemHelpers
             Me._action = action
             Me._fallbackAction = fallbackAction
 
-            Call cdb(0)
+            Call RestartTimer(0)
         End Sub
 
     End Class
