@@ -6,23 +6,23 @@
 NotInheritable Friend Class SettingsBag
 
 #Region "Fields"
-    Private _bhides As Boolean
-    Private _cchides As List(Of String)
-    Private _bvhides As Boolean
-    Private _cvhides As List(Of String)
-    Private _brhides As Boolean
-    Private _crhides As List(Of String)
-    Private _bchides As Boolean
-    Private _cchdes As List(Of String)
+    Private _enabled As Boolean
+    Private _enabledItems As List(Of String)
+    Private _visible As Boolean
+    Private _visibleItems As List(Of String)
+    Private _locked As Boolean
+    Private _lockedItems As List(Of String)
+    Private _archived As Boolean
+    Private _archivedItems As List(Of String)
 
-    Private _nnegpref As Integer
-    Private _csignpref As String
-    Private _npospref As Integer
-    Private _csymbolpref As String
-    Private _dpayd As DateTime
-    Private _dpayf As DateTime
-    Private _dsub As DateTime
-    Private _dpae As DateTime
+    Private _count As Integer
+    Private _label As String
+    Private _limit As Integer
+    Private _tag As String
+    Private _createdAt As DateTime
+    Private _updatedAt As DateTime
+    Private _expiresAt As DateTime
+    Private _lastAccessedAt As DateTime
 #End Region
 
     ''' <summary>
@@ -55,137 +55,137 @@ NotInheritable Friend Class SettingsBag
 #Region "Accessors"
 
     Friend Function GetEnabled() As Boolean
-        Return _bhides
+        Return _enabled
     End Function
 
     Friend Sub SetEnabled(ByVal value As Boolean)
-        _bhides = value
+        _enabled = value
     End Sub
 
     ''' <summary>
     ''' Returns the held list itself, not a copy, and Nothing until SetEnabledItems is given a list.
     ''' </summary>
     Friend Function GetEnabledItems() As List(Of String)
-        Return _cchides
+        Return _enabledItems
     End Function
 
     ''' <summary>
     ''' Keeps the caller's list reference and accepts Nothing.
     ''' </summary>
     Friend Sub SetEnabledItems(ByVal value As List(Of String))
-        _cchides = value
+        _enabledItems = value
     End Sub
 
     Friend Function GetVisible() As Boolean
-        Return _bvhides
+        Return _visible
     End Function
 
     Friend Sub SetVisible(ByVal value As Boolean)
-        _bvhides = value
+        _visible = value
     End Sub
 
     Friend Function GetVisibleItems() As List(Of String)
-        Return _cvhides
+        Return _visibleItems
     End Function
 
     Friend Sub SetVisibleItems(ByVal value As List(Of String))
-        _cvhides = value
+        _visibleItems = value
     End Sub
 
     Friend Function GetLocked() As Boolean
-        Return _brhides
+        Return _locked
     End Function
 
     Friend Sub SetLocked(ByVal value As Boolean)
-        _brhides = value
+        _locked = value
     End Sub
 
     Friend Function GetLockedItems() As List(Of String)
-        Return _crhides
+        Return _lockedItems
     End Function
 
     Friend Sub SetLockedItems(ByVal value As List(Of String))
-        _crhides = value
+        _lockedItems = value
     End Sub
 
     Friend Function GetArchived() As Boolean
-        Return _bchides
+        Return _archived
     End Function
 
     Friend Sub SetArchived(ByVal value As Boolean)
-        _bchides = value
+        _archived = value
     End Sub
 
     Friend Function GetArchivedItems() As List(Of String)
-        Return _cchdes
+        Return _archivedItems
     End Function
 
     Friend Sub SetArchivedItems(ByVal value As List(Of String))
-        _cchdes = value
+        _archivedItems = value
     End Sub
 
     Friend Function GetCount() As Integer
-        Return _nnegpref
+        Return _count
     End Function
 
     Friend Sub SetCount(ByVal value As Integer)
-        _nnegpref = value
+        _count = value
     End Sub
 
     Friend Function GetLabel() As String
-        Return _csignpref
+        Return _label
     End Function
 
     Friend Sub SetLabel(ByVal value As String)
-        _csignpref = value
+        _label = value
     End Sub
 
     Friend Function GetLimit() As Integer
-        Return _npospref
+        Return _limit
     End Function
 
     Friend Sub SetLimit(ByVal value As Integer)
-        _npospref = value
+        _limit = value
     End Sub
 
     Friend Function GetTag() As String
-        Return _csymbolpref
+        Return _tag
     End Function
 
     Friend Sub SetTag(ByVal value As String)
-        _csymbolpref = value
+        _tag = value
     End Sub
 
     Friend Function GetCreatedAt() As Date
-        Return _dpayd
+        Return _createdAt
     End Function
 
     Friend Sub SetCreatedAt(ByVal value As Date)
-        _dpayd = value
+        _createdAt = value
     End Sub
 
     Friend Function GetUpdatedAt() As Date
-        Return _dpayf
+        Return _updatedAt
     End Function
 
     Friend Sub SetUpdatedAt(ByVal value As Date)
-        _dpayf = value
+        _updatedAt = value
     End Sub
 
     Friend Function GetExpiresAt() As Date
-        Return _dsub
+        Return _expiresAt
     End Function
 
     Friend Sub SetExpiresAt(ByVal value As Date)
-        _dsub = value
+        _expiresAt = value
     End Sub
 
     Friend Function GetLastAccessedAt() As Date
-        Return _dpae
+        Return _lastAccessedAt
     End Function
 
     Friend Sub SetLastAccessedAt(ByVal value As Date)
-        _dpae = value
+        _lastAccessedAt = value
     End Sub
 
 #End Region
