@@ -27,7 +27,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
             wasMutexReleased = True
 
             Try
-                Me._setSml(Me._copyFromSageLiveDatabaseDone)
+                Me.connectSessionOrValidateQueue(Me._copyFromSageLiveDatabaseDone)
 
                 UpdateCache(dataFile, newModifiedTimestamp, cacheUpdate)
             Catch ex As SageAccountsExclusiveModeException
@@ -56,7 +56,7 @@ Friend NotInheritable Class SageDataCacheUpdater2
     ''' Every exception is rethrown after logging; a RecoverableException is logged only when its
     ''' message matches one known text.
     ''' </summary>
-    Private Sub _setSml(ByVal copyFromSageLiveDatabaseDone As Boolean)
+    Private Sub connectSessionOrValidateQueue(ByVal copyFromSageLiveDatabaseDone As Boolean)
         Try
             If copyFromSageLiveDatabaseDone Then
                 SageAccountsSession.ConnectSession(ZenneRo.Constants.ConnectionMode.LiveDatabase, True, 10, 0, True, False)
