@@ -9,36 +9,36 @@ Imports Newtonsoft.Json
 
 Partial Module PurchaseOrderProcessing
 
-	Friend Function DeliverPurchaseOrder(ByVal c As PurchaseOrder, ByVal d As PoDelivery,
-																				 ByVal m As PurchaseOrderUserRights, ByVal n As Integer) As ServerMessaging.Outcome
+	Friend Function DeliverPurchaseOrder(ByVal po As PurchaseOrder, ByVal delivery As PoDelivery,
+																				 ByVal userRights As PurchaseOrderUserRights, ByVal clientId As Integer) As ServerMessaging.Outcome
 		Dim result As New ServerMessaging.Outcome
 		Try
 			' The order is reloaded by id so the delivery is recorded against the stored state,
 			' not the caller's copy.
-			c = GetPurchaseOrderById(c.id, n)
+			po = GetPurchaseOrderById(po.id, clientId)
 
 			Try
-				c.recordDelivery(d, False, GetSystemSettings())
+				po.recordDelivery(delivery, False, GetSystemSettings())
 			Catch e As RecoverableException
 				result._message = StringTable.GetString(-54491056) & e.Message
 				result._succeeded = False
 				Return result
 			End Try
 
-			Dim auth As PurchaseOrderAuthorisation = New PurchaseOrderAuthorisation(m.emailAddress, m.getName,
-																																							m.getInitials, c.awaitingAuthorisationInGroup, Now, StringTable.GetString(-54490968))
-			c.addStatusAuditLine(auth)
+			Dim auth As PurchaseOrderAuthorisation = New PurchaseOrderAuthorisation(userRights.emailAddress, userRights.getName,
+																																							userRights.getInitials, po.awaitingAuthorisationInGroup, Now, StringTable.GetString(-54490968))
+			po.addStatusAuditLine(auth)
 
 			' A failed save only changes the message; the scheduled task and notifications below
 			' still run and the outcome is marked succeeded.
-			If UpdatePurchaseOrder(c, m.emailAddress, n) Then
+			If UpdatePurchaseOrder(po, userRights.emailAddress, clientId) Then
 				result._message = StringTable.GetString(-54490992)
 			Else
 				result._message = StringTable.GetString(-54490894)
 			End If
 
-			Dim scfLogRow As New ScheduledTask(StringTable.GetString(-54318676), JsonConvert.SerializeObject(c, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
-			scfLogRow.Dispatch(True, n)
+			Dim scfLogRow As New ScheduledTask(StringTable.GetString(-54318676), JsonConvert.SerializeObject(po, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
+			scfLogRow.Dispatch(True, clientId)
 
       Dim settings As PocSystemSettings = GetSystemSettings()
 
@@ -47,10 +47,10 @@ Partial Module PurchaseOrderProcessing
       ' whether the order is now complete.
       If settings.enableDeliveryManagement Then
 
-        If c.orderComplete Then
+        If po.orderComplete Then
           EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491265) & CStr(settings.sendEmailNotificationsForFinalDeliveries) & StringTable.GetString(-54298159), 52844, 0, 0)
           If settings.sendEmailNotificationsForFinalDeliveries Then
-            If Not SendPurchaseOrderEmail(c, PurchaseOrderEmailType.PO_MARKED_COMPLETE_EMAIL, n, Nothing, Nothing) Then
+            If Not SendPurchaseOrderEmail(po, PurchaseOrderEmailType.PO_MARKED_COMPLETE_EMAIL, clientId, Nothing, Nothing) Then
               ' An email failure is appended to the message but does not turn the outcome into a
               ' failure.
               result._message &= StringTable.GetString(-54491241)
@@ -59,7 +59,7 @@ Partial Module PurchaseOrderProcessing
         Else
           EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491163) & CStr(settings.sendEmailNotificationsForPartialDeliveries) & StringTable.GetString(-54298159), 52845, 0, 0)
           If settings.sendEmailNotificationsForPartialDeliveries Then
-            If Not SendPurchaseOrderEmail(c, PurchaseOrderEmailType.PARTIAL_DELIVERY_RECEIVED_EMAIL, n, Nothing, Nothing) Then
+            If Not SendPurchaseOrderEmail(po, PurchaseOrderEmailType.PARTIAL_DELIVERY_RECEIVED_EMAIL, clientId, Nothing, Nothing) Then
               result._message &= StringTable.GetString(-54491241)
             End If
           End If
@@ -77,22 +77,22 @@ Partial Module PurchaseOrderProcessing
 		Return result
 	End Function
 
-	Friend Function CancelDeliveries(ByVal c As PurchaseOrder, d As PurchaseOrderUserRights, ByVal m As Integer) As ServerMessaging.Outcome
+	Friend Function CancelDeliveries(ByVal po As PurchaseOrder, userRights As PurchaseOrderUserRights, ByVal clientId As Integer) As ServerMessaging.Outcome
 
 		Dim result As New ServerMessaging.Outcome
 
 		Try
-			c = GetPurchaseOrderById(c.id, m)
+			po = GetPurchaseOrderById(po.id, clientId)
 
-			Dim cancellation As PurchaseOrderDeliveryCancellation = New PurchaseOrderDeliveryCancellation(c, d,
+			Dim cancellation As PurchaseOrderDeliveryCancellation = New PurchaseOrderDeliveryCancellation(po, userRights,
 																																																		GetSystemSettings())
 			cancellation.cancelDeliveries()
 
-			Dim auth As PurchaseOrderAuthorisation = New PurchaseOrderAuthorisation(d.emailAddress, d.getName,
-																																							d.getInitials, c.awaitingAuthorisationInGroup, Now, StringTable.GetString(-54491571))
-			c.addStatusAuditLine(auth)
+			Dim auth As PurchaseOrderAuthorisation = New PurchaseOrderAuthorisation(userRights.emailAddress, userRights.getName,
+																																							userRights.getInitials, po.awaitingAuthorisationInGroup, Now, StringTable.GetString(-54491571))
+			po.addStatusAuditLine(auth)
 
-			If UpdatePurchaseOrder(c, d.emailAddress, m) Then
+			If UpdatePurchaseOrder(po, userRights.emailAddress, clientId) Then
 				result._message = StringTable.GetString(-54491466)
 			Else
 				result._message = StringTable.GetString(-54491396)
@@ -100,7 +100,7 @@ Partial Module PurchaseOrderProcessing
 			' The cancellation object, not the purchase order, is serialised into the scheduled
 			' task.
 			Dim scfLogRow As New ScheduledTask(StringTable.GetString(-54318699), JsonConvert.SerializeObject(cancellation, JsonSettings.DefaultOptions), ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
-			scfLogRow.Dispatch(True, m)
+			scfLogRow.Dispatch(True, clientId)
 			result._succeeded = True
 		Catch ex As Exception
 			result._message = StringTable.GetString(-54491535) & ex.Message
@@ -115,49 +115,49 @@ Partial Module PurchaseOrderProcessing
 	''' <summary>
 	''' There are some updates to be performed when the PO status is marked as fully delivered
 	''' </summary>
-	Friend Sub ReceiveDelivery(ByVal c As PurchaseOrder, ByVal d As Integer)
+	Friend Sub ReceiveDelivery(ByVal po As PurchaseOrder, ByVal clientId As Integer)
 
 
-		c = GetPurchaseOrderById(c.id, 0)
+		po = GetPurchaseOrderById(po.id, 0)
 
 		' An order with no deliveries is logged and left untouched rather than raising an error.
-		If c.deliveries Is Nothing Then
+		If po.deliveries Is Nothing Then
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54491450), 52841, 0, 0)
 			Return
 		End If
 
-		Dim fileContents As PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		Dim fileContents As PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrder)(StringTable.GetString(-54310881), po.ORDER_NUMBER)
 		If fileContents Is Nothing Then
-			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
+			Throw New RecoverableException(StringTable.GetString(-54491737) & po.id & StringTable.GetString(-54473103) & po.ORDER_NUMBER & StringTable.GetString(-54491767))
 		Else
 			' A non-zero status on the stored record means stock on order is not released again
 			' for this order.
 			If fileContents.STATUS <> 0 Then
-				c.stockOnOrderUpdateRequired = False
+				po.stockOnOrderUpdateRequired = False
 			End If
 		End If
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52794, 0, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491669) & po.ORDER_NUMBER & StringTable.GetString(-54491689), 52794, 0, 0)
 
 		' First - update the purchase order fully delivered and received status - 
-		Dim rv As Integer = 0
+		Dim firstItemRecordNumber As Integer = 0
 		Try
-			rv = c.updateStatusForPurchaseOrder(True)
+			firstItemRecordNumber = po.updateStatusForPurchaseOrder(True)
 		Catch ex As Exception
-			Throw New RecoverableException(StringTable.GetString(-54492111) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54305581) & ex.ToString)
+			Throw New RecoverableException(StringTable.GetString(-54492111) & po.id & StringTable.GetString(-54473103) & po.ORDER_NUMBER & StringTable.GetString(-54305581) & ex.ToString)
 		End Try
 
 		' Update the fully delivered and received statuses for the purchase order line items
-		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(c, rv)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52795, 0, 0)
+		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(po, firstItemRecordNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & po.ORDER_NUMBER & StringTable.GetString(-54491689), 52795, 0, 0)
 
-		If c.stockOnOrderUpdateRequired Then
+		If po.stockOnOrderUpdateRequired Then
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492042), 52796, 0, 0)
-			ReleaseStockOnOrder(c, d)
+			ReleaseStockOnOrder(po, clientId)
 		End If
 
-		Dim poToUpdate As PurchaseOrder = GetPurchaseOrderById(c.id, d)
-		Dim deliveryToUpdate As PoDelivery = c.deliveries.Last
+		Dim poToUpdate As PurchaseOrder = GetPurchaseOrderById(po.id, clientId)
+		Dim deliveryToUpdate As PoDelivery = po.deliveries.Last
 
 		' Let's retrieve the delivery information from the file, to see if the GRN was created already
 		Dim fileDelivery As PoDelivery = Nothing
@@ -174,61 +174,61 @@ Partial Module PurchaseOrderProcessing
 		If fileDelivery Is Nothing OrElse fileDelivery.grnNumber = 0 Then
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491930), 52797, 0, 0)
 			Try
-				grnCreationResult = c.createGrnForDelivery(deliveryToUpdate)
+				grnCreationResult = po.createGrnForDelivery(deliveryToUpdate)
 				deliveryToUpdate.grnNumber = grnCreationResult.getGrnNumber()
 				deliveryToUpdate.grnRecordNumbers = grnCreationResult.getAllGrnIds()
 			Catch e As Exception
 				EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54492372) & e.ToString, 52798, 0, 0)
 			End Try
-			UpdatePurchaseOrder(poToUpdate, Nothing, d)
+			UpdatePurchaseOrder(poToUpdate, Nothing, clientId)
 		End If
 
 		' The stop event is set before each write of delivery data, here and again before the
 		' order update.
 		CacheUpdateWorker.JobContext._stopEvent.Set()
-		ApplyDeliveryLines(deliveryToUpdate, c, lineNumbers)
+		ApplyDeliveryLines(deliveryToUpdate, po, lineNumbers)
 
 		CacheUpdateWorker.JobContext._stopEvent.Set()
-		c.update()
+		po.update()
 
 	End Sub
 
 	''' <summary>
 	''' Does the things a purchase order needs when it's completed
 	''' </summary>
-	Friend Sub ApplyDeliveryUpdate(ByVal c As PurchaseOrder, ByVal d As Integer)
+	Friend Sub ApplyDeliveryUpdate(ByVal po As PurchaseOrder, ByVal clientId As Integer)
 
 		' Unlike ReceiveDelivery, this does not reload the order, check for missing deliveries,
-		' release stock on order or create a GRN; c.deliveries must already hold at least one
+		' release stock on order or create a GRN; po.deliveries must already hold at least one
 		' delivery.
-		Dim fileContents As PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrder)(StringTable.GetString(-54310881), c.ORDER_NUMBER)
+		Dim fileContents As PurchaseOrder = Globals.Database.GetRecord(Of PurchaseOrder)(StringTable.GetString(-54310881), po.ORDER_NUMBER)
 		If fileContents Is Nothing Then
-			Throw New RecoverableException(StringTable.GetString(-54491737) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54491767))
+			Throw New RecoverableException(StringTable.GetString(-54491737) & po.id & StringTable.GetString(-54473103) & po.ORDER_NUMBER & StringTable.GetString(-54491767))
 		End If
 
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491669) & c.ORDER_NUMBER & StringTable.GetString(-54492298), 52827, 0, 0)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54491669) & po.ORDER_NUMBER & StringTable.GetString(-54492298), 52827, 0, 0)
 
 		' First - update the purchase order fully delivered and received status - 
-		Dim rv As Integer = 0
+		Dim firstItemRecordNumber As Integer = 0
 		Try
-			rv = c.updateStatusForPurchaseOrder(True)
+			firstItemRecordNumber = po.updateStatusForPurchaseOrder(True)
 		Catch ex As Exception
-			Throw New RecoverableException(StringTable.GetString(-54492111) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54305581) & ex.ToString)
+			Throw New RecoverableException(StringTable.GetString(-54492111) & po.id & StringTable.GetString(-54473103) & po.ORDER_NUMBER & StringTable.GetString(-54305581) & ex.ToString)
 		End Try
 
 		' Update the fully delivered and received statuses for the purchase order line items
-		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(c, rv)
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & c.ORDER_NUMBER & StringTable.GetString(-54491689), 52828, 0, 0)
+		Dim lineNumbers As List(Of Integer) = CollectDeliveryRecordNumbers(po, firstItemRecordNumber)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54305726) & lineNumbers.Count & StringTable.GetString(-54492147) & po.ORDER_NUMBER & StringTable.GetString(-54491689), 52828, 0, 0)
 
-		Dim poToUpdate As PurchaseOrder = GetPurchaseOrderById(c.id, d)
+		Dim poToUpdate As PurchaseOrder = GetPurchaseOrderById(po.id, clientId)
 
-		Dim deliveryToUpdate As PoDelivery = c.deliveries.Last
+		Dim deliveryToUpdate As PoDelivery = po.deliveries.Last
 
-		ApplyDeliveryLines(deliveryToUpdate, c, lineNumbers)
+		ApplyDeliveryLines(deliveryToUpdate, po, lineNumbers)
 
 		CacheUpdateWorker.JobContext._stopEvent.Set()
 		CacheUpdateWorker.JobContext._stopEvent.Set()
-		c.update()
+		po.update()
 
 
 	End Sub
@@ -266,10 +266,10 @@ Partial Module PurchaseOrderProcessing
 	''' ApplyDeliveryLines relies on. For example, start 120 with 120→121 and 121→0 gives [120,
 	''' 121].
 	''' </summary>
-	Private Function CollectDeliveryRecordNumbers(ByVal c As PurchaseOrder, ByVal d As Integer) As List(Of Integer)
+	Private Function CollectDeliveryRecordNumbers(ByVal po As PurchaseOrder, ByVal firstItemRecordNumber As Integer) As List(Of Integer)
 
 		Dim order As New List(Of Integer)
-		order.Add(d)
+		order.Add(firstItemRecordNumber)
 
 		' There's always one line item record per purchase order, but it can be cross referenced if the PO is 
 		' received as multiple deliveries, or if it originated from a quote.
@@ -277,7 +277,7 @@ Partial Module PurchaseOrderProcessing
 		Dim lineNumberFound As Boolean = False
 
 		Dim whereClauses As New List(Of WhereClause)
-		whereClauses.Add(New WhereClause(StringTable.GetString(-54311138), c.ORDER_NUMBER, WhereClauseComparisonOperator.EQUALS))
+		whereClauses.Add(New WhereClause(StringTable.GetString(-54311138), po.ORDER_NUMBER, WhereClauseComparisonOperator.EQUALS))
 
 		Dim soLineItems As List(Of LineItem) = Globals.Database.QueryRecordsWithPaging(Of LineItem)(StringTable.GetString(-54311163), whereClauses, StringTable.GetString(-54311053), StringTable.GetString(-54311067), 0, 0, Nothing).GetItems()
 
@@ -302,7 +302,7 @@ Partial Module PurchaseOrderProcessing
 		' The start record was not among the order's line items, so no line can be matched; fail
 		' rather than return a one-entry list.
 		If Not lineNumberFound Then
-			Throw New RecoverableException(StringTable.GetString(-54492167) & order.First & StringTable.GetString(-54492191) & c.id & StringTable.GetString(-54430205) & c.ORDER_NUMBER & StringTable.GetString(-54492214))
+			Throw New RecoverableException(StringTable.GetString(-54492167) & order.First & StringTable.GetString(-54492191) & po.id & StringTable.GetString(-54430205) & po.ORDER_NUMBER & StringTable.GetString(-54492214))
 		End If
 
 		Return order
@@ -313,16 +313,16 @@ Partial Module PurchaseOrderProcessing
 	''' Adjusts the product quantity field by each non-special line's ordered quantity, then saves
 	''' the order with the update flag cleared so the adjustment is not applied twice.
 	''' </summary>
-	Private Sub ReleaseStockOnOrder(ByVal c As PurchaseOrder, ByVal d As Integer)
+	Private Sub ReleaseStockOnOrder(ByVal po As PurchaseOrder, ByVal clientId As Integer)
 
-		For idx As Integer = 0 To c.lineItems.Count - 1
+		For idx As Integer = 0 To po.lineItems.Count - 1
 
 			' For each line item - retrieve the product
-			Dim lineItemProduct As String = c.lineItems(idx).STOCK_CODE
+			Dim lineItemProduct As String = po.lineItems(idx).STOCK_CODE
 
 			If Not ProductCode.isSpecialProduct(lineItemProduct) Then
 
-				EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492562) & idx & StringTable.GetString(-54492604) & lineItemProduct & StringTable.GetString(-54492499) & c.ORDER_NUMBER, 52799, 0, 0)
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492562) & idx & StringTable.GetString(-54492604) & lineItemProduct & StringTable.GetString(-54492499) & po.ORDER_NUMBER, 52799, 0, 0)
 
 				Dim product As ProductCode = Globals.Database.GetRecord(Of ProductCode)(StringTable.GetString(-54300749), lineItemProduct)
 				If product Is Nothing Then
@@ -333,10 +333,10 @@ Partial Module PurchaseOrderProcessing
 						' Only products with item type 0 have their quantity adjusted; other types
 						' are skipped.
 						If CDbl(product.ITEM_TYPE) = 0 Then
-							product.updateQuantityField(StringTable.GetString(-54524334), c.lineItems(idx).QTY_ORDER)
+							product.updateQuantityField(StringTable.GetString(-54524334), po.lineItems(idx).QTY_ORDER)
 						End If
 					Catch ex As Exception
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54492472) & c.id & StringTable.GetString(-54473103) & c.ORDER_NUMBER & StringTable.GetString(-54492917) & (idx + 1) & StringTable.GetString(-54492922) & c.lineItems(idx).STOCK_CODE & StringTable.GetString(-54492820) & ex.Message, 52800, 0, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54492472) & po.id & StringTable.GetString(-54473103) & po.ORDER_NUMBER & StringTable.GetString(-54492917) & (idx + 1) & StringTable.GetString(-54492922) & po.lineItems(idx).STOCK_CODE & StringTable.GetString(-54492820) & ex.Message, 52800, 0, 0)
 					End Try
 				End If
 			End If
@@ -346,9 +346,9 @@ Partial Module PurchaseOrderProcessing
 		' The flag is cleared and saved only after every line has been processed. A missing
 		' product throws before this point and leaves the flag set, while a failed quantity update
 		' on one line is logged and the loop continues.
-		c.stockOnOrderUpdateRequired = False
+		po.stockOnOrderUpdateRequired = False
 
-		UpdatePurchaseOrder(c, Nothing, d)
+		UpdatePurchaseOrder(po, Nothing, clientId)
 
 	End Sub
 
@@ -358,63 +358,63 @@ Partial Module PurchaseOrderProcessing
 	''' purchase order lines, such as unit price changes or quantity changes.  At present it is only handling unit price 
 	''' changes
 	''' </summary>
-	Private Sub ApplyDeliveryLines(ByVal c As PoDelivery, ByVal d As PurchaseOrder, ByVal m As List(Of Integer))
+	Private Sub ApplyDeliveryLines(ByVal delivery As PoDelivery, ByVal po As PurchaseOrder, ByVal recordNumbers As List(Of Integer))
 
-		For idx As Integer = 0 To c.lines.Count - 1
+		For idx As Integer = 0 To delivery.lines.Count - 1
 
 			Dim lineNumber As Integer
 
 			Dim productLineChanged As Boolean = False
-			lineNumber = c.lines(idx).line
+			lineNumber = delivery.lines(idx).line
 
 			' This code section may relate to editing a purchase order on the back of a received delivery
-			If c.lines(idx).unitPriceChanged Then
-				EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492855) & c.lines(idx).newUnitPrice & StringTable.GetString(-54492745) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54298159), 52826, 0, 0)
-				d.lineItems(lineNumber).changeInUnitPrice(c.lines(idx).newUnitPrice)
+			If delivery.lines(idx).unitPriceChanged Then
+				EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492855) & delivery.lines(idx).newUnitPrice & StringTable.GetString(-54492745) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54298159), 52826, 0, 0)
+				po.lineItems(lineNumber).changeInUnitPrice(delivery.lines(idx).newUnitPrice)
 				productLineChanged = True
 			End If
 
-			Dim delta As Decimal = c.lines(idx).qty
-			Dim quantityToTakeOffOrder As Decimal = c.lines(idx).qtyToTakeOffOrder
+			Dim delta As Decimal = delivery.lines(idx).qty
+			Dim quantityToTakeOffOrder As Decimal = delivery.lines(idx).qtyToTakeOffOrder
 
 			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54492679) & idx & StringTable.GetString(-54492772) & lineNumber & StringTable.GetString(-54492726) & delta & StringTable.GetString(-54298159), 52801, 0, 0)
 
 			' lineNumber indexes both the order's line items and the record number chain, so it
 			' must be in range for both.
-			If lineNumber > d.lineItems.Count - 1 Then
-				Throw New FatalException(StringTable.GetString(-54475675) & lineNumber & StringTable.GetString(-54475701) & d.id & StringTable.GetString(-54493129) & d.ORDER_NUMBER & StringTable.GetString(-54298159))
+			If lineNumber > po.lineItems.Count - 1 Then
+				Throw New FatalException(StringTable.GetString(-54475675) & lineNumber & StringTable.GetString(-54475701) & po.id & StringTable.GetString(-54493129) & po.ORDER_NUMBER & StringTable.GetString(-54298159))
 			End If
-			If lineNumber > m.Count - 1 Then
-				Throw New FatalException(StringTable.GetString(-54475675) & lineNumber & StringTable.GetString(-54493155) & d.id & StringTable.GetString(-54493129) & d.ORDER_NUMBER & StringTable.GetString(-54493112) & m.Count & StringTable.GetString(-54492997))
+			If lineNumber > recordNumbers.Count - 1 Then
+				Throw New FatalException(StringTable.GetString(-54475675) & lineNumber & StringTable.GetString(-54493155) & po.id & StringTable.GetString(-54493129) & po.ORDER_NUMBER & StringTable.GetString(-54493112) & recordNumbers.Count & StringTable.GetString(-54492997))
 			End If
 
 			' Totals are recalculated after the new unit price is applied and before the line
 			' quantities are written.
 			If productLineChanged Then
-				d.calculateInvoiceTotals()
+				po.calculateInvoiceTotals()
 			End If
 
 			Try
 				' The record number is taken from the chain position, so the chain must be in line
 				' order for each line to get its own record.
-				d.lineItems(lineNumber).RecordNumber = CUInt(m(lineNumber))
+				po.lineItems(lineNumber).RecordNumber = CUInt(recordNumbers(lineNumber))
 				' A record number of 0 skips the line quantity update, but the product stock below
 				' is still adjusted.
-				If d.lineItems(lineNumber).RecordNumber <> 0 Then
+				If po.lineItems(lineNumber).RecordNumber <> 0 Then
 					Try
-						d.lineItems(lineNumber).updateQuantities(LedgerDocumentFunctions.SageDocumentType.PURCHASE_ORDER, productLineChanged, True)
+						po.lineItems(lineNumber).updateQuantities(LedgerDocumentFunctions.SageDocumentType.PURCHASE_ORDER, productLineChanged, True)
 					Catch e As Exception
-						EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54493040) & d.id & StringTable.GetString(-54473103) & d.ORDER_NUMBER & StringTable.GetString(-54492917) & lineNumber & StringTable.GetString(-54305581) & e.Message, 52802, 0, 0)
+						EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54493040) & po.id & StringTable.GetString(-54473103) & po.ORDER_NUMBER & StringTable.GetString(-54492917) & lineNumber & StringTable.GetString(-54305581) & e.Message, 52802, 0, 0)
 					End Try
 				Else
 					EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54492949) & lineNumber, 52803, 0, 0)
 				End If
 			Catch e As Exception
-				Throw New RecoverableException(StringTable.GetString(-54485200) & lineNumber & StringTable.GetString(-54485130) & d.id & StringTable.GetString(-54473103) & d.ORDER_NUMBER & StringTable.GetString(-54384576) & e.ToString)
+				Throw New RecoverableException(StringTable.GetString(-54485200) & lineNumber & StringTable.GetString(-54485130) & po.id & StringTable.GetString(-54473103) & po.ORDER_NUMBER & StringTable.GetString(-54384576) & e.ToString)
 			End Try
 
 			' For this case, the product line item is separate from the overall PO quantity below..
-			Dim product As String = d.lineItems(lineNumber).STOCK_CODE
+			Dim product As String = po.lineItems(lineNumber).STOCK_CODE
 
 			If Not ProductCode.isSpecialProduct(product) Then
 
@@ -439,18 +439,18 @@ Partial Module PurchaseOrderProcessing
 					' Converts the unit price using the order's foreign rate; for example,
 					' UNIT_PRICE 12.00 at FOREIGN_RATE 1.2 gives 10.00. A rate of 0 or less leaves
 					' the price as it is.
-					If d.FOREIGN_RATE > 0 Then
-						unitPrice = d.lineItems(lineNumber).UNIT_PRICE / d.FOREIGN_RATE
+					If po.FOREIGN_RATE > 0 Then
+						unitPrice = po.lineItems(lineNumber).UNIT_PRICE / po.FOREIGN_RATE
 					Else
-						unitPrice = d.lineItems(lineNumber).UNIT_PRICE
+						unitPrice = po.lineItems(lineNumber).UNIT_PRICE
 					End If
 
-					' A positive delta is written as a goods receipt; CInt(d.ORDER_NUMBER) throws
+					' A positive delta is written as a goods receipt; CInt(po.ORDER_NUMBER) throws
 					' if the order number is not numeric.
 					If delta > 0 Then
-						StockUpdateFunctions.WriteStockUpdate(pc, delta, d.ORDER_NUMBER, StringTable.GetString(-54485031), c.deliveryReceivedDate, Constants.StockMovementType.GOODS_RECEIPT, unitPrice, c.grnNumber, CInt(d.ORDER_NUMBER))
+						StockUpdateFunctions.WriteStockUpdate(pc, delta, po.ORDER_NUMBER, StringTable.GetString(-54485031), delivery.deliveryReceivedDate, Constants.StockMovementType.GOODS_RECEIPT, unitPrice, delivery.grnNumber, CInt(po.ORDER_NUMBER))
 					ElseIf delta <> 0 Then
-						StockUpdateFunctions.WriteStockUpdate(pc, -delta, d.ORDER_NUMBER, StringTable.GetString(-54485034), c.deliveryReceivedDate, Constants.StockMovementType.PURCHASE_ORDER_AMENDMENT, unitPrice, c.grnNumber, 0)
+						StockUpdateFunctions.WriteStockUpdate(pc, -delta, po.ORDER_NUMBER, StringTable.GetString(-54485034), delivery.deliveryReceivedDate, Constants.StockMovementType.PURCHASE_ORDER_AMENDMENT, unitPrice, delivery.grnNumber, 0)
 					End If
 				End If
 			End If
@@ -462,15 +462,15 @@ Partial Module PurchaseOrderProcessing
 	''' <summary>
 	''' Returns Nothing when no template row matches; only the first row is read.
 	''' </summary>
-	Private Function LoadEmailTemplate(ByVal c As PurchaseOrderTemplateTypes, ByVal d As Integer) As PocEmailTemplate
+	Private Function LoadEmailTemplate(ByVal templateType As PurchaseOrderTemplateTypes, ByVal clientId As Integer) As PocEmailTemplate
 
 		Dim result As PocEmailTemplate = Nothing
 
 		Dim sql As String = StringTable.GetString(-54485455)
 		Dim args As New List(Of Object)
-		args.Add(c)
+		args.Add(templateType)
 
-		Dim poEmailTemplateDatatable As DataTable = Globals.Reporting.ExecuteQuery(sql, args, d)
+		Dim poEmailTemplateDatatable As DataTable = Globals.Reporting.ExecuteQuery(sql, args, clientId)
 
 		If poEmailTemplateDatatable.Rows.Count > 0 Then
 			Dim row As DataRow = poEmailTemplateDatatable.Rows(0)
@@ -489,57 +489,57 @@ Partial Module PurchaseOrderProcessing
 
 	End Function
 
-	Friend Function SaveEmailTemplate(ByVal c As PocEmailTemplate, ByVal d As Boolean, ByVal m As Integer) As Boolean
+	Friend Function SaveEmailTemplate(ByVal template As PocEmailTemplate, ByVal isDefault As Boolean, ByVal clientId As Integer) As Boolean
 
 		Dim result As Boolean = True
 
 		Dim version As Short = 1
 		Dim idColumnname As String = StringTable.GetString(-54309517)
-		Dim id As Integer = c.id
+		Dim id As Integer = template.id
 
-		' When d is set, the default template is written, matched by template type with version 0;
+		' When isDefault is set, the default template is written, matched by template type with version 0;
 		' otherwise the row is matched by id with version 1.
-		If d Then
+		If isDefault Then
 			version = 0
 			idColumnname = StringTable.GetString(-54339038)
-			id = CInt(c.templateType)
+			id = CInt(template.templateType)
 		End If
 
 		Dim sql As String = StringTable.GetString(-54485425) & idColumnname & StringTable.GetString(-54383294)
 
 		Dim args As New List(Of Object)
 		' The argument order must match the placeholders in the SQL, with the key value last.
-		args.Add(c.templateType)
-		args.Add(c.name)
-		args.Add(c.subject)
-		args.Add(c.header)
-		args.Add(c.html)
-		args.Add(c.footer)
+		args.Add(template.templateType)
+		args.Add(template.name)
+		args.Add(template.subject)
+		args.Add(template.header)
+		args.Add(template.html)
+		args.Add(template.footer)
 		args.Add(version)
 		args.Add(id)
 
 		' Exactly one affected row counts as saved; otherwise a warning is logged and False is
 		' returned.
 		If Globals.Reporting.ExecuteBatch(sql, args, 0, False).GetCount() = 1 Then
-			If Not d Then
+			If Not isDefault Then
 				' Only non-default template changes are pushed to the background service.
 				PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordLiveOperation(StringTable.GetString(-54464736), StringTable.GetString(-54321340), Nothing, Licencing.OperationId.PURCHASE_ORDER_PROCESSING)
 			End If
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54485303) & c.id, 52805, 27, m)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54485303) & template.id, 52805, 27, clientId)
 			Return result
 
 		End If
-		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54485735) & c.id, 52806, 27, m)
+		EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringTable.GetString(-54485735) & template.id, 52806, 27, clientId)
 		Return False
 
 	End Function
 
-	Friend Function GetTemplateBody(ByVal c As PurchaseOrderTemplateTypes) As String
+	Friend Function GetTemplateBody(ByVal templateType As PurchaseOrderTemplateTypes) As String
 
 		Dim sb As New System.Text.StringBuilder(StringTable.GetString(-54374888))
 
 		' A type not listed here gets only the opening and closing fragments.
-		Select Case c
+		Select Case templateType
 
 			Case PurchaseOrderTemplateTypes.PDF
 				sb.Append(StringTable.GetString(-54485664))
@@ -591,10 +591,10 @@ Partial Module PurchaseOrderProcessing
 
 	End Function
 
-	Private Function RenderPurchaseOrderPdf(ByVal c As PurchaseOrder, ByVal d As PurchaseOrderUserRights,
-											 ByVal m As PurchaseOrderDocumentType, ByVal n As Integer) As Byte()
+	Private Function RenderPurchaseOrderPdf(ByVal po As PurchaseOrder, ByVal userRights As PurchaseOrderUserRights,
+											 ByVal documentType As PurchaseOrderDocumentType, ByVal clientId As Integer) As Byte()
 
-		Dim resources As ValueHolder = BuildPdfContent(c, d, m, n)
+		Dim resources As ValueHolder = BuildPdfContent(po, userRights, documentType, clientId)
 		Dim systemSettings As PocSystemSettings = GetSystemSettings()
 
 		Dim footer As String = Nothing
@@ -615,19 +615,19 @@ Partial Module PurchaseOrderProcessing
 		Dim pdfOptions As New PdfSettings
 		pdfOptions.SetLandscape(systemSettings.pdfLandscape)
 
-		Return ServerPdfHandler.ConvertHtmlToPdf(resources.GetPrimaryValue(), footer, StringTable.GetString(-54424080), pdfOptions, n)
+		Return ServerPdfHandler.ConvertHtmlToPdf(resources.GetPrimaryValue(), footer, StringTable.GetString(-54424080), pdfOptions, clientId)
 
 
 	End Function
 
 	''' <summary>
-	''' Sends the rendered order to the user in d, from the raiser's address. Failures are logged
+	''' Sends the rendered order to the user in userRights, from the raiser's address. Failures are logged
 	''' and reported only through the success flag, with no message set.
 	''' </summary>
-	Private Function EmailPurchaseOrder(ByVal c As PurchaseOrder,
-											 ByVal d As PurchaseOrderUserRights,
-											 ByVal m As PurchaseOrderDocumentType,
-											 ByVal n As Integer) As ServerMessaging.Outcome
+	Private Function EmailPurchaseOrder(ByVal po As PurchaseOrder,
+											 ByVal userRights As PurchaseOrderUserRights,
+											 ByVal documentType As PurchaseOrderDocumentType,
+											 ByVal clientId As Integer) As ServerMessaging.Outcome
 
 		Dim result As New ServerMessaging.Outcome
 		result._succeeded = True
@@ -636,32 +636,32 @@ Partial Module PurchaseOrderProcessing
 
 		Try
 			' 1. Fetch the pdf
-			Dim resources As ValueHolder = BuildPdfContent(c, d, m, n)
+			Dim resources As ValueHolder = BuildPdfContent(po, userRights, documentType, clientId)
 
 			Dim messageBodyAsHtml As New System.Text.StringBuilder
 			messageBodyAsHtml.Append(resources.GetPrimaryValue())
 			messageBodyAsHtml.Append(resources.GetSecondaryValue())
 
-			Dim dearName As String = StringTable.GetString(-54486414) & c.raisedByName
-			Dim fromAddress As String = c.raisedByEmailAddress
-			Dim fromName As String = c.raisedByName
+			Dim dearName As String = StringTable.GetString(-54486414) & po.raisedByName
+			Dim fromAddress As String = po.raisedByEmailAddress
+			Dim fromName As String = po.raisedByName
 
 			Dim recipientAddresses As New HashSet(Of String)
 			Dim bccRecipients As New List(Of String)
 
-			Dim subject As String = StringTable.GetString(-54486449) & c.ORDER_NUMBER
+			Dim subject As String = StringTable.GetString(-54486449) & po.ORDER_NUMBER
 
-			Dim labelRaisedByWithEmailAddress As String = d.name & StringTable.GetString(-54299025) & d.emailAddress & StringTable.GetString(-54299034)
+			Dim labelRaisedByWithEmailAddress As String = userRights.name & StringTable.GetString(-54299025) & userRights.emailAddress & StringTable.GetString(-54299034)
 			' The recipient is a display label combining the user's name and address.
 			recipientAddresses.Add(labelRaisedByWithEmailAddress)
 
 
-			SendEmailToRecipients(dearName, fromAddress, recipientAddresses.ToList, fromName, bccRecipients, c, subject, messageBodyAsHtml.ToString, n, Nothing, systemSettings, True)
+			SendEmailToRecipients(dearName, fromAddress, recipientAddresses.ToList, fromName, bccRecipients, po, subject, messageBodyAsHtml.ToString, clientId, Nothing, systemSettings, True)
 			result._message = StringTable.GetString(-54341009) & labelRaisedByWithEmailAddress
 
 
 		Catch e As Exception
-			EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54486348) & e.ToString, 52807, 0, n)
+			EventLogWriter.WriteLog(EventLogWriter.LogLevel.[Error], StringTable.GetString(-54486348) & e.ToString, 52807, 0, clientId)
 			result._succeeded = False
 		End Try
 
@@ -673,15 +673,15 @@ Partial Module PurchaseOrderProcessing
 	''' Loads the raiser's rights and sends to the supplier; only the success flag of the outcome is
 	''' returned.
 	''' </summary>
-	Friend Function SendPurchaseOrderEmail(ByVal c As PurchaseOrder, ByVal d As PurchaseOrderDocumentType, ByVal m As String,
-											ByVal n As Boolean, ByVal s As Integer) As Boolean
+	Friend Function SendPurchaseOrderEmail(ByVal po As PurchaseOrder, ByVal documentType As PurchaseOrderDocumentType, ByVal currentUserId As String,
+											ByVal includeAttachments As Boolean, ByVal clientId As Integer) As Boolean
 
-		Dim r As New PurchaseOrderUserRights With {.emailAddress = c.raisedByEmailAddress}
-		r = LoadUserRights(r, m, s)
+		Dim raiserRights As New PurchaseOrderUserRights With {.emailAddress = po.raisedByEmailAddress}
+		raiserRights = LoadUserRights(raiserRights, currentUserId, clientId)
 
-		Dim rv As ServerMessaging.Outcome = SendPurchaseOrderEmail(c, r, EmailTarget.SUPPLIER, d, n, s)
+		Dim outcome As ServerMessaging.Outcome = SendPurchaseOrderEmail(po, raiserRights, EmailTarget.SUPPLIER, documentType, includeAttachments, clientId)
 
-		Return rv._succeeded
+		Return outcome._succeeded
 
 	End Function
 
