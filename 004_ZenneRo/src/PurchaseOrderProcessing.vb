@@ -10,198 +10,198 @@ Partial Module PurchaseOrderProcessing
 
         Return _cachedSystemSettings
     End Function
-    Friend Sub SetSystemSettings(c As PurchaseOrderFunctions.PocSystemSettings)
-        If c Is Nothing Then c = New PurchaseOrderFunctions.PocSystemSettings
+    Friend Sub SetSystemSettings(systemSettings As PurchaseOrderFunctions.PocSystemSettings)
+        If systemSettings Is Nothing Then systemSettings = New PurchaseOrderFunctions.PocSystemSettings
 
-        _cachedSystemSettings = c
+        _cachedSystemSettings = systemSettings
     End Sub
 
-    Friend Function ProcessPurchaseOrderMessage(c As PurchaseOrderFunctions.PurchaseOrderMessage, e As Integer) As PurchaseOrderFunctions.PurchaseOrderMessage
-        Dim m As New PurchaseOrderFunctions.PurchaseOrderMessage
-        Dim n As Boolean = True
+    Friend Function ProcessPurchaseOrderMessage(request As PurchaseOrderFunctions.PurchaseOrderMessage, clientId As Integer) As PurchaseOrderFunctions.PurchaseOrderMessage
+        Dim response As New PurchaseOrderFunctions.PurchaseOrderMessage
+        Dim succeeded As Boolean = True
 
-        If c Is Nothing Then c = New PurchaseOrderFunctions.PurchaseOrderMessage
-        If c.command Is Nothing OrElse ExtensionMethods.isNullEmptyOrWhiteSpace(c.command) Then c.command = String.Empty
+        If request Is Nothing Then request = New PurchaseOrderFunctions.PurchaseOrderMessage
+        If request.command Is Nothing OrElse ExtensionMethods.isNullEmptyOrWhiteSpace(request.command) Then request.command = String.Empty
 
         If Not _initialised Then
             DataCacheRefresher.LoadProcessTables(ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING)
             _initialised = True
         End If
 
-        BackgroundServiceManagement.EnableService("ADVNATAGE_SERVICES_HUB_SERVICE_FLAG", True, e)
+        BackgroundServiceManagement.EnableService("ADVNATAGE_SERVICES_HUB_SERVICE_FLAG", True, clientId)
 
-        Select Case c.command
+        Select Case request.command
             Case "POC_BEGIN"
-                m.userRights = LoadUserRights(c.userRights, c.emailAddress, e)
+                response.userRights = LoadUserRights(request.userRights, request.emailAddress, clientId)
             Case "POC_GET_USERS"
-                With c
+                With request
                     If .userRightsList.Count = 1 AndAlso
                     (.userRightsList(0).name = "POC_GET_USERS" And
                     .userRightsList(0).emailAddress = "advanceSynchJsonDataService@caltavan.co.uk") Then   'This is to avoid the psuedo user being included in the user list
-                        m.userRightsList = GetUserRightsList(e)
+                        response.userRightsList = GetUserRightsList(clientId)
                     Else
                         Dim userRightsList As New List(Of PurchaseOrderFunctions.PurchaseOrderUserRights)
                         For Each x In .userRightsList
-                            x = LoadUserRights(x, .emailAddress, e)
+                            x = LoadUserRights(x, .emailAddress, clientId)
                             If Not x.userRightsSet Then x.poAccess = PurchaseOrderFunctions.PurchaseOrderAccessLevel.OWN
                             userRightsList.Add(x)
                         Next
-                        m.userRightsList = userRightsList
-                        'the update of the users can be done after we have set m.userRightsList so the user doesn't have to wait.
-                        If .userListIsUpToDate Then UpdateUserEmailList(c.userRightsList, e)
+                        response.userRightsList = userRightsList
+                        'the update of the users can be done after we have set response.userRightsList so the user doesn't have to wait.
+                        If .userListIsUpToDate Then UpdateUserEmailList(request.userRightsList, clientId)
                     End If
                 End With
             Case "POC_ENSURE_USERS_RIGHTS_ARE_UP_TO_DATE"
-                m.userRightsList = GetSortedUserRightsList(e)
+                response.userRightsList = GetSortedUserRightsList(clientId)
             Case "POC_START_CHECKOUT"
-                n = SaveUserRights(c.userRights, c.emailAddress)
+                succeeded = SaveUserRights(request.userRights, request.emailAddress)
             Case "GET_POC_BUDGET_DETAIL"
-                n = DeleteUserRights(c.userRights, e)
+                succeeded = DeleteUserRights(request.userRights, clientId)
             Case "POC_CHECKOUT_DATA_FIELD"
-                n = CreateUserRights(c.userRights, c.emailAddress, e)
+                succeeded = CreateUserRights(request.userRights, request.emailAddress, clientId)
             Case "POC_GET_GROUPS"
-                m.poaGroups = GetAuthorisationGroups(e)
+                response.poaGroups = GetAuthorisationGroups(clientId)
             Case "POC_GET_GROUP"
-                With CreateAuthorisationGroup(c.poaGroup, Nothing)
-                    n = ._succeeded
-                    m.poaGroup = c.poaGroup
-                    m.poaGroup.id = ._code
+                With CreateAuthorisationGroup(request.poaGroup, Nothing)
+                    succeeded = ._succeeded
+                    response.poaGroup = request.poaGroup
+                    response.poaGroup.id = ._code
                 End With
             Case "POC_GET_APP_GROUP"
-                n = UpdateAuthorisationGroup(c.poaGroup, c.emailAddress, e)
+                succeeded = UpdateAuthorisationGroup(request.poaGroup, request.emailAddress, clientId)
             Case "POC_SAVE_GROUP"
-                With DeleteAuthorisationGroup(c.poaGroup, e)
-                    n = ._succeeded
-                    m.message = ._message
+                With DeleteAuthorisationGroup(request.poaGroup, clientId)
+                    succeeded = ._succeeded
+                    response.message = ._message
                 End With
             Case "POC_GET_LIST"
-                m.purchaseOrders = GetMemorisedPurchaseOrders(c.emailAddress, e)
+                response.purchaseOrders = GetMemorisedPurchaseOrders(request.emailAddress, clientId)
             Case "POC_SEARCH"
-                With SaveMemorisedPurchaseOrder(c.po, c.emailAddress, e)
-                    n = ._succeeded
-                    m.po = c.po
-                    m.po.id = ._code
+                With SaveMemorisedPurchaseOrder(request.po, request.emailAddress, clientId)
+                    succeeded = ._succeeded
+                    response.po = request.po
+                    response.po.id = ._code
                 End With
             Case "POC_GET_HEADER_ROWS"
-                n = DeletePurchaseOrder(c.po, e)
+                succeeded = DeletePurchaseOrder(request.po, clientId)
             Case "POC_GET_HEADER"
-                n = SubmitPurchaseOrder(c.po, e)
+                succeeded = SubmitPurchaseOrder(request.po, clientId)
             Case "POC_CHECKOUT", "POC_SAVE"
-                With ProcessPurchaseOrder(c.po, c.userRights, e)
-                    n = ._succeeded
-                    m.message = ._message
+                With ProcessPurchaseOrder(request.po, request.userRights, clientId)
+                    succeeded = ._succeeded
+                    response.message = ._message
                 End With
             Case "POC_LOADS_BASKETS"
-                n = UpdatePurchaseOrder(c.po, Nothing, e)
+                succeeded = UpdatePurchaseOrder(request.po, Nothing, clientId)
             Case "POC_GET_POS"
-                Dim emailAddress As String = c.emailAddress.ToLower
-                Dim raisedInTeam As String = c.raisedInTeamString
-                If String.IsNullOrEmpty(raisedInTeam) Then raisedInTeam = CStr(c.raisedInTeam)
-                m.purchaseOrders = SearchPurchaseOrders(emailAddress, raisedInTeam, c.po.poStatus, c.purchaseOrderListSize, c.purchaseOrderListOffset, c.purchaseOrderListOrderByColumn, c.purchaseOrderListOrderByDirection, c.filterText, c.filterby, e)
+                Dim emailAddress As String = request.emailAddress.ToLower
+                Dim raisedInTeam As String = request.raisedInTeamString
+                If String.IsNullOrEmpty(raisedInTeam) Then raisedInTeam = CStr(request.raisedInTeam)
+                response.purchaseOrders = SearchPurchaseOrders(emailAddress, raisedInTeam, request.po.poStatus, request.purchaseOrderListSize, request.purchaseOrderListOffset, request.purchaseOrderListOrderByColumn, request.purchaseOrderListOrderByDirection, request.filterText, request.filterby, clientId)
             Case "POC_GET_APPROVERS_POS"
-                m.purchaseOrders = GetPurchaseOrdersForUser(c.emailAddress.ToLower, e)
+                response.purchaseOrders = GetPurchaseOrdersForUser(request.emailAddress.ToLower, clientId)
             Case "POC_REAPPROVE"
-                Dim emailAddress As String = c.emailAddress.ToLower
+                Dim emailAddress As String = request.emailAddress.ToLower
                 Try
-                    With AuthorisePurchaseOrder(c.po, emailAddress, e)
-                        n = ._succeeded
-                        m.message = ._message
+                    With AuthorisePurchaseOrder(request.po, emailAddress, clientId)
+                        succeeded = ._succeeded
+                        response.message = ._message
                     End With
                 Catch ex As ValidationException
-                    n = False
-                    m.message = ex.Message
+                    succeeded = False
+                    response.message = ex.Message
                 End Try
             Case "POC_SET_UP_APPROVAL_PROCESS"
-                n = ChangePurchaseOrderStatus(c.po, c.emailAddress.ToLower, c.userRights, "", e)
+                succeeded = ChangePurchaseOrderStatus(request.po, request.emailAddress.ToLower, request.userRights, "", clientId)
             Case "POC_APPROVE"
-                n = ChangePurchaseOrderStatus(c.po, c.emailAddress.ToLower, c.userRights, "APPROVE", e)
+                succeeded = ChangePurchaseOrderStatus(request.po, request.emailAddress.ToLower, request.userRights, "APPROVE", clientId)
             Case "POC_REJECT"
-                Dim emailAddress As String = c.emailAddress.ToLower
-                If PurchaseOrderFunctions.AwaitingAuthorisationStatuses.ShortColumnNames.Contains(c.po.poStatus) Then
-                    n = ChangePurchaseOrderStatus(c.po, emailAddress, c.userRights, "REJECT", e)
+                Dim emailAddress As String = request.emailAddress.ToLower
+                If PurchaseOrderFunctions.AwaitingAuthorisationStatuses.ShortColumnNames.Contains(request.po.poStatus) Then
+                    succeeded = ChangePurchaseOrderStatus(request.po, emailAddress, request.userRights, "REJECT", clientId)
                 Else
-                    m.message = "This purchase order is not awaiting authorisation."
-                    n = False
+                    response.message = "This purchase order is not awaiting authorisation."
+                    succeeded = False
                 End If
             Case "POC_EXTERNAL_CHANGE_QUOTE_TO_ON_ORDER"
-                m = LoadPurchaseOrderMessageData(m, e)
-                n = m.operationSucceeded
-                m.logJsonString = False
+                response = LoadPurchaseOrderMessageData(response, clientId)
+                succeeded = response.operationSucceeded
+                response.logJsonString = False
             Case "POC_GET_FLUX_CAPACIATOR"
-                m.poaObject = BuildBudgetJson(c.poaObjectName, c.actionToTake, c.emailAddress, e)
+                response.poaObject = BuildBudgetJson(request.poaObjectName, request.actionToTake, request.emailAddress, clientId)
             Case "POC_SAVE_FLUX_CAPACIATOR"
-                Dim temp = DeserializeAuthorisationObject(c.poaObjectName, c.poaObject, e)
-                n = SaveAndAuditRecord(c.poaObjectName, temp, c.emailAddress, e)
+                Dim temp = DeserializeAuthorisationObject(request.poaObjectName, request.poaObject, clientId)
+                succeeded = SaveAndAuditRecord(request.poaObjectName, temp, request.emailAddress, clientId)
             Case "POC_PRINT"
-                With DeliverPurchaseOrder(c.po, c.delivery, c.userRights, e)
-                    n = ._succeeded
-                    m.message = ._message
+                With DeliverPurchaseOrder(request.po, request.delivery, request.userRights, clientId)
+                    succeeded = ._succeeded
+                    response.message = ._message
                 End With
             Case "POC_EMAIL"
-                With CancelDeliveries(c.po, c.userRights, e)
-                    n = ._succeeded
-                    m.message = ._message
+                With CancelDeliveries(request.po, request.userRights, clientId)
+                    succeeded = ._succeeded
+                    response.message = ._message
                 End With
             Case "POC_DUPLICATE"
-                n = UpdatePurchaseOrder(c.po, c.emailAddress.ToLower, c.userRights, e)
+                succeeded = UpdatePurchaseOrder(request.po, request.emailAddress.ToLower, request.userRights, clientId)
             Case "POC_MARK_FINALISED"
-                n = UncancelPurchaseOrder(c.po, c.emailAddress.ToLower, c.userRights, e)
+                succeeded = UncancelPurchaseOrder(request.po, request.emailAddress.ToLower, request.userRights, clientId)
             Case "POC_GET_EMAIL_TEMPLATE"
-                m.theEmailTemplate = LoadEmailTemplate(c.templateType, e)
+                response.theEmailTemplate = LoadEmailTemplate(request.templateType, clientId)
             Case "POC_UPDATE_EMAIL"
-                n = SaveEmailTemplate(c.theEmailTemplate, False, e)
+                succeeded = SaveEmailTemplate(request.theEmailTemplate, False, clientId)
             Case "POC_PO_PDF_CONTENT"
-                m.pdfContent = RenderPurchaseOrderPdf(c.po, c.userRights, c.poDocType, e)
+                response.pdfContent = RenderPurchaseOrderPdf(request.po, request.userRights, request.poDocType, clientId)
             Case "POC_PO_PDF_EMAIL"
-                With EmailPurchaseOrder(c.po, c.userRights, c.poDocType, e)
-                    n = ._succeeded
-                    m.message = ._message
+                With EmailPurchaseOrder(request.po, request.userRights, request.poDocType, clientId)
+                    succeeded = ._succeeded
+                    response.message = ._message
                 End With
             Case "POC_PO_PDF_EMAIL_TO_SUPPLIER"
-                With SendPurchaseOrderEmail(GetPurchaseOrderById(c.po.id, e), c.userRights, CreditControllerFunctions.EmailTarget.SUPPLIER, c.poDocType, False, e)
-                    n = ._succeeded
-                    m.message = ._message
+                With SendPurchaseOrderEmail(GetPurchaseOrderById(request.po.id, clientId), request.userRights, CreditControllerFunctions.EmailTarget.SUPPLIER, request.poDocType, False, clientId)
+                    succeeded = ._succeeded
+                    response.message = ._message
                 End With
             Case "POC_PO_PDF_EMAIL_TO_SELF"
-                With SendPurchaseOrderEmail(GetPurchaseOrderById(c.po.id, e), c.userRights, CreditControllerFunctions.EmailTarget.INTERNAL, c.poDocType, False, e)
-                    n = ._succeeded
-                    m.message = ._message
+                With SendPurchaseOrderEmail(GetPurchaseOrderById(request.po.id, clientId), request.userRights, CreditControllerFunctions.EmailTarget.INTERNAL, request.poDocType, False, clientId)
+                    succeeded = ._succeeded
+                    response.message = ._message
                 End With
             Case "POC_GET_PROJECT_DATA_COLLECTION_STATUS"
                 Select Case Settings.getValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
                     Case "REQUIRED"
                         StartBackgroundRestart()
-                        n = False
-                        m.message = "Project costs collection is beginning."
+                        succeeded = False
+                        response.message = "Project costs collection is beginning."
                     Case "COLLECTING"
-                        n = False
-                        m.message = "Collection is already in progress"
+                        succeeded = False
+                        response.message = "Collection is already in progress"
                     Case "COMPLETE"
                         Try
-                            m.projectCostAnalysisList = LoadProjectCostAnalyses(c.includeClosedProjects, e)
+                            response.projectCostAnalysisList = LoadProjectCostAnalyses(request.includeClosedProjects, clientId)
                         Catch ex As Exception
-                            n = False
-                            m.message = ex.Message
+                            succeeded = False
+                            response.message = ex.Message
                         End Try
                 End Select
             Case "POC_RESET_PROJECT_DATA_COLLECTION"
                 Settings.setValue("PURCHASE_ORDER_PROCESSING_PROJECT_COLLECTION_STATUS" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()), "REQUIRED")
                 Globals.Database.ClearCompanyTables()
                 StartBackgroundRestart()
-                n = True
-                m.message = "Project costs collection is beginning."
+                succeeded = True
+                response.message = "Project costs collection is beginning."
             Case "POC_GET_PO"
-                m.responseFlag = PurchaseOrderExists(c.po.id, e)
+                response.responseFlag = PurchaseOrderExists(request.po.id, clientId)
             Case Else
-                n = False
-                m.message = "You don't have permission."
+                succeeded = False
+                response.message = "You don't have permission."
         End Select
 
-        m.operationSucceeded = n
-        Return m
+        response.operationSucceeded = succeeded
+        Return response
     End Function
 
-    Private Function PurchaseOrderExists(orderId As Integer, v As Integer) As Boolean
+    Private Function PurchaseOrderExists(orderId As Integer, clientId As Integer) As Boolean
         Dim result As Boolean = False
 
         If Globals.Database.GetRecord(Of PurchaseOrderFunctions.PurchaseOrder)("ID", orderId) IsNot Nothing Then result = True
@@ -217,67 +217,67 @@ Partial Module PurchaseOrderProcessing
         tempThread.Start()
     End Sub
 
-    Friend Function BuildBudgetJson(poaObjectName As String, actionToTake As String, emailAddress As String, e As Integer) As String
+    Friend Function BuildBudgetJson(poaObjectName As String, actionToTake As String, emailAddress As String, clientId As Integer) As String
         Dim returnString As String = Nothing
 
         Select Case poaObjectName
             Case "PURCHASE_ORDER_PROCESSING_SYSTEM_SETTINGS"
-                returnString = ResolveAccountReference(poaObjectName, e)
+                returnString = ResolveAccountReference(poaObjectName, clientId)
             Case "PURCHASE_ORDER_PROCESSING_BUDGET"
-                returnString = ResolveAccountReference(poaObjectName, e)
+                returnString = ResolveAccountReference(poaObjectName, clientId)
                 If actionToTake = "GetBudget" Then
                     Dim theBudget = Newtonsoft.Json.JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PocBudget)(returnString, JsonSettings.DefaultOptions)
                     ApplyBudgetingMode(theBudget)
-                    SaveAndAuditRecord(poaObjectName, theBudget, emailAddress, e)
+                    SaveAndAuditRecord(poaObjectName, theBudget, emailAddress, clientId)
                     returnString = Newtonsoft.Json.JsonConvert.SerializeObject(theBudget, JsonSettings.DefaultOptions)
                 End If
             Case "PURCHASE_ORDER_PROCESSING_APPROVAL_SETTINGS"
-                returnString = ResolveAccountReference(poaObjectName, e)
+                returnString = ResolveAccountReference(poaObjectName, clientId)
         End Select
 
         Return returnString
     End Function
 
-    Private Sub ApplyBudgetingMode(ByRef b As PurchaseOrderFunctions.PocBudget)
+    Private Sub ApplyBudgetingMode(ByRef theBudget As PurchaseOrderFunctions.PocBudget)
         Dim setupData = SetupDataFunctions.SetupData.getSetupData(CType(0, Constants.ConnectionMode), False)
 
-        b.budgetType = setupData.BUDGETING_TYPE
+        theBudget.budgetType = setupData.BUDGETING_TYPE
 
-        Select Case b.budgetType
+        Select Case theBudget.budgetType
             Case Constants.SdoBudgetingType.sdoNominalStandard
-                FillStandardBudgets(b)
+                FillStandardBudgets(theBudget)
             Case Constants.SdoBudgetingType.sdoNominalAdvanced
-                FillAdvancedBudgets(b)
+                FillAdvancedBudgets(theBudget)
             Case Constants.SdoBudgetingType.sdoDepartment
-                ApplyDepartmentBudget(b)
+                ApplyDepartmentBudget(theBudget)
             Case Constants.SdoBudgetingType.sdoDepartmentAndNominal
-                PopulateAdvancedBudgets(b)
+                PopulateAdvancedBudgets(theBudget)
         End Select
     End Sub
 
-    Private Sub FillStandardBudgets(ByRef b As PurchaseOrderFunctions.PocBudget)
+    Private Sub FillStandardBudgets(ByRef theBudget As PurchaseOrderFunctions.PocBudget)
         Dim financialYear As Integer
         financialYear = SetupDataFunctions.SetupData.getFinancialYear
 
-        If b.standardBudgetList Is Nothing Then b.standardBudgetList = New Dictionary(Of String, PurchaseOrderFunctions.PocBudgetDetail)
+        If theBudget.standardBudgetList Is Nothing Then theBudget.standardBudgetList = New Dictionary(Of String, PurchaseOrderFunctions.PocBudgetDetail)
 
         For Each i In NominalFunctions.NominalCode.getNominalCodes(CType(0, Constants.ConnectionMode), False, False, Nothing)
-            If Not b.standardBudgetList.ContainsKey(i.ACCOUNT_REF) Then
-                b.standardBudgetList(i.ACCOUNT_REF) = New PurchaseOrderFunctions.PocBudgetDetail
+            If Not theBudget.standardBudgetList.ContainsKey(i.ACCOUNT_REF) Then
+                theBudget.standardBudgetList(i.ACCOUNT_REF) = New PurchaseOrderFunctions.PocBudgetDetail
             End If
 
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 0, Convert.ToDouble(i.BUDGET_MTH1))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 1, Convert.ToDouble(i.BUDGET_MTH2))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 2, Convert.ToDouble(i.BUDGET_MTH3))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 3, Convert.ToDouble(i.BUDGET_MTH4))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 4, Convert.ToDouble(i.BUDGET_MTH5))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 5, Convert.ToDouble(i.BUDGET_MTH6))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 6, Convert.ToDouble(i.BUDGET_MTH7))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 7, Convert.ToDouble(i.BUDGET_MTH8))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 8, Convert.ToDouble(i.BUDGET_MTH9))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 9, Convert.ToDouble(i.BUDGET_MTH10))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 10, Convert.ToDouble(i.BUDGET_MTH11))
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 11, Convert.ToDouble(i.BUDGET_MTH12))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 0, Convert.ToDouble(i.BUDGET_MTH1))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 1, Convert.ToDouble(i.BUDGET_MTH2))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 2, Convert.ToDouble(i.BUDGET_MTH3))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 3, Convert.ToDouble(i.BUDGET_MTH4))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 4, Convert.ToDouble(i.BUDGET_MTH5))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 5, Convert.ToDouble(i.BUDGET_MTH6))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 6, Convert.ToDouble(i.BUDGET_MTH7))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 7, Convert.ToDouble(i.BUDGET_MTH8))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 8, Convert.ToDouble(i.BUDGET_MTH9))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 9, Convert.ToDouble(i.BUDGET_MTH10))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 10, Convert.ToDouble(i.BUDGET_MTH11))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, 11, Convert.ToDouble(i.BUDGET_MTH12))
             Dim budge As Decimal = 0
             budge += i.BUDGET_MTH1
             budge += i.BUDGET_MTH2
@@ -291,14 +291,14 @@ Partial Module PurchaseOrderProcessing
             budge += i.BUDGET_MTH10
             budge += i.BUDGET_MTH11
             budge += i.BUDGET_MTH12
-            b.standardBudgetList(i.ACCOUNT_REF).setBudgetForYear(financialYear, Convert.ToDouble(budge))
+            theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForYear(financialYear, Convert.ToDouble(budge))
         Next
     End Sub
 
-    Private Sub FillAdvancedBudgets(ByRef b As PurchaseOrderFunctions.PocBudget)
+    Private Sub FillAdvancedBudgets(ByRef theBudget As PurchaseOrderFunctions.PocBudget)
         Dim financialYear As Integer
         financialYear = SetupDataFunctions.SetupData.getFinancialYear
-        If b.standardBudgetList Is Nothing Then b.standardBudgetList = New Dictionary(Of String, PurchaseOrderFunctions.PocBudgetDetail)
+        If theBudget.standardBudgetList Is Nothing Then theBudget.standardBudgetList = New Dictionary(Of String, PurchaseOrderFunctions.PocBudgetDetail)
 
         For Each i In NominalFunctions.NominalCode.getNominalCodes(CType(0, Constants.ConnectionMode), False, False, Nothing)
             Dim annualBudget As Decimal = 0
@@ -308,21 +308,21 @@ Partial Module PurchaseOrderProcessing
                 If budget IsNot Nothing Then
                     Dim monthlyBudget As Decimal = budget.Budget
                     If monthlyBudget > 0 Then
-                        If Not b.standardBudgetList.ContainsKey(i.ACCOUNT_REF) Then
-                            b.standardBudgetList(i.ACCOUNT_REF) = New PurchaseOrderFunctions.PocBudgetDetail
+                        If Not theBudget.standardBudgetList.ContainsKey(i.ACCOUNT_REF) Then
+                            theBudget.standardBudgetList(i.ACCOUNT_REF) = New PurchaseOrderFunctions.PocBudgetDetail
                         End If
-                        b.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, a, Convert.ToDouble(monthlyBudget))
-                        annualBudget += b.standardBudgetList(i.ACCOUNT_REF).getBudgetForMonth(financialYear, a).Item1
+                        theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForMonth(financialYear, a, Convert.ToDouble(monthlyBudget))
+                        annualBudget += theBudget.standardBudgetList(i.ACCOUNT_REF).getBudgetForMonth(financialYear, a).Item1
                     End If
                 End If
             Next
             If annualBudget > 0 Then
-                b.standardBudgetList(i.ACCOUNT_REF).setBudgetForYear(financialYear, Convert.ToDouble(annualBudget))
+                theBudget.standardBudgetList(i.ACCOUNT_REF).setBudgetForYear(financialYear, Convert.ToDouble(annualBudget))
             End If
         Next
     End Sub
 
-    Private Sub ApplyDepartmentBudget(ByRef b As PurchaseOrderFunctions.PocBudget)
+    Private Sub ApplyDepartmentBudget(ByRef theBudget As PurchaseOrderFunctions.PocBudget)
         Throw New NotImplementedException("Department budgets are not supported.")
     End Sub
 End Module
