@@ -86,29 +86,29 @@ Partial Module PurchaseOrderProcessing
     ''' <returns>list of nominal codes</returns>
     Friend Function GetPurchaseNominalCodes(ByVal useNominalsRestrictionSettingInSystemData As Boolean, ByVal useNominalsRestrictionSetting As Boolean, ByVal requiredNominalFields As List(Of String)) As List(Of NominalFunctions.NominalCode)
 
-        Dim n As List(Of NominalFunctions.NominalCode) = Nothing
+        Dim nominalCodes As List(Of NominalFunctions.NominalCode) = Nothing
 
         ' new execution path based on whether or not budgeting is restricted to purchase nominals
-        Dim s As PurchaseOrderFunctions.PocSystemSettings = GetSystemSettings()
+        Dim systemSettings As PurchaseOrderFunctions.PocSystemSettings = GetSystemSettings()
         ' Filtering applies only when restriction is on and a purchase nominal list exists.
         ' Otherwise every nominal is returned and the parameters are ignored. With no matches, the
         ' result is an empty list.
-        If s.restrictToPurchaseNominalsThroughout AndAlso GetSystemSettings().purchaseNominals IsNot Nothing Then
-            n = New List(Of NominalFunctions.NominalCode)
+        If systemSettings.restrictToPurchaseNominalsThroughout AndAlso GetSystemSettings().purchaseNominals IsNot Nothing Then
+            nominalCodes = New List(Of NominalFunctions.NominalCode)
 
             ' The lower-level restriction applies only when both flags are True.
             For Each nc As NominalFunctions.NominalCode In NominalFunctions.NominalCode.getNominalCodes(Constants.ConnectionMode.Standard, False, useNominalsRestrictionSettingInSystemData And useNominalsRestrictionSetting,
                                                      requiredNominalFields)
-                If s.purchaseNominals.Contains(nc.ACCOUNT_REF) Then
-                    n.Add(nc)
+                If systemSettings.purchaseNominals.Contains(nc.ACCOUNT_REF) Then
+                    nominalCodes.Add(nc)
                 End If
             Next
         Else
             'can use everything 
-            n = NominalFunctions.NominalCode.getNominalCodes(Constants.ConnectionMode.Standard, False, False, Nothing)
+            nominalCodes = NominalFunctions.NominalCode.getNominalCodes(Constants.ConnectionMode.Standard, False, False, Nothing)
         End If
 
-        Return n
+        Return nominalCodes
     End Function
 
 #End Region
@@ -155,12 +155,12 @@ Partial Module PurchaseOrderProcessing
         Return userRightsJson
     End Function
 
-    Friend Function SaveAndAuditRecord(ByVal emailAddress As String, ByVal o As Object, ByVal moduleOperationRef As String, ByVal cid As Integer) As Boolean
-        Dim updatedUserRightsJson As String = JsonConvert.SerializeObject(o, JsonSettings.DefaultOptions)
+    Friend Function SaveAndAuditRecord(ByVal emailAddress As String, ByVal record As Object, ByVal moduleOperationRef As String, ByVal cid As Integer) As Boolean
+        Dim updatedUserRightsJson As String = JsonConvert.SerializeObject(record, JsonSettings.DefaultOptions)
         Dim outcome As Boolean = InsertOrUpdateRecord(emailAddress, updatedUserRightsJson, moduleOperationRef, cid)
         ' The local table is updated whether or not the record write succeeded. Only the record
         ' write decides the return value.
-        updateSqliteTableFromObjectJson(emailAddress, o, cid)
+        updateSqliteTableFromObjectJson(emailAddress, record, cid)
         Return outcome
     End Function
 
@@ -168,14 +168,14 @@ Partial Module PurchaseOrderProcessing
         Dim outcome As Boolean = False
         Dim sql As String = StringTable.GetString(-54471727)
         Dim params As New List(Of Object) From {userRightsJson, emailAddress}
-        Dim loc As PageState = Globals.Reporting.ExecuteBatch(sql, params, cid, False)
+        Dim updateResult As PageState = Globals.Reporting.ExecuteBatch(sql, params, cid, False)
         ' One affected row counts as an update and is the only path that reports the operation.
         ' Zero rows falls back to an insert. Any other count is logged and returns False.
-        If loc.GetCount() = 1 Then
+        If updateResult.GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54472191) & emailAddress & StringTable.GetString(-54298159), 52705, 2, cid)
             PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54521649), StringTable.GetString(-54321340), moduleOperationRef, CType(54, AdvantageCommonCode.Licencing.OperationId))
             outcome = True
-        ElseIf loc.GetCount() = 0 Then
+        ElseIf updateResult.GetCount() = 0 Then
             ' try insert
             Dim isql As String = StringTable.GetString(-54471929)
             Dim iParams As New List(Of Object) From {emailAddress, userRightsJson}
@@ -191,45 +191,45 @@ Partial Module PurchaseOrderProcessing
         Return outcome
     End Function
 
-    Friend Function LoadUserRights(ByVal c As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal curruid As String, ByVal cid As Integer) As PurchaseOrderFunctions.PurchaseOrderUserRights
+    Friend Function LoadUserRights(ByVal rights As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal currentUserId As String, ByVal cid As Integer) As PurchaseOrderFunctions.PurchaseOrderUserRights
 
-        Dim instanceName As String = c.name
+        Dim instanceName As String = rights.name
         Dim userRightsSql As String = StringTable.GetString(-54471939)
-        Dim userRightsParams As New List(Of Object) From {c.emailAddress.ToLower}
+        Dim userRightsParams As New List(Of Object) From {rights.emailAddress.ToLower}
         Dim dt As DataTable = Globals.Reporting.ExecuteQuery(userRightsSql, userRightsParams, cid)
         If dt.Rows.Count = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54472390), 52709, 2, cid)
             Dim userRights As String = CStr(dt.Rows(0).Item(StringTable.GetString(-54358007)))
             Try
-                ' If deserialization throws, c keeps the caller's instance and processing
+                ' If deserialization throws, rights keeps the caller's instance and processing
                 ' continues with it.
-                c = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderUserRights)(userRights, JsonSettings.DefaultOptions)
+                rights = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderUserRights)(userRights, JsonSettings.DefaultOptions)
             Catch
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54472414) & c.emailAddress.ToLower & StringTable.GetString(-54472329) & userRights, 52822, 0, 0)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54472414) & rights.emailAddress.ToLower & StringTable.GetString(-54472329) & userRights, 52822, 0, 0)
             End Try
             ' A stored record without a name takes the caller's name and is saved back
             ' immediately.
-            If c.name Is Nothing Then
-                c.name = instanceName
-                ' curruid is passed as the operation reference that SaveUserRights reports.
-                SaveUserRights(c, curruid)
+            If rights.name Is Nothing Then
+                rights.name = instanceName
+                ' currentUserId is passed as the operation reference that SaveUserRights reports.
+                SaveUserRights(rights, currentUserId)
             End If
             ' Or does not short-circuit, but both operands are safe to evaluate.
             ' GetAuthorisationGroup returns a placeholder with id -1 when the group is not found,
             ' so the saved name may be the placeholder's name.
-            If c.authorisationGroupParentId = 0 Or c.authorisationGroupName Is Nothing OrElse c.authorisationGroupName = StringTable.GetString(-54291439) Then
+            If rights.authorisationGroupParentId = 0 Or rights.authorisationGroupName Is Nothing OrElse rights.authorisationGroupName = StringTable.GetString(-54291439) Then
                 'raise authorisation group
-                Dim authorisationGroup As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup = GetAuthorisationGroup(c.authorisationGroup)
-                c.authorisationGroupName = authorisationGroup.name
-                c.authorisationGroupParentId = authorisationGroup.parentGroupId
-                SaveUserRights(c, curruid)
+                Dim authorisationGroup As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup = GetAuthorisationGroup(rights.authorisationGroup)
+                rights.authorisationGroupName = authorisationGroup.name
+                rights.authorisationGroupParentId = authorisationGroup.parentGroupId
+                SaveUserRights(rights, currentUserId)
             End If
-            c.userRightsSet = True
+            rights.userRightsSet = True
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54472371), 52710, 2, cid)
-            c.userRightsSet = False
+            rights.userRightsSet = False
         End If
-        Return c
+        Return rights
     End Function
 
     Private Function GetUserRightsList(ByVal cid As Integer) As List(Of PurchaseOrderFunctions.PurchaseOrderUserRights)
@@ -260,19 +260,19 @@ Partial Module PurchaseOrderProcessing
 
     End Function
 
-    Private Sub UpdateUserEmailList(ByVal rNewObj As List(Of PurchaseOrderFunctions.PurchaseOrderUserRights), ByVal curruid As Integer)
-        Dim sl As String = String.Empty
-        For Each u As PurchaseOrderFunctions.PurchaseOrderUserRights In rNewObj
+    Private Sub UpdateUserEmailList(ByVal userRightsList As List(Of PurchaseOrderFunctions.PurchaseOrderUserRights), ByVal clientId As Integer)
+        Dim quotedAddresses As String = String.Empty
+        For Each u As PurchaseOrderFunctions.PurchaseOrderUserRights In userRightsList
             ' Occurrences of the wrapping string inside an address are replaced before wrapping,
             ' because the list is joined into the statement text rather than passed as parameters.
-            ' An empty list leaves sl empty.
+            ' An empty list leaves quotedAddresses empty.
             Dim oneUser As String = StringTable.GetString(-54301379) & Replace(u.emailAddress, StringTable.GetString(-54301379), StringTable.GetString(-54512500)) & StringTable.GetString(-54301379)
-            If sl <> String.Empty Then sl &= StringTable.GetString(-54370969)
-            sl &= oneUser
+            If quotedAddresses <> String.Empty Then quotedAddresses &= StringTable.GetString(-54370969)
+            quotedAddresses &= oneUser
         Next
-        Dim sql As String = StringTable.GetString(-54472240) & sl & StringTable.GetString(-54298159)
-        ' curruid is passed in the connection-id position.
-        Globals.Reporting.ExecuteBatch(sql, Nothing, curruid, False)
+        Dim sql As String = StringTable.GetString(-54472240) & quotedAddresses & StringTable.GetString(-54298159)
+        ' clientId is passed in the connection-id position.
+        Globals.Reporting.ExecuteBatch(sql, Nothing, clientId, False)
 
 
     End Sub
@@ -280,12 +280,12 @@ Partial Module PurchaseOrderProcessing
     ''' <summary>
     ''' Initially insert user rights (json version) in atsql and sqlite
     ''' </summary>
-    Friend Function SaveUserRights(ByVal u As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal message As String) As Boolean
+    Friend Function SaveUserRights(ByVal userRights As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal message As String) As Boolean
         Dim success As Boolean = False
 
         Dim sql As String = StringTable.GetString(-54472677)
-        Dim uJson As String = JsonConvert.SerializeObject(u, JsonSettings.DefaultOptions)
-        Dim params As New List(Of Object) From {uJson, u.authorisationGroup, u.emailAddress.ToLower}
+        Dim userRightsJson As String = JsonConvert.SerializeObject(userRights, JsonSettings.DefaultOptions)
+        Dim params As New List(Of Object) From {userRightsJson, userRights.authorisationGroup, userRights.emailAddress.ToLower}
 
         Dim outcome As PageState = Globals.Reporting.ExecuteBatch(sql, params, 0, False)
         ' The first statement adds the record. Zero affected rows means the record already exists,
@@ -314,13 +314,13 @@ Partial Module PurchaseOrderProcessing
         Return success
     End Function
 
-    Friend Function DeleteUserRights(ByVal u As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal cid As Integer) As Boolean
+    Friend Function DeleteUserRights(ByVal userRights As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal cid As Integer) As Boolean
         Dim success As Boolean = False
         Dim sql As String = StringTable.GetString(-54481043)
-        Dim uJson As String = JsonConvert.SerializeObject(u, JsonSettings.DefaultOptions)
+        Dim userRightsJson As String = JsonConvert.SerializeObject(userRights, JsonSettings.DefaultOptions)
         ' The serialized rights are the only parameter. Success means exactly one row was
         ' affected.
-        Dim params As New List(Of Object) From {uJson}
+        Dim params As New List(Of Object) From {userRightsJson}
         Dim outcome As PageState = Globals.Reporting.ExecuteBatch(sql, params, cid, False)
         If outcome.GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54480969), 52715, 0, 0)
@@ -332,11 +332,11 @@ Partial Module PurchaseOrderProcessing
         Return success
     End Function
 
-    Friend Function CreateUserRights(ByVal u As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal emailAddress As String, ByVal cid As Integer) As Boolean
+    Friend Function CreateUserRights(ByVal userRights As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal emailAddress As String, ByVal cid As Integer) As Boolean
         Dim success As Boolean = False
         Dim sql As String = StringTable.GetString(-54480913)
-        Dim uJson As String = JsonConvert.SerializeObject(u, JsonSettings.DefaultOptions)
-        Dim params As New List(Of Object) From {uJson, u.id}
+        Dim userRightsJson As String = JsonConvert.SerializeObject(userRights, JsonSettings.DefaultOptions)
+        Dim params As New List(Of Object) From {userRightsJson, userRights.id}
         Dim outcome As PageState = Globals.Reporting.ExecuteBatch(sql, params, cid, False)
         If outcome.GetCount() = 1 Then
             'update sqlite
@@ -344,7 +344,7 @@ Partial Module PurchaseOrderProcessing
             PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54521682), StringTable.GetString(-54321340), emailAddress, CType(54, AdvantageCommonCode.Licencing.OperationId))
             ' Runs only after the write succeeded, so users are never given settings that were not
             ' stored.
-            ApplyGroupPolicyToUsers(u, emailAddress, cid)
+            ApplyGroupPolicyToUsers(userRights, emailAddress, cid)
             success = True
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54481283), 52718, 0, 0)
@@ -352,22 +352,22 @@ Partial Module PurchaseOrderProcessing
         Return success
     End Function
 
-    Private Sub ApplyGroupPolicyToUsers(ByVal g As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal moduleOperationRef As String, ByVal cid As Integer)
+    Private Sub ApplyGroupPolicyToUsers(ByVal groupPolicy As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal moduleOperationRef As String, ByVal cid As Integer)
         'when rights altered in atsql (individual or gp) need to updateRights in sqlite for all objects that have this objects id in groupPolicyId
-        Dim uors As List(Of PurchaseOrderFunctions.PurchaseOrderUserRights) = GetUserRightsList(cid)
-        For Each c As PurchaseOrderFunctions.PurchaseOrderUserRights In uors
+        Dim allUserRights As List(Of PurchaseOrderFunctions.PurchaseOrderUserRights) = GetUserRightsList(cid)
+        For Each userRights As PurchaseOrderFunctions.PurchaseOrderUserRights In allUserRights
             ' Matches on the policy object's id against each user's groupPolicyId. The save result
             ' of each user is ignored.
-            If c.groupPolicyId = g.id Then
-                ApplyPolicyToUser(g, c, moduleOperationRef, cid)
+            If userRights.groupPolicyId = groupPolicy.id Then
+                ApplyPolicyToUser(groupPolicy, userRights, moduleOperationRef, cid)
             End If
         Next
 
     End Sub
-    Private Sub ApplyPolicyToUser(ByVal p As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal c As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal moduleOperationRef As String, ByVal cid As Integer)
-        ' Copies the policy settings into c before it is saved, so the saved JSON includes them.
-        c.applyGroupPolicySettings(p)
-        SaveUserRights(c, moduleOperationRef)
+    Private Sub ApplyPolicyToUser(ByVal groupPolicy As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal userRights As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal moduleOperationRef As String, ByVal cid As Integer)
+        ' Copies the policy settings into userRights before it is saved, so the saved JSON includes them.
+        userRights.applyGroupPolicySettings(groupPolicy)
+        SaveUserRights(userRights, moduleOperationRef)
 
     End Sub
 
@@ -390,7 +390,7 @@ Partial Module PurchaseOrderProcessing
 
 
     Private Function GetAuthorisationGroup(ByVal groupId As Integer) As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup
-        Dim p As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup = Nothing
+        Dim group As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup = Nothing
 
         Dim sql As String = StringTable.GetString(-54481157)
         Dim params As New List(Of Object) From {groupId}
@@ -398,38 +398,38 @@ Partial Module PurchaseOrderProcessing
         ' No row, or more than one, yields a placeholder with id -1 and a fixed name instead of
         ' Nothing, so callers can read name and parentGroupId without a null check.
         If dt.Rows.Count = 1 Then
-            p = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup)(CStr(dt.Rows(0).Item(StringTable.GetString(-54465304))), JsonSettings.DefaultOptions)
-            p.id = groupId
+            group = JsonConvert.DeserializeObject(Of PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup)(CStr(dt.Rows(0).Item(StringTable.GetString(-54465304))), JsonSettings.DefaultOptions)
+            group.id = groupId
         Else
-            p = New PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup
-            p.id = -1
-            p.name = StringTable.GetString(-54481623)
+            group = New PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup
+            group.id = -1
+            group.name = StringTable.GetString(-54481623)
         End If
-        Return p
+        Return group
     End Function
 
-    Friend Function CreateAuthorisationGroup(ByVal g As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup, ByRef db As DatabaseBase) As ServerMessaging.Outcome
+    Friend Function CreateAuthorisationGroup(ByVal group As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup, ByRef db As DatabaseBase) As ServerMessaging.Outcome
         ' db is ByRef, so a caller passing Nothing gets Globals.Reporting back.
         If db Is Nothing Then
             db = Globals.Reporting
         End If
         Dim returnObj As New ServerMessaging.Outcome
         Dim sql As String = StringTable.GetString(-54481639)
-        ' The JSON is serialized before g.id receives the inserted id, so the stored JSON does not
+        ' The JSON is serialized before group.id receives the inserted id, so the stored JSON does not
         ' carry the new id. The readers in this region take id from the row instead.
-        Dim groupJson As String = JsonConvert.SerializeObject(g, JsonSettings.DefaultOptions)
-        Dim iupParams As New List(Of Object) From {g.parentGroupId, groupJson}
+        Dim groupJson As String = JsonConvert.SerializeObject(group, JsonSettings.DefaultOptions)
+        Dim iupParams As New List(Of Object) From {group.parentGroupId, groupJson}
         ' The True flag makes GetLimit return the inserted id, which is used as both the outcome
         ' code and the group id.
         Dim returnInserIdValuePair As PageState = db.ExecuteBatch(sql, iupParams, 0, True)
         If returnInserIdValuePair.GetCount() = 1 Then
             returnObj._code = returnInserIdValuePair.GetLimit()
-            g.id = returnInserIdValuePair.GetLimit()
-            returnObj._succeeded = RegisterGroupId(g.id, db)
+            group.id = returnInserIdValuePair.GetLimit()
+            returnObj._succeeded = RegisterGroupId(group.id, db)
             ' Each authoriser takes the new group id before saving. The loop stops at the first
             ' failure. Authorisers are saved through Globals.Reporting, whatever db was passed.
-            For Each auth As PurchaseOrderFunctions.PurchaseOrderAuthoriser In g.authorisers
-                auth.groupId = g.id
+            For Each auth As PurchaseOrderFunctions.PurchaseOrderAuthoriser In group.authorisers
+                auth.groupId = group.id
                 returnObj._succeeded = SaveAuthoriser(auth)
                 If Not returnObj._succeeded Then
                     Exit For
@@ -448,25 +448,25 @@ Partial Module PurchaseOrderProcessing
         Return returnObj
     End Function
 
-    Friend Function DeleteAuthorisationGroup(ByVal g As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup, ByVal cid As Integer) As ServerMessaging.Outcome
+    Friend Function DeleteAuthorisationGroup(ByVal group As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup, ByVal cid As Integer) As ServerMessaging.Outcome
 
         Dim returnObj As New ServerMessaging.Outcome
 
         ' Deletion is refused while users, child groups or purchase orders still reference the
         ' group, checked in that order. These early returns skip both the operation reports and
         ' the logging below.
-        If GetPurchaseOrderUserRights(g.id, cid).Count > 0 Then
+        If GetPurchaseOrderUserRights(group.id, cid).Count > 0 Then
 
             returnObj._succeeded = False
             returnObj._message = StringTable.GetString(-54481513)
             Return returnObj
 
-        ElseIf GetAuthorisationGroups(g.id, cid).Count > 0 Then
+        ElseIf GetAuthorisationGroups(group.id, cid).Count > 0 Then
             returnObj._succeeded = False
             returnObj._message = StringTable.GetString(-54481459)
             Return returnObj
 
-        ElseIf GetPurchaseOrdersForGroup(g.id, cid).poList.Count > 0 Then
+        ElseIf GetPurchaseOrdersForGroup(group.id, cid).poList.Count > 0 Then
 
             returnObj._succeeded = False
             returnObj._message = StringTable.GetString(-54481815)
@@ -474,11 +474,11 @@ Partial Module PurchaseOrderProcessing
 
         Else
             Dim deleteAuthGroupSql As String = StringTable.GetString(-54481768)
-            Dim deleteAuthGroupParam As New List(Of Object) From {g.id}
+            Dim deleteAuthGroupParam As New List(Of Object) From {group.id}
             If Globals.Reporting.ExecuteBatch(deleteAuthGroupSql, deleteAuthGroupParam, 0, False).GetCount() = 1 Then
                 ' After a successful delete, the outcome becomes that of RegisterGroupId, which is
                 ' always True.
-                returnObj._succeeded = RegisterGroupId(g.id, Nothing)
+                returnObj._succeeded = RegisterGroupId(group.id, Nothing)
             Else
                 returnObj._succeeded = False
                 returnObj._message = StringTable.GetString(-54481690)
@@ -498,24 +498,24 @@ Partial Module PurchaseOrderProcessing
     End Function
 
     ''' <summary>
-    ''' Always returns True. The affected-row count of the statement is ignored. c is ByRef, so
+    ''' Always returns True. The affected-row count of the statement is ignored. db is ByRef, so
     ''' Nothing is replaced for the caller as well.
     ''' </summary>
-    Private Function RegisterGroupId(ByVal g As Integer, ByRef c As DatabaseBase) As Boolean
-        If c Is Nothing Then
-            c = Globals.Reporting
+    Private Function RegisterGroupId(ByVal groupId As Integer, ByRef db As DatabaseBase) As Boolean
+        If db Is Nothing Then
+            db = Globals.Reporting
         End If
         Dim sql As String = StringTable.GetString(-54482136)
-        Dim params As New List(Of Object) From {g}
-        c.ExecuteBatch(sql, params, 0, False)
+        Dim params As New List(Of Object) From {groupId}
+        db.ExecuteBatch(sql, params, 0, False)
         Return True
     End Function
 
-    Private Function SaveAuthoriser(ByVal a As PurchaseOrderFunctions.PurchaseOrderAuthoriser) As Boolean
+    Private Function SaveAuthoriser(ByVal authoriser As PurchaseOrderFunctions.PurchaseOrderAuthoriser) As Boolean
         Dim success As Boolean = False
         Dim sql As String = StringTable.GetString(-54482059)
         'For ADI 449 add Active to the authoriser 
-        Dim params As New List(Of Object) From {a.groupId, a.userEmailAddress.ToLower, a.authorisationLimit, a.active}
+        Dim params As New List(Of Object) From {authoriser.groupId, authoriser.userEmailAddress.ToLower, authoriser.authorisationLimit, authoriser.active}
         If Globals.Reporting.ExecuteBatch(sql, params, 0, False).GetCount() = 1 Then
             success = True
 
@@ -527,18 +527,18 @@ Partial Module PurchaseOrderProcessing
         Return success
     End Function
 
-    Friend Function UpdateAuthorisationGroup(ByVal g As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup, ByVal emailAddress As String, ByVal cid As Integer) As Boolean
+    Friend Function UpdateAuthorisationGroup(ByVal group As PurchaseOrderFunctions.PurchaseOrderAuthorisationGroup, ByVal emailAddress As String, ByVal cid As Integer) As Boolean
         Dim success As Boolean = False
         Dim sql As String = StringTable.GetString(-54481926)
-        Dim gJson As String = JsonConvert.SerializeObject(g, JsonSettings.DefaultOptions)
-        Dim iupParams As New List(Of Object) From {gJson, g.parentGroupId, g.id}
+        Dim groupJson As String = JsonConvert.SerializeObject(group, JsonSettings.DefaultOptions)
+        Dim iupParams As New List(Of Object) From {groupJson, group.parentGroupId, group.id}
         Dim returnInserIdValuePair As PageState = Globals.Reporting.ExecuteBatch(sql, iupParams, 0, False)
         If returnInserIdValuePair.GetCount() = 1 Then
             'do authorisers
-            success = RegisterGroupId(g.id, Nothing)
+            success = RegisterGroupId(group.id, Nothing)
             ' Unlike CreateAuthorisationGroup, authorisers keep their own groupId here; it is not
-            ' reset to g.id.
-            For Each auth As PurchaseOrderFunctions.PurchaseOrderAuthoriser In g.authorisers
+            ' reset to group.id.
+            For Each auth As PurchaseOrderFunctions.PurchaseOrderAuthoriser In group.authorisers
                 success = SaveAuthoriser(auth)
                 If Not success Then
                     Exit For
@@ -546,7 +546,7 @@ Partial Module PurchaseOrderProcessing
             Next
             ' success ends up as the result of UpdateUserGroupName alone. The earlier results only
             ' decide whether the authoriser loop stops.
-            success = UpdateUserGroupName(g.id, g.name, emailAddress, cid)
+            success = UpdateUserGroupName(group.id, group.name, emailAddress, cid)
         End If
 
         If success Then
@@ -578,39 +578,39 @@ Partial Module PurchaseOrderProcessing
         Return success
     End Function
 
-    Private Function LoadAuthoriser(ByVal a As String, ByVal intGroupId As Integer, ByVal cid As Integer) As PurchaseOrderFunctions.PurchaseOrderAuthoriser
+    Private Function LoadAuthoriser(ByVal userEmailAddress As String, ByVal intGroupId As Integer, ByVal cid As Integer) As PurchaseOrderFunctions.PurchaseOrderAuthoriser
 
         ' Defaults are a limit of 0 and inactive. They remain unless exactly one row is found.
-        Dim ret As New PurchaseOrderFunctions.PurchaseOrderAuthoriser(a, intGroupId, 0, False)
+        Dim authoriser As New PurchaseOrderFunctions.PurchaseOrderAuthoriser(userEmailAddress, intGroupId, 0, False)
         'For Auth 449 get parent Group Id too
         Dim sql As String = StringTable.GetString(-54482340)
-        Dim dt As DataTable = Globals.Reporting.ExecuteQuery(sql, New List(Of Object) From {ret.userEmailAddress, ret.groupId}, cid)
+        Dim dt As DataTable = Globals.Reporting.ExecuteQuery(sql, New List(Of Object) From {authoriser.userEmailAddress, authoriser.groupId}, cid)
         If dt.Rows.Count = 1 Then
-            ret.authorisationLimit = CDec(dt.Rows(0).Item(StringTable.GetString(-54513014)))
-            ret.active = CBool(dt.Rows(0).Item(StringTable.GetString(-54271538)))
-            ret.parentGroupId = CInt(dt.Rows(0).Item(StringTable.GetString(-54465395)))
+            authoriser.authorisationLimit = CDec(dt.Rows(0).Item(StringTable.GetString(-54513014)))
+            authoriser.active = CBool(dt.Rows(0).Item(StringTable.GetString(-54271538)))
+            authoriser.parentGroupId = CInt(dt.Rows(0).Item(StringTable.GetString(-54465395)))
         End If
-        Return ret
+        Return authoriser
     End Function
 
-    Private Function InsertPurchaseOrder(ByRef p As PurchaseOrderFunctions.PurchaseOrder, ByVal u As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal cid As Integer) As Boolean
+    Private Function InsertPurchaseOrder(ByRef po As PurchaseOrderFunctions.PurchaseOrder, ByVal userRights As PurchaseOrderFunctions.PurchaseOrderUserRights, ByVal cid As Integer) As Boolean
         Dim addedToSQLite As Boolean = False
         ' insert / update
         Dim sql As String = StringTable.GetString(-54482671)
-        Dim pLocJson As String = JsonConvert.SerializeObject(p, JsonSettings.DefaultOptions)
+        Dim poJson As String = JsonConvert.SerializeObject(po, JsonSettings.DefaultOptions)
         ' The parameter order must match the statement. The group comes from the user rights, not
-        ' from p. raisedByEmailAddress is lowercased, so a Nothing address throws.
-        Dim iupParams As New List(Of Object) From {pLocJson, p.raisedByName, p.raisedByEmailAddress.ToLower, p.poStatus, p.awaitingAuthorisationInGroup, p.ORDER_NUMBER, u.authorisationGroup, p.ACCOUNT_REF, p.NAME, p.DUE_DATE, p.POSTED_CODE, p.ITEMS_NET, p.ITEMS_TAX, p.grossTotal, p.poGuid}
+        ' from po. raisedByEmailAddress is lowercased, so a Nothing address throws.
+        Dim iupParams As New List(Of Object) From {poJson, po.raisedByName, po.raisedByEmailAddress.ToLower, po.poStatus, po.awaitingAuthorisationInGroup, po.ORDER_NUMBER, userRights.authorisationGroup, po.ACCOUNT_REF, po.NAME, po.DUE_DATE, po.POSTED_CODE, po.ITEMS_NET, po.ITEMS_TAX, po.grossTotal, po.poGuid}
         Dim returnInserIdValuePair As PageState = Globals.Reporting.ExecuteBatch(sql, iupParams, cid, True)
         If returnInserIdValuePair.GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54482940), 52726, 2, cid)
-            p.id = returnInserIdValuePair.GetLimit()
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54482845) & p.id, 52727, 2, cid)
+            po.id = returnInserIdValuePair.GetLimit()
+            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54482845) & po.id, 52727, 2, cid)
             ' The JSON saved by the insert was serialized before the new id existed, so it is
-            ' serialized again now that p.id is set and written to the same row. The result of
+            ' serialized again now that po.id is set and written to the same row. The result of
             ' that second write is not checked.
-            pLocJson = JsonConvert.SerializeObject(p, JsonSettings.DefaultOptions)
-            Globals.Reporting.ExecuteBatch(StringTable.GetString(-54461673), New List(Of Object) From {pLocJson, p.id}, cid, False)
+            poJson = JsonConvert.SerializeObject(po, JsonSettings.DefaultOptions)
+            Globals.Reporting.ExecuteBatch(StringTable.GetString(-54461673), New List(Of Object) From {poJson, po.id}, cid, False)
             'this sql updates local id into json in sqlite
             PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464586), StringTable.GetString(-54356468), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
             addedToSQLite = True
@@ -621,31 +621,31 @@ Partial Module PurchaseOrderProcessing
         Return addedToSQLite
     End Function
 
-    Friend Sub EnsureInvoiceNumber(ByRef p As PurchaseOrderFunctions.PurchaseOrder)
+    Friend Sub EnsureInvoiceNumber(ByRef po As PurchaseOrderFunctions.PurchaseOrder)
         ' In Visual Basic a Nothing string compares equal to String.Empty, so a missing number is
         ' filled too. For example, id 42 gives the prefix followed by "42"; before an insert, id 0
         ' gives the prefix followed by "0".
-        If p.INVOICE_NUMBER = String.Empty Then p.INVOICE_NUMBER = StringTable.GetString(-54424694) & p.id
+        If po.INVOICE_NUMBER = String.Empty Then po.INVOICE_NUMBER = StringTable.GetString(-54424694) & po.id
     End Sub
 
-    Friend Function UpdatePurchaseOrder(ByVal p As PurchaseOrderFunctions.PurchaseOrder, ByVal emailAddress As String, ByVal cid As Integer) As Boolean
+    Friend Function UpdatePurchaseOrder(ByVal po As PurchaseOrderFunctions.PurchaseOrder, ByVal emailAddress As String, ByVal cid As Integer) As Boolean
         Dim success As Boolean = False
         ' Nothing is treated as success with no write.
-        If p Is Nothing Then
+        If po Is Nothing Then
             'for apisrv gets we need to ignore poauthlevel
             success = True
         Else
             Dim sql As String = StringTable.GetString(-54482772)
-            Dim pLocJson As String = JsonConvert.SerializeObject(p, JsonSettings.DefaultOptions)
-            Dim raisedByName As String = p.raisedByName
+            Dim poJson As String = JsonConvert.SerializeObject(po, JsonSettings.DefaultOptions)
+            Dim raisedByName As String = po.raisedByName
             ' Nothing name and address become empty strings, so the statement never receives a
             ' null for them.
             If raisedByName Is Nothing Then raisedByName = String.Empty
             Dim raisedByEmailAddress As String = Nothing
-            If p.raisedByEmailAddress Is Nothing Then raisedByEmailAddress = String.Empty Else raisedByEmailAddress = p.raisedByEmailAddress.ToLower
+            If po.raisedByEmailAddress Is Nothing Then raisedByEmailAddress = String.Empty Else raisedByEmailAddress = po.raisedByEmailAddress.ToLower
 
             ' Unlike the insert, no group is passed, and the id goes last as the row key.
-            Dim iupParams As New List(Of Object) From {pLocJson, raisedByName, raisedByEmailAddress, p.poStatus, p.awaitingAuthorisationInGroup, p.ORDER_NUMBER, p.ACCOUNT_REF, p.NAME, p.DUE_DATE, p.POSTED_CODE, p.ITEMS_NET, p.ITEMS_TAX, p.grossTotal, p.id}
+            Dim iupParams As New List(Of Object) From {poJson, raisedByName, raisedByEmailAddress, po.poStatus, po.awaitingAuthorisationInGroup, po.ORDER_NUMBER, po.ACCOUNT_REF, po.NAME, po.DUE_DATE, po.POSTED_CODE, po.ITEMS_NET, po.ITEMS_TAX, po.grossTotal, po.id}
             Dim outcome As PageState = Globals.Reporting.ExecuteBatch(sql, iupParams, cid, False)
             If outcome.GetCount() = 1 Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54483027), 52729, 2, cid)
