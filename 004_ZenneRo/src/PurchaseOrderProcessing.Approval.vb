@@ -402,7 +402,7 @@ Partial Module PurchaseOrderProcessing
             ' The request email is queued as a task under account 0 rather than sent in this call.
             Dim request As New ScheduledTask(StringTable.GetString(-54318767),
                                                 requestText,
-                                                ModuleNameHelper.ToModuleKind(CType(23, AdvantageCommonCode.Licencing.OperationId))
+                                                ModuleNameHelper.ToModuleKind(AdvantageCommonCode.Licencing.OperationId.PURCHASE_ORDER_PROCESSING)
                                             )
             request.Dispatch(True, 0)
 

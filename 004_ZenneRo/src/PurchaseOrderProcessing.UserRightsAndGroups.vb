@@ -173,7 +173,7 @@ Partial Module PurchaseOrderProcessing
         ' Zero rows falls back to an insert. Any other count is logged and returns False.
         If updateResult.GetCount() = 1 Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54472191) & emailAddress & StringTable.GetString(-54298159), 52705, 2, cid)
-            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54521649), StringTable.GetString(-54321340), moduleOperationRef, CType(54, AdvantageCommonCode.Licencing.OperationId))
+            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54521649), StringTable.GetString(-54321340), moduleOperationRef, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
             outcome = True
         ElseIf updateResult.GetCount() = 0 Then
             ' try insert
@@ -294,14 +294,14 @@ Partial Module PurchaseOrderProcessing
         If outcome.GetCount() = 1 Then
             'add new user rights
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54472526), 52711, 2, 0)
-            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464611), StringTable.GetString(-54321340), message, CType(54, AdvantageCommonCode.Licencing.OperationId))
+            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464611), StringTable.GetString(-54321340), message, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
             success = True
         ElseIf outcome.GetCount() = 0 Then
             'user rights already exist in atsql and may have been edited
             sql = StringTable.GetString(-54472552)
             If Globals.Reporting.ExecuteBatch(sql, params, 0, False).GetCount() = 1 Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54472526), 52712, 2, 0)
-                PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464611), StringTable.GetString(-54356468), message, CType(54, AdvantageCommonCode.Licencing.OperationId))
+                PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464611), StringTable.GetString(-54356468), message, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
                 success = True
             Else
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54481095), 52713, 2, 0)
@@ -341,7 +341,7 @@ Partial Module PurchaseOrderProcessing
         If outcome.GetCount() = 1 Then
             'update sqlite
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54481381), 52717, 0, 0)
-            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54521682), StringTable.GetString(-54321340), emailAddress, CType(54, AdvantageCommonCode.Licencing.OperationId))
+            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54521682), StringTable.GetString(-54321340), emailAddress, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
             ' Runs only after the write succeeded, so users are never given settings that were not
             ' stored.
             ApplyGroupPolicyToUsers(userRights, emailAddress, cid)
@@ -443,8 +443,8 @@ Partial Module PurchaseOrderProcessing
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54481493), 52721, 0, 0)
         End If
         'end of process
-        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54356468), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
-        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54356468), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
+        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54356468), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
+        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54356468), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
         Return returnObj
     End Function
 
@@ -485,8 +485,8 @@ Partial Module PurchaseOrderProcessing
             End If
         End If
 
-        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54321340), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
-        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54321340), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
+        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54321340), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
+        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54321340), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
 
         If returnObj._succeeded Then
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54481725), 52722, 0, 0)
@@ -521,8 +521,8 @@ Partial Module PurchaseOrderProcessing
 
         End If
         ' Both operations are reported whether or not the save succeeded.
-        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54321340), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
-        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54356468), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
+        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54321340), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
+        PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54356468), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
 
         Return success
     End Function
@@ -550,8 +550,8 @@ Partial Module PurchaseOrderProcessing
         End If
 
         If success Then
-            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54321340), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
-            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54321340), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
+            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464656), StringTable.GetString(-54321340), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
+            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464695), StringTable.GetString(-54321340), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54482409), 52724, 0, 0)
         Else
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54482308), 52725, 0, 0)
@@ -612,7 +612,7 @@ Partial Module PurchaseOrderProcessing
             poJson = JsonConvert.SerializeObject(po, JsonSettings.DefaultOptions)
             Globals.Reporting.ExecuteBatch(StringTable.GetString(-54461673), New List(Of Object) From {poJson, po.id}, cid, False)
             'this sql updates local id into json in sqlite
-            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464586), StringTable.GetString(-54356468), Nothing, CType(54, AdvantageCommonCode.Licencing.OperationId))
+            PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464586), StringTable.GetString(-54356468), Nothing, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
             addedToSQLite = True
         Else
             'complain
@@ -649,7 +649,7 @@ Partial Module PurchaseOrderProcessing
             Dim outcome As PageState = Globals.Reporting.ExecuteBatch(sql, iupParams, cid, False)
             If outcome.GetCount() = 1 Then
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54483027), 52729, 2, cid)
-                PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464586), StringTable.GetString(-54321340), emailAddress, CType(54, AdvantageCommonCode.Licencing.OperationId))
+                PurchaseOrderControlWebIntegration.BackgroundServiceBinding.RecordOperation(StringTable.GetString(-54464586), StringTable.GetString(-54321340), emailAddress, AdvantageCommonCode.Licencing.OperationId.POC_WEBAPP)
                 success = True
             Else
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54483064), 52730, 2, cid)
