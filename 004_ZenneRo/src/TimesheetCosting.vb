@@ -110,35 +110,35 @@ Module TimesheetCosting
     ''' <summary>
     ''' Calculates an end date for a timeshseet based on the start date and the processing time set.
     ''' </summary>
-    ''' <param name="sd">Starting date for the timesheet</param>
+    ''' <param name="startDate">Starting date for the timesheet</param>
     ''' <param name="dateType">Type of date end</param>
     ''' <returns>End date of the timesheet</returns>
-    Friend Function GetProcessDate(ByVal sd As Date, ByVal dateType As String) As Date
+    Friend Function GetProcessDate(ByVal startDate As Date, ByVal dateType As String) As Date
         ' Each setting maps to a fixed offset from the start date, from Saturday at 7 days up to
         ' Friday at 13; a start date with "Sunday" gives the start plus 8 days. Any other value,
         ' including Nothing, uses 7 days like "Saturday".
-        Dim ed As Date = sd
+        Dim endDate As Date = startDate
 
         Select Case dateType
             Case "Saturday"
-                ed = sd.AddDays(7)
+                endDate = startDate.AddDays(7)
             Case "Sunday"
-                ed = sd.AddDays(8)
+                endDate = startDate.AddDays(8)
             Case "Monday"
-                ed = sd.AddDays(9)
+                endDate = startDate.AddDays(9)
             Case "Tuesday"
-                ed = sd.AddDays(10)
+                endDate = startDate.AddDays(10)
             Case "Wednesday"
-                ed = sd.AddDays(11)
+                endDate = startDate.AddDays(11)
             Case "Thursday"
-                ed = sd.AddDays(12)
+                endDate = startDate.AddDays(12)
             Case "Friday"
-                ed = sd.AddDays(13)
+                endDate = startDate.AddDays(13)
             Case Else
-                ed = sd.AddDays(7)
+                endDate = startDate.AddDays(7)
         End Select
 
-        Return ed
+        Return endDate
 
     End Function
 
