@@ -478,9 +478,9 @@ Module WebappMessageProcessing
     ''' are logged, and the local row stays at status 2.
     ''' </summary>
     Private Sub AcknowledgeMessage(message As WebappMessage)
-        Dim sdl As Integer = CInt(Rnd(5000))
+        Dim sleepOffsetMs As Integer = CInt(Rnd(5000))
         Try
-            sdl = Licence.getLicence.id
+            sleepOffsetMs = Licence.getLicence.id
         Catch
             'no licence id, so just ignore
         End Try
@@ -518,7 +518,7 @@ Module WebappMessageProcessing
                             'that's ten attempts, it isn't going to happen
                             Throw
                         End If
-                        Thread.Sleep(10000 + sdl)
+                        Thread.Sleep(10000 + sleepOffsetMs)
                     End Try
                 End While
 
