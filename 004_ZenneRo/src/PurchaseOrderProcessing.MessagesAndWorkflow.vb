@@ -22,7 +22,7 @@ Partial Module PurchaseOrderProcessing
         ' the prefix. Such a value then matches no case below.
         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "Purchase Order Email of Type: " & System.Enum.GetName(GetType(PurchaseOrderFunctions.PurchaseOrderEmailType), emailType), 52767US, 0S, 0)
 
-        '   JIRA PUR-1045 stop emails for customers that don't want or cannot save POC deliveries
+        '   Stop emails for customers that don't want or cannot save POC deliveries
         Dim pocSettings As PurchaseOrderFunctions.PocSystemSettings = GetSystemSettings()
         ' Returns True without building or queueing anything, so callers see a disabled send the
         ' same as a successful one.
@@ -186,7 +186,7 @@ Partial Module PurchaseOrderProcessing
 
         Dim emailCounter As Integer = 0
 
-        '   JIRA PUR-1169 wrap sending to each separate PO email recipient in it's own exception handler to avoid any exception stopping all email sending
+        '   Wrap sending to each separate PO email recipient in it's own exception handler to avoid any exception stopping all email sending
         For Each emailRecipient As String In emailRecipients
             Dim emailRecipientsString As String = String.Empty
             If emailRecipientsString <> String.Empty Then

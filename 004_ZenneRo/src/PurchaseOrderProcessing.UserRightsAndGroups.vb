@@ -514,7 +514,7 @@ Partial Module PurchaseOrderProcessing
     Private Function SaveAuthoriser(ByVal authoriser As PurchaseOrderFunctions.PurchaseOrderAuthoriser) As Boolean
         Dim success As Boolean = False
         Dim sql As String = StringTable.GetString(-54482059)
-        'For ADI 449 add Active to the authoriser 
+        'Add Active to the authoriser 
         Dim params As New List(Of Object) From {authoriser.groupId, authoriser.userEmailAddress.ToLower, authoriser.authorisationLimit, authoriser.active}
         If Globals.Reporting.ExecuteBatch(sql, params, 0, False).GetCount() = 1 Then
             success = True
@@ -582,7 +582,7 @@ Partial Module PurchaseOrderProcessing
 
         ' Defaults are a limit of 0 and inactive. They remain unless exactly one row is found.
         Dim authoriser As New PurchaseOrderFunctions.PurchaseOrderAuthoriser(userEmailAddress, intGroupId, 0, False)
-        'For Auth 449 get parent Group Id too
+        'Get parent Group Id too
         Dim sql As String = StringTable.GetString(-54482340)
         Dim dt As DataTable = Globals.Reporting.ExecuteQuery(sql, New List(Of Object) From {authoriser.userEmailAddress, authoriser.groupId}, cid)
         If dt.Rows.Count = 1 Then
