@@ -9,25 +9,25 @@ Friend NotInheritable Class SageDataObjectWithHash
 
     Private _hash As UInteger
 
-    Friend Sub New(ByVal d As SageDataObject, ByVal h As UInteger)
-        SetObject(d)
-        SetHash(h)
+    Friend Sub New(ByVal dataObject As SageDataObject, ByVal hash As UInteger)
+        SetObject(dataObject)
+        SetHash(hash)
     End Sub
 
     Friend Function GetObject() As SageDataObject
         Return _obj
     End Function
 
-    Friend Sub SetObject(ByVal d As SageDataObject)
-        _obj = d
+    Friend Sub SetObject(ByVal dataObject As SageDataObject)
+        _obj = dataObject
     End Sub
 
     Friend Function GetHash() As UInteger
         Return _hash
     End Function
 
-    Friend Sub SetHash(ByVal h As UInteger)
-        _hash = h
+    Friend Sub SetHash(ByVal hash As UInteger)
+        _hash = hash
     End Sub
 
 End Class

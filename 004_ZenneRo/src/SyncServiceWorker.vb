@@ -18,7 +18,7 @@ Public NotInheritable Class SyncServiceWorker
     ''' The BackgroundService argument is not kept. Only the holder is stored, for the thread
     ''' context set in RunService.
     ''' </summary>
-    Friend Sub New(ByVal bg As BackgroundService, ByVal holder As IndexHolder)
+    Friend Sub New(ByVal service As BackgroundService, ByVal holder As IndexHolder)
         _indexHolder = holder
     End Sub
 

@@ -25,8 +25,8 @@ Public NotInheritable Class ThreadLoadMonitor
         monitored_thread_id = NativeMethods.GetCurrentThreadId()
     End Sub
 
-    Public Sub New(ByVal n As Short)
-        monitored_thread_id = n
+    Public Sub New(ByVal threadId As Short)
+        monitored_thread_id = threadId
     End Sub
 
     ''' <summary>
