@@ -83,7 +83,7 @@ Partial Public Module PriceFunctions
         ''' Lines of the same category on the rest of the document count towards the quantity discount:
         ''' the extra rate their quantity reaches is the category discount.
         ''' </summary>
-        Private Sub setCategoryDiscountFromOtherLines(ByVal quantityOfOtherLines As Decimal?)
+        Private Sub setNewPrice(ByVal quantityOfOtherLines As Decimal?)
             If Not quantityOfOtherLines.HasValue OrElse quantityOfOtherLines.Value <= 0D OrElse _account Is Nothing Then Return
             _discountThird = accountDiscount(_quantity + quantityOfOtherLines.Value) - _discountFirst
         End Sub

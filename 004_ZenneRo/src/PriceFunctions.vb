@@ -85,9 +85,9 @@ Partial Public Module PriceFunctions
 
         ''' <summary>
         ''' The account price is only applied when a licence exists and licenses the PRICES_AGED_XX
-        ''' operation. Otherwise quantityOfOtherLines is ignored.
+        ''' operation. Otherwise newAccountPrice is ignored.
         ''' </summary>
-        Friend Sub New(ByVal priceMode As Constants.AccountType, ByVal pricedProduct As ProductFunctions.ProductCode, ByVal accountRef As String, ByVal quantity As Decimal, ByVal unitPriceOverride As Decimal?, ByVal productDiscountOverride As Decimal?, ByVal categoryDiscountOverride As Decimal?, quantityOfOtherLines As Decimal?)
+        Friend Sub New(ByVal priceMode As Constants.AccountType, ByVal pricedProduct As ProductFunctions.ProductCode, ByVal accountRef As String, ByVal quantity As Decimal, ByVal unitPriceOverride As Decimal?, ByVal productDiscountOverride As Decimal?, ByVal categoryDiscountOverride As Decimal?, newAccountPrice As Decimal?)
 
             _mode = priceMode
             Product = pricedProduct
@@ -103,7 +103,7 @@ Partial Public Module PriceFunctions
             ' getLicence() is checked for Nothing first, so a missing licence skips the new price
             ' instead of throwing.
             If Not Licence.getLicence() Is Nothing Then
-                If Licence.getLicence().isOperationLicensed(Operation.getOperationById(OperationId.PRICES_AGED_XX)) Then setCategoryDiscountFromOtherLines(quantityOfOtherLines)
+                If Licence.getLicence().isOperationLicensed(Operation.getOperationById(OperationId.PRICES_AGED_XX)) Then setNewPrice(newAccountPrice)
             End If
 
         End Sub
