@@ -177,5 +177,8 @@ Public Class JobTests
         Dim file As String = Path.Combine(folder, "lookup")
         ResourceFileIO.SaveObject(New List(Of String) From {"a", "b"}, file)
         Assert.Equal({"a", "b"}, DirectCast(ResourceFileIO.LoadObject(file & ".xav"), List(Of String)))
+        ' A file that names a type from outside the program is refused, not built.
+        ResourceFileIO.SaveObject(New StringBuilder("a"), file)
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() ResourceFileIO.LoadObject(file & ".xav"))
     End Sub
 End Class
