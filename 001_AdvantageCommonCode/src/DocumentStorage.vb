@@ -6,7 +6,7 @@ Module DocumentStorage
   Friend Function LoadDocument(ByVal path As String) As ExcelDocument
 
     Dim ret As ExcelDocument = Nothing
-    Dim formatter As New BinaryFormatter()
+    Dim formatter As New BinaryFormatter() With {.Binder = New ResourceFileIO.KnownTypesBinder()}
     Dim stream As FileStream = Nothing
 
     Try
