@@ -28,17 +28,11 @@ Module DepartmentFunctions
             Return departmentCodesLoaded
         End Function
         ''' <summary>
-        ''' Clears the old list object in place, so any caller still holding a list returned earlier
-        ''' by getDepartmentCodes will see it empty. This method takes no lock itself;
-        ''' setDepartmentCodes calls it inside departmentLock.
+        ''' Drops the old list object without clearing it, so any caller still holding a list
+        ''' returned earlier by getDepartmentCodes keeps its contents. This method takes no lock
+        ''' itself; setDepartmentCodes calls it inside departmentLock.
         ''' </summary>
         Friend Shared Sub resetList()
-            If departmentCodes IsNot Nothing Then
-                departmentCodes.Clear()
-            End If
-            If departmentCodesLookup IsNot Nothing Then
-                departmentCodesLookup.Clear()
-            End If
             departmentCodes = Nothing
             departmentCodesLookup = Nothing
             departmentCodesLoaded = False

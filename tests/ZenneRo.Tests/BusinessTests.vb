@@ -205,4 +205,15 @@ Public Class BusinessTests
         Assert.False(line.hasRoundingError)
     End Sub
 
+    ' A reload of a shared list leaves the list a caller got before it as it was.
+    <Fact>
+    Public Sub ADepartmentListHeldBeforeAReloadKeepsItsCodes()
+        DepartmentFunctions.DepartmentCode.setDepartmentCodes(New List(Of DepartmentFunctions.DepartmentCode) From {New DepartmentFunctions.DepartmentCode With {.DEPT_REF = "1", .NAME = "Sales"}})
+        Dim held = DepartmentFunctions.DepartmentCode.getDepartmentCodes(Constants.ConnectionMode.Normal, False, False)
+
+        DepartmentFunctions.DepartmentCode.setDepartmentCodes(New List(Of DepartmentFunctions.DepartmentCode) From {New DepartmentFunctions.DepartmentCode With {.DEPT_REF = "1", .NAME = "Sales"}})
+
+        Assert.Equal("1", Assert.Single(held).DEPT_REF)
+    End Sub
+
 End Class
