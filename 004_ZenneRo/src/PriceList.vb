@@ -35,17 +35,11 @@ Public Class PriceList
     End Function
 
     ''' <summary>
-    ''' Clears the existing instances before dropping them, so a list returned earlier by
-    ''' getPriceLists is emptied too. It takes no lock itself; setPriceLists calls it under the
+    ''' Drops the existing instances without clearing them, so a list returned earlier by
+    ''' getPriceLists keeps its contents. It takes no lock itself; setPriceLists calls it under the
     ''' lock.
     ''' </summary>
     Friend Shared Sub resetList()
-        If priceLists IsNot Nothing Then
-            priceLists.Clear()
-        End If
-        If priceListLookup IsNot Nothing Then
-            priceListLookup.Clear()
-        End If
         priceLists = Nothing
         priceListLookup = Nothing
         priceListsLoaded = False

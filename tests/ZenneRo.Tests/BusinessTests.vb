@@ -216,4 +216,15 @@ Public Class BusinessTests
         Assert.Equal("1", Assert.Single(held).DEPT_REF)
     End Sub
 
+    <Fact>
+    Public Sub ThePriceListCacheStillFindsItsListAfterAReload()
+        PriceListCache.PriceLists = Nothing
+        PriceList.setPriceLists(New List(Of PriceList) From {New PriceList With {.type = PriceListType.CUSTOMER, .reference = "TRADE"}})
+        Assert.Equal("TRADE", PriceListCache.getPriceList(PriceListType.CUSTOMER, "TRADE").reference)
+
+        PriceList.setPriceLists(New List(Of PriceList) From {New PriceList With {.type = PriceListType.CUSTOMER, .reference = "TRADE"}})
+
+        Assert.Equal("TRADE", PriceListCache.getPriceList(PriceListType.CUSTOMER, "TRADE").reference)
+    End Sub
+
 End Class
