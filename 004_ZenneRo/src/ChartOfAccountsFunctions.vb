@@ -218,11 +218,11 @@ Module ChartOfAccountsFunctions
             ' Nothing leaves the current cache untouched.
             If newCharts Is Nothing Then Exit Sub
 
-            ' The reset runs before the lock is taken, so until the swap completes chartsLoaded is
-            ' False and charts is Nothing.
-            resetList()
+            ' The reset runs under the lock that getCharts takes, so a reader never sees charts
+            ' Nothing between the reset and the swap.
             SyncLock chartLock
 
+                resetList()
                 charts = newCharts
                 Try
                     ' A duplicate or Nothing CHART_NAME makes ToDictionary throw. The new list is
