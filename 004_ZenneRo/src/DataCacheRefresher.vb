@@ -1271,7 +1271,9 @@ Friend NotInheritable Class DataCacheRefresher
     End Function
 
     Friend Shared Function ReadSettingValue(key As String) As String
-        Dim sqlText As String = StringTable.GetString(-54043904) & key & StringTable.GetString(-54301379)
+        ' ExecuteScalarString binds no parameters, so the key goes inside the quoted text with each
+        ' quote in it doubled.
+        Dim sqlText As String = StringTable.GetString(-54043904) & Replace(key, StringTable.GetString(-54301379), StringTable.GetString(-54512500)) & StringTable.GetString(-54301379)
         Dim parameters As New List(Of Object)
 
         parameters.Add(key)
