@@ -685,9 +685,9 @@ Friend Module CountryFunctions
                     Case "ZM" ' ZM
                         countryCodeToFind = "ZA"
                     Case "ZR" ' ZR
-                        countryCodeToFind = "ZA"
+                        countryCodeToFind = "CG"
                     Case "ZW" ' ZW
-                        countryCodeToFind = "ZA"
+                        countryCodeToFind = "ZI"
                     ' Any ISO code not listed above falls back to the settings mapping. A
                     ' RecoverableException from that lookup is rethrown with the code in the
                     ' message. Any other failure, for example while reading the setting, is
