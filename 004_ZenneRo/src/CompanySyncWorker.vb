@@ -375,17 +375,18 @@ Friend NotInheritable Class CompanySyncWorker
         While Not success
             Try
                 json = BuildRequestJson(StringTable.GetString(-54302874), companyTransferObject)
-                responseJson = HttpRequester.SendRequest(json)
 
                 companyId = theCompany.ID.ToString()
 
-                ' By this point the request has already gone out. If the body matches the last
-                ' body acknowledged for this company in this process, the loop ends without
-                ' logging or setting success. The company then returns False and does not count
-                ' toward the follow-up message in sendCompanies.
+                ' If the body matches the last body acknowledged for this company in this
+                ' process, the loop ends before sending, without logging or setting success. The
+                ' company then returns False and does not count toward the follow-up message in
+                ' sendCompanies.
                 If hashCodesSent IsNot Nothing AndAlso hashCodesSent.ContainsKey(companyId) AndAlso hashCodesSent.Item(companyId) = json Then
                     Exit While
                 End If
+
+                responseJson = HttpRequester.SendRequest(json)
 
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information,
                                         StringTable.GetString(-54302899) + theCompany.Name + StringTable.GetString(-54302795) + asReference + StringTable.GetString(-54302801) +
