@@ -34,7 +34,7 @@ Public Class EmployeePayment
                 Dim hPaymentRate As New EmployeePaymentRate(Me.employeeId, Me.index, n, .Rate(n))
                 Me.paymentRates.Add(hPaymentRate)
 
-                Dim hPaymentTotToPay As New EmployeePaymentTotalToPay(Me.employeeId, Me.index, n, .Rate(n))
+                Dim hPaymentTotToPay As New EmployeePaymentTotalToPay(Me.employeeId, Me.index, n, .TotalToPay(n))
                 Me.paymentTotalsToDeduct.Add(hPaymentTotToPay)
             Next
         End With
