@@ -40,7 +40,8 @@ Partial Module LineItemFunctions
 
             Dim LineItemFileReader As New RecordFile(fullDataFilePath, recordSize)
 
-            Dim batchLineItemData As List(Of Byte()) = LineItemFileReader.FindRecords(parentOrderNumbers, offset)
+            Dim foundRecordNumbers As New List(Of Integer)
+            Dim batchLineItemData As List(Of Byte()) = LineItemFileReader.FindRecords(parentOrderNumbers, offset, foundRecordNumbers)
 
             For recordIndex As Integer = 0 To batchLineItemData.Count - 1
 
@@ -69,9 +70,9 @@ Partial Module LineItemFunctions
                         Case 31 : newLineItem = RecordParser2.ParseLineItem(dataRow, documentType)
                     End Select
 
-                    ' The record number is taken from parentOrderNumbers by position within the
-                    ' HashSet.
-                    newLineItem.RecordNumber = CUInt(parentOrderNumbers.ElementAtOrDefault(recordIndex))
+                    ' The record number is the row's own place in the item file, as FindRecords
+                    ' found it.
+                    newLineItem.RecordNumber = CUInt(foundRecordNumbers(recordIndex))
                     lineItems.Add(newLineItem)
                 End If
             Next

@@ -268,9 +268,10 @@ Partial Public Class RecordFile
 
     ''' <summary>
     ''' The field at PnFieldOffset is read as an Int32, and the record is kept if that value is in
-    ''' PoValues. Errors are logged as 24006 and the matches found so far are returned.
+    ''' PoValues; its 1-based record number goes to PoRecordNumbers in the same order. Errors are
+    ''' logged as 24006 and the matches found so far are returned.
     ''' </summary>
-    Public Function FindRecords(ByVal PoValues As HashSet(Of Integer), ByVal PnFieldOffset As Integer) As List(Of Byte())
+    Public Function FindRecords(ByVal PoValues As HashSet(Of Integer), ByVal PnFieldOffset As Integer, ByVal PoRecordNumbers As List(Of Integer)) As List(Of Byte())
         'Select all records that match PoValues.
         Dim values As New List(Of Byte())
         Dim data(Me._recordLength - 1) As Byte
@@ -287,6 +288,7 @@ Partial Public Class RecordFile
                 If PoValues.Contains(ivalue) Then
                     'Tagged to be in the output file.
                     values.Add(CType(data.Clone(), Byte()))
+                    PoRecordNumbers.Add(nOffset)
                 End If
             Loop
         Catch ex As Exception

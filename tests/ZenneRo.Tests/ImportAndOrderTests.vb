@@ -65,6 +65,31 @@ Public Class ImportAndOrderTests
         Assert.Equal(2, order.RecordNumber)
     End Sub
 
+    ''' <summary>
+    ''' The search of purchase order lines by their order number (at 305) gives each line its own
+    ''' record number in the item file. The file name is the program's own expression.
+    ''' </summary>
+    <Fact>
+    Public Sub PurchaseOrderLinesFoundByOrderKeepTheirOwnRecordNumbers()
+        UseProductCode(26)
+        Dim folder As String = NewDataFolder() & IO.Path.DirectorySeparatorChar
+        Globals.CurrentCompany = New Company()
+        Globals.CurrentCompany.SetId(0)
+        Settings.addParameter(StringTable.GetString(-54343222), StringTable.GetString(-54343222), folder, "", Settings.ParameterType.FOLDER, False, False, Settings.SettingsSection.GLOBALS, False, Nothing)
+        Dim size As Integer = Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.PUOITEM)
+        Dim items(3 * size - 1) As Byte
+        For Each line In {(1, "BOLT", 7), (2, "NUT", 9), (3, "WASHER", 7)}
+            Sage50FileLayout.WriteFixedString(items, line.Item2, (line.Item1 - 1) * size, 30)
+            Sage50FileLayout.WriteInt32(items, line.Item3, (line.Item1 - 1) * size + 305)
+        Next
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & StringTable.GetString(-54347303), items)
+
+        Dim lines = LineItemFunctions.LineItem.searchPurchaseOrderLineItems(LedgerDocumentFunctions.SageDocumentType.PURCHASE_ORDER, 305, 4, False, New HashSet(Of Integer) From {7})
+
+        Assert.Equal({"BOLT", "WASHER"}, lines.Select(Function(l) l.STOCK_CODE).ToArray())
+        Assert.Equal({1UI, 3UI}, lines.Select(Function(l) l.RecordNumber).ToArray())
+    End Sub
+
     Private Shared Function SheetRow(ParamArray values As String()) As SpreadsheetRow
         Dim row As New SpreadsheetRow()
         For Each value As String In values
