@@ -661,7 +661,7 @@ Public NotInheritable Class TransactionImporter
             For Each warningHeaderLine As KeyValuePair(Of Integer, List(Of String)) In Me.ReferenceMatches
                 'add error row back into spreadsheetrows
                 Me.RejectedRows.Add(worksheet.spreadsheetRows(warningHeaderLine.Key - 1))
-                completeSpreadsheetHeaders(warningHeaderLine.Key - 2) = Nothing  ' prevent it being re-imported.
+                completeSpreadsheetHeaders.RemoveAll(Function(h) h.spreadsheetRowNumber = warningHeaderLine.Key)  ' prevent it (and its reversal) being re-imported.
                 ' The warnings come from accepted headers, which have no ErrorsByRow entry yet.
                 ' Once added here they also make HasErrors return True, and they appear in both
                 ' the matches table and the errors table of the report.

@@ -145,6 +145,29 @@ Public Class ImportAndOrderTests
     End Sub
 
     ''' <summary>
+    ''' Shown duplicate warnings take their row out of the import after an earlier row was rejected:
+    ''' row 2 was rejected, rows 3 to 5 accepted, and row 4 is the duplicate.
+    ''' </summary>
+    <Fact>
+    Public Sub ADuplicateRowLeavesTheImportAfterAnEarlierRowWasRejected()
+        TestSettings.NewSettings(IO.Path.GetTempPath(), New Dictionary(Of String, String) From {{"warningshowDuplicates", "True"}})
+        Dim rows As New List(Of SpreadsheetRow) From {SheetRow("Ref"), SheetRow("BAD"), SheetRow("A"), SheetRow("DUP"), SheetRow("C")}
+        Dim importer As New TransactionImporter()
+        importer.RejectedRows.AddRange({rows(0), rows(1)})
+        importer.ErrorsByRow.Add(2, New List(Of String) From {"Bank code BAD not found in bank code list."})
+        For Each row In {(3, "A"), (4, "DUP"), (5, "C")}
+            importer.Headers.Add(New HeaderData With {.spreadsheetRowNumber = row.Item1, .ref = row.Item2})
+        Next
+        importer.ReferenceMatches.Add(4, New List(Of String) From {"Duplicate reference"})
+
+        importer.RestoreRejectedRows(New ExcelWorksheet("Sheet1", rows.Count, 1, rows))
+
+        Assert.Equal({"A", "C"}, importer.Headers.Select(Function(h) h.ref).ToArray())
+        Assert.Same(rows(3), importer.RejectedRows.Last())
+        Assert.Equal({2, 4}, importer.ErrorsByRow.Keys.ToArray())
+    End Sub
+
+    ''' <summary>
     ''' The rules under the import: a tax code with or without its T, in either case; the journal
     ''' balance of a batch; the known types that can't be posted.
     ''' </summary>
