@@ -779,7 +779,7 @@ Module ProjectFunctions
 
                 ' Any failure, including a project not found, is logged and never thrown to
                 ' the caller.
-                Dim proj As Project = Globals.Database.GetRecord(Of Project)("REFERENCE", CStr(projectId))
+                Dim proj As Project = Globals.Database.GetRecord(Of Project)(StringTable.GetString(-54300763), CStr(projectId))
                 Dim calcCost As Decimal = proj.calculateCommittedCostTotalFromTransactions()
 
                 'Now check the value of the bucket..
