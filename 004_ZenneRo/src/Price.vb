@@ -309,7 +309,7 @@ Public Class Price
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, "Error while loading SDO Record for full price list. " & ex.ToString, 0, 0, 0)
             End Try
 
-        Loop Until Not priceRecord.EOF
+        Loop Until Not CallByName(priceRecord, StringTable.GetString(-54326799), CallType.Get)
 
         setPrices(newPriceList, True)
 
