@@ -552,8 +552,8 @@ Module RecordParser2
         item.FULL_NET_AMOUNT = Sage50FileLayout.ReadDouble(data, 324 + shift)
         item.FUND_NUMBER = Sage50FileLayout.ReadInt32(data, 534 + shift)
         item.INVOICE_NUMBER = Sage50FileLayout.ReadInt32(data, 305 + shift)
-        ' This flag is read only for purchase invoices, and other document types keep the default.
-        If documentType = LedgerDocumentFunctions.SageDocumentType.PURCHASE_INVOICE Then
+        ' This flag is read only for invoices, and other document types keep the default.
+        If documentType = LedgerDocumentFunctions.SageDocumentType.INVOICE Then
             item.IS_NEGATIVE_LINE = Sage50FileLayout.ReadUInt16(data, 576 + shift)
         End If
         item.ITEM_NUMBER = Sage50FileLayout.ReadInt16(data, 309 + shift)

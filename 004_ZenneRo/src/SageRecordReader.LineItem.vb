@@ -30,8 +30,8 @@ Partial Module SageRecordReader
         _item.FULL_NET_AMOUNT = New Decimal(ReadDouble(_data, 324))
         _item.FUND_NUMBER = ReadInt32(_data, 534)
         _item.INVOICE_NUMBER = ReadInt32(_data, 305)
-        ' The negative-line flag is read only for single nominal transactions.
-        If _documentType = LedgerDocumentFunctions.SageDocumentType.SINGLE_NOMINAL_TRANSACTION Then
+        ' The negative-line flag is read only for invoice lines.
+        If _documentType = LedgerDocumentFunctions.SageDocumentType.INVOICE Then
             _item.IS_NEGATIVE_LINE = ReadUInt16(_data, 576)
         End If
         _item.ITEM_NUMBER = ReadInt16(_data, 309)

@@ -138,6 +138,23 @@ Public Class DataFileTests
         Assert.Equal(4D, note.QTY_AMOUNT)
     End Sub
 
+    ' A version-26 or version-31 invoice line keeps the negative-line flag stored at 576 (636 in 31).
+    <Theory>
+    <InlineData(26, 0)>
+    <InlineData(31, 60)>
+    Public Sub AnInvoiceLineKeepsItsNegativeLineFlag(version As Integer, shift As Integer)
+        UseProductCode(version)
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.INVITEM) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, "REFUND", 0, 30)
+        Sage50FileLayout.WriteDouble(record, 25.0, 332 + shift)
+        record(576 + shift) = 1
+
+        Dim line = LineItemFunctions.LineItem.getLineItemObjectFromDtaRecord(version, record, Nothing, 1, LedgerDocumentFunctions.SageDocumentType.INVOICE)
+
+        Assert.Equal(25D, line.NET_AMOUNT)
+        Assert.Equal(1US, line.IS_NEGATIVE_LINE)
+    End Sub
+
     ' A date written with an afternoon time keeps its own day.
     <Fact>
     Public Sub AnAfternoonTimeDoesNotMoveTheStoredDay()
