@@ -30,15 +30,10 @@ Public Class Price
     End Function
 
     ''' <summary>
-    ''' This takes no lock. setPrices calls it while holding pricesLock.
+    ''' This takes no lock. setPrices calls it while holding pricesLock. The old list and lookup are
+    ''' dropped, not cleared, so a list that getPrices returned earlier keeps its contents.
     ''' </summary>
     Friend Shared Sub resetList()
-        If prices IsNot Nothing Then
-            prices.Clear()
-        End If
-        If pricesLookup IsNot Nothing Then
-            pricesLookup.Clear()
-        End If
         prices = Nothing
         pricesLookup = Nothing
         pricesLoaded = False
@@ -260,8 +255,8 @@ Public Class Price
         ' A Nothing list is ignored, and the current cache and loaded flag are kept.
         If newPrices IsNot Nothing Then
             SyncLock (pricesLock)
-                ' resetList clears the previous list in place, so a list that getPrices returned
-                ' earlier becomes empty on the next load.
+                ' resetList drops the previous list without clearing it, so a list that getPrices
+                ' returned earlier keeps its contents.
                 resetList()
                 prices = newPrices
                 For Each priceItem In prices

@@ -118,6 +118,17 @@ Public Class BusinessTests
     End Sub
 
     ' Job: BOM cost and how many can be assembled.
+    ' A list of prices handed out before a reload (PriceListCache keeps one) keeps its prices.
+    <Fact>
+    Public Sub PricesHandedOutBeforeAReloadKeepTheirContents()
+        Price.setPrices(New List(Of Price) From {New Price With {.reference = "1TRADE   WIDGET"}}, True)
+        Dim held As List(Of Price) = Price.getPrices(Constants.ConnectionMode.Direct, Constants.LoadingMode.LoadFull, False)
+
+        Price.setPrices(New List(Of Price) From {New Price With {.reference = "1TRADE   GADGET"}}, True)
+
+        Assert.Equal("1TRADE   WIDGET", Assert.Single(held).reference)
+    End Sub
+
     <Fact>
     Public Sub Bom_CostAndMaxAssemble()
         SetUpCompany()
