@@ -125,68 +125,72 @@ Friend Module Notifications
         Dim details As String
         Dim assignedUserId As Integer
         Dim priorityErrorCodes As New List(Of Integer)
-        ' raisingTicket stops a ticket from being raised while another is in progress. Every
-        ' Return below must clear it first, or all later tickets are blocked.
+        ' raisingTicket stops a ticket from being raised while another is in progress. The Finally
+        ' clears it on every way out, a thrown error included, so no later ticket stays blocked.
         If Not Globals.Busy AndAlso Not raisingTicket AndAlso Not ignoredErrorCodes.Contains(errorCode) Then
             raisingTicket = True
-            Dim moduleId As OperationId
-            Dim lastSent As DateTime = GetLastSentTime(ticketType, threadId)
-            EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringResolver.GetString(-54427294) & ticketType & StringResolver.GetString(-54427216) & lastSent.ToString(StringResolver.GetString(-54302570)), 33005, 33, threadId)
-            ' A type never sent reads as DateTime.MinValue, which always passes. Example: a ticket
-            ' sent at 09:00 blocks the same type until 09:00 the next day.
-            If lastSent.AddMinutes(minutesBetweenTickets) > Now Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringResolver.GetString(-54427217), 33006, 33, threadId)
+            Try
+                Dim moduleId As OperationId
+                Dim lastSent As DateTime = GetLastSentTime(ticketType, threadId)
+                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringResolver.GetString(-54427294) & ticketType & StringResolver.GetString(-54427216) & lastSent.ToString(StringResolver.GetString(-54302570)), 33005, 33, threadId)
+                ' A type never sent reads as DateTime.MinValue, which always passes. Example: a ticket
+                ' sent at 09:00 blocks the same type until 09:00 the next day.
+                If lastSent.AddMinutes(minutesBetweenTickets) > Now Then
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringResolver.GetString(-54427217), 33006, 33, threadId)
+                    raisingTicket = False
+                    Return
+                End If
+                ' The time is recorded before the licence and content checks. A suppressed attempt
+                ' still uses up that type's daily allowance.
+                SetLastSentTime(ticketType, Now, threadId)
+                If JsonSettings.CurrentLicence Is Nothing Then
+                    EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringResolver.GetString(-54427150), 33010, 33, threadId)
+                    raisingTicket = False
+                    Return
+                End If
+                moduleId = OperationId.SupportTicket
+                ' BuildTicketDetails dereferences CurrentLicence, so it must only run after the
+                ' Nothing check above.
+                details = BuildTicketDetails(ticketType, threadId, errorCode, extraInfo)
+                ' Tickets whose details contain any of these texts are dropped without logging.
+                If details.Contains(StringResolver.GetString(-54427615)) OrElse details.Contains(StringResolver.GetString(-54427636)) OrElse details.Contains(StringResolver.GetString(-54427541)) Then
+                    raisingTicket = False
+                    Return
+                End If
+                ' AndAlso binds tighter than OrElse, so the condition reads as (licence matches)
+                ' OrElse (code is in priorityErrorCodes). When neither licence id matches, the ticket
+                ' goes to user 1.
+                If JsonSettings.CurrentLicence IsNot Nothing AndAlso JsonSettings.CurrentLicence.id = 1376 OrElse priorityErrorCodes.Contains(errorCode) Then
+                    assignedUserId = 3298
+                ElseIf JsonSettings.CurrentLicence IsNot Nothing AndAlso JsonSettings.CurrentLicence.id = 3069 Then
+                    assignedUserId = 7521
+                Else
+                    assignedUserId = 1
+                End If
+                ticket = New WebappMessageProcessing.SupportTicketTO()
+                ticket.licenceId = JsonSettings.CurrentLicence.id
+                ticket.companyId = Globals.CurrentCompany.GetId()
+                ticket.userId = JsonSettings.CurrentUser.id
+                ticket.assignedToUserId = assignedUserId
+                ticket.moduleId = moduleId
+                ticket.priority = 0
+                Select Case ticketType
+                    Case StringResolver.GetString(-54308517)
+                        ticket.summary = StringResolver.GetString(-54427562)
+                    Case Else
+                        ticket.summary = StringResolver.GetString(-54427472)
+                        If errorCode <> 0 Then
+                            ticket.summary &= StringResolver.GetString(-54427495) & CStr(errorCode)
+                        End If
+                End Select
+                ' The error code is sent as text, so it is "0" when no code was given.
+                ticket.productArea = CStr(errorCode)
+                ticket.details = details
+                WebappMessageProcessing.SendSupportTicket(ticket)
                 raisingTicket = False
-                Return
-            End If
-            ' The time is recorded before the licence and content checks. A suppressed attempt
-            ' still uses up that type's daily allowance.
-            SetLastSentTime(ticketType, Now, threadId)
-            If JsonSettings.CurrentLicence Is Nothing Then
-                EventLogWriter.WriteLog(EventLogWriter.LogLevel.Warning, StringResolver.GetString(-54427150), 33010, 33, threadId)
+            Finally
                 raisingTicket = False
-                Return
-            End If
-            moduleId = OperationId.SupportTicket
-            ' BuildTicketDetails dereferences CurrentLicence, so it must only run after the
-            ' Nothing check above.
-            details = BuildTicketDetails(ticketType, threadId, errorCode, extraInfo)
-            ' Tickets whose details contain any of these texts are dropped without logging.
-            If details.Contains(StringResolver.GetString(-54427615)) OrElse details.Contains(StringResolver.GetString(-54427636)) OrElse details.Contains(StringResolver.GetString(-54427541)) Then
-                raisingTicket = False
-                Return
-            End If
-            ' AndAlso binds tighter than OrElse, so the condition reads as (licence matches)
-            ' OrElse (code is in priorityErrorCodes). When neither licence id matches, the ticket
-            ' goes to user 1.
-            If JsonSettings.CurrentLicence IsNot Nothing AndAlso JsonSettings.CurrentLicence.id = 1376 OrElse priorityErrorCodes.Contains(errorCode) Then
-                assignedUserId = 3298
-            ElseIf JsonSettings.CurrentLicence IsNot Nothing AndAlso JsonSettings.CurrentLicence.id = 3069 Then
-                assignedUserId = 7521
-            Else
-                assignedUserId = 1
-            End If
-            ticket = New WebappMessageProcessing.SupportTicketTO()
-            ticket.licenceId = JsonSettings.CurrentLicence.id
-            ticket.companyId = Globals.CurrentCompany.GetId()
-            ticket.userId = JsonSettings.CurrentUser.id
-            ticket.assignedToUserId = assignedUserId
-            ticket.moduleId = moduleId
-            ticket.priority = 0
-            Select Case ticketType
-                Case StringResolver.GetString(-54308517)
-                    ticket.summary = StringResolver.GetString(-54427562)
-                Case Else
-                    ticket.summary = StringResolver.GetString(-54427472)
-                    If errorCode <> 0 Then
-                        ticket.summary &= StringResolver.GetString(-54427495) & CStr(errorCode)
-                    End If
-            End Select
-            ' The error code is sent as text, so it is "0" when no code was given.
-            ticket.productArea = CStr(errorCode)
-            ticket.details = details
-            WebappMessageProcessing.SendSupportTicket(ticket)
-            raisingTicket = False
+            End Try
         End If
     End Sub
 

@@ -111,4 +111,20 @@ Public Class MessagingTests
         Assert.StartsWith("255|error NullReferenceException : ", replies(0))
     End Sub
 
+    ''' <summary>
+    ''' A support ticket that fails while it is built (no current company) leaves the way clear: a
+    ''' ticket of another type raised after it is built too, and fails the same way.
+    ''' </summary>
+    <Fact>
+    Public Sub AFailedSupportTicketDoesNotSuppressTheNextOne()
+        JsonSettings.CurrentLicence = New Licencing.Licence()
+        Globals.CurrentCompany = Nothing
+        Try
+            Assert.Throws(Of NullReferenceException)(Sub() Notifications.RaiseSupportTicket("first " & Guid.NewGuid().ToString(), 0, 0, ""))
+            Assert.Throws(Of NullReferenceException)(Sub() Notifications.RaiseSupportTicket("second " & Guid.NewGuid().ToString(), 0, 0, ""))
+        Finally
+            JsonSettings.CurrentLicence = Nothing
+        End Try
+    End Sub
+
 End Class
