@@ -285,8 +285,9 @@ Public NotInheritable Class SageAccountsSession
 		If _instance.GetConnectionMode() <> ZenneRo.Constants.ConnectionMode._MYOB Then
 			Dim username As String
 			Dim logonErrorReported As Boolean
+			Dim staleRecordCleared As Boolean = False
 			' The loop runs once, except when a stale login record has just been cleared; then
-			' Continue Do retries the login with the same settings.
+			' Continue Do retries the login once with the same settings.
 			Do
 				username = Nothing
 				logonErrorReported = False
@@ -330,11 +331,13 @@ Public NotInheritable Class SageAccountsSession
 					End If
 					AdvantageCommonCode.Settings.updateSettings()
 					' The queue record is only cleared when settings come from the accounting DB
-					' instance and both the exception type and its message match exactly.
-					If settingsFromAccountingDBInstance AndAlso (ex.GetType().ToString() = StringTable.GetString(-54041564) And ex.Message = StringTable.GetString(-54041482)) Then
+					' instance and both the exception type and its message match exactly, and only
+					' once: a record still reported after that goes on as a logon error below.
+					If settingsFromAccountingDBInstance AndAlso Not staleRecordCleared AndAlso (ex.GetType().ToString() = StringTable.GetString(-54041564) And ex.Message = StringTable.GetString(-54041482)) Then
 						'Clear the stale login record and try to connect again
 						EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54041527) & username & StringTable.GetString(-54041411), 17019, referenceNumber, 0)
 						setLockFile(dbPath, username, referenceNumber)
+						staleRecordCleared = True
 						Continue Do
 					End If
 					If ex.GetType().ToString() = StringTable.GetString(-54041564) And (ex.Message = StringTable.GetString(-54041361) Or ex.Message = StringTable.GetString(-54041802)) Then

@@ -88,4 +88,55 @@ Public Class CacheTests
         Assert.Equal(26, SageAccountsSession.GetProductCode())
     End Sub
 
+    ''' <summary>
+    ''' An engine object that answers the session's calls by their (hidden) names: registered, its
+    ''' workspaces and workspace are itself, and its login throws the given exception.
+    ''' </summary>
+    Private NotInheritable Class LoginEngine
+        Inherits Dynamic.DynamicObject
+        Friend LoginError As Exception
+        Public Overrides Function TryInvokeMember(binder As Dynamic.InvokeMemberBinder, args() As Object, ByRef result As Object) As Boolean
+            Select Case binder.Name
+                Case StringTable.GetString(-54034820) : result = True
+                Case StringTable.GetString(-54034482), StringTable.GetString(-54034920) : result = Me
+                Case StringTable.GetString(-54042553) : Throw LoginError
+                Case Else : result = Nothing
+            End Select
+            Return True
+        End Function
+        Public Overrides Function TrySetMember(binder As Dynamic.SetMemberBinder, value As Object) As Boolean
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Job: the COM route's login, when the engine keeps reporting a stale login record of the
+    ''' user that the company's queue file does not hold (it holds another user's). The session
+    ''' clears what it can, tries once more and then refuses, recoverably, instead of retrying on.
+    ''' The engine's error type and message are hidden: the test's type and message are named by
+    ''' the program's own expressions.
+    ''' </summary>
+    <Fact>
+    Public Sub AStaleLoginRecordThatStaysIsRefusedAfterOneRetry()
+        Dim folder As String = CompanyDataFolder()
+        AddSetting(StringTable.GetString(-54504667), "True", Settings.ParameterType.BOOL)
+        AddSetting(StringTable.GetString(-54040746), "MANAGER", Settings.ParameterType.STR)
+        AddSetting(StringTable.GetString(-54040682), "", Settings.ParameterType.STR)
+        ' The store's reload finds its values by hidden paths; a store of no storage mode reloads nothing.
+        Dim mode As FieldInfo = GetType(Settings).GetField("currentStorageMode", Any)
+        mode.SetValue(GetType(Settings).GetField("currentSettings", Any).GetValue(Nothing), [Enum].ToObject(mode.FieldType, 0))
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.QUEUE) - 1) As Byte
+        Text.Encoding.ASCII.GetBytes("SUPERVISOR").CopyTo(record, 2)
+        IO.File.WriteAllBytes(folder & StringTable.GetString(-54036438), record)
+        Dim staleType As Type = Emit.AssemblyBuilder.DefineDynamicAssembly(New AssemblyName("StaleLogin"), Emit.AssemblyBuilderAccess.Run).DefineDynamicModule("StaleLogin").DefineType(StringTable.GetString(-54041564), TypeAttributes.Public, GetType(Exception)).CreateType()
+        Dim staleError As Exception = CType(Activator.CreateInstance(staleType), Exception)
+        GetType(Exception).GetField("_message", Any).SetValue(staleError, StringTable.GetString(-54041482))
+        UseProductCode(26)
+        GetType(SageAccountsSession).GetField("accountingSoftwareInterface", Any).SetValue(GetType(SageAccountsSession).GetField("_instance", Any).GetValue(Nothing), New LoginEngine With {.LoginError = staleError})
+
+        Dim connecting = Threading.Tasks.Task.Run(Sub() SageAccountsSession.ConnectSession(Constants.ConnectionMode.Direct, True, 10, 0, False, False))
+        Assert.True(Threading.Tasks.Task.WaitAny({connecting}, 20000) = 0, "the login is still retrying")
+        Assert.IsAssignableFrom(Of RecoverableException)(connecting.Exception.InnerException)
+    End Sub
+
 End Class
