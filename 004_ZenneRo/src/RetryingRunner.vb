@@ -62,13 +62,12 @@ Friend NotInheritable Class RetryingRunner
                             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54440625), 30004, 30, companyId)
                         Catch ex As Exception
                             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Error, StringTable.GetString(-54317230) & ex.Message, 30005, 30, companyId)
-                            ' This exception is raised inside the outer Try, so it is caught by
-                            ' the RecoverableException handler below. Invoke has already returned
-                            ' by then, so the background retry runs the work a second time.
-                            Throw New RecoverableException(StringTable.GetString(-54440538))
+                            ' Invoke has already returned, so, as in RunLoop, a failed release is
+                            ' not retried: it is logged and its message kept as the status text.
+                            Result.SetStatusText(StringTable.GetString(-54440538))
                         End Try
-                        ' The result is enabled only when both the work and the session release
-                        ' completed inline.
+                        ' The result is enabled once the work completed inline, whether or not
+                        ' the session release did.
                         Result.SetEnabled(True)
                     Catch ex As SageAccountsExclusiveModeException
                         Result.SetStatusText(StringTable.GetString(-54440457))
