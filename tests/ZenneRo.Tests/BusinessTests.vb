@@ -118,6 +118,17 @@ Public Class BusinessTests
     End Sub
 
     ' Job: BOM cost and how many can be assembled.
+    ' A list of prices handed out before a reload (PriceListCache keeps one) keeps its prices.
+    <Fact>
+    Public Sub PricesHandedOutBeforeAReloadKeepTheirContents()
+        Price.setPrices(New List(Of Price) From {New Price With {.reference = "1TRADE   WIDGET"}}, True)
+        Dim held As List(Of Price) = Price.getPrices(Constants.ConnectionMode.Direct, Constants.LoadingMode.LoadFull, False)
+
+        Price.setPrices(New List(Of Price) From {New Price With {.reference = "1TRADE   GADGET"}}, True)
+
+        Assert.Equal("1TRADE   WIDGET", Assert.Single(held).reference)
+    End Sub
+
     <Fact>
     Public Sub Bom_CostAndMaxAssemble()
         SetUpCompany()
@@ -195,6 +206,18 @@ Public Class BusinessTests
         Assert.Equal("New", ProductFunctions.ProductCode.getProductInfoFromList("WIDGET").DESCRIPTION)
     End Sub
 
+    ' The package's country list keeps its own codes (Zambia ZA, Zimbabwe ZI); an ISO code missing
+    ' from it is mapped to the package's code for the same country.
+    <Fact>
+    Public Sub IsoCodesAreMappedToThePackagesOwnCountries()
+        CountryFunctions.Country.setCountries(New List(Of CountryFunctions.Country) From {
+            New CountryFunctions.Country With {.COUNTRY_CODE = "ZA", .COUNTRY_NAME = "Zambia"},
+            New CountryFunctions.Country With {.COUNTRY_CODE = "ZI", .COUNTRY_NAME = "Zimbabwe"}})
+
+        Assert.Equal("Zambia", CountryFunctions.Country.getCountryFromList("ZM").COUNTRY_NAME)
+        Assert.Equal("Zimbabwe", CountryFunctions.Country.getCountryFromList("ZW").COUNTRY_NAME)
+    End Sub
+
     <Fact>
     Public Sub ALineWithNoForeignRateIsCheckedAtRateOne()
         Dim line = New LineItemFunctions.LineItem(New SalesInvoiceFunctions.Invoice With {.ACCOUNT_REF = "STD"})
@@ -203,6 +226,28 @@ Public Class BusinessTests
         line.FOREIGN_RATE = 0D
 
         Assert.False(line.hasRoundingError)
+    End Sub
+
+    ' A reload of a shared list leaves the list a caller got before it as it was.
+    <Fact>
+    Public Sub ADepartmentListHeldBeforeAReloadKeepsItsCodes()
+        DepartmentFunctions.DepartmentCode.setDepartmentCodes(New List(Of DepartmentFunctions.DepartmentCode) From {New DepartmentFunctions.DepartmentCode With {.DEPT_REF = "1", .NAME = "Sales"}})
+        Dim held = DepartmentFunctions.DepartmentCode.getDepartmentCodes(Constants.ConnectionMode.Normal, False, False)
+
+        DepartmentFunctions.DepartmentCode.setDepartmentCodes(New List(Of DepartmentFunctions.DepartmentCode) From {New DepartmentFunctions.DepartmentCode With {.DEPT_REF = "1", .NAME = "Sales"}})
+
+        Assert.Equal("1", Assert.Single(held).DEPT_REF)
+    End Sub
+
+    <Fact>
+    Public Sub ThePriceListCacheStillFindsItsListAfterAReload()
+        PriceListCache.PriceLists = Nothing
+        PriceList.setPriceLists(New List(Of PriceList) From {New PriceList With {.type = PriceListType.CUSTOMER, .reference = "TRADE"}})
+        Assert.Equal("TRADE", PriceListCache.getPriceList(PriceListType.CUSTOMER, "TRADE").reference)
+
+        PriceList.setPriceLists(New List(Of PriceList) From {New PriceList With {.type = PriceListType.CUSTOMER, .reference = "TRADE"}})
+
+        Assert.Equal("TRADE", PriceListCache.getPriceList(PriceListType.CUSTOMER, "TRADE").reference)
     End Sub
 
 End Class
