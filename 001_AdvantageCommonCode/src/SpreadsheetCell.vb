@@ -309,6 +309,7 @@ Imports System.Web
                         _cellValueDecimal = theExcelDocument.getCellValue(sheet, row, col)
                     Else
                         _cellValue = theExcelDocument.getCellValue(sheet, row, col)
+                        _isEmpty = IsNothing(_cellValue) OrElse _cellValue.ToString() = String.Empty
                     End If
                 End If
                 cellValueRetrieved = True
@@ -350,8 +351,8 @@ Imports System.Web
     ''' </summary>
     Property isEmpty() As Boolean
         Get
-            ' Assignments to isEmpty are ignored. The value changes only through the constructors
-            ' or the cellValue setter.
+            ' Assignments to isEmpty are ignored. The value changes only through the constructors,
+            ' the cellValue setter or the fetch of a value that is neither a date nor a decimal.
             Return _isEmpty
         End Get
 

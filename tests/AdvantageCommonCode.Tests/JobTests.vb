@@ -132,6 +132,8 @@ Public Class JobTests
         row.cells.Add(New SpreadsheetCell("North"))
         row.cells.Add(New SpreadsheetCell(42D))
         sheet.spreadsheetRows.Add(row)
+        sheet.spreadsheetRows.Add(New SpreadsheetRow())
+        sheet.spreadsheetRows(1).cells.Add(New SpreadsheetCell("South"))
         Dim xlsx As String = Path.Combine(folder, "out.xlsx")
         Try
             document.writeToFile(xlsx)
@@ -142,6 +144,9 @@ Public Class JobTests
         CallFriendOn(reread, "FinishLoad")
         Assert.Equal("North", CStr(reread.getWorksheet("Totals").spreadsheetRows(0).cells(0).cellValue))
         Assert.Equal(42, CInt(reread.getWorksheet("Totals").spreadsheetRows(0).cells(1).cellValue))
+        ' South's amount cell was never written, so it reads back as no value.
+        Dim amount As New SpreadsheetColumn(SpreadsheetImportFields.DEPARTMENT, "Amount", "amountHeading", False) With {.isColumnMatched = True, .columnIndex = 1}
+        Assert.Null(reread.getWorksheet("Totals").getCellValueIntegerAbsolute(1, amount))
         reread.Dispose()
     End Sub
 
