@@ -74,9 +74,8 @@ Public Class TableCompare
 #Region "Private Functions"
 
     ''' <summary>
-    ''' Columns are paired by schema position, not by name. Both schemas must list columns in the
-    ''' same order, and orange must have at least as many schema rows as apple. Each change carries
-    ''' orange's type.
+    ''' Columns are paired by name; a column missing from orange is skipped, as getColumnChanges
+    ''' reports it. Each change carries orange's type.
     ''' </summary>
     Private Function getColumnDataTypeChanges() As List(Of DatabaseChange)
 
@@ -85,7 +84,8 @@ Public Class TableCompare
         For i As Integer = 0 To appleTable.columnsSchema.Rows.Count - 1
             _columnName = appleTable.columnsSchema(i).Item(CType(AccessTable.schemaFields.ColumnName, Integer)).ToString
             Dim sorObjType As String = appleTable.columnsSchema(i).Item(CType(AccessTable.schemaFields.ColDataType, Integer)).ToString
-            Dim destObjType As String = orangeTable.columnsSchema(i).Item(CType(AccessTable.schemaFields.ColDataType, Integer)).ToString
+            If Not orangeTable.columnNames.Contains(_columnName) Then Continue For
+            Dim destObjType As String = orangeTable.columnsSchema(orangeTable.columnNames.IndexOf(_columnName)).Item(CType(AccessTable.schemaFields.ColDataType, Integer)).ToString
             If sorObjType <> destObjType Then
                 Dim newDatabaseChange As New DatabaseChange(DatabaseChange.DatabaseChangeType.ColumnDataTypeAmended, Me, destObjType)
                 tableChanges.Add(newDatabaseChange)

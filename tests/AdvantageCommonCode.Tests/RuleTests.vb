@@ -121,6 +121,31 @@ Public Class RuleTests
         Assert.Equal(2.5D, sheet.getCellValueDecimal(1, sheet.getMatchedColumn(SpreadsheetImportFields.TAX_AMOUNT), False))
     End Sub
 
+    ''' <summary>An Access table as its schema rows give it (name at 3, type at 11), with no rows.</summary>
+    Private Shared Function Table(ParamArray columns As String()) As AccessTable
+        Dim schema As New DataTable()
+        For i As Integer = 0 To 11
+            schema.Columns.Add(If(i = 3, "COLUMN_NAME", "C" & i))
+        Next
+        For Each column As String In columns
+            schema.Rows.Add(Nothing, Nothing, "Assets", column.Split(":"c)(0), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, column.Split(":"c)(1))
+        Next
+        Dim accessTable As AccessTable = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(AccessTable)), AccessTable)
+        Dim setField = Sub(name As String, value As Object) GetType(AccessTable).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(accessTable, value)
+        setField("_tableName", "Assets")
+        setField("_columnsSchema", schema)
+        setField("_columnNames", columns.Select(Function(c) c.Split(":"c)(0)).ToList())
+        setField("_data", New DataTable())
+        Return accessTable
+    End Function
+
+    <Fact> Public Sub ColumnRemovedOrInsertedInTheMiddleIsNoTypeChange()
+        Dim removed As New TableCompare(Table("Id:3", "Name:130", "Cost:6"), Table("Id:3", "Cost:6"))
+        Assert.Equal({DatabaseChange.DatabaseChangeType.ColumnDeleted}, removed.tableChanges.Select(Function(c) c.changeType).ToArray())
+        Dim inserted As New TableCompare(Table("Id:3", "Cost:6"), Table("Id:3", "Name:130", "Cost:5"))
+        Assert.Equal({"ColumnAdded Name", "ColumnDataTypeAmended Cost 5"}, inserted.tableChanges.Select(Function(c) Trim(c.changeType.ToString() & " " & c.columnName & " " & c.newValue)).ToArray())
+    End Sub
+
     Public Class Contact
         Public Property Name As String
     End Class
