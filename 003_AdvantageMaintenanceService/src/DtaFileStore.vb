@@ -183,13 +183,14 @@ Friend Module DtaFileStore
     End Sub
 
     Friend Sub DeleteRecordByCode(ByVal code As String)
-        ' The position is the 1-based order of the code in the index file, and that same number is
-        ' passed to the recordset. A code not in the index deletes nothing.
-        Dim position As Integer = FindIndexPosition(code)
-        If position > -1 Then
+        ' The number stored in the code's index entry is its record number, and that number is
+        ' passed to the recordset; its place in the index changes as saves keep it sorted. A code
+        ' not in the index deletes nothing.
+        Dim entry As IndexEntry = FindIndexEntry(code)
+        If entry IsNot Nothing Then
             CompanyData.loadCompanyTables(Nothing, False, 0S, 0, False, False)
             Dim recordset As Object = CallByName(CompanyData.getCompanyDatabase(False, False), StringResolver.ResolveString(-722354460), CallType.Get, StringResolver.ResolveString(-722356070))
-            If CallByName(recordset, StringResolver.ResolveString(-722354479), CallType.Get, position) Then
+            If CallByName(recordset, StringResolver.ResolveString(-722354479), CallType.Get, CInt(entry.Id)) Then
                 CallByName(recordset, StringResolver.ResolveString(-722354482), CallType.Method)
             End If
             CompanyData.unloadCompanyTables(False, True, False)
