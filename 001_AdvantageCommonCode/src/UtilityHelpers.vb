@@ -147,7 +147,7 @@ Partial Friend Module UtilityHelpers
 
   End Function
 
-  Friend Function StartServiceIfStopped(ByVal serviceName As String) As Boolean
+  Friend Function RestartService(ByVal serviceName As String) As Boolean
     Using sc As ServiceController = getServiceController(serviceName)
       Dim result As Boolean = CBool(waitStop(sc))
 
@@ -157,7 +157,7 @@ Partial Friend Module UtilityHelpers
     End Using
   End Function
 
-  Friend Function IsServiceStopped(ByVal serviceName As String) As Boolean
+  Friend Function TryStopService(ByVal serviceName As String) As Boolean
     Using sc As ServiceController = getServiceController(serviceName)
       Return CBool(waitStop(sc))
     End Using
