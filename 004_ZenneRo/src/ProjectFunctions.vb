@@ -254,6 +254,7 @@ Module ProjectFunctions
 
             If dummyProject Is Nothing Then
                 dummyProject = New Project
+                dummyProject.StatusPostings = True
             End If
 
             'Send data back to setProjects function so that dictionary is created as well as the list

@@ -239,6 +239,33 @@ Public Class BusinessTests
         Assert.Equal("1", Assert.Single(held).DEPT_REF)
     End Sub
 
+    ''' <summary>The accounts session's data objects with no project, and a column that takes items.</summary>
+    Public NotInheritable Class NoProjects
+        Public ReadOnly Property Recordset As New List(Of Object)
+        Public Property ProjectRecord As Object
+    End Class
+    Public NotInheritable Class Column
+        Public ReadOnly Property Items As New List(Of String)
+    End Class
+
+    ' The first project load through the data objects still offers the no-project entry "-".
+    <Fact>
+    Public Sub AProjectColumnOffersNoProjectAfterADataObjectLoad()
+        Const Any As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        TestSettings.NewSettings(IO.Path.GetTempPath(), New Dictionary(Of String, String) From {{"OutlookExportDisableDirectFileAccess", "True"}})
+        UseProductCode(26)
+        Dim session As Object = GetType(SageAccountsSession).GetField("_instance", Any).GetValue(Nothing)
+        GetType(SageAccountsSession).GetField("exclusiveConnection", Any).SetValue(session, New NoProjects())
+        GetType(SageAccountsSession).GetField("MYOBLockFileExists", Any).SetValue(session, True)
+        GetType(ProjectFunctions.Project).GetField("dummyProject", Any).SetValue(Nothing, Nothing)
+        ProjectFunctions.Project.resetList()
+        Dim col As New Column()
+
+        ProjectFunctions.Project.populateColumnList(col)
+
+        Assert.Equal(New String() {"-"}, col.Items.ToArray())
+    End Sub
+
     <Fact>
     Public Sub ThePriceListCacheStillFindsItsListAfterAReload()
         PriceListCache.PriceLists = Nothing
