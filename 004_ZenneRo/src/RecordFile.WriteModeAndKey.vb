@@ -1,15 +1,16 @@
 Partial Public Class RecordFile
 
     ''' <summary>
-    ''' Where a write goes: the data file, the in-memory record list, or both.
+    ''' Where a write goes: the data file alone, or the file and the in-memory record list.
+    ''' The callers' other names for a write of a changed record write to both.
     ''' </summary>
     Friend Enum DataFileWriteMode
         FileAndMemory
         FileOnly
-        Overwrite
-        Replace
-        Update
-        autoDetect
+        Overwrite = FileAndMemory
+        Replace = FileAndMemory
+        Update = FileAndMemory
+        autoDetect = FileAndMemory
     End Enum
 
     Partial Public NotInheritable Class RecordKey

@@ -124,6 +124,23 @@ Public Class DataFileTests
         Assert.Equal("2000", nominal.ACCOUNT_REF)
     End Sub
 
+    ' A direct-file save of a bank, a project or a ledger record reaches the data file with each
+    ' value at its own field, and leaves the rest of the record as it was.
+    <Fact>
+    Public Sub ASavedLedgerRecordKeepsItsNewProjectAndCategory()
+        UseProductCode(26)
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.USAGE) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, "Office rent", 32, 60)
+        IO.File.WriteAllBytes(UseDataDirectory() & LedgerRecord._dataFileName, record)
+        Dim ledger = LedgerRecord.ParseRecord(26, record, 1, False)
+        ledger.Project = 7 : ledger.Category = 9
+
+        Assert.True(LedgerRecord.SaveRecord(ledger))
+
+        Dim saved = LedgerRecord.ParseRecord(26, IO.File.ReadAllBytes(RecordFile.GetDataDirectory() & LedgerRecord._dataFileName), 1, False)
+        Assert.Equal(New Object() {"Office rent", 7, 9}, New Object() {saved.Description, saved.Project, saved.Category})
+    End Sub
+
     ' The goods received note date is a two-byte day number just before the quantity.
     <Fact>
     Public Sub GoodsReceivedNoteDateIsReadAsADayNumber()
