@@ -436,19 +436,19 @@ Public Module BankFunctions
 
             If tableRows IsNot Nothing AndAlso tableRows.Count = 1 Then
                 Dim row = tableRows.First
-                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(Sage50FileNames.BANK, Sage50FileLayout.Sage50BankDataFile.FIRSTSPLIT)
+                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54327103), Sage50FileLayout.Sage50BankDataFile.FIRSTSPLIT)
                 Sage50FileLayout.WriteInt32(row, bank.FIRST_SPLIT, NOMINAI_FILE_Length)
 
-                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(Sage50FileNames.BANK, Sage50FileLayout.Sage50BankDataFile.LASTSPLIT)
+                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54327103), Sage50FileLayout.Sage50BankDataFile.LASTSPLIT)
                 Sage50FileLayout.WriteInt32(row, bank.LAST_SPLIT, NOMINAI_FILE_Length)
 
-                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(Sage50FileNames.BANK, Sage50FileLayout.Sage50BankDataFile.NOOFSPLIT)
+                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54327103), Sage50FileLayout.Sage50BankDataFile.NOOFSPLIT)
                 Sage50FileLayout.WriteInt32(row, bank.NO_OF_SPLIT, NOMINAI_FILE_Length)
 
-                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(Sage50FileNames.BANK, Sage50FileLayout.Sage50BankDataFile.NOOFTRAN)
+                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54327103), Sage50FileLayout.Sage50BankDataFile.NOOFTRAN)
                 Sage50FileLayout.WriteInt32(row, bank.NO_OF_TRAN, NOMINAI_FILE_Length)
 
-                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(Sage50FileNames.BANK, Sage50FileLayout.Sage50BankDataFile.FOREIGN_BALANCE)
+                NOMINAI_FILE_Length = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54327103), Sage50FileLayout.Sage50BankDataFile.FOREIGN_BALANCE)
                 ' The Decimal balance is stored as a Double, so digits beyond Double precision are
                 ' lost.
                 Sage50FileLayout.WriteDouble(row, CDbl(bank.FOREIGN_BALANCE), NOMINAI_FILE_Length)

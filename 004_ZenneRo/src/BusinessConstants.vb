@@ -253,7 +253,7 @@ Friend Module Sage50FileNames
     Friend Const ACCOUNTS_PREFIX As String = "\\"
     Friend Const ACCOUNTS_BANK_DTA As String = "BANK.DTA"
     Friend Const ACCOUNTS_BNKINDEX_DTA As String = "BNKINDEX.DTA"
-    Friend Const BANK As String = "BANK"
+    Friend ReadOnly BANK As String = StringTable.GetString(-54327103) ' the layout's key of the bank record's fields
 End Module
 
 ''' <summary>Error texts of the country lookups.</summary>

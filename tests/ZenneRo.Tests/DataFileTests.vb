@@ -127,6 +127,22 @@ Public Class DataFileTests
     ' A direct-file save of a bank, a project or a ledger record reaches the data file with each
     ' value at its own field, and leaves the rest of the record as it was.
     <Fact>
+    Public Sub ABankUpdateWritesEachFieldAtItsOwnOffset()
+        UseProductCode(26)
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BANK) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, "Current Account", 9, 60)
+        IO.File.WriteAllBytes(UseDataDirectory() & Sage50FileNames.ACCOUNTS_BANK_DTA, record)
+        Dim bank = SageRecordReader.BuildBankCode(record, "1200")
+        bank.RecordNumber = 1
+        bank.FIRST_SPLIT = 11 : bank.LAST_SPLIT = 22 : bank.NO_OF_SPLIT = 3 : bank.NO_OF_TRAN = 4 : bank.FOREIGN_BALANCE = 99.5D
+
+        BankFunctions.BankCode.updateRecordByDirectFileAccess(bank)
+
+        Dim saved = SageRecordReader.BuildBankCode(IO.File.ReadAllBytes(RecordFile.GetDataDirectory() & Sage50FileNames.ACCOUNTS_BANK_DTA), "1200")
+        Assert.Equal(New Object() {"Current Account", 11, 22, 3, 4, 99.5D}, New Object() {saved.NAME, saved.FIRST_SPLIT, saved.LAST_SPLIT, saved.NO_OF_SPLIT, saved.NO_OF_TRAN, saved.FOREIGN_BALANCE})
+    End Sub
+
+    <Fact>
     Public Sub ASavedLedgerRecordKeepsItsNewProjectAndCategory()
         UseProductCode(26)
         Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.USAGE) - 1) As Byte
