@@ -392,15 +392,15 @@ Module ProjectFunctions
                 projectDta.Read(RecordBytes, 0, RecordBytes.Length)
 
                 'Actual cost
-                fieldLen = Sage50FileLayout.GetFieldSize("PROJECT", "DETAIL_ACTUAL")
+                fieldLen = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54300763), StringTable.GetString(-54443252))
                 Sage50FileLayout.WriteDouble(RecordBytes, Convert.ToDouble(proj.ActualCost), fieldLen)
 
                 'Billed Net 
-                fieldLen = Sage50FileLayout.GetFieldSize("PROJECT", "BILLED_NET")
+                fieldLen = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54300763), StringTable.GetString(-54443138))
                 Sage50FileLayout.WriteDouble(RecordBytes, Convert.ToDouble(proj.BilledNet), fieldLen)
 
                 'Billed Tax
-                fieldLen = Sage50FileLayout.GetFieldSize("PROJECT", "BILLED_VAT")
+                fieldLen = Sage50FileLayout.GetFieldSize(StringTable.GetString(-54300763), StringTable.GetString(-54443167))
                 Sage50FileLayout.WriteDouble(RecordBytes, Convert.ToDouble(proj.BilledVAT), fieldLen)
 
                 projectDta.Seek(startAddressForWrite, SeekOrigin.Begin)

@@ -143,6 +143,24 @@ Public Class DataFileTests
     End Sub
 
     <Fact>
+    Public Sub AProjectUpdateWritesEachCostAtItsOwnOffset()
+        UseProductCode(26)
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.PROJECT) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, "PRJ1", 4, 12)
+        Sage50FileLayout.WriteInt32(record, -1, 78)
+        Sage50FileLayout.WriteDouble(record, 400.0, 1258)
+        IO.File.WriteAllBytes(UseDataDirectory() & "PROJECT", record)
+        Dim project = SageRecordReader.BuildProject(record)
+        project.RecordNumber = 1
+        project.ActualCost = 1500 : project.BilledNet = 1000 : project.BilledVAT = 200
+
+        ProjectFunctions.Project.updateProjectByDirectFileAccess(project)
+
+        Dim saved = SageRecordReader.BuildProject(IO.File.ReadAllBytes(RecordFile.GetDataDirectory() & "PROJECT"))
+        Assert.Equal(New Object() {"PRJ1", 1500D, 1000D, 200D, 400D}, New Object() {saved.Reference, saved.ActualCost, saved.BilledNet, saved.BilledVAT, saved.CommittedCost})
+    End Sub
+
+    <Fact>
     Public Sub ASavedLedgerRecordKeepsItsNewProjectAndCategory()
         UseProductCode(26)
         Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.USAGE) - 1) As Byte
