@@ -176,14 +176,16 @@ Public Class DataFileTests
     End Sub
 
     ' The goods received note date is a two-byte day number just before the quantity.
-    <Fact>
-    Public Sub GoodsReceivedNoteDateIsReadAsADayNumber()
+    <Theory>
+    <InlineData(26)>
+    <InlineData(28)>
+    Public Sub GoodsReceivedNoteDateIsReadAsADayNumber(version As Integer)
         Dim record(255) As Byte
         Sage50FileLayout.WriteInt32(record, 42, 0)
         Sage50FileLayout.WriteDayNumber(record, New Date(2024, 5, 17), 136)
         Sage50FileLayout.WriteDouble(record, 4.0, 138)
 
-        Dim note = CType(GoodsNoteFunctions.GoodsReceivedNote.getGoodsReceivedNoteFromDtaRecord(28, record, Nothing, 1, True), GoodsNoteFunctions.GoodsReceivedNote)
+        Dim note = CType(GoodsNoteFunctions.GoodsReceivedNote.getGoodsReceivedNoteFromDtaRecord(version, record, Nothing, 1, True), GoodsNoteFunctions.GoodsReceivedNote)
 
         Assert.Equal(New Date(2024, 5, 17), note.POSTED_DATE)
         Assert.Equal(4D, note.QTY_AMOUNT)
