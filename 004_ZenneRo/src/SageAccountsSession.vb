@@ -587,7 +587,8 @@ Public NotInheritable Class SageAccountsSession
 		Dim errorCount As Integer = 0
 		Do
 			Try
-				fs = New System.IO.FileStream(file, System.IO.FileMode.Open)
+				' Read only, sharing write, so the engine may hold the marker open for writing.
+				fs = New System.IO.FileStream(file, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
 				fs.Read(br, 0, br.Length)
 				Exit Do
 			Catch ex As Exception

@@ -89,6 +89,18 @@ Public Class CacheTests
     End Sub
 
     ''' <summary>
+    ''' Job: the version is read from the marker while the accounting engine holds the marker open
+    ''' for writing and lets others read it, as it does while it runs.
+    ''' </summary>
+    <Fact>
+    Public Sub TheMarkerIsReadWhileTheEngineHoldsItOpenForWriting()
+        Dim folder As String = CompanyDataFolder()
+        Using engine As New IO.FileStream(folder & StringTable.GetString(-54035798), IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.Read)
+            Assert.Equal(26, SageAccountsSession.GetProductCode())
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' An engine object that answers the session's calls by their (hidden) names: registered, its
     ''' workspaces and workspace are itself, and its login throws the given exception.
     ''' </summary>
