@@ -620,7 +620,7 @@ Public NotInheritable Class SageAccountsSession
 
 		Do
 			Try
-				fs = New System.IO.FileStream(file, System.IO.FileMode.Open)
+				fs = New System.IO.FileStream(file, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
 				' The first read only moves past three bytes. The second read overwrites the
 				' buffer from index 0, so the returned text comes from the 60 bytes after them.
 				fs.Read(br, 0, 3)

@@ -89,14 +89,17 @@ Public Class CacheTests
     End Sub
 
     ''' <summary>
-    ''' Job: the version is read from the marker while the accounting engine holds the marker open
-    ''' for writing and lets others read it, as it does while it runs.
+    ''' Job: the version, and the header text that follows its first three bytes, are read from the
+    ''' marker while the accounting engine holds the marker open for writing and lets others read
+    ''' it, as it does while it runs.
     ''' </summary>
     <Fact>
     Public Sub TheMarkerIsReadWhileTheEngineHoldsItOpenForWriting()
         Dim folder As String = CompanyDataFolder()
+        IO.File.WriteAllBytes(folder & StringTable.GetString(-54035798), New Byte() {26, 0, 0}.Concat(Text.Encoding.ASCII.GetBytes("Acme Supplies Ltd".PadRight(60))).ToArray())
         Using engine As New IO.FileStream(folder & StringTable.GetString(-54035798), IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.Read)
             Assert.Equal(26, SageAccountsSession.GetProductCode())
+            Assert.Equal("Acme Supplies Ltd", SageAccountsSession.ReadDtaHeader(folder))
         End Using
     End Sub
 
