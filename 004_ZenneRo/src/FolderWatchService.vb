@@ -197,9 +197,9 @@ Friend NotInheritable Class FolderWatchService
 
         End If
 
-        ' A path is imported at most once for the life of the process, because the list is never
-        ' cleared. A later file arriving with the same name is ignored until restart, and so is a
-        ' path whose import threw.
+        ' A path stays in the list while its file is handled, so further events for it are
+        ' ignored; it leaves the list once the file is done, so a later file arriving with the same
+        ' name is imported too. A path whose handling threw stays until restart.
         If processedFiles.Contains(full_path) = False Then
 
             processedFiles.Add(full_path)
@@ -313,6 +313,8 @@ Friend NotInheritable Class FolderWatchService
                 file_data.WriteCsvFile(GetRejectFolder(), full_path, file_data.RejectedRows)
 
             End If
+
+            processedFiles.Remove(full_path)
 
         End If
 

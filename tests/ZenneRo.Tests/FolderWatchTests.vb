@@ -42,6 +42,11 @@ Public Class FolderWatchTests
         Assert.False(File.Exists(pay))
         Assert.True(File.Exists(Path.Combine(FolderWatchService.GetArchiveFolder(), "pay.csv")) Xor File.Exists(Path.Combine(FolderWatchService.GetRejectFolder(), "pay.csv")))
         Assert.True(File.Exists(marker))
+
+        ' The next export of the same name is imported and filed as well.
+        File.WriteAllText(pay, "Type,Account,Net" & vbCrLf & "SI,A001,20.00" & vbCrLf)
+        HandOn(pay)
+        Assert.False(File.Exists(pay))
     End Sub
 
     <Fact>
