@@ -66,7 +66,7 @@ Friend Module BulkInvoicingCommands
                     ' response therefore says nothing about the import's outcome, and its failures
                     ' only reach the event log.
                     Dim loadSitesAndProductsThread As New Threading.Thread(Sub(state As Object) loadSitesAndProducts(CInt(state))) With {.Name = "loadSitesAndProducts"}
-                    loadSitesAndProductsThread.Start()
+                    loadSitesAndProductsThread.Start(serviceId)
 
                 Case StringTable.GetString(-54270270)
                     If message.routeExistsAlready Then

@@ -104,6 +104,44 @@ Public Class CacheTests
     End Sub
 
     ''' <summary>
+    ''' Job: the bulk invoicing request that imports sites and products from the recurring invoices
+    ''' runs the import on its own thread, for the service that asked. With no recurring invoices
+    ''' the import only runs the store's upkeep queries; the empty store refuses their hidden SQL,
+    ''' and each refusal is logged under the id of the service the import runs for.
+    ''' </summary>
+    <Fact>
+    Public Sub TheSitesImportRunsForTheServiceThatAskedForIt()
+        Dim folder As String = CompanyDataFolder()
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & "INVRECUR.DTA", New Byte() {})
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & "INVRECIT", New Byte() {})
+        Dim previousLog As EventLog = JsonSettings.GetEventLog()
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & folder & "log")
+        JsonSettings.setEventLog(New EventLog() With {.Log = "BulkTests", .Source = "BulkTests"})
+        ' The first request's one-time table registration is taken as done, and its service as running.
+        GetType(BulkInvoicingCommands).GetField("bulkInvoicingLicenseWarningWritten", Any).SetValue(Nothing, True)
+        BackgroundServiceManagement._runningServices = New List(Of BackgroundServiceManagement.BackgroundService) From {New BackgroundServiceManagement.BackgroundService With {.serviceName = StringTable.GetString(-54315481)}}
+        Globals.PrimaryStore = TestSettings.OpenStore(Of SchemaUpgradeScript)(folder & "primary.db")
+        Globals.Busy = True
+        Try
+            BulkInvoicingCommands.ExecuteRequest(New BulkInvoicingFunctions.BulkInvoicingRequestMessage With {.command = StringTable.GetString(-54270256)}, 7, 1)
+            Dim refusals As List(Of EventLogEntry) = Nothing
+            For attempt As Integer = 1 To 100
+                Threading.Thread.Sleep(100)
+                refusals = If(EventLog.Exists("BulkTests"), New EventLog("BulkTests").Entries.Cast(Of EventLogEntry)().Where(Function(e) e.InstanceId = 53051).ToList(), New List(Of EventLogEntry))
+                If refusals.Count = 2 Then Exit For
+            Next
+            Assert.Equal(New Integer() {7, 7}, refusals.Select(Function(e) CInt(e.CategoryNumber)).ToArray())
+        Finally
+            Globals.Busy = False
+            Globals.PrimaryStore.CloseConnection(0)
+            Globals.PrimaryStore = Nothing
+            BackgroundServiceManagement._runningServices = Nothing
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", Nothing)
+            JsonSettings.setEventLog(previousLog)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' An engine object that answers the session's calls by their (hidden) names: registered, its
     ''' workspaces and workspace are itself, and its login throws the given exception.
     ''' </summary>
