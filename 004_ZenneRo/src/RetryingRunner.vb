@@ -53,10 +53,15 @@ Friend NotInheritable Class RetryingRunner
                     Try
                         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54308078) & taskName & StringTable.GetString(-54440622), 30000, 30, companyId)
                         SageAccountsSession.ConnectSession(ZenneRo.Constants.ConnectionMode.Automated, True, 2, companyId, False, False)
-                        ' If this throws, the catch blocks below hand the work to a background
-                        ' retry. A partly completed work item can therefore start again from the
-                        ' beginning.
-                        work.Invoke()
+                        ' If this throws, the session is released and the catch blocks below hand
+                        ' the work to a background retry. A partly completed work item can therefore
+                        ' start again from the beginning.
+                        Try
+                            work.Invoke()
+                        Catch ex As Exception
+                            SageAccountsSession.ReleaseSession(False, True, False)
+                            Throw
+                        End Try
                         Try
                             SageAccountsSession.ReleaseSession(False, True, False)
                             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, StringTable.GetString(-54440625), 30004, 30, companyId)

@@ -143,16 +143,22 @@ Public Class CacheTests
 
     ''' <summary>
     ''' An engine object that answers the session's calls by their (hidden) names: registered, its
-    ''' workspaces and workspace are itself, and its login throws the given exception.
+    ''' workspaces and workspace are itself, and its login throws the given exception or, without
+    ''' one, succeeds unless the workspace is still logged in, until the workspace is closed.
     ''' </summary>
     Private NotInheritable Class LoginEngine
         Inherits Dynamic.DynamicObject
         Friend LoginError As Exception
+        Friend LoggedIn As Boolean
         Public Overrides Function TryInvokeMember(binder As Dynamic.InvokeMemberBinder, args() As Object, ByRef result As Object) As Boolean
             Select Case binder.Name
                 Case StringTable.GetString(-54034820) : result = True
                 Case StringTable.GetString(-54034482), StringTable.GetString(-54034920) : result = Me
-                Case StringTable.GetString(-54042553) : Throw LoginError
+                Case StringTable.GetString(-54042553)
+                    If LoginError IsNot Nothing Then Throw LoginError
+                    result = Not LoggedIn
+                    LoggedIn = True
+                Case StringTable.GetString(-54036514) : LoggedIn = False
                 Case Else : result = Nothing
             End Select
             Return True
@@ -161,6 +167,61 @@ Public Class CacheTests
             Return True
         End Function
     End Class
+
+    ''' <summary>
+    ''' The session made as the engine's class name would make it (CreateObject finds no class of
+    ''' the program under that hidden name), holding the given engine.
+    ''' </summary>
+    Private Shared Sub UseEngine(engine As LoginEngine)
+        UseProductCode(26)
+        GetType(SageAccountsSession).GetField("accountingSoftwareInterface", Any).SetValue(GetType(SageAccountsSession).GetField("_instance", Any).GetValue(Nothing), engine)
+    End Sub
+
+    ''' <summary>
+    ''' Job: an automated run whose work item fails after the run connected the accounts session.
+    ''' The session is released before the work goes to the background retry, so the retry's
+    ''' connect finds the workspace logged out and runs the work again. The test holds the session
+    ''' mutex until it has checked the inline run, so the retry waits for it.
+    ''' </summary>
+    <Fact>
+    Public Sub AWorkItemThatFailsAfterConnectingReleasesTheSession()
+        Dim folder As String = CompanyDataFolder()
+        AddSetting(StringTable.GetString(-54504667), "True", Settings.ParameterType.BOOL)
+        AddSetting(StringTable.GetString(-54040746), "MANAGER", Settings.ParameterType.STR)
+        AddSetting(StringTable.GetString(-54040682), "", Settings.ParameterType.STR)
+        Dim engine As New LoginEngine()
+        UseEngine(engine)
+        ' The store that takes the run's messages has no tables; Busy stops its retries and tickets.
+        Globals.Gateway = TestSettings.OpenStore(Of SchemaUpgradeScript)(folder & "gateway.db")
+        Globals.Busy = True
+        Dim calls As Integer = 0
+        Dim retried As New Threading.ManualResetEvent(False)
+        Dim work As RetryingRunner.WorkItem = Sub()
+                                                  calls += 1
+                                                  If calls = 1 Then Throw New InvalidOperationException("record in use")
+                                                  retried.Set()
+                                              End Sub
+        Try
+            Dim sessionMutex As Threading.Mutex = MutexFactory.AcquireMutex(2, 0, False)
+            Try
+                RetryingRunner.ExecuteGuarded(work, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, "retry", "done", "failed", 0, New IndexHolder(0), True)
+                Assert.False(engine.LoggedIn, "the failed run left the workspace logged in")
+            Finally
+                ' Either way the retry then finds the engine logged out, and ends.
+                engine.LoggedIn = False
+                UseEngine(engine)
+                sessionMutex.ReleaseMutex()
+                sessionMutex.Dispose()
+            End Try
+            Assert.True(retried.WaitOne(20000), "the retry did not run the work")
+            MutexFactory.AcquireMutex(2, 0, False).ReleaseMutex()
+            Assert.Equal(2, calls)
+        Finally
+            Globals.Busy = False
+            Globals.Gateway.CloseConnection(0)
+            Globals.Gateway = Nothing
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Job: the COM route's login, when the engine keeps reporting a stale login record of the
