@@ -173,7 +173,13 @@ Friend NotInheritable Class RetryingRunner
                     Try
                         EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54308078) & mName & StringTable.GetString(-54441085), 30007, 30, mCompanyId)
                         SageAccountsSession.ConnectSession(ZenneRo.Constants.ConnectionMode.Automated, True, 2, mCompanyId, False, False)
-                        mWorkItem.Invoke()
+                        ' If this throws, the session is released before the next attempt connects.
+                        Try
+                            mWorkItem.Invoke()
+                        Catch ex As Exception
+                            SageAccountsSession.ReleaseSession(False, True, False)
+                            Throw
+                        End Try
                         Succeeded = True
                         ' Succeeded is set before the release is attempted. A failed release below
                         ' is only logged and never causes a retry, because the work has already

@@ -181,7 +181,8 @@ Public Class CacheTests
     ''' Job: an automated run whose work item fails after the run connected the accounts session.
     ''' The session is released before the work goes to the background retry, so the retry's
     ''' connect finds the workspace logged out and runs the work again. The test holds the session
-    ''' mutex until it has checked the inline run, so the retry waits for it.
+    ''' mutex until it has checked the inline run, so the retry waits for it. The retry loop, too,
+    ''' releases the session of an attempt whose work item fails before it tries again.
     ''' </summary>
     <Fact>
     Public Sub AWorkItemThatFailsAfterConnectingReleasesTheSession()
@@ -201,6 +202,7 @@ Public Class CacheTests
                                                   If calls = 1 Then Throw New InvalidOperationException("record in use")
                                                   retried.Set()
                                               End Sub
+        Dim attemptsAndWait As Integer() = {SageAccountsSession.ShortTimeoutSeconds, SageAccountsSession.MediumTimeoutSeconds}
         Try
             Dim sessionMutex As Threading.Mutex = MutexFactory.AcquireMutex(2, 0, False)
             Try
@@ -216,7 +218,20 @@ Public Class CacheTests
             Assert.True(retried.WaitOne(20000), "the retry did not run the work")
             MutexFactory.AcquireMutex(2, 0, False).ReleaseMutex()
             Assert.Equal(2, calls)
+
+            ' The background loop's own attempt, one attempt with no wait: its work item fails too.
+            Dim runner As Object = Activator.CreateInstance(GetType(RetryingRunner), True)
+            GetType(RetryingRunner).GetField("mWorkItem", Any).SetValue(runner, New RetryingRunner.WorkItem(Sub() Throw New InvalidOperationException("record in use")))
+            GetType(RetryingRunner).GetField("mCompanyId", Any).SetValue(runner, 0)
+            GetType(RetryingRunner).GetField("mContext", Any).SetValue(runner, New IndexHolder(0))
+            UseEngine(engine)
+            SageAccountsSession.ShortTimeoutSeconds = 1
+            SageAccountsSession.MediumTimeoutSeconds = 0
+            Assert.False(CType(runner, RetryingRunner).RunLoop())
+            Assert.False(engine.LoggedIn, "the failed attempt left the workspace logged in")
         Finally
+            SageAccountsSession.ShortTimeoutSeconds = attemptsAndWait(0)
+            SageAccountsSession.MediumTimeoutSeconds = attemptsAndWait(1)
             Globals.Busy = False
             Globals.Gateway.CloseConnection(0)
             Globals.Gateway = Nothing
