@@ -667,7 +667,7 @@ Friend Module CountryFunctions
                     Case "VI" ' VI
                         countryCodeToFind = "VQ"
                     Case "VN" ' VN
-                        countryCodeToFind = "TV"
+                        countryCodeToFind = "VM"
                     Case "VU" ' VU
                         countryCodeToFind = "NH"
                     Case "WF" ' WF
