@@ -415,7 +415,7 @@ Friend Module CountryFunctions
                     Case "KG" ' KG
                         countryCodeToFind = "KQ"
                     Case "KH" ' KH
-                        countryCodeToFind = "CD"
+                        countryCodeToFind = "CB"
                     Case "KI" ' KI
                         countryCodeToFind = "KR"
                     Case "KM" ' KM

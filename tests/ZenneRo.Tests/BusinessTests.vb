@@ -206,19 +206,23 @@ Public Class BusinessTests
         Assert.Equal("New", ProductFunctions.ProductCode.getProductInfoFromList("WIDGET").DESCRIPTION)
     End Sub
 
-    ' The package's country list keeps its own codes (Zambia ZA, Zimbabwe ZI, Tuvalu TV, Vietnam VM);
-    ' an ISO code missing from it is mapped to the package's code for the same country.
+    ' The package's country list keeps its own codes (Zambia ZA, Zimbabwe ZI, Tuvalu TV, Vietnam VM,
+    ' Chad CD, Cambodia CB); an ISO code missing from it is mapped to the package's code for the same
+    ' country.
     <Fact>
     Public Sub IsoCodesAreMappedToThePackagesOwnCountries()
         CountryFunctions.Country.setCountries(New List(Of CountryFunctions.Country) From {
             New CountryFunctions.Country With {.COUNTRY_CODE = "ZA", .COUNTRY_NAME = "Zambia"},
             New CountryFunctions.Country With {.COUNTRY_CODE = "ZI", .COUNTRY_NAME = "Zimbabwe"},
             New CountryFunctions.Country With {.COUNTRY_CODE = "TV", .COUNTRY_NAME = "Tuvalu"},
-            New CountryFunctions.Country With {.COUNTRY_CODE = "VM", .COUNTRY_NAME = "Vietnam"}})
+            New CountryFunctions.Country With {.COUNTRY_CODE = "VM", .COUNTRY_NAME = "Vietnam"},
+            New CountryFunctions.Country With {.COUNTRY_CODE = "CD", .COUNTRY_NAME = "Chad"},
+            New CountryFunctions.Country With {.COUNTRY_CODE = "CB", .COUNTRY_NAME = "Cambodia"}})
 
         Assert.Equal("Zambia", CountryFunctions.Country.getCountryFromList("ZM").COUNTRY_NAME)
         Assert.Equal("Zimbabwe", CountryFunctions.Country.getCountryFromList("ZW").COUNTRY_NAME)
         Assert.Equal("Vietnam", CountryFunctions.Country.getCountryFromList("VN").COUNTRY_NAME)
+        Assert.Equal("Cambodia", CountryFunctions.Country.getCountryFromList("KH").COUNTRY_NAME)
     End Sub
 
     <Fact>
