@@ -202,9 +202,9 @@ Partial Module LineItemFunctions
                 If Math.Round(Convert.ToDouble(Math.Round(FULL_NET_AMOUNT / foreignRateToUse, 4, MidpointRounding.AwayFromZero)), 2, MidpointRounding.AwayFromZero) <> Convert.ToDouble(BASE_FULL_NET) Then
                     result = True
                 End If
-                ' Any difference between the foreign and base net amounts also sets the result,
-                ' even when the converted figure matches.
-                If FULL_NET_AMOUNT <> BASE_FULL_NET Then
+                ' At a rate of one, any difference between the foreign and base net amounts also
+                ' sets the result, even when the converted figure matches.
+                If foreignRateToUse = 1D AndAlso FULL_NET_AMOUNT <> BASE_FULL_NET Then
                     result = True
                 End If
                 Return result

@@ -233,6 +233,11 @@ Public Class BusinessTests
         line.FOREIGN_RATE = 0D
 
         Assert.False(line.hasRoundingError)
+
+        ' 100 at a rate of 1.2 is 83.33 in base currency: no rounding error.
+        line.BASE_FULL_NET = 83.33D
+        line.FOREIGN_RATE = 1.2D
+        Assert.False(line.hasRoundingError)
     End Sub
 
     ' A reload of a shared list leaves the list a caller got before it as it was.
