@@ -51,13 +51,10 @@ Module FinancialBudgetFunctions
         End Function
 
         ''' <summary>
-        ''' Because Clear runs before the references are dropped, any list a caller already got from
-        ''' getFinancialBudgets is emptied too.
+        ''' The old list and lookup are dropped, not cleared, so a list that a caller already got
+        ''' from getFinancialBudgets keeps its contents.
         ''' </summary>
         Friend Shared Sub resetList()
-
-            If Not financialBudgets Is Nothing Then financialBudgets.Clear()
-            If Not financialBudgetsLookup Is Nothing Then financialBudgetsLookup.Clear()
 
             financialBudgets = Nothing
             financialBudgetsLookup = Nothing

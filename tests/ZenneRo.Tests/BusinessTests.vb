@@ -279,6 +279,16 @@ Public Class BusinessTests
     End Sub
 
     <Fact>
+    Public Sub ABudgetListHeldBeforeAReloadKeepsItsRows()
+        FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(New List(Of FinancialBudgetFunctions.FinancialBudget) From {New FinancialBudgetFunctions.FinancialBudget With {.NominalRefn = "4000"}})
+        Dim held = FinancialBudgetFunctions.FinancialBudget.getFinancialBudgets(Constants.ConnectionMode.Normal, False)
+
+        FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(New List(Of FinancialBudgetFunctions.FinancialBudget) From {New FinancialBudgetFunctions.FinancialBudget With {.NominalRefn = "5000"}})
+
+        Assert.Equal("4000", Assert.Single(held).NominalRefn)
+    End Sub
+
+    <Fact>
     Public Sub ThePriceListCacheStillFindsItsListAfterAReload()
         PriceListCache.PriceLists = Nothing
         PriceList.setPriceLists(New List(Of PriceList) From {New PriceList With {.type = PriceListType.CUSTOMER, .reference = "TRADE"}})
