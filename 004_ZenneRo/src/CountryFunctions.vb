@@ -63,17 +63,10 @@ Friend Module CountryFunctions
         End Function
 
         ''' <summary>
-        ''' The old list is cleared before the reference is dropped. getCountries hands out the
-        ''' live list, so any caller still holding it sees it become empty. This method takes no
-        ''' lock of its own.
+        ''' The old list and dictionary are dropped, not cleared, so a list that getCountries
+        ''' handed out earlier keeps its contents. This method takes no lock of its own.
         ''' </summary>
         Friend Shared Sub resetList()
-            If countryList IsNot Nothing Then
-                countryList.Clear()
-            End If
-            If countryDictionary IsNot Nothing Then
-                countryDictionary.Clear()
-            End If
             countryList = Nothing
             countryDictionary = Nothing
 
@@ -102,8 +95,8 @@ Friend Module CountryFunctions
 
         ''' <summary>
         ''' Only this method can force a reload or choose the connection mode; the other finders
-        ''' always load in DATA mode. It returns the shared list itself, which a later reset
-        ''' empties.
+        ''' always load in DATA mode. It returns the shared list itself, which a later reload
+        ''' replaces without emptying.
         ''' </summary>
         Friend Shared Function getCountries(ByVal connectionMode As Constants.ConnectionMode, ByVal forceReload As Boolean) As List(Of Country)
 

@@ -289,6 +289,16 @@ Public Class BusinessTests
     End Sub
 
     <Fact>
+    Public Sub ACountryListHeldBeforeAReloadKeepsItsCountries()
+        CountryFunctions.Country.setCountries(New List(Of CountryFunctions.Country) From {New CountryFunctions.Country With {.COUNTRY_CODE = "UK"}})
+        Dim held = CountryFunctions.Country.getCountries(Constants.ConnectionMode.Normal, False)
+
+        CountryFunctions.Country.setCountries(New List(Of CountryFunctions.Country) From {New CountryFunctions.Country With {.COUNTRY_CODE = "GM"}})
+
+        Assert.Equal("UK", Assert.Single(held).COUNTRY_CODE)
+    End Sub
+
+    <Fact>
     Public Sub ThePriceListCacheStillFindsItsListAfterAReload()
         PriceListCache.PriceLists = Nothing
         PriceList.setPriceLists(New List(Of PriceList) From {New PriceList With {.type = PriceListType.CUSTOMER, .reference = "TRADE"}})
