@@ -352,7 +352,7 @@ Public NotInheritable Class TransactionImporter
                     transactionHeader.splits(0).taxCode = CUShort(getMappedValue(CStr(TransactionFunctions.DecodeTaxCode(worksheet.getCellValueString(rowCount, worksheet.getMatchedColumn(Global.AdvantageCommonCode.SpreadsheetImportFields.taxCode)))), foreignFieldLookupList, "vatCodeTransactionLine"))
                 Catch
                     'get from account and type if possible.
-                    If accountInformation.Values.Contains(StringTable.GetString(-54304525)) Then
+                    If accountInformation.ContainsKey(StringTable.GetString(-54304525)) Then
                         transactionHeader.splits(0).taxCode = CUShort(TransactionFunctions.DecodeTaxCode(getVatCodeOrHeld(transactionHeader.type, CStr(accountInformation(StringTable.GetString(-54304525))))))
                     Else
                         transactionHeader.splits(0).taxCode = CUShort(TransactionFunctions.DecodeTaxCode(getVatCodeOrHeld(transactionHeader.type, Nothing)))

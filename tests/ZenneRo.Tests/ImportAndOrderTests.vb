@@ -102,7 +102,8 @@ Public Class ImportAndOrderTests
     ''' Job: a transaction sheet becomes headers. The settings name the column headings (their keys are
     ''' hidden: the test names them by the program's own expressions); the record lists are the ones
     ''' the service loads. Two bank payments with the same reference become one header, a balanced
-    ''' journal pair passes, and the row with an unknown bank account is rejected with one line.
+    ''' journal pair passes, and the row with an unknown bank account is rejected with one line. A sheet
+    ''' with no tax code column gives a customer's row the customer's default tax code.
     ''' </summary>
     <Fact>
     Public Sub ASheetOfPaymentsAndAJournalBecomesHeadersAndAnUnknownAccountIsRejected()
@@ -142,6 +143,13 @@ Public Class ImportAndOrderTests
         Assert.Equal(150D, cheque.getNetAmount())
         Assert.Equal(30D, cheque.getTaxAmount())
         Assert.Equal(30D, importer.Headers(1).getNetAmount())
+
+        ' A sheet with no tax code column: a customer's row takes the customer's default tax code.
+        CustomerFunctions.Customer.setCustomers(New List(Of CustomerFunctions.Customer) From {New CustomerFunctions.Customer With {.ACCOUNT_REF = "C1", .DEF_TAX_CODE = 7}}, True, False)
+        rows = New List(Of SpreadsheetRow) From {SheetRow("Type", "Account", "Nominal", "Date", "Ref", "Details", "Net", "Tax"), SheetRow("SI", "C1", "7500", "2026-01-13", "INV1", "Goods", "100", "0")}
+        importer = New TransactionImporter()
+        importer.BuildTransactions(New ExcelWorksheet("Sheet1", rows.Count, 8, rows), New Dictionary(Of String, Dictionary(Of String, String)))
+        Assert.Equal(7, CInt(importer.Headers.Single().splits(0).taxCode))
     End Sub
 
     ''' <summary>
