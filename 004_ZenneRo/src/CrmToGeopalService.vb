@@ -688,7 +688,7 @@ Module CrmToGeopal
                 CrmJobId = CInt(crmJob.dict(StringTable.GetString(-54334946)))
                 Description = CStr(crmJob.dict(StringTable.GetString(-54334976)))
                 crmUserId = CInt(crmJob.dict(StringTable.GetString(-54334864)))
-                crmOwnerUserId = CInt(crmJob.dict(StringTable.GetString(-54334864)))
+                crmOwnerUserId = CInt(crmJob.dict(StringTable.GetString(-54335116)))
 
                 ' CInt(Nothing) is 0, so a null user column throws here. Non-numeric text throws
                 ' InvalidCastException at the conversion itself.
@@ -704,7 +704,7 @@ Module CrmToGeopal
                 GeopalEmployeeId = getGeopalEmployeeId(crmUserId)
                 GeopalOwnerId = getGeopalEmployeeId(crmOwnerUserId)
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Verbose, StringTable.GetString(-54335210), 28040, 28, 0)
-                ' Read from a different column than the user ids above, after the employee lookups
+                ' Read from the owner's column, as crmOwnerUserId above, after the employee lookups
                 ' have been done.
                 CrmOwnerId = CInt(crmJob.dict(StringTable.GetString(-54335116)))
             End Sub

@@ -47,4 +47,22 @@ Public Class SchedulingTests
         Assert.Equal(Today.AddDays(-1), rows(1).LastRun)
     End Sub
 
+    ' Job: the CRM-to-platform worker books a CRM job for the platform employee matched to its
+    ' assigned user, owned by the one matched to its owner; the columns are named by the worker's own
+    ' expressions.
+    <Fact>
+    Public Sub ABookedJobsOwnerIsTheEmployeeMatchedToItsOwner()
+        TestSettings.UseEventLog()
+        GetType(CrmToGeopalService).GetField("employeeMatchingDict", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New Dictionary(Of Integer, Integer) From {{5, 50}, {7, 70}})
+        Dim job As New CrmToGeopalService.CrmJobRecord
+        For Each column In {(-54390552, StringTable.GetString(-54389864)), (-54334511, "2026-01-10"), (-54334524, "2026-01-11"), (-54334935, "J1"),
+                            (-54334946, "1"), (-54334976, "Fit"), (-54334864, "5"), (-54335116, "7")}
+            job.dict.Add(StringTable.GetString(column.Item1), column.Item2)
+        Next
+
+        Dim scheduler As New CrmToGeopalService.JobScheduler(job)
+
+        Assert.Equal(70, CInt(GetType(CrmToGeopalService.JobScheduler).GetProperty("GeopalOwnerId", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(scheduler)))
+    End Sub
+
 End Class
