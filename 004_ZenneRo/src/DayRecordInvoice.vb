@@ -727,12 +727,13 @@ Public NotInheritable Class DayRecordInvoice
                 theParameter = StringTable.GetString(-54429343)
         End Select
 
-        ' This one parameter, the document number, is bound to both statements below.
+        ' The document number is bound to the first statement below, the document's day record
+        ' (theInvoiceSourceId, set by the caller) to the second.
         theParameters.Add(c)
 
         Globals.Gateway.ExecuteBatch(theQuery & theParameter, theParameters, 0, False)
         theQuery = "UPDATE sage_delivery SET invoice_posted=null WHERE day_record_id = ?"
-        Globals.Gateway.ExecuteBatch(theQuery, theParameters, 0, False)
+        Globals.Gateway.ExecuteBatch(theQuery, New List(Of Object) From {d.theInvoiceSourceId}, 0, False)
     End Sub
 
     ''' <summary>
