@@ -606,7 +606,7 @@ Module CustomerCommandProcessor
             Dim replyToAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340617) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Dim emailSubject As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340650) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Dim emailTitle As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341070) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
-            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341110) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54065725) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Dim consultantEmail As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341110) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             ' A HashSet collapses identical formatted recipient strings into one. The order in
             ' which the recipients are passed on is not guaranteed by HashSet.
@@ -759,7 +759,7 @@ Module CustomerCommandProcessor
             Dim replyToAddress As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54340912) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Dim emailSubject As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341328) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Dim emailTitle As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341347) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
-            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341262) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
+            Dim consultantName As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54065069) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             Dim consultantEmail As String = AdvantageCommonCode.Settings.getValue(StringTable.GetString(-54341262) + CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId()))
             toRecipients = New HashSet(Of String)
             Dim bccRecipients As List(Of String) = New List(Of String)
