@@ -587,7 +587,8 @@ Public NotInheritable Class SageAccountsSession
 		Dim errorCount As Integer = 0
 		Do
 			Try
-				fs = New System.IO.FileStream(file, System.IO.FileMode.Open)
+				' Read only, sharing write, so the engine may hold the marker open for writing.
+				fs = New System.IO.FileStream(file, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
 				fs.Read(br, 0, br.Length)
 				Exit Do
 			Catch ex As Exception
@@ -619,7 +620,7 @@ Public NotInheritable Class SageAccountsSession
 
 		Do
 			Try
-				fs = New System.IO.FileStream(file, System.IO.FileMode.Open)
+				fs = New System.IO.FileStream(file, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
 				' The first read only moves past three bytes. The second read overwrites the
 				' buffer from index 0, so the returned text comes from the 60 bytes after them.
 				fs.Read(br, 0, 3)

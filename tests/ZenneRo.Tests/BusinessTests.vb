@@ -206,16 +206,23 @@ Public Class BusinessTests
         Assert.Equal("New", ProductFunctions.ProductCode.getProductInfoFromList("WIDGET").DESCRIPTION)
     End Sub
 
-    ' The package's country list keeps its own codes (Zambia ZA, Zimbabwe ZI); an ISO code missing
-    ' from it is mapped to the package's code for the same country.
+    ' The package's country list keeps its own codes (Zambia ZA, Zimbabwe ZI, Tuvalu TV, Vietnam VM,
+    ' Chad CD, Cambodia CB); an ISO code missing from it is mapped to the package's code for the same
+    ' country.
     <Fact>
     Public Sub IsoCodesAreMappedToThePackagesOwnCountries()
         CountryFunctions.Country.setCountries(New List(Of CountryFunctions.Country) From {
             New CountryFunctions.Country With {.COUNTRY_CODE = "ZA", .COUNTRY_NAME = "Zambia"},
-            New CountryFunctions.Country With {.COUNTRY_CODE = "ZI", .COUNTRY_NAME = "Zimbabwe"}})
+            New CountryFunctions.Country With {.COUNTRY_CODE = "ZI", .COUNTRY_NAME = "Zimbabwe"},
+            New CountryFunctions.Country With {.COUNTRY_CODE = "TV", .COUNTRY_NAME = "Tuvalu"},
+            New CountryFunctions.Country With {.COUNTRY_CODE = "VM", .COUNTRY_NAME = "Vietnam"},
+            New CountryFunctions.Country With {.COUNTRY_CODE = "CD", .COUNTRY_NAME = "Chad"},
+            New CountryFunctions.Country With {.COUNTRY_CODE = "CB", .COUNTRY_NAME = "Cambodia"}})
 
         Assert.Equal("Zambia", CountryFunctions.Country.getCountryFromList("ZM").COUNTRY_NAME)
         Assert.Equal("Zimbabwe", CountryFunctions.Country.getCountryFromList("ZW").COUNTRY_NAME)
+        Assert.Equal("Vietnam", CountryFunctions.Country.getCountryFromList("VN").COUNTRY_NAME)
+        Assert.Equal("Cambodia", CountryFunctions.Country.getCountryFromList("KH").COUNTRY_NAME)
     End Sub
 
     <Fact>
@@ -225,6 +232,11 @@ Public Class BusinessTests
         line.BASE_FULL_NET = 100D
         line.FOREIGN_RATE = 0D
 
+        Assert.False(line.hasRoundingError)
+
+        ' 100 at a rate of 1.2 is 83.33 in base currency: no rounding error.
+        line.BASE_FULL_NET = 83.33D
+        line.FOREIGN_RATE = 1.2D
         Assert.False(line.hasRoundingError)
     End Sub
 
@@ -237,6 +249,53 @@ Public Class BusinessTests
         DepartmentFunctions.DepartmentCode.setDepartmentCodes(New List(Of DepartmentFunctions.DepartmentCode) From {New DepartmentFunctions.DepartmentCode With {.DEPT_REF = "1", .NAME = "Sales"}})
 
         Assert.Equal("1", Assert.Single(held).DEPT_REF)
+    End Sub
+
+    ''' <summary>The accounts session's data objects with no project, and a column that takes items.</summary>
+    Public NotInheritable Class NoProjects
+        Public ReadOnly Property Recordset As New List(Of Object)
+        Public Property ProjectRecord As Object
+    End Class
+    Public NotInheritable Class Column
+        Public ReadOnly Property Items As New List(Of String)
+    End Class
+
+    ' The first project load through the data objects still offers the no-project entry "-".
+    <Fact>
+    Public Sub AProjectColumnOffersNoProjectAfterADataObjectLoad()
+        Const Any As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        TestSettings.NewSettings(IO.Path.GetTempPath(), New Dictionary(Of String, String) From {{"OutlookExportDisableDirectFileAccess", "True"}})
+        UseProductCode(26)
+        Dim session As Object = GetType(SageAccountsSession).GetField("_instance", Any).GetValue(Nothing)
+        GetType(SageAccountsSession).GetField("exclusiveConnection", Any).SetValue(session, New NoProjects())
+        GetType(SageAccountsSession).GetField("MYOBLockFileExists", Any).SetValue(session, True)
+        GetType(ProjectFunctions.Project).GetField("dummyProject", Any).SetValue(Nothing, Nothing)
+        ProjectFunctions.Project.resetList()
+        Dim col As New Column()
+
+        ProjectFunctions.Project.populateColumnList(col)
+
+        Assert.Equal(New String() {"-"}, col.Items.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ABudgetListHeldBeforeAReloadKeepsItsRows()
+        FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(New List(Of FinancialBudgetFunctions.FinancialBudget) From {New FinancialBudgetFunctions.FinancialBudget With {.NominalRefn = "4000"}})
+        Dim held = FinancialBudgetFunctions.FinancialBudget.getFinancialBudgets(Constants.ConnectionMode.Normal, False)
+
+        FinancialBudgetFunctions.FinancialBudget.setFinancialBudgets(New List(Of FinancialBudgetFunctions.FinancialBudget) From {New FinancialBudgetFunctions.FinancialBudget With {.NominalRefn = "5000"}})
+
+        Assert.Equal("4000", Assert.Single(held).NominalRefn)
+    End Sub
+
+    <Fact>
+    Public Sub ACountryListHeldBeforeAReloadKeepsItsCountries()
+        CountryFunctions.Country.setCountries(New List(Of CountryFunctions.Country) From {New CountryFunctions.Country With {.COUNTRY_CODE = "UK"}})
+        Dim held = CountryFunctions.Country.getCountries(Constants.ConnectionMode.Normal, False)
+
+        CountryFunctions.Country.setCountries(New List(Of CountryFunctions.Country) From {New CountryFunctions.Country With {.COUNTRY_CODE = "GM"}})
+
+        Assert.Equal("UK", Assert.Single(held).COUNTRY_CODE)
     End Sub
 
     <Fact>

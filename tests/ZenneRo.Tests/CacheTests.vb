@@ -89,17 +89,76 @@ Public Class CacheTests
     End Sub
 
     ''' <summary>
+    ''' Job: the version, and the header text that follows its first three bytes, are read from the
+    ''' marker while the accounting engine holds the marker open for writing and lets others read
+    ''' it, as it does while it runs.
+    ''' </summary>
+    <Fact>
+    Public Sub TheMarkerIsReadWhileTheEngineHoldsItOpenForWriting()
+        Dim folder As String = CompanyDataFolder()
+        IO.File.WriteAllBytes(folder & StringTable.GetString(-54035798), New Byte() {26, 0, 0}.Concat(Text.Encoding.ASCII.GetBytes("Acme Supplies Ltd".PadRight(60))).ToArray())
+        Using engine As New IO.FileStream(folder & StringTable.GetString(-54035798), IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.Read)
+            Assert.Equal(26, SageAccountsSession.GetProductCode())
+            Assert.Equal("Acme Supplies Ltd", SageAccountsSession.ReadDtaHeader(folder))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job: the bulk invoicing request that imports sites and products from the recurring invoices
+    ''' runs the import on its own thread, for the service that asked. With no recurring invoices
+    ''' the import only runs the store's upkeep queries; the empty store refuses their hidden SQL,
+    ''' and each refusal is logged under the id of the service the import runs for.
+    ''' </summary>
+    <Fact>
+    Public Sub TheSitesImportRunsForTheServiceThatAskedForIt()
+        Dim folder As String = CompanyDataFolder()
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & "INVRECUR.DTA", New Byte() {})
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & "INVRECIT", New Byte() {})
+        Dim previousLog As EventLog = JsonSettings.GetEventLog()
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & folder & "log")
+        JsonSettings.setEventLog(New EventLog() With {.Log = "BulkTests", .Source = "BulkTests"})
+        ' The first request's one-time table registration is taken as done, and its service as running.
+        GetType(BulkInvoicingCommands).GetField("bulkInvoicingLicenseWarningWritten", Any).SetValue(Nothing, True)
+        BackgroundServiceManagement._runningServices = New List(Of BackgroundServiceManagement.BackgroundService) From {New BackgroundServiceManagement.BackgroundService With {.serviceName = StringTable.GetString(-54315481)}}
+        Globals.PrimaryStore = TestSettings.OpenStore(Of SchemaUpgradeScript)(folder & "primary.db")
+        Globals.Busy = True
+        Try
+            BulkInvoicingCommands.ExecuteRequest(New BulkInvoicingFunctions.BulkInvoicingRequestMessage With {.command = StringTable.GetString(-54270256)}, 7, 1)
+            Dim refusals As List(Of EventLogEntry) = Nothing
+            For attempt As Integer = 1 To 100
+                Threading.Thread.Sleep(100)
+                refusals = If(EventLog.Exists("BulkTests"), New EventLog("BulkTests").Entries.Cast(Of EventLogEntry)().Where(Function(e) e.InstanceId = 53051).ToList(), New List(Of EventLogEntry))
+                If refusals.Count = 2 Then Exit For
+            Next
+            Assert.Equal(New Integer() {7, 7}, refusals.Select(Function(e) CInt(e.CategoryNumber)).ToArray())
+        Finally
+            Globals.Busy = False
+            Globals.PrimaryStore.CloseConnection(0)
+            Globals.PrimaryStore = Nothing
+            BackgroundServiceManagement._runningServices = Nothing
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", Nothing)
+            JsonSettings.setEventLog(previousLog)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' An engine object that answers the session's calls by their (hidden) names: registered, its
-    ''' workspaces and workspace are itself, and its login throws the given exception.
+    ''' workspaces and workspace are itself, and its login throws the given exception or, without
+    ''' one, succeeds unless the workspace is still logged in, until the workspace is closed.
     ''' </summary>
     Private NotInheritable Class LoginEngine
         Inherits Dynamic.DynamicObject
         Friend LoginError As Exception
+        Friend LoggedIn As Boolean
         Public Overrides Function TryInvokeMember(binder As Dynamic.InvokeMemberBinder, args() As Object, ByRef result As Object) As Boolean
             Select Case binder.Name
                 Case StringTable.GetString(-54034820) : result = True
                 Case StringTable.GetString(-54034482), StringTable.GetString(-54034920) : result = Me
-                Case StringTable.GetString(-54042553) : Throw LoginError
+                Case StringTable.GetString(-54042553)
+                    If LoginError IsNot Nothing Then Throw LoginError
+                    result = Not LoggedIn
+                    LoggedIn = True
+                Case StringTable.GetString(-54036514) : LoggedIn = False
                 Case Else : result = Nothing
             End Select
             Return True
@@ -108,6 +167,76 @@ Public Class CacheTests
             Return True
         End Function
     End Class
+
+    ''' <summary>
+    ''' The session made as the engine's class name would make it (CreateObject finds no class of
+    ''' the program under that hidden name), holding the given engine.
+    ''' </summary>
+    Private Shared Sub UseEngine(engine As LoginEngine)
+        UseProductCode(26)
+        GetType(SageAccountsSession).GetField("accountingSoftwareInterface", Any).SetValue(GetType(SageAccountsSession).GetField("_instance", Any).GetValue(Nothing), engine)
+    End Sub
+
+    ''' <summary>
+    ''' Job: an automated run whose work item fails after the run connected the accounts session.
+    ''' The session is released before the work goes to the background retry, so the retry's
+    ''' connect finds the workspace logged out and runs the work again. The test holds the session
+    ''' mutex until it has checked the inline run, so the retry waits for it. The retry loop, too,
+    ''' releases the session of an attempt whose work item fails before it tries again.
+    ''' </summary>
+    <Fact>
+    Public Sub AWorkItemThatFailsAfterConnectingReleasesTheSession()
+        Dim folder As String = CompanyDataFolder()
+        AddSetting(StringTable.GetString(-54504667), "True", Settings.ParameterType.BOOL)
+        AddSetting(StringTable.GetString(-54040746), "MANAGER", Settings.ParameterType.STR)
+        AddSetting(StringTable.GetString(-54040682), "", Settings.ParameterType.STR)
+        Dim engine As New LoginEngine()
+        UseEngine(engine)
+        ' The store that takes the run's messages has no tables; Busy stops its retries and tickets.
+        Globals.Gateway = TestSettings.OpenStore(Of SchemaUpgradeScript)(folder & "gateway.db")
+        Globals.Busy = True
+        Dim calls As Integer = 0
+        Dim retried As New Threading.ManualResetEvent(False)
+        Dim work As RetryingRunner.WorkItem = Sub()
+                                                  calls += 1
+                                                  If calls = 1 Then Throw New InvalidOperationException("record in use")
+                                                  retried.Set()
+                                              End Sub
+        Dim attemptsAndWait As Integer() = {SageAccountsSession.ShortTimeoutSeconds, SageAccountsSession.MediumTimeoutSeconds}
+        Try
+            Dim sessionMutex As Threading.Mutex = MutexFactory.AcquireMutex(2, 0, False)
+            Try
+                RetryingRunner.ExecuteGuarded(work, ModuleNameHelper.ModuleKind.PURCHASE_ORDER_PROCESSING, "retry", "done", "failed", 0, New IndexHolder(0), True)
+                Assert.False(engine.LoggedIn, "the failed run left the workspace logged in")
+            Finally
+                ' Either way the retry then finds the engine logged out, and ends.
+                engine.LoggedIn = False
+                UseEngine(engine)
+                sessionMutex.ReleaseMutex()
+                sessionMutex.Dispose()
+            End Try
+            Assert.True(retried.WaitOne(20000), "the retry did not run the work")
+            MutexFactory.AcquireMutex(2, 0, False).ReleaseMutex()
+            Assert.Equal(2, calls)
+
+            ' The background loop's own attempt, one attempt with no wait: its work item fails too.
+            Dim runner As Object = Activator.CreateInstance(GetType(RetryingRunner), True)
+            GetType(RetryingRunner).GetField("mWorkItem", Any).SetValue(runner, New RetryingRunner.WorkItem(Sub() Throw New InvalidOperationException("record in use")))
+            GetType(RetryingRunner).GetField("mCompanyId", Any).SetValue(runner, 0)
+            GetType(RetryingRunner).GetField("mContext", Any).SetValue(runner, New IndexHolder(0))
+            UseEngine(engine)
+            SageAccountsSession.ShortTimeoutSeconds = 1
+            SageAccountsSession.MediumTimeoutSeconds = 0
+            Assert.False(CType(runner, RetryingRunner).RunLoop())
+            Assert.False(engine.LoggedIn, "the failed attempt left the workspace logged in")
+        Finally
+            SageAccountsSession.ShortTimeoutSeconds = attemptsAndWait(0)
+            SageAccountsSession.MediumTimeoutSeconds = attemptsAndWait(1)
+            Globals.Busy = False
+            Globals.Gateway.CloseConnection(0)
+            Globals.Gateway = Nothing
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Job: the COM route's login, when the engine keeps reporting a stale login record of the

@@ -124,15 +124,68 @@ Public Class DataFileTests
         Assert.Equal("2000", nominal.ACCOUNT_REF)
     End Sub
 
-    ' The goods received note date is a two-byte day number just before the quantity.
+    ' A direct-file save of a bank, a project or a ledger record reaches the data file with each
+    ' value at its own field, and leaves the rest of the record as it was.
     <Fact>
-    Public Sub GoodsReceivedNoteDateIsReadAsADayNumber()
+    Public Sub ABankUpdateWritesEachFieldAtItsOwnOffset()
+        UseProductCode(26)
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BANK) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, "Current Account", 9, 60)
+        IO.File.WriteAllBytes(UseDataDirectory() & Sage50FileNames.ACCOUNTS_BANK_DTA, record)
+        Dim bank = SageRecordReader.BuildBankCode(record, "1200")
+        bank.RecordNumber = 1
+        bank.FIRST_SPLIT = 11 : bank.LAST_SPLIT = 22 : bank.NO_OF_SPLIT = 3 : bank.NO_OF_TRAN = 4 : bank.FOREIGN_BALANCE = 99.5D
+
+        BankFunctions.BankCode.updateRecordByDirectFileAccess(bank)
+
+        Dim saved = SageRecordReader.BuildBankCode(IO.File.ReadAllBytes(RecordFile.GetDataDirectory() & Sage50FileNames.ACCOUNTS_BANK_DTA), "1200")
+        Assert.Equal(New Object() {"Current Account", 11, 22, 3, 4, 99.5D}, New Object() {saved.NAME, saved.FIRST_SPLIT, saved.LAST_SPLIT, saved.NO_OF_SPLIT, saved.NO_OF_TRAN, saved.FOREIGN_BALANCE})
+    End Sub
+
+    <Fact>
+    Public Sub AProjectUpdateWritesEachCostAtItsOwnOffset()
+        UseProductCode(26)
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.PROJECT) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, "PRJ1", 4, 12)
+        Sage50FileLayout.WriteInt32(record, -1, 78)
+        Sage50FileLayout.WriteDouble(record, 400.0, 1258)
+        IO.File.WriteAllBytes(UseDataDirectory() & "PROJECT", record)
+        Dim project = SageRecordReader.BuildProject(record)
+        project.RecordNumber = 1
+        project.ActualCost = 1500 : project.BilledNet = 1000 : project.BilledVAT = 200
+
+        ProjectFunctions.Project.updateProjectByDirectFileAccess(project)
+
+        Dim saved = SageRecordReader.BuildProject(IO.File.ReadAllBytes(RecordFile.GetDataDirectory() & "PROJECT"))
+        Assert.Equal(New Object() {"PRJ1", 1500D, 1000D, 200D, 400D}, New Object() {saved.Reference, saved.ActualCost, saved.BilledNet, saved.BilledVAT, saved.CommittedCost})
+    End Sub
+
+    <Fact>
+    Public Sub ASavedLedgerRecordKeepsItsNewProjectAndCategory()
+        UseProductCode(26)
+        Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.USAGE) - 1) As Byte
+        Sage50FileLayout.WriteFixedString(record, "Office rent", 32, 60)
+        IO.File.WriteAllBytes(UseDataDirectory() & LedgerRecord._dataFileName, record)
+        Dim ledger = LedgerRecord.ParseRecord(26, record, 1, False)
+        ledger.Project = 7 : ledger.Category = 9
+
+        Assert.True(LedgerRecord.SaveRecord(ledger))
+
+        Dim saved = LedgerRecord.ParseRecord(26, IO.File.ReadAllBytes(RecordFile.GetDataDirectory() & LedgerRecord._dataFileName), 1, False)
+        Assert.Equal(New Object() {"Office rent", 7, 9}, New Object() {saved.Description, saved.Project, saved.Category})
+    End Sub
+
+    ' The goods received note date is a two-byte day number just before the quantity.
+    <Theory>
+    <InlineData(26)>
+    <InlineData(28)>
+    Public Sub GoodsReceivedNoteDateIsReadAsADayNumber(version As Integer)
         Dim record(255) As Byte
         Sage50FileLayout.WriteInt32(record, 42, 0)
         Sage50FileLayout.WriteDayNumber(record, New Date(2024, 5, 17), 136)
         Sage50FileLayout.WriteDouble(record, 4.0, 138)
 
-        Dim note = CType(GoodsNoteFunctions.GoodsReceivedNote.getGoodsReceivedNoteFromDtaRecord(28, record, Nothing, 1, True), GoodsNoteFunctions.GoodsReceivedNote)
+        Dim note = CType(GoodsNoteFunctions.GoodsReceivedNote.getGoodsReceivedNoteFromDtaRecord(version, record, Nothing, 1, True), GoodsNoteFunctions.GoodsReceivedNote)
 
         Assert.Equal(New Date(2024, 5, 17), note.POSTED_DATE)
         Assert.Equal(4D, note.QTY_AMOUNT)
