@@ -20,7 +20,7 @@ Public Class CacheTests
     ''' between folder and data file name are hidden: the test names them by the program's own
     ''' expressions and leaves no session open, so the version is read from the marker.
     ''' </summary>
-    Private Shared Function CompanyDataFolder() As String
+    Friend Shared Function CompanyDataFolder() As String
         JsonSettings.setEventLog(New Diagnostics.EventLog("Application", ".", "ZenneRo.Tests"))
         Dim folder As String = NewDataFolder() & IO.Path.DirectorySeparatorChar
         Globals.CurrentCompany = New Company()

@@ -20,16 +20,4 @@ Friend Module DataFileSession
         Return folder
     End Function
 
-    ''' <summary>
-    ''' Points RecordFile.GetDataDirectory at a new folder for company 0 and returns what it gives;
-    ''' the folder setting's key is the program's own expression.
-    ''' </summary>
-    Friend Function UseDataDirectory() As String
-        Dim folder As String = NewDataFolder() & IO.Path.DirectorySeparatorChar
-        Globals.CurrentCompany = New Company()
-        Globals.CurrentCompany.SetId(0)
-        AdvantageCommonCode.Settings.addParameter(StringTable.GetString(-54343222), StringTable.GetString(-54343222), folder, "", AdvantageCommonCode.Settings.ParameterType.FOLDER, False, False, AdvantageCommonCode.Settings.SettingsSection.GLOBALS, False, Nothing)
-        Return RecordFile.GetDataDirectory()
-    End Function
-
 End Module

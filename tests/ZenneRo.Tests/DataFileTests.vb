@@ -128,10 +128,11 @@ Public Class DataFileTests
     ' value at its own field, and leaves the rest of the record as it was.
     <Fact>
     Public Sub ABankUpdateWritesEachFieldAtItsOwnOffset()
+        CacheTests.CompanyDataFolder()
         UseProductCode(26)
         Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.BANK) - 1) As Byte
         Sage50FileLayout.WriteFixedString(record, "Current Account", 9, 60)
-        IO.File.WriteAllBytes(UseDataDirectory() & Sage50FileNames.ACCOUNTS_BANK_DTA, record)
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & Sage50FileNames.ACCOUNTS_BANK_DTA, record)
         Dim bank = SageRecordReader.BuildBankCode(record, "1200")
         bank.RecordNumber = 1
         bank.FIRST_SPLIT = 11 : bank.LAST_SPLIT = 22 : bank.NO_OF_SPLIT = 3 : bank.NO_OF_TRAN = 4 : bank.FOREIGN_BALANCE = 99.5D
@@ -144,12 +145,13 @@ Public Class DataFileTests
 
     <Fact>
     Public Sub AProjectUpdateWritesEachCostAtItsOwnOffset()
+        CacheTests.CompanyDataFolder()
         UseProductCode(26)
         Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.PROJECT) - 1) As Byte
         Sage50FileLayout.WriteFixedString(record, "PRJ1", 4, 12)
         Sage50FileLayout.WriteInt32(record, -1, 78)
         Sage50FileLayout.WriteDouble(record, 400.0, 1258)
-        IO.File.WriteAllBytes(UseDataDirectory() & "PROJECT", record)
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & "PROJECT", record)
         Dim project = SageRecordReader.BuildProject(record)
         project.RecordNumber = 1
         project.ActualCost = 1500 : project.BilledNet = 1000 : project.BilledVAT = 200
@@ -162,10 +164,11 @@ Public Class DataFileTests
 
     <Fact>
     Public Sub ASavedLedgerRecordKeepsItsNewProjectAndCategory()
+        CacheTests.CompanyDataFolder()
         UseProductCode(26)
         Dim record(Sage50FileLayout.GetRecordSize(Sage50FileLayout.Sage50AccountsDtaFile.USAGE) - 1) As Byte
         Sage50FileLayout.WriteFixedString(record, "Office rent", 32, 60)
-        IO.File.WriteAllBytes(UseDataDirectory() & LedgerRecord._dataFileName, record)
+        IO.File.WriteAllBytes(RecordFile.GetDataDirectory() & LedgerRecord._dataFileName, record)
         Dim ledger = LedgerRecord.ParseRecord(26, record, 1, False)
         ledger.Project = 7 : ledger.Category = 9
 
