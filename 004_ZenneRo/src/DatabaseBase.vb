@@ -142,9 +142,8 @@ Friend MustInherit Class DatabaseBase
 
             ' Log the failure
             EventLogWriter.WriteLog(EventLogWriter.LogLevel.Critical, StringTable.GetString(-54431933) & databaseFullPath & StringTable.GetString(-54312632) & ex.Message, 53063, 0, 0)
-            ' Returns with no connection and an empty connection string. No exception reaches the
-            ' constructor on this path.
-            Exit Sub
+            ' Rethrow it, so the constructor fails instead of building an object with no connection
+            Throw
 
         End Try
 

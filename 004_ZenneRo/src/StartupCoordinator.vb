@@ -189,11 +189,12 @@ Friend NotInheritable Class StartupCoordinator
     End Function
 
     ''' <summary>
-    ''' The Importer is closed under the same condition that created it in Initialize.
+    ''' The Importer is closed under the same condition that created it in Initialize; a missing
+    ''' file fails its creation there and can leave it Nothing.
     ''' </summary>
     Friend Sub Shutdown()
         If Globals.Exporter IsNot Nothing AndAlso Globals.Exporter.IsNotificationEnabled() Then
-            Globals.Importer.CloseConnection(1)
+            Globals.Importer?.CloseConnection(1)
         End If
 
         ' These calls are not wrapped in Try. If one throws, the connections after it stay open

@@ -57,4 +57,22 @@ Public Class StartTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Behind the gate, a company with notifications on opens the shared event log database, which
+    ''' must be there already: a missing file fails the step, as its callers expect, instead of
+    ''' leaving a store with no connection.
+    ''' </summary>
+    <Fact>
+    Public Sub TheNotificationStoreRefusesAMissingFile()
+        Dim previousPath As String = JsonSettings.programDataPath
+        JsonSettings.programDataPath = Path.Combine(Path.GetTempPath(), "areaA-notify-" & Guid.NewGuid().ToString("N"))
+        TestSettings.UseEventLog()
+        Try
+            Assert.Throws(Of FileNotFoundException)(Function() New AdvantageRepository())
+        Finally
+            If Directory.Exists(JsonSettings.programDataPath) Then Directory.Delete(JsonSettings.programDataPath, True)
+            JsonSettings.programDataPath = previousPath
+        End Try
+    End Sub
+
 End Class
