@@ -148,14 +148,18 @@ Public Module SimpleExporter
     Public Sub createCSVFromBaseType(Of T)(folderPath As String, delimiter As String, records As List(Of T), excludeCollections As Boolean, Optional fileNamePrefix As String = "",
                                            Optional timeStamp As DateTime = Nothing)
         If records.hasItems Then
-            Dim firstRecord As T = records.First()
-            Dim recordType As Type = firstRecord.GetType()
-            ' The list is typed by the first record's runtime type and held As Object. Add and the
-            ' next call therefore bind late, and each record must be assignable to that type.
+            Dim recordType As Type = GetType(T)
+            ' The list is typed by the base type T and held As Object, so Add and the next call bind
+            ' late. Each record is added as a new T holding only T's writable properties, so the
+            ' columns and file name, which createCSV takes from the first record, are T's alone.
             Dim baseTypeRecords As Object = Activator.CreateInstance(GetType(List(Of )).MakeGenericType({recordType}))
 
             For Each record As T In records
-                baseTypeRecords.Add(record)
+                Dim baseRecord As Object = Activator.CreateInstance(recordType)
+                For Each prop As PropertyInfo In recordType.GetProperties
+                    If prop.CanWrite Then prop.SetValue(baseRecord, prop.GetValue(record))
+                Next
+                baseTypeRecords.Add(baseRecord)
             Next
 
             createCSVUsingObjectName(folderPath, delimiter, baseTypeRecords, excludeCollections, fileNamePrefix, timeStamp)

@@ -156,6 +156,21 @@ Public Class RuleTests
         Assert.Equal("Smith, Jo", table.Rows(0)("Name"))
     End Sub
 
+    Public Class Customer
+        Inherits Contact
+        Public Property Credit As Decimal
+    End Class
+
+    Public Class Supplier
+        Inherits Contact
+        Public Property Terms As Integer
+    End Class
+
+    <Fact> Public Sub ExportFromTheBaseTypeKeepsOnlyItsColumns()
+        SimpleExporter.createCSVFromBaseType(folder, ",", New List(Of Contact) From {New Customer With {.Name = "Jo", .Credit = 5D}, New Supplier With {.Name = "Al", .Terms = 30}}, False)
+        Assert.Equal({"Name", "Jo", "Al"}, File.ReadAllLines(Directory.GetFiles(folder).Single()))
+    End Sub
+
     <Fact> Public Sub FilesSortByTheDateInTheirNames()
         File.WriteAllText(Path.Combine(folder, "2026-02-01 - 08.00.00.000.csv"), "")
         File.WriteAllText(Path.Combine(folder, "2026-01-01 - 08.00.00.000.csv"), "")
