@@ -52,7 +52,6 @@ Public NotInheritable Class BullhornIntegrationService
         Dim response As BullhornClientResponse
         Dim putUrl As String
         Dim goodSessionAlreadyExists As Boolean
-        Dim escapedCustIdInfo As String = WebUtility.UrlEncode("|" & Settings.getValue("AppDataDirectory" & CompanySettings.BuildKeySuffix(Globals.CurrentCompany.GetId())) & "|")
         ' In test mode every customer is looked up by the same fixed account reference and written
         ' to the same fixed client id, so all customers' values land on one record.
         Dim testMode As Boolean = (Settings.getValue("PrimaryVersion") = "Dallas")
@@ -82,7 +81,7 @@ Public NotInheritable Class BullhornIntegrationService
                 If testMode Then patchUrlCustId = "1SEV"
 
                 patchUrl = restUrl & "query/ClientCorporation?where=customText10=" _
-                    & WebUtility.UrlEncode(patchUrlCustId) & "&fields=id," & escapedCustIdInfo & "&BhRestToken=" & restToken
+                    & WebUtility.UrlEncode(patchUrlCustId) & "&fields=id&BhRestToken=" & restToken
                 ' The REST token is masked before the URL is logged.
                 EventLogWriter.WriteLog(EventLogWriter.LogLevel.Information, "JSON PatchUrl: " & Replace(patchUrl, restToken, "***") & ".", 46821, 0, 0)
 
